@@ -1,0 +1,25 @@
+Namespace Common.BindingComponents
+   Partial Public Class CheckedGroupBox2
+      Inherits UserControl
+
+      <System.Diagnostics.DebuggerNonUserCode()> _
+      Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+         Try
+            If disposing AndAlso components IsNot Nothing Then
+               components.Dispose()
+            End If
+         Finally
+            MyBase.Dispose(disposing)
+         End Try
+      End Sub
+
+      Private components As System.ComponentModel.IContainer
+      Private m_Checkbox As CheckBox
+
+      <System.Diagnostics.DebuggerStepThrough()> _
+      Private Sub InitializeComponent()
+         components = New System.ComponentModel.Container
+         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
+      End Sub
+   End Class
+End Namespace

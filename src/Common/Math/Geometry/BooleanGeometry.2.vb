@@ -1,0 +1,5 @@
+Namespace Common.Math.Geometry
+Partial Module BooleanGeometry
+
+    End Module
+End Namespace

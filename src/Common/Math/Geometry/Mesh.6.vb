@@ -1,0 +1,4 @@
+Namespace Common.Math.Geometry
+Partial Public Class Mesh
+End Class
+End Namespace

@@ -1,0 +1,70 @@
+Imports System.ComponentModel
+Imports System.Drawing
+Imports DevComponents.DotNetBar
+
+Namespace ProjectTree
+    ''' <summary>
+    ''' Base for meshes shown in a comparison. Selection, deletion and transparency are always
+    ''' allowed. Renaming, colour, visibility, mesh type and the deletion itself come from each
+    ''' subclass.
+    ''' </summary>
+    <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
+    Public MustInherit Class ComparisonMeshTreeNode
+        Inherits AbstractProjectTreeNode
+        Implements ui.IRenameable
+        Implements ui.IDeleteable
+        Implements ui.IVisibleChangeable
+        Implements ui.IColorizable
+        Implements models.IClassifyMesh
+
+        Public Enum MeshTypeValues
+            Unspecified
+            Voids
+            StopeOutlines
+            OreContacts
+        End Enum
+
+        Private _Text As String
+
+        Public MustOverride Property Color As System.Drawing.Color Implements ui.IColorizable.Color
+        Public MustOverride Property Id As String Implements ui.IRenameable.Id
+        Public Overrides ReadOnly Property AllowSelect As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+        Public MustOverride ReadOnly Property AllowRename As Boolean Implements ui.IRenameable.AllowRename
+        Public Overridable ReadOnly Property AllowDelete As Boolean Implements ui.IDeleteable.AllowDelete
+            Get
+                Return True
+            End Get
+        End Property
+        Public ReadOnly Property AllowTransparent As Boolean Implements ui.IColorizable.AllowTransparent
+            Get
+                Return True
+            End Get
+        End Property
+        Public MustOverride Property Visible As Boolean Implements ui.IVisibleChangeable.Visible
+
+        Public MustOverride Sub Delete() Implements ui.IDeleteable.Delete
+        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements ui.IDeleteable.Delete
+        Public MustOverride Property MeshType As models.MeshProjectTreeNode.MeshTypeValues Implements models.IClassifyMesh.MeshType
+
+        ''' <summary>
+        ''' Read from the localized menu strings once, when the type is first used. The command text
+        ''' therefore follows the UI language at that moment.
+        ''' </summary>
+        Public Shared ReadOnly GROUP_MESHES_COMMAND As String = ZaltaLor.localizations.controls.menus.DefaultLocalization.str_Group
+
+        ''' <summary>
+        ''' LicenseManager.Validate throws when no valid license is found, so type initialization
+        ''' fails and the class can't be used.
+        ''' </summary>
+        Shared Sub New()
+            LicenseManager.Validate(GetType(ComparisonMeshTreeNode))
+        End Sub
+
+    End Class
+
+
+End Namespace

@@ -1,0 +1,12 @@
+Imports ZaltaLor.Common.Core
+Imports ZaltaLor.Common.Math.Geometry
+
+Namespace RingGeneration
+    ''' <summary>
+    ''' Pairs a Pivot with a Hole; both properties read Nothing until set.
+    ''' </summary>
+    Public Class PivotHole
+        Public Property Pivot As Pivot
+        Public Property Hole As Hole
+    End Class
+End Namespace

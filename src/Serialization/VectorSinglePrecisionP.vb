@@ -1,0 +1,6 @@
+Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Serialization
+
+Namespace Serialization
+
+End Namespace

@@ -1,0 +1,3 @@
+Namespace Serialization
+
+End Namespace
