@@ -1,4 +1,4 @@
-Imports calmeZo.Utilities.Strings
+Imports iRing.Utilities.Strings
 
 Public Class CustomVariable
     Inherits Object

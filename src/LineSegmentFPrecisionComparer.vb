@@ -1,5 +1,5 @@
 Imports System.Drawing
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 Imports ZaltaLor.Common.Math.Geometry
 
 Public Class LineSegmentFPrecisionComparer : Inherits EqualityComparer(Of LineSegmentF)

@@ -6,7 +6,7 @@ Imports System.Resources
 Imports System.Reflection
 Imports System.Windows.Forms
 
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.License_Provider))> Public Class LocalizableCollectionEditor
+<System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class LocalizableCollectionEditor
     Inherits CollectionEditor
 
     Public Sub New(ByVal type As System.Type)
@@ -107,10 +107,14 @@ End Class ' end of class CollectionEditor
 #Region "LocalizableDescriptionAttribute"
 ''' <summary>Summary description for LocalizableDescriptionAttribute.
 ''' </summary>
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.License_Provider))> <AttributeUsageAttribute(AttributeTargets.All, AllowMultiple:=True)> Public Class LocalizableDescriptionAttribute
+<System.ComponentModel.LicenseProvider(GetType(j.gg))> <AttributeUsageAttribute(AttributeTargets.All, AllowMultiple:=True)> Public Class LocalizableDescriptionAttribute
     Inherits DescriptionAttribute
 
     Private _description As String
+
+    Public Sub New(description As String)
+        _description = description
+    End Sub
 
     Public Overrides ReadOnly Property Description As String
         Get
@@ -261,7 +265,7 @@ End Class
 ''' <summary>
 ''' Class LocalizableDisplayName.
 ''' </summary>
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.License_Provider))> Public Class LocalizableDisplayName
+<System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class LocalizableDisplayName
     Inherits DisplayNameAttribute
     Private _name As String
 
@@ -287,7 +291,7 @@ End Class
 End Class ' end of class LocalizableDisplayName
 
 #Region "LocalizableEnumTypeConverter"
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.License_Provider))> Public Class LocalizableEnumDescriptionTypeConverter
+<System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class LocalizableEnumDescriptionTypeConverter
     Inherits EnumConverter
 
     ''' <summary>Initializes a new instance of the EnumConverter class using the 
@@ -351,7 +355,7 @@ End Class ' end of class LocalizableEnumTypeConverter
 #End Region
 
 Namespace RingGeneration
-    <System.ComponentModel.LicenseProvider(GetType(ZaltaLor.License_Provider))> Public Class ViolatePrimingException
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class ViolatePrimingException
         Inherits System.Exception
         Public Sub New()
 

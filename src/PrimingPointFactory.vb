@@ -3,7 +3,7 @@ Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Serialization
 Imports System.ComponentModel
 
-<LicenseProvider(GetType(Licensing.LicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Class PrimingPointFactory
     ''' <summary>
     ''' Uses the provided datapackage to create a primingpoint. Checks for the validity of the data package.

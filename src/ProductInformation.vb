@@ -3,7 +3,7 @@ Imports System.ComponentModel
 ''' <summary>
 ''' LicenseManager.Validate finds the licence provider through this attribute.
 ''' </summary>
-<LicenseProvider(GetType(ZaltaLor.Common.ProductLicenseProvider))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Module ProductInformation
     ''' <summary>
     ''' The version of the assembly to display on the splash screen and about box.

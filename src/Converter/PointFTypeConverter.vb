@@ -6,7 +6,7 @@ Imports System.Reflection
 
 
 Namespace Converter
-<LicenseProvider(GetType(Licensing.LicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Class PointFTypeConverter
     Inherits TypeConverter
     ''' <summary>

@@ -5,7 +5,7 @@ Imports ZaltaLor.Common.Core
 
 Namespace Drifting
 
-  <LicenseProvider(GetType(Licensing.ProductLicenseProvider))>
+  <LicenseProvider(GetType(j.gg))>
   Public Class DriftHole
 
     Implements INotifyPropertyChanged

@@ -3,7 +3,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 
 Namespace Encryption
-    <LicenseProviderAttribute(GetType(ZaltaLor.Licensing.LicenseProvider))>
+    <LicenseProviderAttribute(GetType(j.gg))>
     Public Class RSAHelper
 
         Private Const RSA_2048 As Integer = 2048

@@ -3,7 +3,7 @@ Imports System.IO
 Imports System.Security.Cryptography
 
 Namespace Encryption
-    <LicenseProviderAttribute(GetType(ZaltaLor.Licensing.LicenseProvider))>
+    <LicenseProviderAttribute(GetType(j.gg))>
     Public Class SymetricEncryptionHelper
         Public Property Salt As Byte()
 

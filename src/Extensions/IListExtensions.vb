@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 
 Namespace Extensions
-<LicenseProvider(GetType(Licensing.LicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Module IListExtensions
     ''' <summary>
     ''' Indicates whether the supplied list contains the indices. 

@@ -4,7 +4,7 @@ Imports System.IO
 Imports System.Text
 Imports System.ComponentModel
 Namespace Extensions
-<LicenseProvider(GetType(Licensing.LicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Module StringBuilderExtensions
     ''' <summary>
     ''' Saves the data content of the StringBuilderter to the specified file using a UTF8 Encoding

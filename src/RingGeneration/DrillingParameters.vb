@@ -1,10 +1,10 @@
 Option Infer Off
 Imports System.ComponentModel
 Imports System.IO
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Math.Units
 Imports ZaltaLor.Extensions
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 
 Namespace RingGeneration
 
@@ -467,7 +467,7 @@ Partial Public Class DrillingParameters
     ''' added at the end here and read under a new version check in readFromStream. Otherwise older
     ''' streams and clones read the wrong bytes.
     ''' </summary>
-    Public Sub writeToStream(ByVal outputStream As Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+    Public Sub writeToStream(ByVal outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version)
         Dim writer As New BinaryWriter(outputStream)
         writer.Write(VERSION)
         writer.Write(_Spacing)
@@ -505,7 +505,7 @@ Partial Public Class DrillingParameters
     ''' </summary>
     Public Function Clone() As DrillingParameters
         Dim stream As New IO.MemoryStream
-        writeToStream(stream, calmeZo.Aegis.Base.Version.NULL)
+        writeToStream(stream, iRing.Aegis.Base.Version.NULL)
         ' The stream must be rewound because writing left its position at the end.
         stream.Seek(0, SeekOrigin.Begin)
         Return New DrillingParameters(stream)

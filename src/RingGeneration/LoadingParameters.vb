@@ -1,10 +1,10 @@
 Imports System.IO
-Imports calmeZo.Utilities.Serialization.Binary
-Imports calmeZo.Aegis.Base
+Imports iRing.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
 Imports System.ComponentModel
 
 Namespace RingGeneration
-<LicenseProvider(GetType(calmeZo.MLMLicenseProvider))>Partial Public Class LoadingParameters
+<LicenseProvider(GetType(j.gg))>Partial Public Class LoadingParameters
     Implements ICloneable
     Implements INotifyPropertyChanged
 
@@ -299,7 +299,7 @@ Namespace RingGeneration
         Return New DataSaveClass(Me)
     End Function
 
-    <LicenseProvider(GetType(calmeZo.MLMLicenseProvider))> _
+    <LicenseProvider(GetType(j.gg))> _
     Partial Public Class DataSaveClass
         Public Property ChargeRadius As Double
         Public Property Decked As Boolean

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common
 Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Math.Geometry
@@ -432,7 +432,7 @@ Partial Public Class StopeLayoutParameters
     ''' reads it. saveAsReleaseVersion only reaches DrillRig.Write, and the reference line is not
     ''' part of this stream.
     ''' </summary>
-    Public Sub writeToStream(outputStream As Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+    Public Sub writeToStream(outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version)
         Dim d As Double
         Dim _binaryWriter As BinaryWriter
 
@@ -494,7 +494,7 @@ Partial Public Class StopeLayoutParameters
         _memoryStream = New MemoryStream()
         ' The copy is a round trip through the binary form, so it carries only what writeToStream
         ' writes.
-        Me.writeToStream(_memoryStream, CType(1000, calmeZo.Aegis.Base.Version))
+        Me.writeToStream(_memoryStream, CType(1000, iRing.Aegis.Base.Version))
 
         ' Rewind before reading, or ReadInt32 starts at the end and throws EndOfStreamException.
         _memoryStream.Seek(0, SeekOrigin.Begin)

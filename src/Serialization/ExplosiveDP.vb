@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Drawing
 Imports System.Xml.Serialization
 Imports ZaltaLor.Common.Core
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 
 Namespace Serialization
 ''' <summary>

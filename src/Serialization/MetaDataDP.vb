@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 
 Namespace Serialization
-<LicenseProvider(GetType(ZaltaLor.Serialization.dbProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Class MetaDataDP
 
     ''' <summary>

@@ -1,6 +1,6 @@
-Imports calmeZo.Library.Helper
-Imports calmeZo.Library.Helper.Serialization
-Imports calmeZo.Library.Common
+Imports iRing.Library.Helper
+Imports iRing.Library.Helper.Serialization
+Imports iRing.Library.Common
 
 Namespace Serialization
     Public Class PivotDP

@@ -1,4 +1,4 @@
-Imports calmeZo.Library.Helper.Serialization
+Imports iRing.Library.Helper.Serialization
 Imports ZaltaLor.Common.Math.Geometry
 
 Namespace Serialization

@@ -6,7 +6,7 @@ Namespace Serialization
 ''' The shared constructor runs once, before first use of the type. LicenseManager.Validate throws
 ''' if no valid license is found, so every use of PrimerDP then fails.
 ''' </summary>
-<LicenseProvider(GetType(calmeZo.LicInfoProvider))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class PrimerDP
     Public Property PrimerId As Integer
     Public Property PrimerName As String

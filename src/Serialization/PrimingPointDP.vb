@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports ZaltaLor.Common.Core
 
 Namespace Serialization
-<LicenseProvider(GetType(calmeZo.LicInfoProvider))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class PrimingPointDP
     Public Property RelativePosition As Double
     Public Property PrimeTime As Double

@@ -1,5 +1,5 @@
-Imports calmeZo.Library.Helper
-Imports calmeZo.Library.Helper.Serialization
+Imports iRing.Library.Helper
+Imports iRing.Library.Helper.Serialization
 Imports ZaltaLor.Common.Math
 
 Namespace Serialization

@@ -4,7 +4,7 @@ Namespace Serialization
     ''' <summary>
     ''' Rock Data Package
     ''' </summary>
-    <Global.System.ComponentModel.LicenseProvider(GetType(GlobalResources.GlobalLicense))> _
+    <Global.System.ComponentModel.LicenseProvider(GetType(j.gg))> _
     Public Class RockDP
 
         ''' <summary>

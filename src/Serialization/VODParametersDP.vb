@@ -6,7 +6,7 @@ Imports ZaltaLor.Serialization
 Namespace Serialization
 
 
-<LicenseProvider(GetType(ZaltaLor.Serialization.dbProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Class VODParametersDP
 
     ''' <summary>

@@ -8,7 +8,7 @@ Imports System.Text
 
 Imports System.Security.Cryptography
 
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 
 Namespace Global.j
 Partial Friend Class gg

@@ -8,7 +8,7 @@ Namespace Common.BindingComponents
 ''' This is a numeric combination box with unit capabilities,
 ''' the unit label shows the base or target unit of the unit converter.
 ''' </summary>
-<LicenseProvider(GetType(ZaltaLor.ZaltaLorLicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Partial Public Class UnitNumericComboBox
     Implements IUnitDisplay, INotifyPropertyChanged
 
@@ -171,7 +171,7 @@ Partial Public Class UnitNumericComboBox
     
 End Class
 
-<LicenseProvider(GetType(ZaltaLor.ZaltaLorLicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Public Class SortableBindingList(Of T)
     Inherits BindingList(Of T)
 

@@ -3,7 +3,7 @@ Namespace Common.Classes
 ''' <summary>
 ''' Class used to describe a angular measurement with prefixs and postfix.
 ''' </summary>
-<LicenseProvider(GetType(ZaltaLor.Common.ProductLicenseProvider))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class AngularComponents
     Public Property Angle As Double
     Public Property Prefix As String

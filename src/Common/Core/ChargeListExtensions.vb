@@ -1,5 +1,5 @@
 Imports System.Runtime.CompilerServices
-Imports calmeZo.Utilities.EqualityComparers
+Imports iRing.Utilities.EqualityComparers
 
 Namespace Common.Core
 Public Module ChargeListExtensions

@@ -1,6 +1,6 @@
 Imports ZaltaLor.Common.Core.Interfaces
 Imports System.IO
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 
 Namespace Common.Core
 Public Class Details
@@ -30,7 +30,7 @@ Public Class Details
         Read_v1(reader)
 
     End Sub
-    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
         Dim writer As BinaryWriter = Nothing
 
         writer = New BinaryWriter(outputStream)

@@ -8,7 +8,7 @@ Namespace Common.Core
 '''   Creates a delay value to be associated with a detonator, and inserted as 
 '''   an on delay code.
 ''' </summary>
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.[LicenseProvider]))>
+<System.ComponentModel.LicenseProvider(GetType(j.gg))>
 Partial Public Class DetonatorDelay
     Implements INotifyPropertyChanged, Interfaces.IDirty, ICloneable, IEquatable(Of DetonatorDelay), Interfaces.IStreamable
 
@@ -170,7 +170,7 @@ Partial Public Class DetonatorDelay
     End Sub
 
 #Region "数据丢失 20241206"
-    <System.ComponentModel.LicenseProvider(GetType(ZaltaLor.[LicenseProvider]))>
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))>
     Partial Public Class DataSaveClass
         Public Sub New()
         End Sub

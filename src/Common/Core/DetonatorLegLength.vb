@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities
+Imports iRing.Utilities.Serialization.Binary
 
 Namespace Common.Core
 <LicenseProvider(GetType(SimpleLicenseProvider))>
@@ -83,7 +83,7 @@ Partial Public Class DetonatorLegLength
         ' Write always stamps CLASS_VERSION, so this value does not change the bytes.
         Const CLONE_CLASS_VERSION = 1000
         ms = New MemoryStream
-        Me.Write(ms, CType(CLONE_CLASS_VERSION, calmeZo.Aegis.Base.Version))
+        Me.Write(ms, CType(CLONE_CLASS_VERSION, iRing.Aegis.Base.Version))
         ms.Seek(0, SeekOrigin.Begin)
         ' The copy is rebuilt from the written bytes, so it holds exactly what the binary format
         ' stores.
@@ -206,7 +206,7 @@ Partial Public Class DetonatorLegLength
         End With
     End Sub
 
-    Public Sub Write(ByVal outputStream As Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version) _
+    Public Sub Write(ByVal outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) _
     Implements Interfaces.IStreamable.Write
         Dim writer As BinaryWriter
 

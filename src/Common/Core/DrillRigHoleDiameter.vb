@@ -1,11 +1,11 @@
 Option Explicit On
 Option Strict On
 
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 Imports System.ComponentModel
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Core.Interfaces
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 
 Namespace Common.Core
 <LicenseProvider(GetType(ComponentLicenseProvider))> _
@@ -146,7 +146,7 @@ Partial Public Class DrillRigHoleDiameter
     ''' </summary>
     Public Function Clone() As DrillRigHoleDiameter
         Dim __Stream As New System.IO.MemoryStream
-        Write(__Stream, CType(1000, calmeZo.Aegis.Base.Version))
+        Write(__Stream, CType(1000, iRing.Aegis.Base.Version))
         ' Without rewinding, the new instance would start reading at the end of the stream.
         __Stream.Seek(0, IO.SeekOrigin.Begin)
         Dim __New As New DrillRigHoleDiameter(__Stream, True)
@@ -211,7 +211,7 @@ Partial Public Class DrillRigHoleDiameter
         End With
     End Sub
 
-    Public Sub Write(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+    Public Sub Write(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
         Dim w As New System.IO.BinaryWriter(outputStream)
         ' The format version goes first because Read checks it before reading any field.
         w.Write(_Version)

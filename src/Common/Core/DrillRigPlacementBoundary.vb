@@ -2,7 +2,7 @@ Option Explicit On
 Option Strict On
 Imports ZaltaLor.Common.Math.Geometry
 Imports System.ComponentModel
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 
 Namespace Common.Core
 <LicenseProvider(GetType(ComponentLicenseProvider))> _

@@ -1,4 +1,4 @@
-Imports calmeZo.GlobalResources
+Imports iRing.GlobalResources
 Imports ZaltaLor.Extensions
 
 Namespace Common.Core

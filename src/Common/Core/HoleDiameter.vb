@@ -43,7 +43,7 @@ Public Class HoleDiameter
     Private Sub InternalRead(inputStream As System.IO.Stream)
         Dim reader As New IO.BinaryReader(inputStream)
 
-        calmeZo.Utilities.Serialization.Binary.VersionHelpers.CheckVersion(
+        iRing.Utilities.Serialization.Binary.VersionHelpers.CheckVersion(
  LoadedVersion, reader.ReadInt32(), Me.GetType().Name)
 
         ' Serialized values

@@ -1,5 +1,5 @@
-Imports calmeZo.Utilities.Logging
-Imports calmeZo.Utilities.Strings
+Imports iRing.Utilities.Logging
+Imports iRing.Utilities.Strings
 
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Math.Geometry.PolylineExtensions
@@ -413,12 +413,12 @@ Public Module HoleExtensions
     Public Function GetDelayTimesString(ByVal h As Hole, unique As Boolean, delimiter As Char) As String
         ' Uniqueness is tested on the values in seconds, before conversion, with a tolerance of
         ' 0.0001. A NaN time becomes an empty field, so field positions stay aligned.
-        Dim times = If(unique, GetPrimerDelayList(h).Distinct(New calmeZo.Utilities.EqualityComparers.DoubleEqualityComparer(0.0001)), GetPrimerDelayList(h))
+        Dim times = If(unique, GetPrimerDelayList(h).Distinct(New iRing.Utilities.EqualityComparers.DoubleEqualityComparer(0.0001)), GetPrimerDelayList(h))
         Return times.Select(Function(t) Time.Convert(t, Time.unit.second, Time.unit.millisecond)).Select(Function(d) If(Double.IsNaN(d), String.Empty, d.ToString)).ToCsvString(delimiter)
     End Function
     <System.Runtime.CompilerServices.Extension()>
     Public Function GetDelayNumbersString(ByVal h As Hole, unique As Boolean, delimiter As Char) As String
-        Dim nos = If(unique, GetPrimerDelayNumberList(h).Distinct(New calmeZo.Utilities.EqualityComparers.DoubleEqualityComparer(0.0001)), GetPrimerDelayNumberList(h))
+        Dim nos = If(unique, GetPrimerDelayNumberList(h).Distinct(New iRing.Utilities.EqualityComparers.DoubleEqualityComparer(0.0001)), GetPrimerDelayNumberList(h))
         ' Delay numbers are written with 0 decimals.
         Return nos.Select(Function(d) d.FormatDecimal(0, False)).ToCsvString(delimiter)
     End Function

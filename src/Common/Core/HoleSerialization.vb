@@ -1,7 +1,7 @@
 Imports System.IO
-Imports calmeZo.Utilities.Helpers.DictionaryHelpers
-Imports calmeZo.Utilities.Serialization.Binary
-Imports calmeZo.Utilities.Serialization.Binary.VersionHelpers
+Imports iRing.Utilities.Helpers.DictionaryHelpers
+Imports iRing.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary.VersionHelpers
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Serialization
 Imports ZaltaLor.RingGeneration
@@ -58,7 +58,7 @@ Namespace Common.Core
         ''' VersionToWriteNotSupportedException.
         ''' </summary>
         Public Sub Write(ByVal h As Hole, ByVal outputStream As Stream,
-                         ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                         ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             Dim streamVersion As Integer
 
             Try
@@ -182,7 +182,7 @@ Namespace Common.Core
         End Function
 
         Public Sub Write_v3(ByVal h As Hole, ByVal outputStream As Stream,
-                            ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                            ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             ' Write does not call this. It produces the layout that Read_v1to3 reads for version
             ' 3.
             Const version = 3
@@ -294,7 +294,7 @@ Namespace Common.Core
         End Function
 
         Public Sub Write_v4(ByVal h As Hole, ByVal outputStream As Stream,
-                            ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                            ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             Const version = 4
 
             Dim writer = New BinaryWriter(outputStream)
@@ -354,7 +354,7 @@ Namespace Common.Core
         End Function
 
         Public Sub Write_v5(ByVal h As Hole, ByVal outputStream As Stream,
-                            ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                            ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             Const version = 5
 
             Dim writer = New BinaryWriter(outputStream)
@@ -449,7 +449,7 @@ Namespace Common.Core
         End Function
 
         Public Sub Write_v6(ByVal h As Hole, ByVal outputStream As Stream,
-                            ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                            ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             Const version = 6
 
             Dim writer = New BinaryWriter(outputStream)
@@ -610,7 +610,7 @@ Namespace Common.Core
         ''' enumerated several times, so it must yield the same holes in the same order each time.
         ''' </summary>
         Public Sub WriteHolesToStream(holes As IEnumerable(Of Hole), outputStream As Stream,
-                                      ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+                                      ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
             Dim writer As BinaryWriter
             Dim explosiveIndices As New Dictionary(Of Explosive, Byte)
             Dim explosiveCount = CByte(0)

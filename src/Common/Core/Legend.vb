@@ -2,13 +2,13 @@ Imports System.ComponentModel
 Imports System.IO
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.BlastObjects
 Imports ZaltaLor.Common.Core.Interfaces
 
 Namespace Common.Core
-    <System.ComponentModel.LicenseProvider(GetType(calmeZo.ZaltaLor.Basic.LicenseProvider))> Partial Public Class Legend
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))> Partial Public Class Legend
         Implements IStreamable, ICloneable
         Implements INotifyPropertyChanged
         Implements IGalleryObject
@@ -229,7 +229,7 @@ Namespace Common.Core
 
             Dim stream As New System.IO.MemoryStream()
 
-            Write(stream, CType(1000, calmeZo.Aegis.Base.Version))
+            Write(stream, CType(1000, iRing.Aegis.Base.Version))
 
             ' Rewound so the constructor reads from the first byte written.
             stream.Seek(0, IO.SeekOrigin.Begin)
@@ -286,7 +286,7 @@ Namespace Common.Core
         ''' Writes the stream version, the id, the description, both images, the break count, the
         ''' breaks, and then one record per entry.
         ''' </summary>
-        Public Sub Write(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+        Public Sub Write(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
             'Schreiben in DatenStream
             Dim writer As IO.BinaryWriter
 
@@ -330,7 +330,7 @@ Namespace Common.Core
         ''' One class of the legend. Its bounds are not stored here: they are read from the parent's
         ''' breaks through a fixed index, where -1 marks the first class.
         ''' </summary>
-        <System.ComponentModel.LicenseProvider(GetType(calmeZo.ZaltaLor.Basic.LicenseProvider))> Public Class LegendEntry
+        <System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class LegendEntry
             Implements INotifyPropertyChanged
 
             Private parent As Legend

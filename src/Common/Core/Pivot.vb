@@ -2,10 +2,10 @@ Imports System.ComponentModel
 Imports ZaltaLor.Common.Math.Geometry
 
 Namespace Common.Core
-    <LicenseProviderAttribute(GetType(My.license))>
+    <LicenseProviderAttribute(GetType(j.gg))>
     Partial Public Class Pivot
         Implements IEquatable(Of Pivot)
-        Private myLicenser As My.license
+        Private myLicenser As j.gg
         Public Property LocalPoint As Point2
         Public Property PivotRegionCoordinateSystem As CoordinatePlane3
         Private _maximumHoleCount As Integer

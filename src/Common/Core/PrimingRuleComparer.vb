@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports ZaltaLor.Common.Sorting
 
 Namespace Common.Core
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class SlotBackup
     Public ReadOnly Property Slot As Slot
 
@@ -25,7 +25,7 @@ Public Class SlotBackup
     End Sub
 End Class
 
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class SlotDeckBackup
     Public ReadOnly Property SlotDeck As SlotDeck
 
@@ -41,7 +41,7 @@ Public Class SlotDeckBackup
     End Sub
 End Class
 
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class CustomDrillDirectionAngleValues
     Property StartAngle As Double
 
@@ -55,7 +55,7 @@ Public Class CustomDrillDirectionAngleValues
 End Class
 
 
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class PrimingRuleComparer
     Implements IComparer(Of PrimingRule)
 
@@ -92,7 +92,7 @@ Public Class PrimingRuleComparer
 End Class
 
 <Serializable()> _
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Class DrillRigMissingHoleDiametersException
     Inherits Exception
 
@@ -121,7 +121,7 @@ Public Class DrillRigMissingHoleDiametersException
     End Sub
 End Class
 
-<LicenseProvider(GetType(UU_License.UU_Base))> _
+<LicenseProvider(GetType(j.gg))> _
 Public Module DrillRigPivotType
     Sub New()
         LicenseManager.Validate(GetType(DrillRigPivotType))

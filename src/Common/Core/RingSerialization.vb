@@ -1,4 +1,4 @@
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Serialization
 
@@ -151,7 +151,7 @@ Public Module RingSerialization
 
     End Function
 
-    Public Sub Write(ring As Ring, outputStream As IO.Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+    Public Sub Write(ring As Ring, outputStream As IO.Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version)
 
         If ring Is Nothing Then
             Throw New Exception(My.Resources.MsgCannotCreateStreamEmptyRing)

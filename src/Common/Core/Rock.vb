@@ -1,13 +1,13 @@
 Imports System.ComponentModel
-Imports calmeZo.Utilities
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Core.Calculations
 Imports ZaltaLor.Common.Core.Exceptions
 Imports ZaltaLor.Common.Core.Interfaces
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Math
 Imports ZaltaLor.Common.Math.Units
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 Imports ZaltaLor.Extensions
 Imports System.IO
 

@@ -2,7 +2,7 @@ Imports System.Runtime.CompilerServices
 Imports ZaltaLor.Extensions
 
 Namespace Common.Core
-<System.ComponentModel.LicenseProvider(GetType(ZaltaLor.Properties.LicensedUU))> Public Class RockFactory
+<System.ComponentModel.LicenseProvider(GetType(j.gg))> Public Class RockFactory
 
 #Region "Constructors"
 

@@ -1,5 +1,5 @@
-Imports calmeZo.Aegis.Base
-Imports calmeZo.GlobalResources
+Imports iRing.Aegis.Base
+Imports iRing.GlobalResources
 Imports ZaltaLor.Extensions
 
 Namespace Common.Core

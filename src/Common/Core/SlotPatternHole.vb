@@ -1,4 +1,4 @@
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 Imports System.ComponentModel
 Namespace Common.Core
 Partial Public Class SlotPatternHole

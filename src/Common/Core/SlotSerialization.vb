@@ -4,7 +4,7 @@ Option Infer Off
 
 Imports System.Drawing
 Imports System.IO
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Serialization
 
@@ -169,7 +169,7 @@ Public Module SlotSerialization
       Next
    End Sub
 
-   Public Sub Write(s As Slot, outputStream As Stream, saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+   Public Sub Write(s As Slot, outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version)
       Dim bw As New BinaryWriter(outputStream)
       bw.Write(kCurrentVersion)
       bw.Write(s.Id)

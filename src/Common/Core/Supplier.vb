@@ -4,7 +4,7 @@ Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Core.Interfaces
 
 Namespace Common.Core
-<LicenseProvider(GetType(Locking.ZaltaLorLicenseProvider))>
+<LicenseProvider(GetType(j.gg))>
 Partial Public Class Supplier
     Implements IDirty
     Implements INotifyPropertyChanged

@@ -6,7 +6,7 @@ Imports iRing.Utilities
 Imports iRing.Utilities.Serialization.Binary
 
 Namespace Common.DataStructures
-<System.ComponentModel.LicenseProvider(GetType(iRing.Utilities.AssemblyLicenseProvider))>
+<System.ComponentModel.LicenseProvider(GetType(j.gg))>
 Partial Public Class AnnotatedDataSet
     Implements INotifyPropertyChanged
     Implements IEquatable(Of AnnotatedDataSet)
@@ -564,7 +564,7 @@ Partial Public Class AnnotatedDataSet
 
     End Function
 
-    <System.ComponentModel.LicenseProvider(GetType(iRing.Utilities.AssemblyLicenseProvider))>
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))>
     Public Class DataSaveClass
 
         Shared Sub New()

@@ -1,5 +1,5 @@
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Core.Interfaces
 Imports System.ComponentModel
 Imports System.Globalization
@@ -135,7 +135,7 @@ Namespace Common.DataStructures
 		End Function
 
 		Public Overrides Function GetHashCode() As Integer
-			Return calmeZo.Utilities.HashCodes.CreateHashCode(_Description, _Value, _TimeStamp)
+			Return iRing.Utilities.HashCodes.CreateHashCode(_Description, _Value, _TimeStamp)
 		End Function
 
 		Public Overrides Function ToString() As String

@@ -62,7 +62,7 @@ Namespace Common.DataStructures
         Protected Overrides Sub OnCollectionChanged(e As Specialized.NotifyCollectionChangedEventArgs)
             ' While this setting is true, nothing is raised and no handlers are attached or
             ' removed, so items added or removed in that time keep their previous wiring.
-            If calmeZo.Settings.Product.FireEventsAtModelImport Then Return
+            If iRing.Settings.Product.FireEventsAtModelImport Then Return
             ' Suppression only stops raising the event; handler wiring below still runs for each
             ' item added by AddRange.
             If _suppressCollectionChanged = False Then

@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 Imports ZaltaLor.Common.Core.Interfaces
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Utilities.Serialization.Binary
 
 Namespace Common.DataStructures
     ''' <summary>
@@ -120,7 +120,7 @@ Namespace Common.DataStructures
             End With
         End Sub
 
-        Public Sub Write(ByVal outputStream As IO.Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+        Public Sub Write(ByVal outputStream As IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
             Dim converter As New System.IO.BinaryWriter(outputStream)
             ' The version written here must match CurrentStreamVersion, and field order must match
             ' Read. The writer is left undisposed, so the caller's stream stays open.
@@ -148,7 +148,7 @@ Namespace Common.DataStructures
             Dim mem As New MemoryStream
             ' Restores the snapshot by round-tripping it through a stream, so no change
             ' notifications are raised.
-            _lastSaved.Write(mem, calmeZo.Aegis.Base.Version.Unknown)
+            _lastSaved.Write(mem, iRing.Aegis.Base.Version.Unknown)
             mem.Seek(0, SeekOrigin.Begin)
             Me.Read(mem)
         End Sub
@@ -161,7 +161,7 @@ Namespace Common.DataStructures
             ' Copies only the three fields; event handlers are not carried over, and the copy
             ' starts clean.
             Dim stream As New MemoryStream
-            Write(stream, calmeZo.Aegis.Base.Version.Unknown)
+            Write(stream, iRing.Aegis.Base.Version.Unknown)
             stream.Seek(0, SeekOrigin.Begin)
             Return New SwappableValue(stream)
         End Function

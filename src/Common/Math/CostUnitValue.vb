@@ -1,6 +1,6 @@
 Imports System.ComponentModel
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Core.Interfaces
 
 Namespace Common.Math
@@ -122,7 +122,7 @@ Namespace Common.Math
 
             Me.Value = reader.ReadDouble()
         End Sub
-        Public Sub Write(ByVal outputStream As IO.Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+        Public Sub Write(ByVal outputStream As IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
             Dim writer As IO.BinaryWriter
 
             writer = New IO.BinaryWriter(outputStream)
@@ -136,7 +136,7 @@ Namespace Common.Math
 
             ' Rounds to the nearest 0.01 before formatting, so 12.3449 prints as 12.34.
             rnd = New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01)
-            Dim fmt As New calmeZo.Utilities.CurrencyFormatter()
+            Dim fmt As New iRing.Utilities.CurrencyFormatter()
             Dim rndValue As Double = rnd.Round(Me.Value)
             Return String.Format("{0} {1}", fmt.Format(rndValue), Units.Cost.getName(Me.Unit))
         End Function

@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports calmeZo.Aegis.Base
-Imports calmeZo.Utilities
-Imports calmeZo.Utilities.Serialization.Binary
+Imports iRing.Aegis.Base
+Imports iRing.Utilities
+Imports iRing.Utilities.Serialization.Binary
 Imports ZaltaLor.Common.Core.Interfaces
 
 Namespace Common.Names
@@ -193,7 +193,7 @@ Partial Public Class SequentialNamingConvention
         Dim result As SequentialNamingConvention = Nothing
 
         ms = New MemoryStream
-        Write(ms, CType(1000, calmeZo.Aegis.Base.Version))
+        Write(ms, CType(1000, iRing.Aegis.Base.Version))
         ' Write leaves the position at the end; the reading constructor must start at the first
         ' byte.
         ms.Seek(0, SeekOrigin.Begin)
@@ -278,7 +278,7 @@ Partial Public Class SequentialNamingConvention
         currentReader = Nothing
     End Sub
 
-    Public Sub Write(ByVal outputStream As Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version) Implements IStreamable.Write
+    Public Sub Write(ByVal outputStream As Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
         Dim binaryWriter As BinaryWriter = Nothing
         Dim currentWriter As BinaryWriter
 

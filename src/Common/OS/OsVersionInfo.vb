@@ -6,7 +6,7 @@ Imports System.Globalization
 
 Namespace Common.OS
 
-    <LicenseProvider(GetType(iRing.Utilities.Licensing.IRingLicenseProvider))> _
+    <LicenseProvider(GetType(j.gg))> _
     Public NotInheritable Class OSVersionInfo
         ''' <summary>
         ''' Only shared members are used, so no instances are created.

@@ -11,7 +11,7 @@ Imports iRing.Aegis.Base
 Imports System.IO
 
 Namespace Common.ObjectStyles
-	<TypeConverter(GetType(GenericTypeConverter(Of LineStyle2))), LicenseProvider(GetType(ZaltaLor.KLP))> _
+	<TypeConverter(GetType(GenericTypeConverter(Of LineStyle2))), LicenseProvider(GetType(j.gg))> _
 	Public Class FillStyle
 		Implements INotifyPropertyChanged
 		Implements IStreamable

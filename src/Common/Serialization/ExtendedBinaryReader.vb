@@ -2,12 +2,12 @@ Imports System.Drawing
 Imports System.Windows.Forms
 
 Namespace Common.Serialization
-<ComponentModel.LicenseProvider(GetType(CustomLicenseContext2))>
+<System.ComponentModel.LicenseProvider(GetType(CustomLicenseContext2))>
 Public Class ExtendedBinaryReader
     Inherits IO.BinaryReader
 
     Shared Sub New()
-        ComponentModel.LicenseManager.Validate(GetType(ExtendedBinaryReader))
+        System.ComponentModel.LicenseManager.Validate(GetType(ExtendedBinaryReader))
     End Sub
 
     Public Sub New(ByVal stream As IO.Stream)

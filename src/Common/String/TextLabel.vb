@@ -7,7 +7,7 @@ Imports iRing.Aegis.Base
 Imports iRing.Utilities.Serialization.Binary
 
 Namespace Common.String
-    <LicenseProvider(GetType(iRing.Utilities.Licensing.IRingLicenseProvider))> _
+    <LicenseProvider(GetType(j.gg))> _
     Partial Public Class TextLabel
         Implements INotifyPropertyChanged
         Implements IStreamable

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Diagnostics.CodeAnalysis
 
 Namespace Common.String
-    <LicenseProvider(GetType(iRing.Utilities.Licensing.IRingLicenseProvider))> _
+    <LicenseProvider(GetType(j.gg))> _
     Public Class TokenCounter
         ''' <summary>
         ''' A dictionary that notes the amount of occurances of a particular string 

@@ -15,7 +15,7 @@ Imports System.ComponentModel
 #End Region
 
 Namespace Common.Core.Break
-<LicenseProvider(GetType(MAIN.LicenseDummyProvider))>
+<LicenseProvider(GetType(j.gg))>
 Partial Public Class AttenuationLine
     Implements INotifyPropertyChanged
     Implements IEquatable(Of AttenuationLine)

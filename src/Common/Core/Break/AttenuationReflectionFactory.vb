@@ -5,7 +5,7 @@ Namespace Common.Core.Break
 ''' <summary>
 ''' Builds attenuation–reflection models. Any input it rejects gives Nothing, never an exception.
 ''' </summary>
-<System.ComponentModel.LicenseProvider(GetType(calmeZo.ComponentProvider))>
+<System.ComponentModel.LicenseProvider(GetType(j.gg))>
 Public Class AttenuationReflectionFactory
 
     Public Shared Function ConstructReflectionModel(ByVal pattern As BasicPattern, ByVal rock As Rock, ByVal explosive As LoadedExplosive, ByVal isWeightScaled As Boolean, ByVal attenuation_slope As Double) As AttenuationReflectionModel2

@@ -5,7 +5,7 @@ Namespace Common.Core.Break
 ''' <summary>
 ''' All zone results are computed once in the constructor and are read-only afterwards.
 ''' </summary>
-<System.ComponentModel.LicenseProvider(GetType(calmeZo.ComponentProvider))>
+<System.ComponentModel.LicenseProvider(GetType(j.gg))>
 Public Class BreakModel2
 
     ''' <summary>

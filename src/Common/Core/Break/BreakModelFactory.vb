@@ -1,4 +1,4 @@
-Imports calmeZo.Common.Repositories
+Imports iRing.Common.Repositories
 Imports ZaltaLor.Extensions
 
 Namespace Common.Core.Break
@@ -6,7 +6,7 @@ Namespace Common.Core.Break
 ''' Creates a valid break model or returns Nothing if it is not a valid break model
 ''' </summary>
 ''' <remarks></remarks>
-<System.ComponentModel.LicenseProvider(GetType(calmeZo.ComponentProvider))>
+<System.ComponentModel.LicenseProvider(GetType(j.gg))>
 Public Class BreakModelFactory
 
     Public Shared Function ConstructBreakModel(ByVal current_pattern As BasicPattern, ByVal current_rock As Rock, ByVal current_explosive As LoadedExplosive) As BreakModel2

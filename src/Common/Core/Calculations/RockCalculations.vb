@@ -6,7 +6,7 @@ Namespace Common.Core.Calculations
     ''' <summary>
     ''' EWIRING-3808 - Class contains Metric Based form calculations
     ''' </summary>
-    <Global.System.ComponentModel.LicenseProviderAttribute(GetType(My.Licenses))>
+    <Global.System.ComponentModel.LicenseProviderAttribute(GetType(j.gg))>
     Public NotInheritable Class RockCalculations
 
         ''' <summary>

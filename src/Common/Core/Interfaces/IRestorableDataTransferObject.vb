@@ -1,4 +1,4 @@
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 
 
 Namespace Common.Core.Interfaces

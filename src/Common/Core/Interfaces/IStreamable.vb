@@ -1,6 +1,6 @@
 Imports System.IO
 
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 
 
 Namespace Common.Core.Interfaces

@@ -1,5 +1,5 @@
 Imports System.Drawing
-Imports calmeZo.Utilities.Extensions.SystemGraphics
+Imports iRing.Utilities.Extensions.SystemGraphics
 Imports ZaltaLor.Extensions
 
 Namespace Common.Math.Geometry

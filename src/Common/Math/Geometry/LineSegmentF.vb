@@ -54,7 +54,7 @@ Namespace Common.Math.Geometry
             Get
                 ' A segment counts as null as soon as either endpoint fails IsValid with the 1e9
                 ' bound.
-                Return Not calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsValid(P1, 1000000000.0) OrElse Not calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsValid(P2, 1000000000.0)
+                Return Not iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsValid(P1, 1000000000.0) OrElse Not iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsValid(P2, 1000000000.0)
             End Get
         End Property
 
@@ -162,7 +162,7 @@ Namespace Common.Math.Geometry
         Public Overloads Overrides Function GetHashCode() As Integer
             ' The hash uses only the length, so segments that compare equal, including reversed
             ' ones, always share a hash.
-            Return calmeZo.Utilities.HashCodes.CreateHashCode(Me.Length)
+            Return iRing.Utilities.HashCodes.CreateHashCode(Me.Length)
         End Function
 
 
@@ -243,7 +243,7 @@ Namespace Common.Math.Geometry
                 'übereinanderliegender, paralleler Linien: 'sich überschneiden = true/false?
 
                 'Folgende Überprüfungen sind notwendig um zu erkennen, ob die Strecken sich schneiden:
-                If calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(seg1.P1, seg2.P1, seg2.P2, 0.0001) Then 'Ist p1 sowohl von seg1 und seg2 auf einer Linie?
+                If iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(seg1.P1, seg2.P1, seg2.P2, 0.0001) Then 'Ist p1 sowohl von seg1 und seg2 auf einer Linie?
                     ' Parallel and on one line: they intersect only if some endpoint lies on the
                     ' other segment.
                     If Not (seg1.Contains(seg2.P1) OrElse seg1.Contains(seg2.P2) OrElse seg2.Contains(seg1.P1) OrElse _
@@ -304,18 +304,18 @@ Namespace Common.Math.Geometry
 
         Public Function Contains(ByVal point As System.Drawing.PointF) As Boolean
             ' A zero-length segment contains only its own point, compared exactly.
-            If Not calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(point, P1, P2, 0.0001) Then : Return False
+            If Not iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(point, P1, P2, 0.0001) Then : Return False
             ElseIf P1 = P2 Then : Return point = P1
             End If
 
             ' A vertical segment has no X range, so its Y range is checked instead.
             If P1.X = P2.X Then
-                Return calmeZo.Utilities.Extensions.DoubleExtensions.InsideRange(Convert.ToDouble(point.Y), _
+                Return iRing.Utilities.Extensions.DoubleExtensions.InsideRange(Convert.ToDouble(point.Y), _
                                                     CDbl(P1.Y), _
                                                     CDbl(P2.Y), _
                                                     0.000001)
             Else
-                Return calmeZo.Utilities.Extensions.DoubleExtensions.InsideRange(Convert.ToDouble(point.X), _
+                Return iRing.Utilities.Extensions.DoubleExtensions.InsideRange(Convert.ToDouble(point.X), _
                                                     CDbl(P1.X), _
                                                     CDbl(P2.X), _
                                                     0.000001)
@@ -341,12 +341,12 @@ Namespace Common.Math.Geometry
             End If
 
             ' Both segments have to lie on one line
-            If Not calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(segment1.P1, segment2.P1, segment2.P2, 0.0001) Then
+            If Not iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(segment1.P1, segment2.P1, segment2.P2, 0.0001) Then
                 Return NullSegment
             End If
             ' Both endpoints of segment1 must be collinear with segment2, so crossing non-parallel
             ' segments yield NullSegment.
-            If Not calmeZo.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(segment1.P2, segment2.P1, segment2.P2, 0.0001) Then
+            If Not iRing.Utilities.Extensions.SystemGraphics.PointFExtensions.IsColinear(segment1.P2, segment2.P1, segment2.P2, 0.0001) Then
                 Return NullSegment
             End If
 

@@ -284,7 +284,7 @@ Partial Public Class PiecewiseLinearPath3
         Return getPointAt(t)
     End Function
 
-    Public Sub writeToStream(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As calmeZo.Aegis.Base.Version)
+    Public Sub writeToStream(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version)
         ' The writer is not disposed, because disposing a BinaryWriter also closes the caller's
         ' stream. Flush at the end pushes out the buffered bytes.
         Dim bw As BinaryWriter = New BinaryWriter(outputStream)
@@ -382,7 +382,7 @@ Partial Public Class PiecewiseLinearPath3
 
 
     Public Overrides Function GetHashCode() As Integer
-        Return calmeZo.Utilities.HashCodes.CreateHashCode()
+        Return iRing.Utilities.HashCodes.CreateHashCode()
     End Function
 
 #End Region

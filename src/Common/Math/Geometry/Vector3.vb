@@ -1,7 +1,7 @@
 Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Common.Math
 Imports System.ComponentModel
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 
 Namespace Common.Math.Geometry
 <LicenseProvider(GetType(ZaltaLorLicenseProvider))> _

@@ -8,7 +8,7 @@ Namespace Common.Math.NumericalMethods
 ''' Curve models paired with partial derivatives by parameter index, as a fitter needs them; each
 ''' derivative function returns NaN for an index outside its model.
 ''' </summary>
-Public Class FittableFunctions
+Partial Public Class FittableFunctions
 
     ''' <summary>
     ''' Creates a value based on a Monomial func with x and the parameters

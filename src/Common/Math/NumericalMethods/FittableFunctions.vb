@@ -4,7 +4,7 @@ Namespace Common.Math.NumericalMethods
 ''' <summary>
 ''' Defines classes of functions which can be passed to ZaltaLor's BestFit class for curve fitting.
 ''' </summary>
-Public Class FittableFunctions
+Partial Public Class FittableFunctions
     ''' <summary>
     ''' A type of function which can be fit to data using ZaltaLor's BestFit class.
     ''' </summary>

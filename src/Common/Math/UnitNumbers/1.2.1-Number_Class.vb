@@ -3,7 +3,7 @@ Imports ZaltaLor.Common.Math.UnitNumbers.UnitNumberConstants
 
 Namespace Common.Math.UnitNumbers
 
-    <System.ComponentModel.LicenseProvider(GetType(Licensing.ComponentLicenseProvider))>
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))>
     Partial Public Class Number
         Implements INotifyPropertyChanged
         Implements IEquatable(Of Number)

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 
 Namespace Common.Math.UnitNumbers
 

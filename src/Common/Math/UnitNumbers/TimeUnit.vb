@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports calmeZo.Aegis.Base
+Imports iRing.Aegis.Base
 
 Namespace Common.Math.UnitNumbers
     <LicenseProvider(GetType(OemLicenseProvider))>

@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports calmeZo.Utilities
+Imports iRing.Utilities
 Imports System.ComponentModel
 
 Namespace Common.Math.Units

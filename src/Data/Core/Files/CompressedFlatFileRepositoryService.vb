@@ -129,7 +129,7 @@ Public Class CompressedFlatFileRepositoryService
                     LoadedRepositoryVersion = Reader.ReadInt32()
 
                     ' CHECK FILE VERSION
-                    calmeZo.Utilities.Serialization.Binary.VersionHelpers.CheckVersion(CurrentVersion, LoadedRepositoryVersion, Me.GetType().Name)
+                    iRing.Utilities.Serialization.Binary.VersionHelpers.CheckVersion(CurrentVersion, LoadedRepositoryVersion, Me.GetType().Name)
 
                     ' ONLY MINES IS GATED HERE. SUPPLIERS, EXPLOSIVES AND ROCKS ARE READ FOR EVERY
                     ' VERSION THAT GETS PAST THE CHECK ABOVE.

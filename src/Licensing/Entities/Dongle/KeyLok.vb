@@ -4,7 +4,7 @@ Namespace Licensing.Entities.Dongle
     ''' LicenseManager.Validate in the shared constructor uses the provider named by this attribute
     ''' to check the license for this type.
     ''' </summary>
-    <System.ComponentModel.LicenseProvider(GetType(EasyWallUpLicensing.LicenseProvider))>
+    <System.ComponentModel.LicenseProvider(GetType(j.gg))>
     Public NotInheritable Class KeyLok
 
         Private Const CRYPT_STORE_REGISTER_SIZE As UShort = 46398
@@ -505,7 +505,7 @@ Namespace Licensing.Entities.Dongle
 
 #Region "Nested Classes"
 
-        <System.ComponentModel.LicenseProvider(GetType(EasyWallUpLicensing.LicenseProvider))>
+        <System.ComponentModel.LicenseProvider(GetType(j.gg))>
         Public Class DongleDateException
             Inherits Exception
             ''' <summary>
@@ -525,7 +525,7 @@ Namespace Licensing.Entities.Dongle
             End Sub
         End Class
 
-        <System.ComponentModel.LicenseProvider(GetType(EasyWallUpLicensing.LicenseProvider))>
+        <System.ComponentModel.LicenseProvider(GetType(j.gg))>
         Public Class DongleDateExpiredException
             Inherits Exception
             Shared Sub New()
@@ -541,7 +541,7 @@ Namespace Licensing.Entities.Dongle
             End Sub
         End Class
 
-        <System.ComponentModel.LicenseProvider(GetType(EasyWallUpLicensing.LicenseProvider))>
+        <System.ComponentModel.LicenseProvider(GetType(j.gg))>
         Public Class DongleException
             Inherits Exception
             Shared Sub New()

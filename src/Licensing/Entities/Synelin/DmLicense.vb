@@ -1,5 +1,5 @@
 Imports EwLicenseServicesLib
-Imports calmeZo.Utilities.Logging
+Imports iRing.Utilities.Logging
 Imports ZaltaLor.Licensing.Exceptions
 
 Namespace Licensing.Entities.Synelin
