@@ -121,7 +121,7 @@ Public Class Drift
     End Sub
 
 
-    Public Sub Write(outputStream As IO.Stream) Implements Common.Core.Interfaces.IStreamable.Write
+    Public Sub Write(outputStream As IO.Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements Common.Core.Interfaces.IStreamable.Write
         Dim writer = New Common.Serialization.ExtendedBinaryWriter(outputStream)
         ' The version must come first, because Read takes the first Int32 as the version.
         writer.Write(VERSION)
@@ -136,7 +136,7 @@ Public Class Drift
 
             .Write(_details IsNot Nothing)
             If _details IsNot Nothing Then
-                _details.Write(outputStream)
+                _details.Write(outputStream, saveAsReleaseVersion)
             End If
         End With
     End Sub
@@ -144,18 +144,25 @@ Public Class Drift
     ''' <summary>
     ''' Copies by writing to memory and building a new object from those bytes.
     ''' </summary>
-    Public Function Clone() As DriftScenario
+    Public Function Clone() As Drift
         Dim stream = New IO.MemoryStream()
-        Write(stream)
+        Write(stream, iRing.Aegis.Base.Version.Current)
         ' Rewinding is needed so the new object reads from the start of what was just written.
         stream.Seek(0, IO.SeekOrigin.Begin)
-        Return New DriftScenario(stream)
+        Return New Drift(stream)
     End Function
 
     Public Function CloneImplementation() As Object Implements ICloneable.Clone
         Return Clone()
     End Function
 
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(inputStream As IO.Stream)
+        Read(inputStream)
+    End Sub
 
 End Class
 

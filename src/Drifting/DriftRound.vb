@@ -239,7 +239,7 @@ Namespace Drifting
 
         End Sub
 
-        Public Sub Write(ByVal outputStream As IO.Stream) Implements Common.Core.Interfaces.IStreamable.Write
+        Public Sub Write(ByVal outputStream As IO.Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements Common.Core.Interfaces.IStreamable.Write
             Dim writer As ExtendedBinaryWriter
 
             writer = New ExtendedBinaryWriter(outputStream)
@@ -255,7 +255,7 @@ Namespace Drifting
 
                 .Write(0)
                 ' DriftShape must be set, and holes are not written to the stream.
-                Me.DriftShape.Write(outputStream)
+                Me.DriftShape.Write(outputStream, saveAsReleaseVersion)
             End With
 
         End Sub
@@ -264,7 +264,7 @@ Namespace Drifting
             Dim stream As IO.MemoryStream
 
             stream = New IO.MemoryStream()
-            Me.Write(stream)
+            Me.Write(stream, iRing.Aegis.Base.Version.Current)
             ' Rewinds the stream so the constructor reads from the version field written first.
             stream.Seek(0, IO.SeekOrigin.Begin)
 
@@ -288,6 +288,13 @@ Namespace Drifting
         Private Sub Holes_ElementPropertyChanged(ByVal sender As Object, ByVal e As ObservableCollectionWithElementPropertyChanged(Of DriftHole).ElementPropertyChangedEventArgs)
             Me.OnPropertyChanged("Information.Holes")
             Me.OnPropertyChanged("Holes")
+        End Sub
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(inputStream As IO.Stream)
+            Read(inputStream)
         End Sub
 
     End Class

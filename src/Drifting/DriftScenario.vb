@@ -119,7 +119,7 @@ Namespace Drifting
       End If
     End Sub
 
-    Sub Write(outputStream As Stream) Implements IStreamable.Write
+    Sub Write(outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
       Dim Writer As New Common.Serialization.ExtendedBinaryWriter(outputStream)
       Writer.Write(Version)
 
@@ -130,17 +130,17 @@ Namespace Drifting
       ' which Read uses to know how many to load.
       Writer.Write(Drifts.Count)
       For Each currentDrift In Drifts
-        currentDrift.Write(outputStream)
+        currentDrift.Write(outputStream, saveAsReleaseVersion)
       Next
       ' Tests the field rather than Details, so a scenario whose Details was never read writes
       ' False and stays without metadata after loading.
       Writer.Write(Not _details Is Nothing)
-      If Not _details Is Nothing Then Details.Write(outputStream)
+      If Not _details Is Nothing Then Details.Write(outputStream, saveAsReleaseVersion)
     End Sub
 
     Function Clone() As DriftScenario
       Dim Dst As New IO.MemoryStream
-      Write(Dst)
+      Write(Dst, iRing.Aegis.Base.Version.Current)
       ' Rewind so the new scenario reads from the start of what was written.
       Dst.Seek(0, IO.SeekOrigin.Begin)
       ' The copy holds only what Write saves, so its Project is Nothing and no handlers from this

@@ -148,7 +148,7 @@ Partial Public Class DriftShape
 		End Set
 	End Property
 
-	Private _Version As Integer
+	Private _Version As Integer = 1
 
 #End Region
 
@@ -220,7 +220,7 @@ Partial Public Class DriftShape
 		Me._Radius2 = reader.ReadDouble
 	End Sub
 
-	Public Sub Write(outputStream As System.IO.Stream) Implements IStreamable.Write
+	Public Sub Write(outputStream As System.IO.Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
 		Dim writer As New ExtendedBinaryWriter(outputStream)
 
 		writer.Write(Me._Version)
@@ -272,7 +272,7 @@ Partial Public Class DriftShape
 	Public Function Clone() As DriftShape
 		' The copy is made by a stream round-trip, so it carries exactly the four written values.
 		Dim s As New System.IO.MemoryStream
-		Write(s)
+		Write(s, iRing.Aegis.Base.Version.Current)
 		s.Seek(0, System.IO.SeekOrigin.Begin)
 		Return New DriftShape(s)
 	End Function
@@ -282,6 +282,13 @@ Partial Public Class DriftShape
 	End Function
 
 #End Region
+
+	Public Sub New()
+	End Sub
+
+	Public Sub New(inputStream As IO.Stream)
+		Read(inputStream)
+	End Sub
 
 End Class
 End Namespace

@@ -18,9 +18,9 @@ Partial Public Class DriftShapeTemplate : Implements ICloneable, INotifyProperty
     Public Const PI_DESCRIPTION As String = "Description"
     Public Const ID_SHAPE As String = "Shape"
 
-    Private CLASS_VERSION As Integer
+    Private CLASS_VERSION As Integer = 1
 
-    Public Property Name As String Implements IStreamable.Name
+    Public Property Name As String
         Get
             Return _name
         End Get
@@ -115,7 +115,7 @@ Partial Public Class DriftShapeTemplate : Implements ICloneable, INotifyProperty
 
     End Sub
 
-    Public Sub Write(outputStream As Stream) Implements IStreamable.Write
+    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
         Dim r As ExtendedBinaryWriter = Nothing
         Dim hasShape As Boolean
 
@@ -127,7 +127,7 @@ Partial Public Class DriftShapeTemplate : Implements ICloneable, INotifyProperty
         r.Write(Not _shape Is Nothing)
         hasShape = Not _shape Is Nothing
         If hasShape Then
-            _shape.Write(outputStream)
+            _shape.Write(outputStream, saveAsReleaseVersion)
         End If
         r.Flush()
 
@@ -184,7 +184,7 @@ Partial Public Class DriftShapeTemplate : Implements ICloneable, INotifyProperty
         ' The clone round-trips through Write and a stream constructor, so the copy holds only
         ' what Write stores.
         Dim stream As MemoryStream = New MemoryStream()
-        Write(stream)
+        Write(stream, iRing.Aegis.Base.Version.Current)
         ' Rewinding makes reading start at the version number.
         stream.Seek(0, SeekOrigin.Begin)
         result = New DriftShapeTemplate(stream)
@@ -199,6 +199,13 @@ Partial Public Class DriftShapeTemplate : Implements ICloneable, INotifyProperty
         Return CloneImplementation()
     End Function
 #End Region
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(inputStream As IO.Stream)
+        Read(inputStream)
+    End Sub
 
 End Class
 End Namespace
