@@ -16,9 +16,9 @@ Namespace Global.Protection
         Friend Shared StateBytes As Byte() = New Byte(-1) {}
 
         Public Shared Function TryUpdateState(ByVal data_to_encrypt As Byte()) As Boolean
-            SyncLock LicenseEngine.SyncRoot
+            SyncLock LicenseEngine.gdz
                 ' Only the result of the run is checked; StateBytes is not read here.
-                Return New LicenseEngine().Run(Nothing, GetType(XWC4), Nothing, True, False, False, False, "", "", data_to_encrypt, False, True, False) IsNot Nothing
+                Return New LicenseEngine().GetLicense(Nothing, GetType(XWC4), Nothing, True, False, False, False, "", "", data_to_encrypt, False, True, False) IsNot Nothing
             End SyncLock
         End Function
 
@@ -28,8 +28,8 @@ Namespace Global.Protection
             ' of the previous state.
             LicenseCrypto.StateBytes = New Byte(-1) {}
 
-            SyncLock LicenseEngine.SyncRoot
-                Call New LicenseEngine().Run(Nothing, GetType(XWC4), Nothing, True, False, False, False, "", "", data_to_encrypt, False, False, True)
+            SyncLock LicenseEngine.gdz
+                Call New LicenseEngine().GetLicense(Nothing, GetType(XWC4), Nothing, True, False, False, False, "", "", data_to_encrypt, False, False, True)
             End SyncLock
 
             Return LicenseCrypto.StateBytes
@@ -43,10 +43,10 @@ Namespace Global.Protection
 
             ' Decrypt must use the same algorithm, CBC mode, Key and IV to get the original bytes
             ' back.
-            Dim RMCrypto As SymmetricAlgorithm = CryptoProvider.CreateAlgorithm()
+            Dim RMCrypto As SymmetricAlgorithm = CryptoProvider.gbt()
             RMCrypto.Mode = CipherMode.CBC
 
-            Dim ee As ICryptoTransform = RMCrypto.CreateEncryptor(LicenseEngine.Key, LicenseEngine.IV)
+            Dim ee As ICryptoTransform = RMCrypto.CreateEncryptor(LicenseEngine.gel, LicenseEngine.gem)
             Dim thisMs As New MemoryStream()
             Dim thisCs As New CryptoStream(thisMs, ee, CryptoStreamMode.Write)
             thisCs.Write(bytesToEncrypt, 0, bytesToEncrypt.Length)
@@ -72,11 +72,11 @@ Namespace Global.Protection
 
                 Dim bytesToDecrypt As Byte() = data_to_decrypt
 
-                Dim RMCrypto As SymmetricAlgorithm = CryptoProvider.CreateAlgorithm()
+                Dim RMCrypto As SymmetricAlgorithm = CryptoProvider.gbt()
 
                 RMCrypto.Mode = CipherMode.CBC
 
-                dd = RMCrypto.CreateDecryptor(LicenseEngine.Key, LicenseEngine.IV)
+                dd = RMCrypto.CreateDecryptor(LicenseEngine.gel, LicenseEngine.gem)
                 thisMs = New MemoryStream()
                 thisCs = New CryptoStream(thisMs, dd, CryptoStreamMode.Write)
                 thisCs.Write(bytesToDecrypt, 0, bytesToDecrypt.Length)
@@ -101,14 +101,14 @@ Namespace Global.Protection
         ''' </summary>
         Public Shared Function GetKey() As Byte()
 
-            Return CryptoProvider.DeriveKey(GetKeySeed())
+            Return CryptoProvider.gbu(GetKeySeed())
 
         End Function
 
         Friend Shared Function GetKeySeed() As Byte()
 
             ' The seed is the UTF-16 bytes of a stored string.
-            Return Encoding.Unicode.GetBytes(CryptoProvider.GetString(5008))
+            Return Encoding.Unicode.GetBytes(CryptoProvider.gbx(5008))
 
         End Function
 

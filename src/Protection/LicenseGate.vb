@@ -20,12 +20,12 @@ Namespace Global.Protection
         ''' statement.
         ''' </summary>
         Public Shared Function ShowUpgradeMessage() As Boolean
-            LicenseEngine.ShowMessage(CryptoProvider.GetString(5784))
+            LicenseEngine.ShowMessage(CryptoProvider.gbx(5784))
             Return False
         End Function
 
         Public Shared Function ShowLicenceProblemMessage() As Boolean
-            LicenseEngine.ShowMessage(CryptoProvider.GetString(5788))
+            LicenseEngine.ShowMessage(CryptoProvider.gbx(5788))
             Return False
         End Function
 
@@ -37,12 +37,12 @@ Namespace Global.Protection
 
             ' Holding SyncRoot stops another run from resetting LicenseString between this run and
             ' the return.
-            SyncLock LicenseEngine.SyncRoot
+            SyncLock LicenseEngine.gdz
 
                 LicenseString = String.Empty
                 ' The return value of the run is ignored; the result is read from LicenseString
                 ' afterwards.
-                Call New LicenseEngine().Run(Nothing, GetType(XWC4), Nothing, True, False, True, False, "", "", Nothing, False, False, False)
+                Call New LicenseEngine().GetLicense(Nothing, GetType(XWC4), Nothing, True, False, True, False, "", "", Nothing, False, False, False)
 
                 ' After each run, Register, Validate and Complete are called in this order for the
                 ' section.
@@ -64,12 +64,12 @@ Namespace Global.Protection
                                                , ByVal add_license_that_disables_email_from_reports_if_empty_dumps As Boolean _
                                                     ) As String
 
-            SyncLock LicenseEngine.SyncRoot
+            SyncLock LicenseEngine.gdz
 
                 LicenseString = String.Empty
                 ' This is the same run as the parameterless overload, except that BuildOptions
                 ' combines the six flags into the options argument.
-                Call New LicenseEngine().Run(Nothing, GetType(XWC4), Nothing, True, False, True, False, LicenseEngine.BuildOptions(add_license_that_prevent_ecd_upgrade,
+                Call New LicenseEngine().GetLicense(Nothing, GetType(XWC4), Nothing, True, False, True, False, LicenseEngine.BuildOptions(add_license_that_prevent_ecd_upgrade,
                                                                                              add_license_that_disables_all_crash_dump_reports,
                                                                                              add_license_that_no_dump_reports_are_compulsory,
                                                                                              add_license_that_disables_prompts_for_all_dumps,
@@ -89,11 +89,11 @@ Namespace Global.Protection
 
         Public Shared Function ApplyKeyString(ByVal KeyStringInformation As String) As Boolean
 
-            SyncLock LicenseEngine.SyncRoot
+            SyncLock LicenseEngine.gdz
 
                 ' Here a Nothing result from the run means the key string was rejected, so the
                 ' monitor steps are skipped and False is returned.
-                If New LicenseEngine().Run(Nothing, GetType(XWC4), Nothing, True, False, False, True, KeyStringInformation, "", Nothing, False, False, False) Is Nothing Then
+                If New LicenseEngine().GetLicense(Nothing, GetType(XWC4), Nothing, True, False, False, True, KeyStringInformation, "", Nothing, False, False, False) Is Nothing Then
                     Return False
                 End If
 
