@@ -1,6 +1,7 @@
 Imports System.ComponentModel
 Imports IDMKKFPHFONMHEOCJDHOGNANOCPBEACCHLBG
 Imports Protection
+Imports ZaltaLor.Licensing.Entities.Dongle
 
 <Collection("Licensed")>
 Public Class LicenceTests
@@ -42,6 +43,41 @@ Public Class LicenceTests
     Assert.Equal(0, secret.Length Mod 16)
     Assert.Equal(data, LicenseCrypto.Decrypt(secret))
     Assert.Null(LicenseCrypto.Decrypt(New Byte() {1, 2, 3}))
+  End Sub
+
+  <Fact>
+  Public Sub NoDongleIsFoundAndTheCheckersReportIt()
+    Assert.False(KeyLok.IsKeyPresent())
+    Dim state As KeyState = KeyLok.ReadKey(New List(Of Integer) From {0, 3})
+    Assert.False(state.IsDonglePresent)
+    Assert.Equal(KeyState.DongleType.Undefined, state.CurrentDongleType)
+    Assert.Null(state.RegisterBlocks)
+
+    Dim found As New KeyState With {.IsDonglePresent = True, .SerialNumber = 7}
+    For Each check In {KeyCheckerWorker.KeyCheckType.FullCheck, KeyCheckerWorker.KeyCheckType.PeriodicCheck}
+      Dim worker As New KeyCheckerWorker(check, found)
+      Dim done As New Threading.ManualResetEventSlim()
+      Dim reported As KeyState = Nothing
+      AddHandler worker.WorkerCompleted, Sub(sender, e)
+                                           reported = CType(e.Result, KeyState)
+                                           done.Set()
+                                         End Sub
+      worker.BeginRunningAsyncWorker(200)
+      Assert.True(done.Wait(5000))
+      Assert.False(reported.IsDonglePresent)
+    Next
+  End Sub
+
+  <Fact>
+  Public Sub KeyStatesAreEqualOnExpirySerialTypeAndRegisters()
+    Dim a As New KeyState With {.CustomSerialNumber = 5, .ExpiryDate = #2030-01-31#, .RegisterBlocks = New Dictionary(Of Integer, UShort) From {{3, 30}}}
+    Dim b As New KeyState With {.CustomSerialNumber = 5, .ExpiryDate = #2030-01-31#, .RegisterBlocks = New Dictionary(Of Integer, UShort) From {{3, 30}}, .SerialNumber = 9}
+    Assert.True(a.Equals(b))
+    b.RegisterBlocks(3) = 29
+    Assert.False(a.Equals(b))
+    b.RegisterBlocks = Nothing
+    Assert.False(a.Equals(b))
+    Assert.False(a.Equals(New KeyState With {.CustomSerialNumber = 5, .RegisterBlocks = a.RegisterBlocks}))
   End Sub
 
 End Class

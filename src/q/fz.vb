@@ -43,3 +43,21 @@ Namespace Global.q
     End Module
 
 End Namespace
+
+Namespace Global.q
+
+    ''' <summary>
+    ''' Hidden strings of the dongle and licence-information code.
+    ''' </summary>
+    Friend Module fu
+
+        ''' <summary>
+        ''' Hidden string by key. Nothing is decoded here, so every key gives String.Empty.
+        ''' </summary>
+        Friend Function hby(ByVal key As Integer) As String
+            Return String.Empty
+        End Function
+
+    End Module
+
+End Namespace

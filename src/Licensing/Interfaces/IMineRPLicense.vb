@@ -10,7 +10,7 @@ Namespace Licensing.Interfaces
         ''' Lock takes one feature; LockedFeature and IsFeatureLocked report what is held until
         ''' Unlock is called.
         ''' </summary>
-        Sub Lock(ByVal feature As Entities.MineRPLicense.AegisFeature)
+        Sub Lock(ByVal feature As Entities.Synelin.DmLicense.AegisFeature)
 
         Sub Unlock()
 
@@ -18,7 +18,7 @@ Namespace Licensing.Interfaces
 
 #Region "PROPERTIES"
 
-        ReadOnly Property LockedFeature As Entities.MineRPLicense.AegisFeature
+        ReadOnly Property LockedFeature As Entities.Synelin.DmLicense.AegisFeature
 
         ReadOnly Property IsFeatureLocked As Boolean
 

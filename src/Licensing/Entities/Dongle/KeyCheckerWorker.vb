@@ -31,6 +31,17 @@ Namespace Licensing.Entities.Dongle
         '''---------------------------------------------------------------------------------------------------
         Private _initialKeyState As IKeyState
 
+        ''' <summary>
+        ''' A worker for one kind of check; a periodic check watches the dongle of initialKeyState.
+        ''' Cancellable, and its completion is reported through WorkerCompleted.
+        ''' </summary>
+        Public Sub New(ByVal checkerType As KeyCheckType, Optional ByVal initialKeyState As IKeyState = Nothing)
+            _checkerType = checkerType
+            _initialKeyState = initialKeyState
+            WorkerSupportsCancellation = True
+            AddHandler RunWorkerCompleted, AddressOf Raise_WorkerCompleted
+        End Sub
+
         '''---------------------------------------------------------------------------------------------------
         ''' <summary>   Gets the type of check this worker performs. </summary>
         ''' <returns>   The type of check. </returns>

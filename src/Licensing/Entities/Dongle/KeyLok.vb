@@ -19,8 +19,6 @@ Namespace Licensing.Entities.Dongle
         Private Const WRITE_AUTHORIZATION_CODE2 As UShort = 35188
         Private Const WRITE_AUTHORIZATION_CODE3 As UShort = 28656
 
-        Private Declare Auto Function read_write_5_0 Lib "KL2DLL32.DLL" Alias "KFUNC" (ByVal p0 As Integer, ByVal p1 As Integer, ByVal p2 As Integer, ByVal p3 As Integer) As UInt32
-        Private Declare Auto Function read_write_5_0_64 Lib "KL2DLL64.DLL" Alias "KFUNC" (ByVal p0 As Integer, ByVal p1 As Integer, ByVal p2 As Integer, ByVal p3 As Integer) As UInt32
         ''' <summary>
         ''' Runs once, before any member is used. If LicenseManager.Validate throws, the type cannot
         ''' be initialized and every later call fails. The command codes assigned below are the

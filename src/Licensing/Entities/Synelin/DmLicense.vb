@@ -12,7 +12,7 @@ Namespace Licensing.Entities.Synelin
 			Analyzer = 2
 		End Enum
 
-		Private ReadOnly _coreLicense As EwLicenseServicesClass
+		Private ReadOnly _coreLicense As New EwLicenseServicesClass
 		Private Const DLL_LICENSEADDRESS As String = "{F529B5E7-8829-4D3B-ABED-D3A3EF11077E}"
 		Private Const LICENSEADDRESS_GEOLOGY As String = "{8AE80319-1021-4EB3-8F50-96443CA9E72F}"
 		''' <summary>

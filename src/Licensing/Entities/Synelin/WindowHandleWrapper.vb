@@ -6,6 +6,10 @@ Namespace Licensing.Entities.Synelin
 
 		Private _windowHandle As IntPtr
 
+		Public Sub New(ByVal windowHandle As IntPtr)
+			_windowHandle = windowHandle
+		End Sub
+
 		''' <summary>
 		'''   Gets the window handle that the wrapper was created for. Shadows the property in <see cref="T:System.Windows.Forms.Control" /> class.
 		''' </summary>

@@ -1,7 +1,7 @@
-Namespace Licensing.Dongle
+Namespace Licensing.Entities.Dongle
     <System.ComponentModel.LicenseProvider(GetType(LicenseProviderEx))>
     Public Class KeyState
-        Implements IEquatable(Of KeyState)
+        Implements IEquatable(Of KeyState), Interfaces.Dongle.IKeyState
 
         Public Enum DongleType
             Undefined = 0
@@ -14,17 +14,17 @@ Namespace Licensing.Dongle
             System.ComponentModel.LicenseManager.Validate(GetType(KeyState))
         End Sub
 
-        Public ReadOnly Property DateCreated As Date = Date.Now
+        Public ReadOnly Property DateCreated As Date = Date.Now Implements Interfaces.Dongle.IKeyState.DateCreated
 
-        Public Property SerialNumber As UShort
-        Public Property IsDonglePresent As Boolean
-        Public Property SystemDate As Date?
-        Public Property ExpiryDate As Date?
-        Public Property IsExpired As Boolean
-        Public Property CustomSerialNumber As ULong
-        Public Property RegisterBlocks As Dictionary(Of Integer, UInt16)
-        Public Property CurrentDongleType As DongleType
-        Public Property DongleExceptions As List(Of Exception)
+        Public Property SerialNumber As UShort Implements Interfaces.Dongle.IKeyState.SerialNumber
+        Public Property IsDonglePresent As Boolean Implements Interfaces.Dongle.IKeyState.IsDonglePresent
+        Public Property SystemDate As Date? Implements Interfaces.Dongle.IKeyState.SystemDate
+        Public Property ExpiryDate As Date? Implements Interfaces.Dongle.IKeyState.ExpiryDate
+        Public Property IsExpired As Boolean Implements Interfaces.Dongle.IKeyState.IsExpired
+        Public Property CustomSerialNumber As ULong Implements Interfaces.Dongle.IKeyState.CustomSerialNumber
+        Public Property RegisterBlocks As Dictionary(Of Integer, UInt16) Implements Interfaces.Dongle.IKeyState.RegisterBlocks
+        Public Property CurrentDongleType As DongleType Implements Interfaces.Dongle.IKeyState.CurrentDongleType
+        Public Property DongleExceptions As List(Of Exception) Implements Interfaces.Dongle.IKeyState.DongleExceptions
 
         Public Overloads Function Equals(other As KeyState) As Boolean Implements IEquatable(Of KeyState).Equals
             If other Is Nothing Then Return False

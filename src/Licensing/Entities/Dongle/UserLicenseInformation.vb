@@ -1,10 +1,26 @@
 Imports System.ComponentModel
 
-Namespace Licensing.Dongle
+Namespace Licensing.Entities.Dongle
     <LicenseProvider(GetType(LicenseProviderEx))>
     Public Class UserLicenseInformation
         Shared Sub New()
             LicenseManager.Validate(GetType(UserLicenseInformation))
+        End Sub
+
+        ''' <summary>
+        ''' Reads the user block that ToString writes: one field a line after its label, in the
+        ''' order Name, Email, Company, PhoneNumber, Country, Distributor, DongleSerialNumber,
+        ''' MachineID, CheckSum. Missing lines leave their fields empty.
+        ''' </summary>
+        Public Sub New(ByVal text As String)
+            Dim labels As Integer() = {4900, 4904, 4908, 4912, 4916, 4920, 4924, 4892, 4928}
+            Dim lines As String() = text.Split(New String() {Environment.NewLine}, StringSplitOptions.None)
+            Dim values(labels.Length - 1) As String
+            For i As Integer = 0 To labels.Length - 1
+                values(i) = If(i < lines.Length, lines(i).Substring(System.Math.Min(q.fu.hby(labels(i)).Length, lines(i).Length)).Trim(), "")
+            Next
+            Name = values(0) : Email = values(1) : Company = values(2) : PhoneNumber = values(3) : Country = values(4)
+            Distributor = values(5) : DongleSerialNumber = values(6) : MachineID = values(7) : CheckSum = values(8)
         End Sub
 
         Public Property Name As String
