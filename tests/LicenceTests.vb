@@ -6,20 +6,23 @@ Imports ZaltaLor.Licensing.Entities.Dongle
 <Collection("Licensed")>
 Public Class LicenceTests
 
-  ''' <summary>Runs a check with the licence flag cleared, then restores it.</summary>
+  ''' <summary>Runs a check with the licence flag cleared, then reopens the gate.</summary>
   Private Shared Sub Unlicensed(check As Action)
     AppLicense.IsLicenseValid = False
     Try
       check()
     Finally
       AppLicense.IsLicenseValid = True
+      AppLicense.IsLicenseRead = True
     End Try
   End Sub
 
   <Fact>
   Public Sub GatedTypeIsRefusedWithoutLicence()
     Unlicensed(Sub()
+                 AppLicense.IsLicenseRead = False
                  Assert.False(LicenseManager.IsValid(GetType(ZaltaLor.testing)))
+                 Assert.True(AppLicense.IsLicenseRead)
                  Assert.Throws(Of LicenseException)(Sub() LicenseManager.Validate(GetType(ZaltaLor.testing)))
                End Sub)
   End Sub
