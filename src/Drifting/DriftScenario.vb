@@ -45,7 +45,7 @@ Namespace Drifting
     ''' </summary>
     Public Const PI_ID As String = "Id"
     Protected _id As String
-    Public Property ID As String
+    Public Property ID As String Implements ICoreEntity.ID
       Get
         Return _id
       End Get

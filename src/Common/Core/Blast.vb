@@ -14,7 +14,7 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
 
 	Private _id As String
 	Public Const ID_PROPERTY_IDENTIFIER As String = "Id"
-    Public Property ID As String
+    Public Property ID As String Implements ICoreEntity.ID
         Get
             Return Me._id
         End Get

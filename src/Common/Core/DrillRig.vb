@@ -118,7 +118,7 @@ Namespace Common.Core
 #Region "Database Properties" 'SqlIgnore
 
         'SqlDBSchema(Version=4) disabled in version 3 (ID Changed to int to automatically increment)
-        Public Property DrillRigID As Integer Implements ICoreEntity.Id
+        Public Property DrillRigID As Integer
             Get
                 Return _drillrigid
             End Get
@@ -133,7 +133,7 @@ Namespace Common.Core
         End Property
 
         'SqlDBSchema(Version=4)
-        Public Property Name As String Implements ICoreEntity.Name 'SqlParameterBoundary
+        Public Property Name As String 'SqlParameterBoundary
             Get
                 Return _name
             End Get
@@ -538,7 +538,7 @@ Namespace Common.Core
         ''' <summary>
         ''' ID maps onto Name, so setting it renames the rig and raises the Name change.
         ''' </summary>
-        Public Property ID As String
+        Public Property ID As String Implements ICoreEntity.ID
             Get
                 Return Name
             End Get

@@ -569,7 +569,7 @@ Namespace Common.Core
 
 #Region "Identity"
 
-        Public Property ID As String
+        Public Property ID As String Implements ICoreEntity.ID
             Get
                 ' ID aliases Name. Setting it renames the explosive and raises the Name change.
                 Return Name

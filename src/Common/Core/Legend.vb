@@ -94,7 +94,7 @@ Namespace Common.Core
 
         Public Const ID_PROPERTY_IDENTIFIER As String = "Id"
         Private _id As String
-        Public Property ID As String
+        Public Property ID As String Implements IGalleryObject.ID
             Get
                 Return _id
             End Get

@@ -233,7 +233,7 @@ Namespace Common.Core
 #End Region
 
 
-        Public Property ID() As String
+        Public Property ID() As String Implements Interfaces.ICoreEntity.ID
             Get
                 Return Name
             End Get
@@ -286,7 +286,7 @@ Namespace Common.Core
         ''' </summary>
         '''--------------------------------------------------------------------------------
         Public Sub Revert() Implements Interfaces.IDirty.Revert
-            iRing.Utilities.Reflection.CopyProperties(m_Snapshot, Me)
+            Reflection.CopyProperties(m_Snapshot, Me)
         End Sub
 
 #End Region

@@ -219,7 +219,7 @@ Namespace Common.Core
         ''' <summary>
         ''' Gets unique identifier
         ''' </summary>
-        Public Property ID As String
+        Public Property ID As String Implements uCore.Interfaces.ICoreEntity.ID
             Get
                 ' ID is the Name, so setting ID raises a Name notification and changes what Equals
                 ' compares.

@@ -50,7 +50,7 @@ Namespace Common.Core
         Private _id As String
         Public Const ID_PROPERTY_IDENTIFIER As String = "Id"
 
-        Public Property ID As String Implements Interfaces.INamedCoreEntity.ID
+        Public Property ID As String Implements Interfaces.ICoreEntity.ID
             Get
                 Return _id
             End Get

@@ -864,7 +864,7 @@ Partial Public Class Rock
     ''' <summary>
     ''' ID is another name for Name, so setting it raises PropertyChanged under Name.
     ''' </summary>
-    Public Property ID As String
+    Public Property ID As String Implements ICoreEntity.ID
         Get
             Return Name
         End Get

@@ -192,7 +192,7 @@ Namespace Common.Core
     ''' Get/set the unique ID of the slot pattern.
     ''' </summary>
     ''' <returns></returns>
-    Public Property ID As String
+    Public Property ID As String Implements IGalleryObject.ID
       Get
         Return _name
       End Get
@@ -377,7 +377,7 @@ Namespace Common.Core
     ''' Read data members from the input stream.
     ''' </summary>
     ''' <param name="inputStream">Stream to read the data from.</param>
-    Public Sub Read(inputStream As Stream) Implements IStreamable.Read
+    Public Sub Read(inputStream As Stream) Implements IGalleryObject.Read
       Dim reader As BinaryReader
       Dim version As Integer
       Dim sequence As Boolean
@@ -427,7 +427,7 @@ Namespace Common.Core
     ''' </summary>
     ''' <param name="outputStream">Stream to write the data to.</param>
     ''' <param name="saveAsReleaseVersion">Version of the data members to be written.</param>
-    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As Version) Implements IStreamable.Write
+    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As Version) Implements IGalleryObject.Write
       Dim writer As BinaryWriter
       Dim flag As Boolean
 

@@ -139,7 +139,7 @@ Partial Public Class Supplier
     ''' <summary>
     ''' ID is the same value as Name. Setting it raises a Name change.
     ''' </summary>
-    Public Property ID As String Implements INameID.ID
+    Public Property ID As String Implements ICoreEntity.ID
         Get
             Return Name
         End Get
@@ -184,7 +184,7 @@ Partial Public Class Supplier
     End Sub
 #End Region
 #Region "Equals"
-    Public ReadOnly Property GUID() As String
+    Public ReadOnly Property GUID() As String Implements IUnique.GUID
         Get
             Return _GUID
         End Get
@@ -229,7 +229,7 @@ Partial Public Class Supplier
     ''' The copy is made by writing to memory and reading back. Nested contacts are therefore copied
     ''' too, and the clone carries the same GUID.
     ''' </summary>
-    Public Shadows Function Clone() As Supplier Implements ICoreEntity.Clone
+    Public Shadows Function Clone() As Supplier
         Dim memory As MemoryStream
         Dim newSupplier As Supplier
         memory = New MemoryStream()

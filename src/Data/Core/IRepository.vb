@@ -10,6 +10,10 @@ Namespace Data.Core
     Public Interface IRepository(Of T As ICoreEntity)
         Inherits IDisplayProvider(Of T)
 
+        Event ItemAdded(ByVal sender As Object, ByVal e As RepositoryEventArgs)
+
+        Event ItemRemoved(ByVal sender As Object, ByVal e As RepositoryEventArgs)
+
         ''' <summary>
         ''' Adds an item to the repository
         ''' </summary>
