@@ -150,6 +150,15 @@ Namespace Global.aa
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to The type is not an enumeration..
+        '''</summary>
+        Friend Shared ReadOnly Property ArgumentExceptionTypeIsNotEnum() As String
+            Get
+                Return ResourceManager.GetString("ArgumentExceptionTypeIsNotEnum", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to atm.
         '''</summary>
         Friend Shared ReadOnly Property str_atm() As String
@@ -321,6 +330,15 @@ Namespace Global.aa
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to &amp;Members:.
+        '''</summary>
+        Friend Shared ReadOnly Property collectionItemTypeLabelText() As String
+            Get
+                Return ResourceManager.GetString("collectionItemTypeLabelText", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Consider it a Hole for Delay Ordering and more.
         '''</summary>
         Friend Shared ReadOnly Property str_Consider_it_a_Hole() As String
@@ -362,6 +380,24 @@ Namespace Global.aa
         Friend Shared ReadOnly Property str_current() As String
             Get
                 Return ResourceManager.GetString("current", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to {0} ({1}).
+        '''</summary>
+        Friend Shared ReadOnly Property DNTFormat() As String
+            Get
+                Return ResourceManager.GetString("DNTFormat", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
+        '''  Looks up a localized string similar to The hole is empty..
+        '''</summary>
+        Friend Shared ReadOnly Property HoleIsEmpty() As String
+            Get
+                Return ResourceManager.GetString("HoleIsEmpty", resourceCulture)
             End Get
         End Property
         
