@@ -198,6 +198,15 @@ Namespace My.Resources
         End Property
         
         '''<summary>
+        '''  查詢類似 {0},{1} 的當地語系化字串。
+        '''</summary>
+        Friend ReadOnly Property dmmc_to_string() As String
+            Get
+                Return ResourceManager.GetString("dmmc_to_string", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  查詢類似 The parameter is empty. 的當地語系化字串。
         '''</summary>
         Friend ReadOnly Property EXCEPTION_EMPTY_PARAMETER() As String

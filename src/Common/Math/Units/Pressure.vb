@@ -1,4 +1,4 @@
-Imports UnitNames = MLMAnyObject.MLMAnyObject.Language
+Imports UnitNames = aa.Strings
 
 Namespace Common.Math.Units
 
