@@ -9,6 +9,11 @@ Public Class CustomVariable
         MyBase.New()
     End Sub
 
+    Public Sub New(name As String, value As String)
+        Me.Name = name
+        Me.Value = value
+    End Sub
+
 #End Region '/ Constructors
 
 #Region " Constants "

@@ -60,6 +60,10 @@ Public Class AngleDisplayTextbox
         AngleDisplayTextbox.dpiXDivider = 0
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
 #End Region
 
 #Region " Properties "

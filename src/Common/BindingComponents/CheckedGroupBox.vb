@@ -10,6 +10,10 @@ Partial Public Class CheckedGroupBox
         LicenseManager.Validate(GetType(CheckedGroupBox))
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Protected Sub OnPropertyChanged(ByVal propertyName As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(propertyName))
     End Sub

@@ -339,6 +339,15 @@ Namespace Common.BindingComponents
         LicenseManager.Validate(GetType(NumericComboBox))
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Public Sub New(ByVal container As System.ComponentModel.IContainer)
+        Me.New()
+        container.Add(Me)
+    End Sub
+
     <System.ComponentModel.LicenseProvider(GetType(UULicenseProvider))> _
     Public Class DoubleCollection
         Inherits List(Of Double)

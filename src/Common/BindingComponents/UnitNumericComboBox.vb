@@ -18,6 +18,10 @@ Partial Public Class UnitNumericComboBox
         LicenseManager.Validate(GetType(UnitNumericComboBox))
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Private _labelWidth As Integer
     Public Property LabelWidth As Integer
         Get
@@ -73,7 +77,7 @@ Partial Public Class UnitNumericComboBox
         End Set
     End Property
     'set to true if we are displaying the base units, false if displaying target units
-    Public Property DisplayBaseUnits As Boolean
+    Public Property DisplayBaseUnits As Boolean Implements IUnitDisplay.DisplayBaseUnits
         Get
             Return NumericCombo.DisplayBaseUnits
         End Get
@@ -84,7 +88,7 @@ Partial Public Class UnitNumericComboBox
         End Set
     End Property
     'the live unit converter
-    Public Property Units As UnitConverter
+    Public Property Units As UnitConverter Implements IUnitDisplay.Units
         Get
             Return NumericCombo.Units
         End Get
@@ -112,7 +116,7 @@ Partial Public Class UnitNumericComboBox
             Return NumericCombo.Items
         End Get
     End Property
-    Public Property Value As Double
+    Public Property Value As Double Implements IUnitDisplay.Value
         Get
             Return NumericCombo.Value
         End Get

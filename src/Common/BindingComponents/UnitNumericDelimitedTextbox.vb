@@ -45,7 +45,7 @@ Namespace Common.BindingComponents
         ''' </summary>
         ''' <value></value>
         ''' <remarks></remarks>
-        Public Overrides Property Value As Double
+        Public Overrides Property Value As Double Implements IUnitDisplay.Value
             Get
                 ' Always NaN, and setting it is ignored; the values live only in ValueList.
                 Return Double.NaN

@@ -43,7 +43,7 @@ Namespace Common.BindingComponents
         ''' Base units; NaN means no value and an empty box.
         ''' </summary>
         Private _value As Double
-        Public Overrides Property Value As Double
+        Public Overrides Property Value As Double Implements IUnitDisplay.Value
             Get
                 Return _value
             End Get

@@ -8,6 +8,10 @@ Public Class CancelPropertyNotificationEventArgs
     ''' </summary>
     Public Property Cancel As Boolean
 
+    Public Sub New(ByVal propertyName As String)
+        MyBase.New(propertyName)
+    End Sub
+
 End Class
 
 End Namespace

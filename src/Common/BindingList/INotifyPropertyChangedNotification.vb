@@ -13,7 +13,7 @@ Namespace Common.BindingList
         ''' Adds a changing event alongside PropertyChanged, so listeners can react before a
         ''' property's value changes.
         ''' </summary>
-        Event PropertyChanging(ByVal sender As Object, ByVal e As PropertyChangingEventArgs)
+        Event PropertyChanging(ByVal sender As Object, ByVal e As CancelPropertyNotificationEventArgs)
 
     End Interface
 End Namespace

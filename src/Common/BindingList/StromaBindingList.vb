@@ -32,7 +32,7 @@ Public Class StromaBindingList(Of T)
     ''' <summary>
     ''' The item stays the sender here; ItemChanged passes the list instead.
     ''' </summary>
-    Protected Sub NotificationItem_Changing(sender As Object, ByRef e As CancelPropertyNotificationEventArgs)
+    Protected Sub NotificationItem_Changing(sender As Object, ByVal e As CancelPropertyNotificationEventArgs)
         RaiseEvent ItemChanging(sender, e)
     End Sub
 

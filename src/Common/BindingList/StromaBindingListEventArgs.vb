@@ -9,6 +9,11 @@ Public Class StromaBindingListDeletingItemEventArgs
     Public ReadOnly Property Index() As Integer
     Public ReadOnly Property Item As Object
 
+    Public Sub New(ByVal index As Integer, ByVal item As Object)
+        Me.Index = index
+        Me.Item = item
+    End Sub
+
 End Class
 Public Class StromaBindingListDeletedItemEventArgs
     Inherits System.EventArgs
@@ -18,6 +23,11 @@ Public Class StromaBindingListDeletedItemEventArgs
     ''' The removed item; Nothing if the index was negative.
     ''' </summary>
     Public ReadOnly Property Item As Object
+
+    Public Sub New(ByVal index As Integer, ByVal item As Object)
+        Me.Index = index
+        Me.Item = item
+    End Sub
 
 End Class
 

@@ -115,7 +115,7 @@ Partial Public Class AngularConverter
     Public Const FILE_NAME_PROPERTY_IDENTIFIER As String = "FileName"
     Private m_FileName As String
 
-    Private m_Version As Integer
+    Private m_Version As Integer = 2
 
 #End Region
 
@@ -129,6 +129,37 @@ Partial Public Class AngularConverter
     ''' </summary>
     Shared Sub New()
         LicenseManager.Validate(GetType(AngularConverter))
+    End Sub
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        Me.Read(inputStream)
+    End Sub
+
+    ''' <summary>
+    ''' Prefix, value (degrees) and postfix of each axis and quadrant, in increasing angle: North, quadrant 2,
+    ''' West, quadrant 3, South, quadrant 4, East, quadrant 1.
+    ''' </summary>
+    Public Sub New(ByVal id As String,
+                   ByVal northPrefix As String, ByVal northValue As Double, ByVal northPostfix As String,
+                   ByVal quadrant2Prefix As String, ByVal quadrant2Value As Double, ByVal quadrant2Postfix As String,
+                   ByVal westPrefix As String, ByVal westValue As Double, ByVal westPostfix As String,
+                   ByVal quadrant3Prefix As String, ByVal quadrant3Value As Double, ByVal quadrant3Postfix As String,
+                   ByVal southPrefix As String, ByVal southValue As Double, ByVal southPostfix As String,
+                   ByVal quadrant4Prefix As String, ByVal quadrant4Value As Double, ByVal quadrant4Postfix As String,
+                   ByVal eastPrefix As String, ByVal eastValue As Double, ByVal eastPostfix As String,
+                   ByVal quadrant1Prefix As String, ByVal quadrant1Value As Double, ByVal quadrant1Postfix As String)
+        m_Id = id
+        m_NorthAxisPrefix = northPrefix : m_NorthAxisValue = northValue : m_NorthAxisPostfix = northPostfix
+        m_Quadrant2Prefix = quadrant2Prefix : m_Quadrant2Value = quadrant2Value : m_Quadrant2Postfix = quadrant2Postfix
+        m_WestAxisPrefix = westPrefix : m_WestAxisValue = westValue : m_WestAxisPostfix = westPostfix
+        m_Quadrant3Prefix = quadrant3Prefix : m_Quadrant3Value = quadrant3Value : m_Quadrant3Postfix = quadrant3Postfix
+        m_SouthAxisPrefix = southPrefix : m_SouthAxisValue = southValue : m_SouthAxisPostfix = southPostfix
+        m_Quadrant4Prefix = quadrant4Prefix : m_Quadrant4Value = quadrant4Value : m_Quadrant4Postfix = quadrant4Postfix
+        m_EastAxisPrefix = eastPrefix : m_EastAxisValue = eastValue : m_EastAxisPostfix = eastPostfix
+        m_Quadrant1Prefix = quadrant1Prefix : m_Quadrant1Value = quadrant1Value : m_Quadrant1Postfix = quadrant1Postfix
     End Sub
 
 #End Region

@@ -35,8 +35,8 @@ Namespace Common.Colors
         ''' </summary>
         ''' <returns>There H is 0 when S is 0 as specified</returns>
         Public Shared Function ColorToHSV(ByVal color As Color) As Tuple(Of Double, Double, Double)
-            Dim max As Integer = Math.Max(color.R, Math.Max(color.G, color.B))
-            Dim min As Integer = Math.Min(color.R, Math.Min(color.G, color.B))
+            Dim max As Integer = System.Math.Max(color.R, System.Math.Max(color.G, color.B))
+            Dim min As Integer = System.Math.Min(color.R, System.Math.Min(color.G, color.B))
             ' GetHue returns 0 for greys, where R = G = B.
             Dim hue As Double = color.GetHue()
             ' Black has max = 0, so saturation is set to 0 instead of dividing by zero. For
@@ -52,9 +52,9 @@ Namespace Common.Colors
         Public Shared Function ColorFromHSV(ByVal hue As Double, ByVal saturation As Double, ByVal value As Double) As Color
             Dim result As Color
             ' hi is the 60-degree sector (0..5); Mod 6 sends a hue of 360 back to sector 0.
-            Dim hi As Integer = Convert.ToInt32(Math.Floor(hue / 60.0)) Mod 6
+            Dim hi As Integer = Convert.ToInt32(System.Math.Floor(hue / 60.0)) Mod 6
             ' f is the position inside the sector, in [0,1).
-            Dim f As Double = hue / 60.0 - Math.Floor(hue / 60.0)
+            Dim f As Double = hue / 60.0 - System.Math.Floor(hue / 60.0)
 
             ' Saturation and value must stay within [0,1], or the channels leave 0..255 and
             ' FromArgb throws. For example, hue 90 with s = v = 1 gives hi 1, f 0.5, q = 127.5,

@@ -32,10 +32,10 @@ Namespace Common.Colors
             Dim color_key As Integer = -1
             For Each pair As KeyValuePair(Of Integer, Color) In Me._ColorMap
                 Dim itemColor As Color = pair.Value
-                Dim num6 As Double = Math.Pow(CDbl(itemColor.R) - num, 2.0)
-                Dim num7 As Double = Math.Pow(CDbl(itemColor.G) - num2, 2.0)
-                Dim num8 As Double = Math.Pow(CDbl(itemColor.B) - num3, 2.0)
-                Dim num5 As Double = Math.Sqrt(num6 + num8 + num7)
+                Dim num6 As Double = System.Math.Pow(CDbl(itemColor.R) - num, 2.0)
+                Dim num7 As Double = System.Math.Pow(CDbl(itemColor.G) - num2, 2.0)
+                Dim num8 As Double = System.Math.Pow(CDbl(itemColor.B) - num3, 2.0)
+                Dim num5 As Double = System.Math.Sqrt(num6 + num8 + num7)
                 Dim flag3 As Boolean = num5 = 0
 
                 If flag3 Then

@@ -18,6 +18,10 @@ Partial Public NotInheritable Class iRingCheckBox
         LicenseManager.Validate(GetType(iRingCheckBox))
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     ''' <summary>
     ''' A StateChanging handler may set Cancel to keep the current state; StateChanged fires
     ''' afterwards either way.

@@ -12,6 +12,12 @@ Public NotInheritable Class iRingCheckBoxEventArgs
         LicenseManager.Validate(GetType(iRingCheckBoxEventArgs))
     End Sub
 
+    Public Sub New(ByVal mouseEvents As MouseEventArgs, ByVal checkBoxState As iRingCheckBox.iRingCheckBoxState)
+        MyBase.New(mouseEvents.Button, mouseEvents.Clicks, mouseEvents.X, mouseEvents.Y, mouseEvents.Delta)
+        mvarMouseEvents = mouseEvents
+        mvarCheckBoxState = checkBoxState
+    End Sub
+
     Private mvarMouseEvents As MouseEventArgs
     Public Property MouseEvents() As MouseEventArgs
         Get

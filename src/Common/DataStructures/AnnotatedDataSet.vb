@@ -36,6 +36,15 @@ Partial Public Class AnnotatedDataSet
         LicenseManager.Validate(GetType(AnnotatedDataSet))
     End Sub
 
+    Public Sub New()
+        Me.New(String.Empty, String.Empty, New List(Of AnnotatedDataValue))
+    End Sub
+
+    Public Sub New(inputStream As System.IO.Stream)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     ''' <summary>
     ''' A class to hold a set of explanatory data values and an optional name and description
     ''' </summary>
@@ -137,13 +146,13 @@ Partial Public Class AnnotatedDataSet
                 Dim sumDiffsMean As Double
                 Dim meanValue As Double = Mean
                 For Each adv As AnnotatedDataValue In _data
-                    sumDiffsMean += Math.Pow(adv.Value - meanValue, 2)
+                    sumDiffsMean += System.Math.Pow(adv.Value - meanValue, 2)
                 Next
 
                 ' Divides by n - 1. For 1, 2, 3 the mean is 2, the squared deviations sum to 2,
                 ' and SD = sqrt(2 / 2) = 1. With one value this is Infinity times 0, so the result
                 ' is NaN.
-                Return Math.Sqrt(1 / (_data.Count - 1) * sumDiffsMean)
+                Return System.Math.Sqrt(1 / (_data.Count - 1) * sumDiffsMean)
             End If
 
         End Get
@@ -152,7 +161,7 @@ Partial Public Class AnnotatedDataSet
     Public ReadOnly Property Variance As Double
         Get
             ' Squares the sample SD, so the divisor is also n - 1.
-            Return Math.Pow(SD, 2)
+            Return System.Math.Pow(SD, 2)
         End Get
     End Property
 
@@ -166,12 +175,12 @@ Partial Public Class AnnotatedDataSet
 
             Dim sum3rdPower As Double = 0
             For Each adv As AnnotatedDataValue In _data
-                sum3rdPower += Math.Pow(adv.Value - Mean, 3)
+                sum3rdPower += System.Math.Pow(adv.Value - Mean, 3)
             Next
 
             ' The third central moment is scaled by (n - 1) times SD cubed, so fewer than two
             ' values give NaN.
-            Return sum3rdPower / ((_data.Count - 1) * Math.Pow(SD, 3))
+            Return sum3rdPower / ((_data.Count - 1) * System.Math.Pow(SD, 3))
 
         End Get
     End Property
@@ -184,11 +193,11 @@ Partial Public Class AnnotatedDataSet
 
             Dim sum4thPower As Double = 0
             For Each adv As AnnotatedDataValue In _data
-                sum4thPower += Math.Pow(adv.Value - Mean, 4)
+                sum4thPower += System.Math.Pow(adv.Value - Mean, 4)
             Next
 
             ' Subtracting 3 makes a normal distribution score about 0 (excess kurtosis).
-            Return sum4thPower / ((_data.Count - 1) * Math.Pow(SD, 4)) - 3
+            Return sum4thPower / ((_data.Count - 1) * System.Math.Pow(SD, 4)) - 3
 
         End Get
     End Property
@@ -235,7 +244,7 @@ Partial Public Class AnnotatedDataSet
     Public ReadOnly Property MeanStandardError As Double
         Get
             ' For example, SD 2 with four values gives 2 / sqrt(4) = 1.
-            Return SD / Math.Sqrt(DataValues.Count)
+            Return SD / System.Math.Sqrt(DataValues.Count)
         End Get
     End Property
 

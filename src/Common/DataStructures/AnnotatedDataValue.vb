@@ -26,6 +26,23 @@ Namespace Common.DataStructures
 		Public ReadOnly Property TimeStamp As Date
 		Public Const PI_TIMESTAMP As String = "Timestamp"
 
+		Public Sub New(inputStream As Stream)
+			Read(inputStream)
+		End Sub
+
+		''' <summary>
+		''' Stamped with the current UTC time.
+		''' </summary>
+		Public Sub New(value As Double, description As String)
+			Me.New(value, description, Date.UtcNow)
+		End Sub
+
+		Public Sub New(value As Double, description As String, timeStamp As Date)
+			_Value = value
+			_Description = description
+			_TimeStamp = timeStamp
+		End Sub
+
 		Public ReadOnly Property TimeString As String
 			Get
 				' Dates rebuilt from ticks have an unspecified kind, which ToLocalTime treats as

@@ -58,7 +58,7 @@ Namespace Common.DataStructures
                     ' Temporarily prevent a ListChanged event from being sent for every
                     ' item that is added
                     Me.RaiseListChangedEvents = False
-                    For Each val In vals
+                    For Each val As T In vals
                         Me.Add(val)
                     Next
                 Finally
@@ -84,7 +84,7 @@ Namespace Common.DataStructures
                     ' Temporarily prevent a ListChanged event from being sent for every
                     ' item that is removed
                     Me.RaiseListChangedEvents = False
-                    For Each val In vals
+                    For Each val As T In vals
                         ' Remove drops only the first equal item and ignores values not in the
                         ' list, so each duplicate in vals removes one entry.
                         Me.Remove(val)

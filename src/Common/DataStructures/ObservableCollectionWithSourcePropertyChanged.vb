@@ -33,7 +33,7 @@ Namespace Common.DataStructures
             MyBase.New(items)
             ' The base constructor copies the items without raising CollectionChanged, so handlers
             ' are attached here.
-            For Each item In items
+            For Each item As T In items
                 AddHandler item.PropertyChanged, AddressOf Child_PropertyChanged
             Next
         End Sub
@@ -48,7 +48,7 @@ Namespace Common.DataStructures
         Protected Overrides Sub ClearItems()
             ' Handlers are detached here because the Reset event raised by the base Clear carries
             ' no OldItems, so the override below cannot detach them.
-            For Each item In Me.Items
+            For Each item As T In Me.Items
 
                 RemoveHandler item.PropertyChanged, AddressOf Child_PropertyChanged
 
@@ -89,7 +89,7 @@ Namespace Common.DataStructures
 
         Public Sub AddRange(range As IList(Of T))
             _suppressCollectionChanged = True
-            For Each item In range
+            For Each item As T In range
                 MyBase.Add(item)
             Next
             _suppressCollectionChanged = False
@@ -113,7 +113,7 @@ Namespace Common.DataStructures
         Public Sub RemoveAll(match As Predicate(Of T))
             ' The copy lets items be removed while iterating, and each removal raises its own
             ' Remove event and detaches its handler.
-            For Each item In Me.ToList.Where(Function(s) match(s))
+            For Each item As T In Me.ToList.Where(Function(s) match(s))
                 MyBase.Remove(item)
             Next
         End Sub

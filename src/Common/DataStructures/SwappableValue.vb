@@ -26,7 +26,7 @@ Namespace Common.DataStructures
             End Get
             Set(value As Double)
                 ' A NaN difference fails this comparison, so NaN always counts as a change.
-                Dim unchanged As Boolean = Math.Abs(value - _defaultValue) <= deadband
+                Dim unchanged As Boolean = System.Math.Abs(value - _defaultValue) <= deadband
                 If unchanged Then Exit Property
                 _defaultValue = value
                 OnPropertyChanged(NameOf(DefaultValue))
@@ -39,7 +39,7 @@ Namespace Common.DataStructures
                 Return _alternateValue
             End Get
             Set(value As Double)
-                Dim unchanged As Boolean = Math.Abs(value - _alternateValue) <= deadband
+                Dim unchanged As Boolean = System.Math.Abs(value - _alternateValue) <= deadband
                 If unchanged Then Exit Property
                 _alternateValue = value
                 OnPropertyChanged(NameOf(AlternateValue))

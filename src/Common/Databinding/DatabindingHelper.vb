@@ -14,6 +14,13 @@ Namespace Common.Databinding
         Public Sub New()
         End Sub
 
+        Public Sub New(ByVal component As Control, ByVal componentMember As String, ByVal dataSource As Object, ByVal dataMember As String)
+            Me.Component = component
+            Me.ComponentMember = componentMember
+            Me.DataSource = dataSource
+            Me.DataMember = dataMember
+        End Sub
+
         ''' <summary> Component instance to be bound </summary>
         Public Property Component() As Control
         ''' <summary> The property name of the component instance</summary>

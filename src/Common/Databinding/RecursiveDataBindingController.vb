@@ -90,6 +90,16 @@ Namespace Common.Databinding
 
         Private disposed As Boolean
 
+        ''' <summary>
+        ''' A controller for objects of boundType, bound first to boundObject (which may be Nothing).
+        ''' </summary>
+        Public Sub New(ByVal boundType As Type, ByVal boundObject As INotifyPropertyChanged)
+            Me._boundType = boundType
+            Me._childRecursiveBindingControllers = New Dictionary(Of String, RecursiveDataBindingController)
+            Me._componentDatabindings = New List(Of DataBinding)
+            Me.BoundObject = boundObject
+        End Sub
+
         Public Overridable Sub add(ByVal control As Control, ByVal controlProperty As String, ByVal dataProperty As String)
             Me.add(control, controlProperty, dataProperty, False)
         End Sub
@@ -287,6 +297,15 @@ Namespace Common.Databinding
             ''' </summary>
             Private _controlProperty As PropertyInfo
             Private _sourceProperty As PropertyInfo
+
+            Public Sub New(ByVal control As Control, ByVal controlProperty As String, ByVal dataSource As INotifyPropertyChanged, ByVal dataProperty As String, ByVal controlWithSource As Boolean)
+                Me._controlComponent = control
+                Me._driveControlProperty = controlProperty
+                Me._driveObjectProperty = dataProperty
+                Me._controlWithSource = controlWithSource
+                Me._controlProperty = control.GetType().GetProperty(controlProperty)
+                Me.DataSource = dataSource
+            End Sub
 
             Public WriteOnly Property DataSource() As INotifyPropertyChanged
                 Set(ByVal value As INotifyPropertyChanged)

@@ -18,7 +18,7 @@ Public NotInheritable Class BitmapEqualityComparer
         If bm1.Size <> bm2.Size Then Return False
 
         For i = 0 To bm1.Width - 1
-            For j = 0 To bm1.Height - 1
+            For j As Integer = 0 To bm1.Height - 1
                 Dim c1, c2 As Color
                 c1 = bm1.GetPixel(i, j)
                 c2 = bm2.GetPixel(i, j)

@@ -37,6 +37,11 @@ Namespace Common.Math
 
     Public Const PI_ROUND_TO As String = "RoundTo"
     Public Const PI_ROUNDING_OPTIONS As String = "RoundingOptions"
+
+    Public Sub New(ByVal roundingOption As RoundingOptions, ByVal roundTo As Double)
+      Me._RoundingOption = roundingOption
+      Me.RoundTo = roundTo
+    End Sub
 #End Region
 
     Protected Overridable Sub OnPropertyChanged(ByVal propertyName As String)
@@ -189,7 +194,7 @@ Namespace Common.Math
       ' Create formatting string
       stringBuilder = New StringBuilder(10)
 
-      groupFormatString = String.Format("#{0},#0{1}", CultureHelper.GetNumberGroupSeparator, CultureHelper.GetNumberDecimalSeparator)
+      groupFormatString = String.Format("#{0},#0{1}", CultureHelper.NumberGroupSeparator, CultureHelper.NumberDecimalSeparator)
       stringBuilder.Append(groupFormatString)
 
       Dim cont As Integer = decimalPlaces

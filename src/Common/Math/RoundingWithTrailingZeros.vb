@@ -15,6 +15,11 @@ Namespace Common.Math
     Private _ShowTrailingZeros As Boolean
 
     Public Const PI_SHOW_TRAILING_ZEROS As String = "ShowTrailingZeros"
+
+    Public Sub New(ByVal roundingOption As RoundingOptions, ByVal roundTo As Double, ByVal showTrailingZeros As Boolean)
+      MyBase.New(roundingOption, roundTo)
+      Me._ShowTrailingZeros = showTrailingZeros
+    End Sub
 #End Region
 
 #Region " Properties "

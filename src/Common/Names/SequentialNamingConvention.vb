@@ -46,6 +46,29 @@ Partial Public Class SequentialNamingConvention
         LicenseManager.Validate(GetType(SequentialNamingConvention))
     End Sub
 
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        Read(inputStream)
+    End Sub
+
+    ''' <summary>
+    ''' itemCount is the number of items to name; counting runs downward only when it is positive.
+    ''' </summary>
+    Public Sub New(ByVal prefix As String, ByVal suffix As String, ByVal isNumeric As Boolean, ByVal startIndex As Int32, ByVal increment As Int32,
+                   ByVal useReverseOrder As Boolean, ByVal ringNameOriginPosition As RingNamingOriginPosition, ByVal itemCount As Int32)
+        _Prefix = prefix
+        _Suffix = suffix
+        _IsNumeric = isNumeric
+        _StartIndex = startIndex
+        _Increment = increment
+        _UseReverseOrder = useReverseOrder
+        _RingNameOriginPosition = ringNameOriginPosition
+        _ItemCount = itemCount
+        _CurrentIndex = startIndex
+    End Sub
+
 #Region " Properties "
     Public Enum RingNamingOriginPosition
         Collar = 0
@@ -145,7 +168,7 @@ Partial Public Class SequentialNamingConvention
             If (_DigitsToPadTo <> value) Then
                 ' Values below 2 are stored as 2, so reading the property back may not return the
                 ' value just set.
-                _DigitsToPadTo = Math.Max(value, 2)
+                _DigitsToPadTo = System.Math.Max(value, 2)
                 OnPropertyChanged("DigitsToPadTo")
             End If
         End Set
@@ -379,7 +402,7 @@ Partial Public Class SequentialNamingConvention
             index = position Mod actual_list.Length
             ' Floating division plus Floor gives -1 for positions 0 to 25, which ends the name;
             ' integer division would give 0 and add a letter. Position 52 gives 1.
-            more_digits = Convert.ToInt32(Math.Floor((position - actual_list.Length) / actual_list.Length))
+            more_digits = Convert.ToInt32(System.Math.Floor((position - actual_list.Length) / actual_list.Length))
             ' The least significant letter comes first, which is why GetAlphaName reverses the
             ' result.
             result = actual_list.Chars(index) & GetNamePart(more_digits, reverse_order)

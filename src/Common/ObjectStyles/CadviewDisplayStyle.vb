@@ -115,7 +115,7 @@ Public Class CadviewDisplayStyle
         Set(value As Single)
             ' A thickness within 0.0001 of the current value counts as unchanged, e.g. 1.00005
             ' replacing 1.0 raises no event.
-            If Math.Abs(Me._textoutlinethickness - value) < 0.0001 Then
+            If System.Math.Abs(Me._textoutlinethickness - value) < 0.0001 Then
                 Return
             End If
             Me._textoutlinethickness = value

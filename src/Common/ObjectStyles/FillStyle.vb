@@ -33,6 +33,13 @@ Namespace Common.ObjectStyles
 		Shared Sub New()
 			LicenseManager.Validate(GetType(FillStyle))
 		End Sub
+
+		Public Sub New()
+		End Sub
+
+		Public Sub New(ByVal inputStream As System.IO.Stream)
+			Read(inputStream)
+		End Sub
 #End Region
 
 #Region " Properties "
@@ -66,7 +73,7 @@ Namespace Common.ObjectStyles
 			End Get
 			Set(ByVal value As Bitmap)
 				' Compares bitmap contents, so assigning an equal pattern raises no change event.
-				If Not BitmapEqualityComparer.Equals(_hatchPattern, value) Then
+				If Not EqualityComparers.BitmapEqualityComparer.Equals(_hatchPattern, value) Then
 					_hatchPattern = value
 					OnPropertyChanged(PI_HATCH_PATTERN)
 				End If
@@ -132,7 +139,7 @@ Namespace Common.ObjectStyles
 							Return False
 						End If
 
-						Dim bitmaps_differ As Boolean = Not BitmapEqualityComparer.Equals(x.HatchPattern, y.HatchPattern)
+						Dim bitmaps_differ As Boolean = Not EqualityComparers.BitmapEqualityComparer.Equals(x.HatchPattern, y.HatchPattern)
 						If bitmaps_differ Then
 							Return False
 						Else

@@ -21,6 +21,16 @@ Namespace Common.ObjectStyles
 		Public Sub New()
 		End Sub
 
+		Public Sub New(ByVal color As System.Drawing.Color, ByVal thickness As Single, ByVal dashStyle As System.Drawing.Drawing2D.DashStyle)
+			_Color = color
+			_Thickness = thickness
+			_DashStyle = dashStyle
+		End Sub
+
+		Public Sub New(ByVal inputStream As System.IO.Stream)
+			Read(inputStream)
+		End Sub
+
 		Private _Color As System.Drawing.Color
 		Public Const PI_COLOR As String = "Color"
 		Public Property Color() As System.Drawing.Color

@@ -42,6 +42,16 @@ Namespace Common.ObjectStyles
             LicenseManager.Validate(GetType(PointStyle))
         End Sub
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal svg As SvgDocument, ByVal scale As Double, ByVal color As Color, ByVal textStyle As TextStyle)
+            _XmlData = svg.GetXML()
+            _Scale = scale
+            _Color = color
+            _TextStyle = textStyle
+        End Sub
+
         ''' <summary>
         ''' Implements INotifyPropertyChanged interface
         ''' </summary>

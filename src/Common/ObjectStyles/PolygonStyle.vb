@@ -39,6 +39,13 @@ Namespace Common.ObjectStyles
 			LicenseManager.Validate(GetType(PolygonStyle))
 		End Sub
 
+		Public Sub New()
+		End Sub
+
+		Public Sub New(ByVal inputStream As IO.Stream)
+			Read(inputStream)
+		End Sub
+
 #Region " Event Handlers "
 
 		''' <summary>
@@ -178,7 +185,7 @@ Namespace Common.ObjectStyles
 			End Get
 			Set(ByVal value As Bitmap)
 				' Compared with BitmapEqualityComparer rather than by reference.
-				If BitmapEqualityComparer.Equals(Fill.HatchPattern, value) Then
+				If EqualityComparers.BitmapEqualityComparer.Equals(Fill.HatchPattern, value) Then
 					Exit Property
 				End If
 				Fill.HatchPattern = value

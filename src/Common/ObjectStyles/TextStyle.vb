@@ -39,6 +39,12 @@ Namespace Common.ObjectStyles
             Read(inputStream)
         End Sub
 
+        Public Sub New(ByVal color As Drawing.Color, ByVal font As Drawing.Font, ByVal style As FontStyle)
+            Me.New(font)
+            _color = color
+            Me.FontStyle = style
+        End Sub
+
         Public Const PI_COLOR As String = "TextColor"
         Private _color As Drawing.Color
         Public Property TextColor() As Drawing.Color
@@ -99,7 +105,7 @@ Namespace Common.ObjectStyles
             Set(value As Single)
                 ' Changes under 0.01 points are ignored, so setting 12 to 12.005 keeps the font
                 ' and raises no event.
-                If Math.Abs(TextFont.Size - value) < 0.01 Then
+                If System.Math.Abs(TextFont.Size - value) < 0.01 Then
                     Exit Property
                 End If
                 TextFont = New Drawing.Font(TextFont.FontFamily, value, FontStyle)

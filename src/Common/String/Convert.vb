@@ -75,7 +75,7 @@ Namespace Common.String
             ' Keeps ceil(remainder × 8 / 5) characters of the last group. For 7 bytes, 7 Mod 5 =
             ' 2, so 16 / 5 rounds up to 4, giving 12 characters or 4 "=" signs. Whole groups keep
             ' all 8.
-            Dim PaddingLength As Integer = CInt(Math.Ceiling(((data.Length Mod 5) * 8) / 5))
+            Dim PaddingLength As Integer = CInt(System.Math.Ceiling(((data.Length Mod 5) * 8) / 5))
             Dim PaddIsZero As Boolean = (PaddingLength = 0)
 
             If PaddIsZero Then PaddingLength = 8
@@ -130,7 +130,7 @@ Namespace Common.String
 
             ' Only floor(characters × 5 / 8) bytes are real data. For example, 12 characters give
             ' 7 bytes, and the zero fill is dropped.
-            Dim PaddCount As Integer = CInt(Math.Floor(data.Length * 5 / 8))
+            Dim PaddCount As Integer = CInt(System.Math.Floor(data.Length * 5 / 8))
             Dim ByteRemCount As Integer = RVal.Count - PaddCount
             RVal.RemoveRange(RVal.Count - ByteRemCount, ByteRemCount)
             Return RVal.ToArray

@@ -30,6 +30,10 @@ Namespace Common.String
             MyBase.new()
         End Sub
 
+        Public Sub New(ByVal inputStream As System.IO.Stream)
+            Read(inputStream)
+        End Sub
+
         Shared Sub New()
             LicenseManager.Validate(GetType(TextLabel))
         End Sub

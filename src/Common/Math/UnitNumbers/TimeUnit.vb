@@ -62,7 +62,7 @@ Namespace Common.Math.UnitNumbers
             Return GetUnitConversionFactorTo(CType(unitOfTime, TimeUnits), newPrefix)
         End Function
 
-        Public Function GetUnitConversionFactorTo(unitOfTime As TimeUnits, newPrefix As UnitNumberConstants.UnitPrefix) As Double
+        Public Overloads Function GetUnitConversionFactorTo(unitOfTime As TimeUnits, newPrefix As UnitNumberConstants.UnitPrefix) As Double
             ' Same unit and prefix always give 1, whatever the exponent.
             If Me.Unit = unitOfTime AndAlso Me.Prefix = newPrefix Then
                 Return 1
@@ -91,7 +91,7 @@ Namespace Common.Math.UnitNumbers
             Return ConvertTo(CType(newUnit, TimeUnits), newPrefix)
         End Function
 
-        Public Function ConvertTo(newUnit As TimeUnits, newPrefix As UnitNumberConstants.UnitPrefix) As Double
+        Public Overloads Function ConvertTo(newUnit As TimeUnits, newPrefix As UnitNumberConstants.UnitPrefix) As Double
             If Me.Unit = newUnit AndAlso Me.Prefix = newPrefix Then
                 Return 1
             End If

@@ -4,6 +4,11 @@ Partial Public Class DensityConverter
 
     Private mBaseIndex, mTargetIndex As Density.unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        mBaseIndex = CType(baseUnitIndex, Density.unit)
+        mTargetIndex = CType(targetUnitIndex, Density.unit)
+    End Sub
+
     Public Sub New()
         ' Both units have factor 1, so by default only the label changes, not the number.
         Me.New(Density.unit.GramsPerCC, Density.unit.SG)

@@ -8,6 +8,11 @@ Partial Public Class EnergyConverter
     ''' <summary>
     ''' Base and target both receive this one index.
     ''' </summary>
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        _baseUnit = CType(baseUnitIndex, Energy.unit)
+        _targetUnit = CType(targetUnitIndex, Energy.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         Me.New(baseUnitIndex, baseUnitIndex)
     End Sub

@@ -8,6 +8,11 @@ Partial Public Class ForceSecondUnitConverter
     ''' Base and target start equal, so conversions return the value unchanged until TargetIndex
     ''' changes.
     ''' </summary>
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        m_base_type = CType(baseUnitIndex, ForceSecond.unit)
+        m_target_type = CType(targetUnitIndex, ForceSecond.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         Me.New(baseUnitIndex, baseUnitIndex)
     End Sub

@@ -4,6 +4,11 @@ Partial Public Class HyperbolicEnergyFactorByMassConverter
 
     Private mBaseIndex, mTargetIndex As HyperbolicEnergyFactorByMass.unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        mBaseIndex = CType(baseUnitIndex, HyperbolicEnergyFactorByMass.unit)
+        mTargetIndex = CType(targetUnitIndex, HyperbolicEnergyFactorByMass.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         ' Base equals target, so values pass through unchanged until TargetIndex is set.
         Me.New(baseUnitIndex, baseUnitIndex)

@@ -4,6 +4,11 @@ Partial Public Class HyperbolicPowderFactorByVolumeConverter
 
     Private mBaseIndex, mTargetIndex As HyperbolicPowderFactorByVolume.unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        mBaseIndex = CType(baseUnitIndex, HyperbolicPowderFactorByVolume.unit)
+        mTargetIndex = CType(targetUnitIndex, HyperbolicPowderFactorByVolume.unit)
+    End Sub
+
     Public Sub New()
         ' Default converts kg/m3 to lbs/ft3, e.g. 100 becomes about 6.24, since one lb/ft3 is
         ' 16.01846 kg/m3.

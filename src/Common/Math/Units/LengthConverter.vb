@@ -5,6 +5,11 @@ Partial Public Class LengthConverter
     Private _baseUnit As Length.Unit
     Private _targetUnit As Length.Unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        _baseUnit = CType(baseUnitIndex, Length.Unit)
+        _targetUnit = CType(targetUnitIndex, Length.Unit)
+    End Sub
+
     Public Sub New()
         ' The default pair is Meters as base and Feet as target.
         Me.New(Length.Unit.Meters, Length.Unit.Feet)

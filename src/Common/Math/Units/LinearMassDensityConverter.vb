@@ -12,6 +12,11 @@ Namespace Common.Math.Units
         ''' Passes the one index as both base and target, so the two begin equal until TargetIndex
         ''' is set.
         ''' </summary>
+        Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+            baseUnit = CType(baseUnitIndex, LinearMassDensity.unit)
+            targetUnit = CType(targetUnitIndex, LinearMassDensity.unit)
+        End Sub
+
         Public Sub New(ByVal baseUnitIndex As Integer)
             Me.New(baseUnitIndex, baseUnitIndex)
         End Sub

@@ -8,6 +8,11 @@ Partial Public Class PowderFactorConverter
     Private _baseUnit As PowderFactor.Unit
     Private _targetUnit As PowderFactor.Unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        _baseUnit = CType(baseUnitIndex, PowderFactor.Unit)
+        _targetUnit = CType(targetUnitIndex, PowderFactor.Unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         ' The same index is used for both base and target.
         Me.New(baseUnitIndex, baseUnitIndex)

@@ -5,6 +5,11 @@ Partial Public Class PressureConverter
     Private _baseUnit As Pressure.unit
     Private _targetUnit As Pressure.unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        _baseUnit = CType(baseUnitIndex, Pressure.unit)
+        _targetUnit = CType(targetUnitIndex, Pressure.unit)
+    End Sub
+
     Public Sub New()
         ' The default pair is gigaPascal as base and kiloBar as target.
         Me.New(Pressure.unit.gigaPascal, Pressure.unit.kiloBar)

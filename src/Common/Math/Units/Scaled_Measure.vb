@@ -14,7 +14,7 @@ Namespace Common.Math.Units
         ''' The base unit has no setter. BaseIndex reports it, and every conversion passes through
         ''' it.
         ''' </summary>
-        Private _baseUnit As SphericalScaledDistance.unit = SphericalScaledDistance.unit.mPerCbrtGt
+        Private _baseUnit As SphericalScaledDistance.unit = SphericalScaledDistance.unit.mPerCbrtkg
         Public Overrides Property TargetIndex() As Integer
             Get
                 Return _TargetUnit
@@ -26,7 +26,7 @@ Namespace Common.Math.Units
                 If [Enum].IsDefined(GetType(SphericalScaledDistance.unit), value) Then Me._TargetUnit = value
             End Set
         End Property
-        Private _TargetUnit As SphericalScaledDistance.unit = SphericalScaledDistance.unit.ftPerCbrtkt
+        Private _TargetUnit As SphericalScaledDistance.unit = SphericalScaledDistance.unit.ftPerCbrtlb
 
         Public Overrides Function getName(unitIndex As Integer) As String
             getName = vbNullString
@@ -299,6 +299,14 @@ Namespace Common.Math.Units
         Inherits UnitConverter
 
         Private _baseUnit As Area.Unit = Area.Unit.SquareMeters
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+            _baseUnit = CType(baseUnitIndex, Area.Unit)
+            _TargetUnit = CType(targetUnitIndex, Area.Unit)
+        End Sub
         Public Overrides Property TargetIndex() As Integer
             Get
                 Return _TargetUnit
@@ -373,6 +381,11 @@ Namespace Common.Math.Units
 
         Private _baseUnit As BulkEnergy.unit = BulkEnergy.unit.mJPerM3
         Private _TargetUnit As BulkEnergy.unit = BulkEnergy.unit.kcalPerFt3
+
+        Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+            _baseUnit = CType(baseUnitIndex, BulkEnergy.unit)
+            _TargetUnit = CType(targetUnitIndex, BulkEnergy.unit)
+        End Sub
 
 
         Public Overrides Function ConvertFromBase(value As Double) As Double

@@ -8,6 +8,11 @@ Namespace Common.Math.Units
         Private baseUnit As SpecificVolume.unit
         Private targetUnit As SpecificVolume.unit
 
+        Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+            baseUnit = CType(baseUnitIndex, SpecificVolume.unit)
+            targetUnit = CType(targetUnitIndex, SpecificVolume.unit)
+        End Sub
+
         Public Sub New()
             Me.New(1, 0)
         End Sub

@@ -2,6 +2,11 @@ Namespace Common.Math.Units
 Partial Public Class TemperatureConverter
     Inherits UnitConverter
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        sourceUnit = CType(baseUnitIndex, Temperature.unit)
+        targetUnit = CType(targetUnitIndex, Temperature.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         ' Base and target start equal, so both conversions return the value unchanged until
         ' TargetIndex is set.

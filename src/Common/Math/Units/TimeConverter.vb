@@ -3,6 +3,11 @@ Namespace Common.Math.Units
 Partial Public Class TimeConverter
     Inherits UnitConverter
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        sourceUnit = CType(baseUnitIndex, Time.unit)
+        targetUnit = CType(targetUnitIndex, Time.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         Me.New(baseUnitIndex, baseUnitIndex)
     End Sub

@@ -2,6 +2,11 @@ Namespace Common.Math.Units
 Partial Public Class VelocityConverter
     Inherits UnitConverter
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        sourceUnit = CType(baseUnitIndex, Velocity.Unit)
+        targetUnit = CType(targetUnitIndex, Velocity.Unit)
+    End Sub
+
     Public Sub New()
         ' The parameterless default converts from meters per second to feet per second.
         Me.New(Velocity.Unit.MetersPerSecond, Velocity.Unit.FeetPerSecond)

@@ -4,6 +4,11 @@ Namespace Common.Math.Units
 Partial Public Class VolumeConverter
     Inherits UnitConverter
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        sourceUnit = CType(baseUnitIndex, Volume.Unit)
+        targetUnit = CType(targetUnitIndex, Volume.Unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         ' Starting with the target equal to the base makes both conversions identities until
         ' TargetIndex is set.

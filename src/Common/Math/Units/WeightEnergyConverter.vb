@@ -4,6 +4,11 @@ Partial Public Class WeightEnergyConverter
 
     Private mBaseIndex, mTargetIndex As WeightEnergy.unit
 
+    Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
+        mBaseIndex = CType(baseUnitIndex, WeightEnergy.unit)
+        mTargetIndex = CType(targetUnitIndex, WeightEnergy.unit)
+    End Sub
+
     Public Sub New(ByVal baseUnitIndex As Integer)
         ' Base equals target, so values pass through unchanged until TargetIndex is set.
         Me.New(baseUnitIndex, baseUnitIndex)
