@@ -18,6 +18,10 @@ Partial Public Class UnitNumericComboBox
         LicenseManager.Validate(GetType(UnitNumericComboBox))
     End Sub
 
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
     Private _labelWidth As Integer
     Public Property LabelWidth As Integer
         Get
