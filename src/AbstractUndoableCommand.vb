@@ -110,6 +110,11 @@ Partial Public MustInherit Class AbstractUndoableCommand
             Errors = codes
         End Sub
 
+        Public Sub New(code As ErrorCodes, innerException As Exception)
+            MyBase.New(code.ToString(), innerException)
+            Errors = {code}
+        End Sub
+
         Public Property Errors() As IEnumerable(Of ErrorCodes)
 
     End Class

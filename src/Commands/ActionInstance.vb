@@ -81,6 +81,8 @@ Namespace Commands
         Public Property ParentControl As Control
     End Class
 
+    Public Delegate Sub ActionDelegate(Of T, S)(args As InputParameters(Of T, S))
+
     ''' <summary>
     ''' Pairs an action with its arguments so it can be run through IActionInvokeParentControl with
     ''' only a parent control.

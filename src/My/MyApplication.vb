@@ -6,6 +6,10 @@ Namespace My
     ' StartupNextInstance: 在啟動單一執行個體應用程式，且應用程式已處於使用中時引發。
     ' NetworkAvailabilityChanged: 在建立或關閉網路連接時引發。
     Partial Friend Class MyApplication
-
+        ''' <summary>
+        ''' False in batch runs: commands driven through ExecuteCommandPromptForKeepChanges are then
+        ''' not run, and no message box is shown.
+        ''' </summary>
+        Public Property UserInteractionEnabled As Boolean = True
     End Class
 End Namespace
