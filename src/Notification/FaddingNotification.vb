@@ -5,6 +5,24 @@ Imports System.Windows.Forms
 Namespace Notification
 Public Class FaddingNotification
 
+    ''' <summary>
+    ''' The title goes in the caption. The form lines up with its owner's bottom right corner when
+    ''' it loads, and starts the shutdown timer once shown.
+    ''' </summary>
+    Public Sub New(ByVal title As String, ByVal message As String, ByVal text_font As Font)
+        InitializeComponent()
+        Me.Text = title
+        MessageLabel.Text = message
+        MessageLabel.Font = text_font
+        AddHandler Me.Load, AddressOf AlignToOwner
+        AddHandler Me.Shown, AddressOf InitializeShutdownTimer
+    End Sub
+
+    Public Sub New(ByVal title As String, ByVal message As String, ByVal text_font As Font, ByVal img As Image)
+        Me.New(title, message, text_font)
+        IconPictureBox.Image = img
+    End Sub
+
     Public WriteOnly Property MessageAlignment As ContentAlignment
         Set(ByVal value As ContentAlignment)
             MessageLabel.TextAlign = value

@@ -9,7 +9,7 @@ Namespace ProjectTree
     <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
   Public Class CommentsTreeNode
     Inherits AbstractProjectTreeNode
-    Implements ZaltaLor.ui.IDeleteable
+    Implements IDeleteable
 
     Public Sub New()
 
@@ -33,7 +33,7 @@ Namespace ProjectTree
       End Get
     End Property
 
-    Public Overridable ReadOnly Property AllowDelete As Boolean Implements ZaltaLor.ui.IDeleteable.AllowDelete
+    Public Overridable ReadOnly Property AllowDelete As Boolean Implements IDeleteable.AllowDelete
       Get
         Return True
       End Get
@@ -42,11 +42,11 @@ Namespace ProjectTree
     ''' <summary>
     ''' Both Delete overloads are Overridable, so a subclass can supply the actual removal.
     ''' </summary>
-    Public Overridable Sub Delete() Implements ZaltaLor.ui.IDeleteable.Delete
+    Public Overridable Sub Delete() Implements IDeleteable.Delete
 
     End Sub
 
-    Public Overridable Sub Delete(ByVal confirm_delete As Boolean) Implements ZaltaLor.ui.IDeleteable.Delete
+    Public Overridable Sub Delete(ByVal confirm_delete As Boolean) Implements IDeleteable.Delete
 
     End Sub
 

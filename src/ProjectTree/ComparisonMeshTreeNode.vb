@@ -11,11 +11,11 @@ Namespace ProjectTree
     <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
     Public MustInherit Class ComparisonMeshTreeNode
         Inherits AbstractProjectTreeNode
-        Implements ui.IRenameable
-        Implements ui.IDeleteable
-        Implements ui.IVisibleChangeable
-        Implements ui.IColorizable
-        Implements models.IClassifyMesh
+        Implements IRenameable
+        Implements IDeleteable
+        Implements IVisibleChangeable
+        Implements IColorizable
+        Implements IClassifyMesh
 
         Public Enum MeshTypeValues
             Unspecified
@@ -26,29 +26,29 @@ Namespace ProjectTree
 
         Private _Text As String
 
-        Public MustOverride Property Color As System.Drawing.Color Implements ui.IColorizable.Color
-        Public MustOverride Property Id As String Implements ui.IRenameable.Id
+        Public MustOverride Property Color As System.Drawing.Color Implements IColorizable.Color
+        Public MustOverride Property Id As String Implements IRenameable.Id
         Public Overrides ReadOnly Property AllowSelect As Boolean
             Get
                 Return True
             End Get
         End Property
-        Public MustOverride ReadOnly Property AllowRename As Boolean Implements ui.IRenameable.AllowRename
-        Public Overridable ReadOnly Property AllowDelete As Boolean Implements ui.IDeleteable.AllowDelete
+        Public MustOverride ReadOnly Property AllowRename As Boolean Implements IRenameable.AllowRename
+        Public Overridable ReadOnly Property AllowDelete As Boolean Implements IDeleteable.AllowDelete
             Get
                 Return True
             End Get
         End Property
-        Public ReadOnly Property AllowTransparent As Boolean Implements ui.IColorizable.AllowTransparent
+        Public ReadOnly Property AllowTransparent As Boolean Implements IColorizable.AllowTransparent
             Get
                 Return True
             End Get
         End Property
-        Public MustOverride Property Visible As Boolean Implements ui.IVisibleChangeable.Visible
+        Public MustOverride Property Visible As Boolean Implements IVisibleChangeable.Visible
 
-        Public MustOverride Sub Delete() Implements ui.IDeleteable.Delete
-        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements ui.IDeleteable.Delete
-        Public MustOverride Property MeshType As models.MeshProjectTreeNode.MeshTypeValues Implements models.IClassifyMesh.MeshType
+        Public MustOverride Sub Delete() Implements IDeleteable.Delete
+        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements IDeleteable.Delete
+        Public MustOverride Property MeshType As MeshProjectTreeNode.MeshTypeValues Implements IClassifyMesh.MeshType
 
         ''' <summary>
         ''' Read from the localized menu strings once, when the type is first used. The command text

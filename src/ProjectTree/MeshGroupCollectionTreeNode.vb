@@ -8,12 +8,12 @@ Namespace ProjectTree
     <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
     Public MustInherit Class MeshGroupCollectionTreeNode
         Inherits CollectionTreeNode
-        Implements ui.IRenameable
-        Implements ui.IColorizable
-        Implements models.IClassifyMesh
-        Implements ui.IDeleteable
+        Implements IRenameable
+        Implements IColorizable
+        Implements IClassifyMesh
+        Implements IDeleteable
 
-        Public MustOverride Property MeshType As models.MeshProjectTreeNode.MeshTypeValues Implements models.IClassifyMesh.MeshType
+        Public MustOverride Property MeshType As MeshProjectTreeNode.MeshTypeValues Implements IClassifyMesh.MeshType
 
         ''' <summary>
         ''' Set the transparency of all underlying meshes.
@@ -38,35 +38,35 @@ Namespace ProjectTree
             End Get
         End Property
 
-        Public ReadOnly Property AllowRename() As Boolean Implements ui.IRenameable.AllowRename
+        Public ReadOnly Property AllowRename() As Boolean Implements IRenameable.AllowRename
             Get
                 Return True
             End Get
         End Property
 
-        Public MustOverride Property Id As String Implements ui.IRenameable.Id
+        Public MustOverride Property Id As String Implements IRenameable.Id
 
         ''' <summary>
         ''' Transparent colours are accepted, in line with SetTransparencyOfAllMeshes, which applies
         ''' transparency to every member mesh.
         ''' </summary>
-        Public ReadOnly Property AllowTransparent As Boolean Implements ui.IColorizable.AllowTransparent
+        Public ReadOnly Property AllowTransparent As Boolean Implements IColorizable.AllowTransparent
             Get
                 Return True
             End Get
         End Property
 
-        Public MustOverride Property Color As System.Drawing.Color Implements ui.IColorizable.Color
+        Public MustOverride Property Color As System.Drawing.Color Implements IColorizable.Color
 
-        Public ReadOnly Property AllowDelete As Boolean Implements ZaltaLor.ui.IDeleteable.AllowDelete
+        Public ReadOnly Property AllowDelete As Boolean Implements IDeleteable.AllowDelete
             Get
                 Return True
             End Get
         End Property
 
-        Public MustOverride Sub Delete() Implements ZaltaLor.ui.IDeleteable.Delete
+        Public MustOverride Sub Delete() Implements IDeleteable.Delete
 
-        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements ui.IDeleteable.Delete
+        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements IDeleteable.Delete
 
         ''' <summary>
         ''' Throws without a valid license, so the type can't be initialized.

@@ -9,9 +9,9 @@ Namespace ProjectTree
     <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
     Public MustInherit Class PathGroupCollectionTreeNode
         Inherits CollectionTreeNode
-        Implements ui.IRenameable
-        Implements ui.IColorizable
-        Implements ui.IDeleteable
+        Implements IRenameable
+        Implements IColorizable
+        Implements IDeleteable
 
         ''' <summary>
         ''' The name is passed straight to CollectionTreeNode.
@@ -27,34 +27,34 @@ Namespace ProjectTree
             End Get
         End Property
 
-        Public ReadOnly Property AllowRename() As Boolean Implements ui.IRenameable.AllowRename
+        Public ReadOnly Property AllowRename() As Boolean Implements IRenameable.AllowRename
             Get
                 Return True
             End Get
         End Property
 
-        Public MustOverride Property Id As String Implements ui.IRenameable.Id
+        Public MustOverride Property Id As String Implements IRenameable.Id
 
         ''' <summary>
         ''' Unlike mesh groups, path groups do not accept transparent colours.
         ''' </summary>
-        Public ReadOnly Property AllowTransparent As Boolean Implements ui.IColorizable.AllowTransparent
+        Public ReadOnly Property AllowTransparent As Boolean Implements IColorizable.AllowTransparent
             Get
                 Return False
             End Get
         End Property
 
-        Public MustOverride Property Color As System.Drawing.Color Implements ui.IColorizable.Color
+        Public MustOverride Property Color As System.Drawing.Color Implements IColorizable.Color
 
-        Public ReadOnly Property AllowDelete As Boolean Implements ZaltaLor.ui.IDeleteable.AllowDelete
+        Public ReadOnly Property AllowDelete As Boolean Implements IDeleteable.AllowDelete
             Get
                 Return True
             End Get
         End Property
 
-        Public MustOverride Sub Delete() Implements ZaltaLor.ui.IDeleteable.Delete
+        Public MustOverride Sub Delete() Implements IDeleteable.Delete
 
-        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements ui.IDeleteable.Delete
+        Public MustOverride Sub Delete(confirm_delete As Boolean) Implements IDeleteable.Delete
 
         ''' <summary>
         ''' Throws without a valid license, so the type can't be initialized.

@@ -29,6 +29,24 @@ Public Module SVGFactory
 	End Function
 
 
+	''' <summary>
+	''' One stamp for each .svg entry of the archive; the archive closes the stream when done.
+	''' </summary>
+	<System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
+	Public Function LoadSVGsFromZIP(ByVal stream As Stream) As List(Of SVGStamp)
+		Dim result As List(Of SVGStamp) = New List(Of SVGStamp)()
+		Using zip As Compression.ZipArchive = New Compression.ZipArchive(stream, Compression.ZipArchiveMode.Read)
+			For Each entry As Compression.ZipArchiveEntry In zip.Entries
+				If (Path.GetExtension(entry.Name) = ".svg") Then
+					Using entryStream As Stream = entry.Open()
+						result.Add(New SVGStamp(entryStream))
+					End Using
+				End If
+			Next
+		End Using
+		Return result
+	End Function
+
 	<System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
 	Public Function LoadSVGFromResource(ByVal resource As Byte()) As SVGStamp
 		Dim ms As MemoryStream = New MemoryStream(resource)

@@ -10,6 +10,18 @@ Public Class SVGStamp
 	Private _SVG As SvgDocument
 	Private _oneColorSVG As SvgDocument
 
+	Public Sub New(xDoc As System.Xml.Linq.XDocument)
+		InitSVGDoc(SvgDocument.FromSvg(Of SvgDocument)(xDoc.ToString()))
+	End Sub
+
+	Public Sub New(stream As System.IO.Stream)
+		InitSVGDoc(SvgDocument.Open(Of SvgDocument)(stream))
+	End Sub
+
+	Public Sub New(file As String)
+		InitSVGDoc(SvgDocument.Open(file))
+	End Sub
+
 	Public ReadOnly Property IsEmpty As Boolean
 		Get
 			Return FullSVGDoc Is Nothing
