@@ -14,6 +14,11 @@ Namespace Common.Distributions
         Private m_cumulativeMaxValue As Double 'maximale höhe der cumulation
         Private m_reserved As Integer
 
+        Public Sub New(inputStream As System.IO.Stream)
+            MyBase.New(inputStream)
+            readFromStream(inputStream)
+        End Sub
+
         Public Overrides Function evaluateCumulative(x As Double) As Double
             Dim index As Integer
             Dim result As Double
@@ -26,7 +31,7 @@ Namespace Common.Distributions
             If x > 0 Then
                 ' Bin lookup example: 10 bins over 0.5 give m_delta 0.05, so x of 120 becomes 0.12
                 ' and falls in bin 2.
-                index = CInt(Math.Truncate(x / m_delta))
+                index = CInt(System.Math.Truncate(x / m_delta))
                 ' Sizes past the last bin clamp to it and return the final cumulative value
                 ' instead of indexing out of range.
                 If index > m_numberOfBins - 1 Then index = m_numberOfBins - 1
@@ -37,7 +42,7 @@ Namespace Common.Distributions
             If result > 1.01 Then
                 Throw New Exception("")
             End If
-            Return Math.Min(1, result)
+            Return System.Math.Min(1, result)
         End Function
         Public Overrides Function evaluateHistogram(x As Double) As Double
             Dim index As Integer
@@ -47,7 +52,7 @@ Namespace Common.Distributions
             ' Outside (0, m_maxSize] the density is 0. The clamp below only matters at x equal to
             ' m_maxSize, where truncation gives m_numberOfBins.
             If x > 0 And x <= m_maxSize Then
-                index = CInt(Math.Truncate(x / m_delta))
+                index = CInt(System.Math.Truncate(x / m_delta))
                 If index > m_numberOfBins - 1 Then index = m_numberOfBins - 1
                 result = m_histogramValues(index) / m_versionWhenLastDistributionWasWritten
             End If

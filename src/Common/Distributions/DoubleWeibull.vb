@@ -12,6 +12,20 @@ Namespace Common.Distributions
         Private ReadOnly nf As Double
         Private ReadOnly mf As Double
 
+        ''' <summary>
+        ''' Reads xm, n, xf, nf, m, mf, as writeToStream writes them.
+        ''' </summary>
+        Public Sub New(inputStream As System.IO.Stream)
+            MyBase.New(inputStream)
+            Dim bR As New System.IO.BinaryReader(inputStream)
+            xm = bR.ReadDouble
+            n = bR.ReadDouble
+            xf = bR.ReadDouble
+            nf = bR.ReadDouble
+            m = bR.ReadDouble
+            mf = bR.ReadDouble
+        End Sub
+
 #Region "Public Functions"
         Public Overrides Function evaluateCumulative(x As Double) As Double
             ' Weighted sum of two Weibull curves, each giving half its weight at its own median
@@ -21,7 +35,7 @@ Namespace Common.Distributions
         End Function
         Public Overrides Function evaluateHistogram(x As Double) As Double
             ' Term-by-term derivative of evaluateCumulative.
-            Return m * n * 2 ^ (-(x / xm) ^ n) * x ^ (n - 1) * Math.Log(2) / xm ^ n + mf * nf * 2 ^ (-(x / xf) ^ nf) * x ^ (nf - 1) * Math.Log(2) / xf ^ nf
+            Return m * n * 2 ^ (-(x / xm) ^ n) * x ^ (n - 1) * System.Math.Log(2) / xm ^ n + mf * nf * 2 ^ (-(x / xf) ^ nf) * x ^ (nf - 1) * System.Math.Log(2) / xf ^ nf
         End Function
         ''' <summary>
         ''' Writes the distribution to a stream; this could either be an empty memory stream or a file stream

@@ -37,10 +37,10 @@ Namespace Common.Distributions
         End Sub
 
         ''' <summary>
-        ''' This always throws, so a subclass that chains to it cannot be constructed from a stream.
+        ''' Constructor for subclasses that load their own state from the stream, in the layout their writeToStream writes.
         ''' </summary>
         Public Sub New(inputStream As System.IO.Stream)
-            Throw New NotImplementedException("")
+
         End Sub
 
         Public Event PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs) Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged

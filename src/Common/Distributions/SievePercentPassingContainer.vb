@@ -23,6 +23,15 @@ Namespace Common.Distributions
 
         Private Const VersionLegacy As Integer = 1
 
+        Public Sub New(sieveDiameter As Double, percentPassing As Double)
+            m_sieveDiameter = sieveDiameter
+            m_percentPassing = percentPassing
+        End Sub
+
+        Public Sub New(inputStream As System.IO.Stream)
+            Read(inputStream)
+        End Sub
+
         ''' <summary>
         ''' ICloneable entry point that delegates to the typed Clone.
         ''' </summary>

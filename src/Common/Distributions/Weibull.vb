@@ -19,6 +19,16 @@ Namespace Common.Distributions
         Private ReadOnly m_n As Double
 
         ''' <summary>
+        ''' Reads xM then N, as writeToStream writes them.
+        ''' </summary>
+        Public Sub New(inputStream As System.IO.Stream)
+            MyBase.New(inputStream)
+            Dim bR As New System.IO.BinaryReader(inputStream)
+            m_xM = bR.ReadDouble
+            m_n = bR.ReadDouble
+        End Sub
+
+        ''' <summary>
         ''' Returns a double value which contains the cumulative percentage if mass passing of this distribution at position x.
         ''' </summary>
         ''' <param name="x"></param>
@@ -38,7 +48,7 @@ Namespace Common.Distributions
         Public Overrides Function evaluateHistogram(x As Double) As Double
             ' Derivative of evaluateCumulative. At x = 0 it is infinite for N below 1, ln2/xM for
             ' N equal to 1, and 0 for N above 1.
-            Return m_n * 2 ^ (-(x / m_xM) ^ m_n) * x ^ (m_n - 1) * Math.Log(2) / (m_xM ^ m_n)
+            Return m_n * 2 ^ (-(x / m_xM) ^ m_n) * x ^ (m_n - 1) * System.Math.Log(2) / (m_xM ^ m_n)
         End Function
 
         ''' <summary>

@@ -38,6 +38,25 @@ Namespace Common.Distributions
         ''' </summary>
         Private Const _currentVersion As Integer = 2
 
+#Region "Constructors"
+
+        Public Sub New(inputStream As Stream)
+            MyBase.New(inputStream)
+            _metaData = New Dictionary(Of String, String)
+            Read(inputStream)
+        End Sub
+
+        ''' <summary>
+        ''' One CSV data line: its comma-separated values are stored under the header keys and parsed into the typed properties.
+        ''' </summary>
+        Public Sub New(keys As String(), vals As String)
+            _metaData = New Dictionary(Of String, String)
+            BuildMetaDataList(keys, vals)
+            ProcessMetaData()
+        End Sub
+
+#End Region
+
 #Region "private methods"
 
         ''' <summary>
@@ -201,7 +220,7 @@ Namespace Common.Distributions
             ms = New MemoryStream()
             ' The copy holds only what Write emits. The stream is rewound so the new instance
             ' reads from the first byte.
-            Write(ms, Version.v10_0_0_0)
+            Write(ms, iRing.Aegis.Base.Version.v10_0_0_0)
             ms.Seek(0, SeekOrigin.Begin)
             Return New WipFragCurve(ms)
         End Function

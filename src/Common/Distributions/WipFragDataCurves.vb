@@ -24,6 +24,10 @@ Partial Public Class WipFragDataCurves
     Public Sub New()
     End Sub
 
+    Public Sub New(inputStream As Stream)
+        Read(inputStream)
+    End Sub
+
 #End Region
 
 #Region "Serialization & Loading"
@@ -75,7 +79,7 @@ Partial Public Class WipFragDataCurves
         Dim memStream As New MemoryStream
 
         ' write into stream
-        Write(memStream, Version.Final)
+        Write(memStream, iRing.Aegis.Base.Version.Final)
 
         ' Position back to beginning
         memStream.Seek(0, SeekOrigin.Begin)
