@@ -28,6 +28,17 @@ Partial Public Class AttenuationLine
     ''' </summary>
     Private Const CurrentStreamVersion As Integer = 1
 
+    Public Sub New()
+        BWI = New SwappableValue(0)
+        m_sd = New SwappableValue(0)
+        m_freeFace = New SwappableValue(0)
+    End Sub
+
+    Public Sub New(inputStream As Stream)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Shared Sub New()
         ' Runs once before the type is first used. LicenseManager.Validate throws LicenseException
         ' when no valid license is granted, so no instance can be made without one.

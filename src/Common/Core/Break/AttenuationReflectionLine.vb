@@ -265,6 +265,19 @@ Namespace Common.Core.Break
 		''' </summary>
 		Public Property SDReflectionPointEnergy As Double
 
+		Public Sub New()
+			_nameTag = String.Empty
+			_DefaultCurve = New AttenuationLine()
+			_ReflectionCurve = New AttenuationLine()
+			_DataPoints = New List(Of Point3)
+			_ExcludedDataPoints = New List(Of Point3)
+		End Sub
+
+		Public Sub New(inputStream As Stream)
+			Me.New()
+			Read(inputStream)
+		End Sub
+
 		Shared Sub New()
 			' Validation runs once, before the first use of the type. A failed license check makes
 			' the type unusable for the rest of the AppDomain.
@@ -424,14 +437,14 @@ Namespace Common.Core.Break
 		''' </remarks>
 		Private Sub DefaultCurve_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs) Handles _DefaultCurve.PropertyChanged
 			Select Case e.PropertyName
-				Case AttenuationLine.PI_BVALUE
+				Case AttenuationLine.PI_B_VALUE
 					UpdateReflectionCurve()
 					' The curve's own property names are re-raised from this object, so listeners
 					' see them after ReflectionCurve is refreshed.
-					OnPropertyChanged(AttenuationLine.PI_BVALUE)
-				Case AttenuationLine.PI_KVALUE
+					OnPropertyChanged(AttenuationLine.PI_B_VALUE)
+				Case AttenuationLine.PI_K_VALUE
 					UpdateReflectionCurve()
-					OnPropertyChanged(AttenuationLine.PI_KVALUE)
+					OnPropertyChanged(AttenuationLine.PI_K_VALUE)
 				Case AttenuationLine.PI_FREE_FACE
 					UpdateReflectionCurve()
 					OnPropertyChanged(AttenuationLine.PI_FREE_FACE)
@@ -441,8 +454,8 @@ Namespace Common.Core.Break
 					If STSIntersect > 0 Then STSIntersectFromFreeFace = DefaultCurve.FreeFace - STSIntersect
 					If DCSIntersect > 0 Then DCSIntersectFromFreeface = DefaultCurve.FreeFace - DCSIntersect
 					If DTSIntersect > 0 Then DTSIntersectFromFreeFace = DefaultCurve.FreeFace - DTSIntersect
-				Case AttenuationLine.PI_SDBOREHOLE_WALL
-					OnPropertyChanged(AttenuationLine.PI_SDBOREHOLE_WALL)
+				Case AttenuationLine.PI_SD_BOREHOLE_WALL
+					OnPropertyChanged(AttenuationLine.PI_SD_BOREHOLE_WALL)
 			End Select
 		End Sub
 

@@ -48,6 +48,15 @@ Namespace Common.Core.Break
 
 #End Region
 
+        Public Sub New(pattern As BasicPattern, explosive As LoadedExplosive, rock As Rock, isWeightScaled As Boolean, attenuationSlope As Double)
+            Me.CurrentPattern = pattern
+            Me.CurrentExplosive = explosive
+            Me.CurrentRock = rock
+            Me.IsWeightScaled = isWeightScaled
+            Me.AttenuationSlope = attenuationSlope
+            UpdateReflectionLine()
+        End Sub
+
         Private Sub UpdateReflectionLine()
 
             ' A fresh line on every call, so intercepts set for an earlier rock or explosive are

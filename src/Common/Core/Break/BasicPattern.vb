@@ -15,6 +15,17 @@ Partial Public Class BasicPattern
 
 #End Region
 
+    Public Sub New(holeDiameter As Double, spacing As Double, burden As Double)
+        _hole_diameter = holeDiameter
+        _spacing = spacing
+        _burden = burden
+        _spacing_to_burden_ratio = CalculateSBRatio(spacing, burden)
+    End Sub
+
+    Public Sub New(spacing As Double, burden As Double)
+        Me.New(0, spacing, burden)
+    End Sub
+
     Public ReadOnly Property Spacing As Double
         Get
             Return _spacing

@@ -20,6 +20,20 @@ Public Class EquivalentBurdenAndSpacing
     Public ReadOnly Property EquivalentSpacingOverlap As Double
 
     ''' <summary>
+    ''' The rectangle of the given spacing-to-burden ratio whose area is that of the circle of the radial break,
+    ''' and the overlaps of the break circles of holes set on it.
+    ''' </summary>
+    Public Sub New(radial_break As Double, sb_ratio As Double)
+        _RadialBreak = radial_break
+        _SpacingToBurdenRatio = sb_ratio
+        _EquivalentBurden = CalculateEquivalentBurden(radial_break, sb_ratio)
+        _EquivalentSpacing = CalculateEquivalentSpacing(_EquivalentBurden, sb_ratio)
+        Dim overlap As New OverlapCalculatorModel(Staggered, radial_break, _EquivalentSpacing, _EquivalentBurden)
+        _EquivalentBurdenOverlap = overlap.BurdenOverlap
+        _EquivalentSpacingOverlap = overlap.SpacingOverlap
+    End Sub
+
+    ''' <summary>
     ''' B = sqrt(π·r² / ratio), so B × (ratio·B) = π·r². Example: r = 2, ratio = 1 gives B ≈ 3.545.
     ''' </summary>
     Public Shared Function CalculateEquivalentBurden(radial_distance As Double, sb_ratio As Double) As Double

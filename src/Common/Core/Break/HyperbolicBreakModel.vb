@@ -25,8 +25,9 @@ Namespace Common.Core.Break
             ' These fields are stored before CalculateBreakVolumeAndHalfBreak runs because it
             ' reads them. It replaces the reflection distance passed in only when a unit charge
             ' with rock, explosive and pattern is present.
-            Me._distanceDTSToFreeFace = 0.0
+            Me._distanceDTSToFreeFace = reflectionDistance
             Me._reflectionDistance = reflectionDistance
+            Me._unitChargeModel = unitCharge
             Me._weightScaled = weightScaled
             CalculateBreakVolumeAndHalfBreak()
         End Sub

@@ -21,6 +21,19 @@ Public Class LoadedExplosive
     End Sub
 
     ''' <summary>
+    ''' The explosive as loaded at the given charge diameter (mm): VOD, energies and pressures at that diameter.
+    ''' </summary>
+    Public Sub New(explosive As Explosive, charge_diameter As Double)
+        SourceExplosive = explosive
+        LoadedDiameter = charge_diameter
+        DetonationVelocity = explosive.GetVOD(charge_diameter)
+        InternalEnergy = explosive.CalculateBulkInternalEnergy(DetonationVelocity)
+        BulkInternalEnergyMidRange = InternalEnergy
+        DetonationPressure = Calculations.BoreHoleCalculations.IntrinsicDetonationPressureCalculation(explosive.LoadedDensity, DetonationVelocity)
+        ThermoChemicalPressure = Calculations.AttenuationCalculations.CalculateThermochemicalPressure(DetonationPressure, charge_diameter, charge_diameter, 1, 1)
+    End Sub
+
+    ''' <summary>
     ''' Only the exact type counts, so a subclass instance is never equal to a LoadedExplosive.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean

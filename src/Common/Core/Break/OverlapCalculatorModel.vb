@@ -34,6 +34,19 @@ Namespace Common.Core.Break
         Private _spacingOverlap As Double
         Private _burdenOverlap As Double
 
+        ''' <summary>
+        ''' Both overlaps for break circles of the given radius on the given pattern: along the row at the spacing,
+        ''' and to the nearest hole of the next row.
+        ''' </summary>
+        Public Sub New(staggered As Boolean, breakRadius As Double, spacing As Double, burden As Double)
+            Me._staggered = staggered
+            Me._breakRadius = breakRadius
+            Me._patternSpacing = spacing
+            Me._patternBurden = burden
+            Me._spacingOverlap = CalculateSpacingOverlapRatio(breakRadius, spacing)
+            Me._burdenOverlap = CalculateBurdenOverlapRatio(breakRadius, If(staggered, spacing / 2, 0), burden)
+        End Sub
+
 
         Public ReadOnly Property Staggered() As Boolean
             Get

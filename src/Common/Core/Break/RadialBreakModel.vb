@@ -94,6 +94,15 @@ Public Class RadialBreakModel
     End Property
 #End Region
 
+    Public Sub New(pattern As BasicPattern, explosive As LoadedExplosive, rock As Rock)
+        _pattern = pattern
+        _explosive = explosive
+        _rock = rock
+        _bulkInternalEnergy = explosive.InternalEnergy
+        _bulkInternalEnergyMidRange = explosive.BulkInternalEnergyMidRange
+        CalculateRadialBreakModel()
+    End Sub
+
     Private Sub CalculateRadialBreakModel()
         Dim poissonDecay As Double
         Dim velocityRatio As Double

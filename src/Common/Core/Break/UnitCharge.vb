@@ -87,6 +87,13 @@ Public Class UnitCharge
     End Property
 #End Region
 
+    Public Sub New(pattern As BasicPattern, rock As Rock, explosive As LoadedExplosive)
+        _pattern = pattern
+        _rock = rock
+        _explosive = explosive
+        Calculate()
+    End Sub
+
     Private Sub Calculate()
         ' Gives NaN when the velocity or burden is not positive. Length then becomes 0, so volume,
         ' weight, energy and area are 0, while ImpulseForce is NaN because 0 times NaN is NaN.
