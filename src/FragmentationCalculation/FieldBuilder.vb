@@ -12,11 +12,35 @@ Namespace FragmentationCalculation
         Protected _u, _v, _w As Vector3
         Protected _uRes, _vRes, _wRes As Integer
         Protected _data() As Single
-        Protected _vrd As Common.VolumeObject.VoxelRockDefinition
+        Protected _vrd As VoxelRockDefinition
         Protected _orthogonalBasisOrthonormalScalingFactor As Double
         Protected _errors As Boolean
 
         Private Const _tolerance As Double = 0.000001
+
+        ''' <summary>
+        ''' A grid over the voxels of the rock definition: u, v and w step one voxel along its x, y and z in world space.
+        ''' </summary>
+        Protected Sub New(vrd As VoxelRockDefinition)
+            Me.New(New Point3(vrd.X0, vrd.Y0, vrd.Z0).transform(vrd.InverseTransformation),
+                   New Vector3(vrd.Delta, 0, 0).transform(vrd.InverseTransformation),
+                   New Vector3(0, vrd.Delta, 0).transform(vrd.InverseTransformation),
+                   New Vector3(0, 0, vrd.Delta).transform(vrd.InverseTransformation),
+                   vrd.XRes, vrd.YRes, vrd.ZRes)
+            _vrd = vrd
+            _orthogonalBasisOrthonormalScalingFactor = _u.magnitude
+        End Sub
+
+        Protected Sub New(origin As Point3, u As Vector3, v As Vector3, w As Vector3, uRes As Integer, vRes As Integer, wRes As Integer)
+            _origin = origin
+            _u = u
+            _v = v
+            _w = w
+            _uRes = uRes
+            _vRes = vRes
+            _wRes = wRes
+            _data = New Single(uRes * vRes * wRes - 1) {}
+        End Sub
 
         Public MustOverride Function Compute(cancellationToken As Threading.CancellationToken) As Single()
 

@@ -9,7 +9,7 @@ Namespace FragmentationCalculation
 
         Private _charges As IEnumerable(Of Charge)
 
-        Public Sub New(vrd As Common.VolumeObject.VoxelRockDefinition, charges As IEnumerable(Of Charge))
+        Public Sub New(vrd As VoxelRockDefinition, charges As IEnumerable(Of Charge))
             MyBase.New(vrd)
             _charges = charges
         End Sub

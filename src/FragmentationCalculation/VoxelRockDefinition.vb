@@ -65,6 +65,39 @@ Public Class VoxelRockDefinition
     ''' </summary>
     Public Event SliceComputed(ByVal sliceIndex As Integer)
 
+    Private Const CurrentFileFormatVersion As Integer = 2
+
+    ''' <summary>
+    ''' The rock bounded by meshes, with ore inside originalMeshes, both taken into the frame of transformation
+    ''' (inverseTransformation takes that frame back to the world), in voxels of size delta with a margin of one voxel.
+    ''' Nothing is sliced until compute or ComputeInBackground runs.
+    ''' </summary>
+    Public Sub New(meshes As IEnumerable(Of Mesh), originalMeshes As IEnumerable(Of Mesh), delta As Double, transformation As Double(,), inverseTransformation As Double(,), dontApplyBottomMargin As Boolean)
+        fileFormatVersion = CurrentFileFormatVersion
+        _delta = delta
+        tran = transformation
+        inv = inverseTransformation
+        Me.meshes = transformationOverList(meshes, tran)
+        Me.originalMeshes = transformationOverList(originalMeshes, tran)
+        _errorMeshes = New List(Of Mesh)()
+        initMinMax()
+        For Each m As Mesh In Me.meshes
+            For Each p As Point3 In m.points
+                initMinMaxWithPoint(p)
+            Next
+        Next
+        applyMargins(delta, dontApplyBottomMargin)
+    End Sub
+
+    ''' <summary>
+    ''' A computed rock, as writeToStream wrote it.
+    ''' </summary>
+    Public Sub New(inputStream As Stream)
+        fileFormatVersion = CurrentFileFormatVersion
+        readFromStream(inputStream)
+        _computed = True
+    End Sub
+
     Public ReadOnly Property ErrorMeshes As List(Of Mesh)
         Get
             Return _errorMeshes
