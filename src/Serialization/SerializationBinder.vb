@@ -27,6 +27,14 @@ Namespace Serialization
 
 
         ''' <summary>
+        ''' Binder over the project's own mappings, as SerializationSettings uses it.
+        ''' </summary>
+        Public Sub New()
+            _type_map = New Dictionary(Of Type, List(Of TypeSpecifier))
+            DefineMappings()
+            DefineMappingsFromMap()
+        End Sub
+        ''' <summary>
         ''' The dictionary is kept, not copied, so later AddMappings calls change the caller's
         ''' dictionary too.
         ''' </summary>

@@ -19,6 +19,11 @@ Namespace Serialization
         Public Property Assembly As String
         Public Property Name As String
 
+        Public Sub New(assembly As String, name As String)
+            Me.Assembly = assembly
+            Me.Name = name
+        End Sub
+
     End Class
 
 #End Region

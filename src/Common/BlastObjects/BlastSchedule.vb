@@ -75,6 +75,12 @@ Partial Public Class BlastSchedule
     Public Function CloneImplementation() As Object Implements ICloneable.Clone
         Return Me.Clone
     End Function
+    Public Sub New()
+    End Sub
+
+    Public Sub New(inputStream As Stream)
+        readFromStream(inputStream)
+    End Sub
     ''' <summary>
     ''' Reads follow the order of writeToStream: version, design completion date, blasting date,
     ''' ring count.

@@ -118,6 +118,17 @@ Partial Public Class BlockModelDisplayParameters
     ''' apart.
     ''' </summary>
     Private Const CURRENT_VERSION As Integer = 1
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the BlockModelDisplayParameters from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As Stream) Implements iStreamable.Read
         Dim reader As New BinaryReader(inputStream)
         ' The version comes first so that it is checked before any field is read.

@@ -423,6 +423,20 @@ Namespace Common.Core
 			_DisplayColor = displayColor
 		End Sub
 
+		Public Sub New()
+		    _GUID = System.Guid.NewGuid().ToString()
+		    _LegLengths = New List(Of DetonatorLegLength)
+		    _PyrotechnicDelays = New List(Of DetonatorDelay)
+		End Sub
+
+		''' <summary>
+		''' Reads the Detonator from the stream as Read does. isClone is True for the copy made by Clone.
+		''' </summary>
+		Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+		    Me.New()
+		    Read(inputStream)
+		End Sub
+
 		''' <summary>
 		''' Reads the object from binary
 		''' </summary>

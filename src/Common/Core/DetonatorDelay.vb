@@ -137,6 +137,17 @@ Partial Public Class DetonatorDelay
 #End Region
     Const CurrentVersion As Integer = 1
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the DetonatorDelay from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As Stream) Implements IStreamable.Read
         Dim reader As BinaryReader = New BinaryReader(inputStream)
         Dim version As Integer = reader.ReadInt32()

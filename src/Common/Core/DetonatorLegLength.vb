@@ -183,6 +183,17 @@ Partial Public Class DetonatorLegLength
 
 #Region "Basic streaming"
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the DetonatorLegLength from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As Stream) _
     Implements Interfaces.IStreamable.Read
 

@@ -733,6 +733,15 @@ Namespace Common.Core
             Me._availableHoleDiameters = New Generic.List(Of DrillRigHoleDiameter)
             Me._rotationAngularConvention = New Classes.AngularConverter()
             Me._dumpAngularConvention = New Classes.AngularConverter()
+            Me._guid = System.Guid.NewGuid().ToString()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the drill rig from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
         End Sub
 
         ''' <summary>

@@ -189,6 +189,18 @@ Partial Public Class DrillRigHoleDiameter
 #Region "IStreamable"
     Private Const _Version As Integer = 2
 
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the DrillRigHoleDiameter from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As System.IO.Stream) Implements IStreamable.Read
         Dim r As New System.IO.BinaryReader(inputStream)
         Dim __CurrentVersion = r.ReadInt32

@@ -825,6 +825,56 @@ Namespace Common.Core
 
 #End Region
 
+#Region "Constructors"
+        Public Sub New()
+            _guid = System.Guid.NewGuid().ToString()
+            _chargeDiameters = New List(Of ExplosiveChargeDiameter)
+            m_versions = New Dictionary(Of Integer, Integer) From {{1000, 8}}
+        End Sub
+
+        ''' <summary>
+        ''' Reads the explosive from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As System.IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
+        ''' <summary>
+        ''' Fields in the order Write stores them; reserved stands at the place of the unused placeholder.
+        ''' </summary>
+        Public Sub New(ByVal manufacturerName As String, ByVal explosiveID As Integer, ByVal name As String, ByVal miningMethod As String,
+                       ByVal dataSource As String, ByVal comments As String, ByVal fumeClass As String, ByVal isWaterResistant As Boolean,
+                       ByVal useableLowTemperature As Double, ByVal useableHighTemperature As Double, ByVal reserved As Double,
+                       ByVal loadedDensity As Double, ByVal weightStrength As Double, ByVal bulkStrength As Double,
+                       ByVal thermoChemicalEnergy As Double, ByVal isPrimerRequired As Boolean, ByVal requiredPrimerWeight As Double,
+                       ByVal detonatorSensitivity As Double, ByVal cordSensitivity As Double, ByVal isBulkProduct As Boolean,
+                       ByVal primerNotes As String, ByVal color As Color, ByVal vodParameters As VODParameters)
+            Me.New()
+            m_ManufacturerName = manufacturerName
+            m_intExplosiveID = explosiveID
+            m_strName = name
+            m_strMiningMethod = miningMethod
+            m_strDataSource = dataSource
+            m_strComments = comments
+            m_FumeClass = fumeClass
+            m_IsWaterResistant = isWaterResistant
+            _UseableLowTemperature = useableLowTemperature
+            _UseableHighTemperature = useableHighTemperature
+            m_sngLoadedDensity = loadedDensity
+            m_sngWeightStrength = weightStrength
+            m_sngBulkStrength = bulkStrength
+            m_sngThermoChemicalEnergy = thermoChemicalEnergy
+            m_isPrimerRequired = isPrimerRequired
+            m_requiredPrimerWeight = requiredPrimerWeight
+            m_detonatorSensitivity = detonatorSensitivity
+            m_CordSensitivity = cordSensitivity
+            m_IsBulkProduct = isBulkProduct
+            m_PrimerNotes = primerNotes
+            m_clrColor = color
+            m_VODParameters = vodParameters
+        End Sub
+#End Region
 #Region "IStreamable Members"
 
         Public Sub Read(ByVal inputStream As System.IO.Stream) Implements IStreamable.Read

@@ -293,6 +293,18 @@ Partial Public Class ExplosiveChargeDiameter
         Return New ExplosiveChargeDiameter(s, True)
     End Function
 
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the ExplosiveChargeDiameter from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(inputStream As Stream) Implements Interfaces.IStreamable.Read
         Dim r As New BinaryReader(inputStream)
         Dim fileVersion As Integer = r.ReadInt32

@@ -230,6 +230,17 @@ Public Class MetaData
 
 	End Sub
 
+	Public Sub New()
+	End Sub
+
+	''' <summary>
+	''' Reads the MetaData from the stream as Read does. isClone is True for the copy made by Clone.
+	''' </summary>
+	Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+	    Me.New()
+	    Read(inputStream)
+	End Sub
+
 	''' <summary>
 	''' Assign data from stream into the class's members.
 	''' </summary>

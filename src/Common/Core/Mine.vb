@@ -370,6 +370,20 @@ Namespace Common.Core
         End Function
 
 #Region "IStreamable Implementation"
+        Public Sub New()
+            m_GUID = System.Guid.NewGuid().ToString()
+            m_Contacts = New List(Of MineContact)
+            m_Locations = New List(Of MineLocation)
+        End Sub
+
+        ''' <summary>
+        ''' Reads the Mine from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
         Public Sub Read(ByVal inputStream As System.IO.Stream) Implements Interfaces.IStreamable.Read
             Dim version As Integer
 

@@ -343,6 +343,18 @@ Namespace Common.Core
 #End Region
 
 #Region "IStreamable implementation"
+        Public Sub New()
+            _guid = System.Guid.NewGuid().ToString()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the MineContact from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
         ''' <summary>
         ''' Reads object from stream
         ''' </summary>

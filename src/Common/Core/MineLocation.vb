@@ -338,6 +338,18 @@ Partial Public Class MineLocation
         End With
     End Sub
 
+    Public Sub New()
+        GUID_ = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the MineLocation from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     ''' <summary>ストリームから読み込む</summary>
     ''' <param name="inputStream">読み込むストリーム</param>
     ''' <remarks>派生クラスは必要なプロパティを読みこむコードを実装する</remarks>

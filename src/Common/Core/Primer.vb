@@ -534,6 +534,18 @@ Partial Public Class Primer
 
 #Region "IStreamable Implementation"
 
+    Public Sub New()
+        mGUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the Primer from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     ''' <summary>
     ''' Fields are assigned directly, so reading raises no PropertyChanged events. Fields added in
     ''' later versions keep their current values when older data is read. The read order must match

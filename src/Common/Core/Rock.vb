@@ -1043,6 +1043,18 @@ Partial Public Class Rock
 
 #Region "IO"
 
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the Rock from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(inputStream As Stream) Implements IStreamable.Read
         Dim br As BinaryReader
         Dim streamVersion As Integer

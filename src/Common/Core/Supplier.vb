@@ -240,6 +240,19 @@ Partial Public Class Supplier
     End Function
 #End Region
 #Region "IStreamable"
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+        _Contacts = New List(Of SupplierContact)
+    End Sub
+
+    ''' <summary>
+    ''' Reads the Supplier from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As IO.Stream) Implements IStreamable.Read
         ' After Read, Contacts is never Nothing. A count of zero leaves this empty list in place.
         _Contacts = New List(Of SupplierContact)

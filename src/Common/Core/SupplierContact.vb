@@ -265,6 +265,18 @@ Partial Public Class SupplierContact : Implements Interfaces.IDirty, INotifyProp
         Return rVal
     End Function
 
+    Public Sub New()
+        mvarGUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the SupplierContact from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As IO.Stream) Implements Interfaces.IStreamable.Read
         Dim binReader As New IO.BinaryReader(inputStream)
         Dim fileVersion As Integer = binReader.ReadInt32

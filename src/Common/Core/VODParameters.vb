@@ -434,6 +434,17 @@ Namespace Common.Core
 
 #Region "IStreamable"
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the VODParameters from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
         ''' <summary>
         ''' The reader is not disposed, because disposing a BinaryReader closes the caller's stream.
         ''' </summary>

@@ -9,6 +9,10 @@ Namespace Data.Core
         Protected _Items As Dictionary(Of DisplayProviderIdentification, T)
         Protected _UniqueIDCounter As Integer
 
+        Public Sub New()
+            _Items = New Dictionary(Of DisplayProviderIdentification, T)
+        End Sub
+
         ' Repository-specific events
         Public Event ItemAdded(ByVal sender As Object, ByVal e As RepositoryEventArgs) Implements IRepository(Of T).ItemAdded
         Public Event ItemRemoved(ByVal sender As Object, ByVal e As RepositoryEventArgs) Implements IRepository(Of T).ItemRemoved
@@ -154,6 +158,11 @@ Namespace Data.Core
         Private _ID As Integer
         Private _displayName As String
 
+        Public Sub New(ByVal id As Integer, ByVal displayName As String)
+            _ID = id
+            _displayName = displayName
+        End Sub
+
         Public ReadOnly Property ID As Integer
             Get
                 Return _ID
@@ -194,6 +203,13 @@ Namespace Data.Core
         Inherits EventArgs
 
         Property item() As Object
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal item As Object)
+            Me.item = item
+        End Sub
     End Class
 
 
@@ -202,6 +218,11 @@ Namespace Data.Core
         Public Property UserResult() As Object
         Public Property ProgressPercentage() As Integer
         Public Property StatusMessage() As String
+
+        Public Sub New(ByVal progressPercentage As Integer, ByVal statusMessage As String)
+            Me.ProgressPercentage = progressPercentage
+            Me.StatusMessage = statusMessage
+        End Sub
     End Class
 
 End Namespace

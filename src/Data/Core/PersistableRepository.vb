@@ -76,5 +76,9 @@ Namespace Data.Core
 #End Region
 
         Private _nonPersistableItems As BasicRepository(Of T)
+
+        Public Sub New()
+            _nonPersistableItems = New BasicRepository(Of T)
+        End Sub
     End Class
 End Namespace

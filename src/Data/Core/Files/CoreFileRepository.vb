@@ -4,6 +4,16 @@ Namespace Data.Core.Files
     Partial Public Class CoreFileRepository(Of T As {New, ICoreEntity, IUnique, IDirty, IModifyUnique, IStreamable})
         Inherits PersistableRepository(Of T)
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the items from the stream as Load does.
+        ''' </summary>
+        Public Sub New(ByVal stream As System.IO.Stream)
+            Load(stream)
+        End Sub
+
         ''' <summary>
         ''' Expects the layout Save writes: an Int32 count, then that many items, each reading
         ''' itself from the stream.
