@@ -32,10 +32,10 @@ Namespace Serialization
             If dataPackage Is Nothing Then Return Nothing
 
             Dim license As LicenseFileType.LicenseType
-            ' Any integer that is not a defined LicenseType member becomes Unregistered, so no
+            ' Any integer that is not a defined LicenseType member becomes None, so no
             ' undefined enum value gets through.
             license = If([Enum].IsDefined(GetType(LicenseFileType.LicenseType), dataPackage.UserLicenseType),
-                         dataPackage.UserLicenseType, LicenseFileType.LicenseType.Unregistered)
+                         dataPackage.UserLicenseType, LicenseFileType.LicenseType.None)
 
             answer = New LicenseFileType(license)
 

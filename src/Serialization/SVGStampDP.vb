@@ -14,6 +14,14 @@ Namespace Serialization
 
         Public Property DefaultSize As Size
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(item As SVGStamp)
+            XMLData = item.XMLString
+            DefaultSize = item.DefaultSize
+        End Sub
+
         Public Shared Function GetDataPackage(item As SVGStamp) As SVGStampDP
             ' The SVGStampDP(SVGStamp) constructor of this partial class fills the package.
             Return New SVGStampDP(item)

@@ -112,6 +112,32 @@ Public Class Charge
     Private _cachedValue4 As LazyValue(Of Double)
     Private _cachedValue5 As LazyValue(Of Double)
 
+    ''' <summary>
+    ''' A new charge is in no blast (BlastId -1). Mass and VOD are cached until the profile, radius
+    ''' or explosive changes.
+    ''' </summary>
+    Public Sub New(ByVal chargePolyline As Polyline, ByVal explosive As Explosive, ByVal radius As Double)
+        _polyline = chargePolyline
+        _explosive = explosive
+        _radius = radius
+        _BlastId = -1
+        _cachedValue1 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateMass())
+        _cachedValue2 = New LazyValue(Of Double)(Me, {PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateVOD())
+    End Sub
+
+    ''' <summary>Mass of explosive in the charge (kg).</summary>
+    Public ReadOnly Property mass As Double
+        Get
+            Return _cachedValue1.Value
+        End Get
+    End Property
+
+    ''' <summary>Velocity of detonation at the charge diameter (m/s).</summary>
+    Public ReadOnly Property VOD As Double
+        Get
+            Return _cachedValue2.Value
+        End Get
+    End Property
     Public Property chargePolyline As Polyline
         Get
             Return _polyline

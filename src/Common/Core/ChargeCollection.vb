@@ -8,6 +8,10 @@ Public Class ChargeCollection
 
     Private _hole As Hole
 
+    Public Sub New(hole As Hole)
+        _hole = hole
+    End Sub
+
     Public Event PrimingPointPropertyChanged (sender As Object, e As ObservableCollectionWithElementPropertyChanged (Of PrimingPoint).ElementPropertyChangedEventArgs)
     Public Event PrimingPointsCollectionChanged (sender As Object, e As NotifyCollectionChangedEventArgs)
 

@@ -186,6 +186,12 @@ Partial Public Class DetonatorDelay
         Public Sub New()
         End Sub
 
+        Public Sub New(delay As DetonatorDelay)
+            DelayNumber = delay.DelayNumber
+            DelayTime = delay.DelayTime
+            Comment = delay.Comment
+        End Sub
+
         Public Property DelayNumber As Double
         Public Property DelayTime As Integer
         Public Property Comment As String

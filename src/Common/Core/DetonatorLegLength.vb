@@ -256,6 +256,12 @@ Partial Public Class DetonatorLegLength
 
         End Sub
 
+        Public Sub New(legLength As DetonatorLegLength)
+            Me.LegLength = legLength.LegLength
+            Comment = legLength.Comment
+            Color = legLength.Color
+        End Sub
+
         Public Shared Function LoadToDetonatorLegLengthObject(data As DataSaveClass) As DetonatorLegLength
             Dim result As DetonatorLegLength
             result = New DetonatorLegLength

@@ -15,6 +15,22 @@ Public Class DrillRigPlacementBoundary
     Private _DistanceToTop As Double
     Private _DistanceToBottom As Double
 
+    ''' <summary>
+    ''' A vertical boundary plane through the pivot origin, facing the azimuth: x runs to the right
+    ''' wall and y up to the top.
+    ''' </summary>
+    Public Sub New(ByVal planOrigin As Point3, ByVal planeAzimuth As Double, ByVal distanceToLeftWall As Double,
+                   ByVal distanceToRightWall As Double, ByVal distanceToTop As Double, ByVal distanceToBottom As Double)
+        _PlanOrigin = planOrigin
+        _PlaneAzimuth = planeAzimuth
+        _DistanceToLeftWall = distanceToLeftWall
+        _DistanceToRightWall = distanceToRightWall
+        _DistanceToTop = distanceToTop
+        _DistanceToBottom = distanceToBottom
+        Dim facing As Vector3 = Vector3.CreateNormalVector(planeAzimuth, 0)
+        _BoundaryPlane = New CoordinatePlane3(planOrigin, Vector3.cross(facing, Vector3.Up), Vector3.Up)
+    End Sub
+
     Public ReadOnly Property PlaneOrigin As Point3
         Get
             Return _PlanOrigin

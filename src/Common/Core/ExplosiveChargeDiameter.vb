@@ -454,6 +454,13 @@ Partial Public Class ExplosiveChargeDiameter
         Public Sub New()
         End Sub
 
+        ''' <summary>
+        ''' Holds the save form of the velocity data set; Nothing stays Nothing.
+        ''' </summary>
+        Public Sub New(detonationVelocityDataSet As AnnotatedDataSet)
+            If detonationVelocityDataSet IsNot Nothing Then DetonationVelocityDataSetTransfer = detonationVelocityDataSet.GetDataSaveObject()
+        End Sub
+
         Public Property ExplosiveChargeDiameterID As Integer
         Public Property ChargeDiameter As Double
         Public Property ReactionExtent As Double

@@ -78,6 +78,20 @@ Namespace Common.Core
 
 #End Region
 
+#Region "Constructors"
+
+        ''' <summary>
+        ''' A hole from its planned line and, when it has been surveyed, its surveyed line.
+        ''' </summary>
+        Public Sub New(ByVal planned As HoleLine, ByVal surveyed As HoleLine, ByVal manuallyLocked As Boolean)
+            _planned = planned
+            _surveyed = surveyed
+            _manuallyLocked = manuallyLocked
+            _charges = New ChargeCollection(Me)
+            InitBackupCharges()
+        End Sub
+
+#End Region
 #Region "Public properties"
 
         Public Property Ring As Ring

@@ -7,6 +7,10 @@ Namespace Common.Core
     Public Class HoleCollection : Inherits ObservableCollectionWithElementPropertyChanged(Of Hole)
         Private mParentRing As Ring
 
+        Public Sub New(ByVal parentRing As Ring)
+            mParentRing = parentRing
+        End Sub
+
         ''' <summary>
         ''' The ring to which this hole collection belongs
         ''' </summary>

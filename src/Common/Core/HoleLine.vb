@@ -36,6 +36,28 @@ Namespace Common.Core
         ''' </summary>
         Private Const CurrentVersion As Integer = 2
 
+        Public Sub New(id As String, ByVal radius As Double, ByVal breakthrough As Boolean, comments As String)
+            mId = id
+            msRadius = radius
+            msBreakthrough = breakthrough
+            mComments = comments
+        End Sub
+
+        ''' <summary>
+        ''' A straight line from collar to toe.
+        ''' </summary>
+        Public Sub New(id As String, ByVal collar As Point3, ByVal toe As Point3, ByVal radius As Double, ByVal breakthrough As Boolean, comments As String)
+            Me.New(id, New List(Of Point3) From {collar, toe}, radius, breakthrough, comments)
+        End Sub
+
+        Public Sub New(id As String, ByVal polyline As Polyline, ByVal radius As Double, ByVal breakthrough As Boolean, comments As String)
+            Me.New(id, radius, breakthrough, comments)
+            moPolyline = polyline
+        End Sub
+
+        Public Sub New(inputStream As Stream)
+            Read(inputStream)
+        End Sub
         Public Sub New(id As String, ByVal points As List(Of Point3), ByVal radius As Double, ByVal breakthrough As Boolean, comments As String)
             Me.New(id, radius, breakthrough, comments)
             moPolyline = New Polyline(points)

@@ -23,6 +23,16 @@ Namespace Common.Core
 
         Public Property Name As String
 
+        Public Sub New(localPoint As Point2)
+            Me.LocalPoint = localPoint
+        End Sub
+
+        Public Sub New(coordinate_system As CoordinatePlane3, localPoint As Point2, maximumHoleCount As Integer)
+            Me.New(localPoint)
+            PivotRegionCoordinateSystem = coordinate_system
+            Me.MaximumHoleCount = maximumHoleCount
+        End Sub
+
 
         Public Function ToWorld() As Point3
 

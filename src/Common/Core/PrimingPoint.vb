@@ -7,6 +7,19 @@ Namespace Common.Core
 Public Class PrimingPoint
     Implements INotifyPropertyChanged
 
+    ''' <summary>
+    ''' A priming point at relativePosition along the charge, with no prime time yet (NaN).
+    ''' </summary>
+    Public Sub New(relativePosition As Double, charge As Charge, primer As Primer, detonator As Detonator,
+                   numberOfPrimers As Integer, numberOfDetonators As Integer)
+        _relativePosition = relativePosition
+        _charge = charge
+        _primer = primer
+        _detonator = detonator
+        _numberOfPrimers = numberOfPrimers
+        _numberOfDetonators = numberOfDetonators
+        _primeTime = Double.NaN
+    End Sub
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
     Public Sub OnPropertyChanged(propertyName As String)

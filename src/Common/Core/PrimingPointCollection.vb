@@ -6,6 +6,10 @@ Public Class PrimingPointCollection
 
     Private m_charge As Charge
 
+    Public Sub New(charge As Charge)
+        m_charge = charge
+    End Sub
+
 #Region "Transactions"
     ''' <summary>
     ''' Removed items are detached before added ones are attached. A Replace or Move lists the same

@@ -26,6 +26,13 @@ Namespace Common.Core
 
 #End Region
 
+#Region "Constructors"
+        Public Sub New(ByVal id As String)
+            _id = id
+            PivotPoints = New List(Of Point3)
+            _fixedPivots = New List(Of Pivot)
+        End Sub
+#End Region
 #Region "Properties"
         Public Const PiContainsLockedHoles As String = "ContainsLockedHoles"
 
@@ -252,7 +259,7 @@ Namespace Common.Core
         Private Sub HoleLockUpdated(ByVal a As Object, ByVal b As System.ComponentModel.PropertyChangedEventArgs)
             ' Only changes to a hole's lock state are forwarded. Other hole property changes are
             ' not raised by the ring.
-            If b.PropertyName = Hole.HoleLocked Then
+            If b.PropertyName = Hole.PiLocked Then
                 OnLockedUpdated()
             End If
         End Sub

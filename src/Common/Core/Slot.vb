@@ -49,6 +49,10 @@ Namespace Common.Core
 
 #End Region
 
+        Public Sub New(ByVal coordinates As CoordinatePlane3, ByVal id As String)
+            vCoordinates = coordinates
+            _id = id
+        End Sub
 #Region "Properties"
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
@@ -199,7 +203,7 @@ Namespace Common.Core
         ''' Only IsLocked changes are forwarded, and they are reported as ContainsLockedHoles.
         ''' </summary>
         Private Sub OnHoleLockedPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-            Dim notify As Boolean = e.PropertyName = Hole.PiIsLocked
+            Dim notify As Boolean = e.PropertyName = Hole.PiLocked
             If Not notify Then
                 Exit Sub
             End If

@@ -14,6 +14,13 @@ Namespace Common.Core
             Me.Charges = New List(Of Charge)
         End Sub
 
+        Sub New(ByVal collarParameter As Double, ByVal toeParameter As Double, ByVal slot As Slot)
+            Me.New()
+            _collarParameter = collarParameter
+            _toeParameter = toeParameter
+            _slot = slot
+        End Sub
+
         ''' <summary>
         ''' The charges contained by the slot
         ''' </summary>

@@ -6,6 +6,10 @@ Public Class SlotDeckCollection
 
     Private m_slot As Slot
 
+    Public Sub New(ByVal slot As Slot)
+        m_slot = slot
+    End Sub
+
     ''' <summary>
     ''' Keeps each deck's Slot back-reference in step before listeners are notified. Removed decks
     ''' are unlinked and added decks point at m_slot.

@@ -19,6 +19,17 @@ Namespace Common.Core
   Partial Public Class SlotPattern
     Implements ICloneable, IGalleryObject
 
+    ''' <summary>
+    ''' Version 2 is the current format: holes are stored with their IDs.
+    ''' </summary>
+    Public Sub New()
+      _version = 2
+    End Sub
+
+    Public Sub New(inputStream As Stream)
+      Me.New()
+      Read(inputStream)
+    End Sub
     Public Sub New(name As String, description As String, holes As ObservableCollectionWithElementPropertyChanged(Of SlotPatternHole), boundary As PathF)
       Me.New()
       _name = name
@@ -650,6 +661,11 @@ Namespace Common.Core
 
       Public Property ID As String
       Public Property Holes As List(Of SlotPatternHole)
+
+      Public Sub New(id As String)
+        Me.ID = id
+        Holes = New List(Of SlotPatternHole)
+      End Sub
 
       ''' <summary>
       ''' Gives NaN for an empty row. Otherwise the row's Y is the Y of its first hole.

@@ -34,5 +34,9 @@ Public Class LicenseFileType
     End Enum
 
     Public Property UserLicenseType() As LicenseType
+
+    Public Sub New(ByVal userLicenseType As LicenseType)
+        Me.UserLicenseType = userLicenseType
+    End Sub
 End Class
 End Namespace
