@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports IDMKKFPHFONMHEOCJDHOGNANOCPBEACCHLBG
 Imports Protection
 Imports ZaltaLor.Licensing.Entities.Dongle
+Imports ZaltaLor.Licensing.Entities.Synelin
 
 <Collection("Licensed")>
 Public Class LicenceTests
@@ -81,6 +82,16 @@ Public Class LicenceTests
     b.RegisterBlocks = Nothing
     Assert.False(a.Equals(b))
     Assert.False(a.Equals(New KeyState With {.CustomSerialNumber = 5, .RegisterBlocks = a.RegisterBlocks}))
+  End Sub
+
+  <Fact>
+  Public Sub ThirdPartyLicenceServiceRefusesFindAndLock()
+    Dim service As New DmLicense()
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Function() service.Find(IntPtr.Zero, DmLicense.AegisFeature.Designer))
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Function() service.Find(IntPtr.Zero, DmLicense.AegisFeature.None))
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Sub() service.Lock(IntPtr.Zero, DmLicense.AegisFeature.Analyzer))
+    Assert.False(service.Locked)
+    Assert.Equal("None ", service.LockType)
   End Sub
 
 End Class
