@@ -94,4 +94,24 @@ Public Class LicenceTests
     Assert.Equal("None ", service.LockType)
   End Sub
 
+  <Fact>
+  Public Sub AegisKeyStateKeepsFeaturesTypeAndTrialDaysInRegisters()
+    Dim state As New AegisKeyState()
+    Assert.Equal(0, state.TrialDaysLeft)
+    state.SetBreak(True)
+    state.SetFieldFit(True)
+    state.SetBreak(False)
+    Assert.True(state.HasFitFields)
+    Assert.False(state.HasBreak)
+    Assert.Equal(CUShort(2), state.RegisterBlocks(35))
+    state.SetTrialDaysLeft(70000)
+    Assert.Equal(65535, state.TrialDaysLeft)
+    state.SetTrialDaysLeft(-5)
+    Assert.Equal(0, state.TrialDaysLeft)
+    state.RegisterBlocks(0) = 3
+    Assert.Equal(AegisKeyState.LicenseTypeOptions.None, state.LicenseType)
+    state.SetLicenseType(AegisKeyState.LicenseTypeOptions.Subscription)
+    Assert.Equal(AegisKeyState.LicenseTypeOptions.Subscription, state.LicenseType)
+  End Sub
+
 End Class
