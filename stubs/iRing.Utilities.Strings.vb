@@ -23,6 +23,15 @@ Namespace Global.iRing.Utilities.Strings
             Dim invalid As Char() = Path.GetInvalidFileNameChars()
             Return New String(name.Select(Function(c) If(invalid.Contains(c), "_"c, c)).ToArray())
         End Function
+        ''' <summary>
+        ''' True when every character is a letter, a digit or one of the allowed strings' characters.
+        ''' </summary>
+        <Extension()>
+        Public Function IsAlphanumeric(value As String, ParamArray allowed() As String) As Boolean
+            If value Is Nothing Then Return False
+            Dim extra As String = String.Concat(allowed)
+            Return value.All(Function(c) Char.IsLetterOrDigit(c) OrElse extra.IndexOf(c) >= 0)
+        End Function
     End Module
 
 End Namespace

@@ -1,6 +1,7 @@
 ' Stands in for the maker's utility library iRing.Utilities (outside code that cannot be had):
-' hash-code combining, sequence comparison and currency formatting, as the project calls them.
+' hash-code combining, currency formatting and property names, as the project calls them.
 Imports System.Globalization
+Imports System.Linq.Expressions
 
 Namespace Global.iRing.Utilities
 
@@ -36,23 +37,6 @@ Namespace Global.iRing.Utilities
     End Class
 
     ''' <summary>
-    ''' Item-by-item comparison of two sequences; two Nothing sequences are equal.
-    ''' </summary>
-    Public NotInheritable Class SequenceUtils
-        Private Sub New()
-        End Sub
-
-        Public Shared Function AreEnumerablesEqual(Of T)(first As IEnumerable(Of T), second As IEnumerable(Of T)) As Boolean
-            If first Is Nothing OrElse second Is Nothing Then Return first Is second
-            Return first.SequenceEqual(second)
-        End Function
-
-        Public Shared Function AreSequencesEqual(Of T)(first As IEnumerable(Of T), second As IEnumerable(Of T)) As Boolean
-            Return AreEnumerablesEqual(first, second)
-        End Function
-    End Class
-
-    ''' <summary>
     ''' Formats amounts as currency in the current culture.
     ''' </summary>
     Public Class CurrencyFormatter
@@ -60,5 +44,16 @@ Namespace Global.iRing.Utilities
             Return String.Format(CultureInfo.CurrentCulture, "{0:C}", value)
         End Function
     End Class
+
+    Public Module PropertyNames
+        ''' <summary>
+        ''' The name of the property a lambda reads, e.g. "Color" for Function() Me.Color.
+        ''' </summary>
+        Public Function GetPropertyName(Of T)(expression As Expression(Of Func(Of T))) As String
+            Dim body As Expression = expression.Body
+            If TypeOf body Is UnaryExpression Then body = DirectCast(body, UnaryExpression).Operand
+            Return DirectCast(body, MemberExpression).Member.Name
+        End Function
+    End Module
 
 End Namespace

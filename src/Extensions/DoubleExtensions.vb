@@ -47,5 +47,13 @@ Public Module DoubleExtensions
         Return value.ToString(If(decimals.Length = 0, "0", "0." & decimals), CultureInfo.CurrentCulture)
     End Function
 
+    ''' <summary>
+    ''' The value held within [minimum, maximum], as Ranges.Clamp gives it.
+    ''' </summary>
+    <Extension()>
+    Public Function Clamp(value As Double, minimum As Double, maximum As Double) As Double
+        Return Common.Math.Ranges.Clamp(minimum, maximum, value)
+    End Function
+
 End Module
 End Namespace

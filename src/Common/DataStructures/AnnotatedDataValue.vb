@@ -107,7 +107,7 @@ Namespace Common.DataStructures
 		End Sub
 
 		Public Sub Revert() Implements IDirty.Revert
-			CopyProperties(_clone, Me)
+			Reflection.CopyProperties(_clone, Me)
 		End Sub
 
 #End Region
