@@ -57,7 +57,7 @@ Public Module ChargeListExtensions
         ' Radius is in meters, so multiplying by 2000 gives the diameter in millimeters: a radius
         ' of 0.0445 becomes 89. Duplicates are removed with a tolerance comparer, not exact
         ' equality.
-        Return charges.Select(Function(c) c.Radius * 2000).Distinct(New DoubleEqualityComparer(0.0001)).ToList
+        Return charges.Select(Function(c) c.Radius * 2000).Distinct(New iRing.Utilities.EqualityComparers.DoubleEqualityComparer(0.0001)).ToList
     End Function
 
 #Region "Primer Delay"

@@ -161,7 +161,7 @@ Namespace Common.ObjectStyles
 		End Operator
 
 		Public Overrides Function ToString() As String
-			Return strings.str_Fill_Style
+			Return aa.strings.str_Fill_Style
 		End Function
 
 		Public Shared Function ProcessHatchPattern(ByVal hatch_color As Color, ByVal hatch As Bitmap) As Bitmap
