@@ -253,7 +253,7 @@ Partial Public Class ExplosiveChargeDiameter
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
     End Sub
 
-    Public Function Equals(other As ExplosiveChargeDiameter) As Boolean Implements IEquatable(Of ExplosiveChargeDiameter).Equals
+    Public Overloads Function Equals(other As ExplosiveChargeDiameter) As Boolean Implements IEquatable(Of ExplosiveChargeDiameter).Equals
         If other Is Nothing Then Return False
         If Object.ReferenceEquals(Me, other) Then Return True
         Dim result As Boolean

@@ -6,8 +6,8 @@ Public Module PrimingPointExtensions
 #Region "DataPackages"
 
     <Runtime.CompilerServices.Extension()>
-    Public Function GetDataPackage(pp As PrimingPoint) As Serialization.PrimingPointDP
-        Return Serialization.PrimingPointDP.GetDataPackage(pp)
+    Public Function GetDataPackage(pp As PrimingPoint) As ZaltaLor.Serialization.PrimingPointDP
+        Return ZaltaLor.Serialization.PrimingPointDP.GetDataPackage(pp)
     End Function
 
 #End Region

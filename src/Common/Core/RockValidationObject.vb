@@ -4,6 +4,10 @@ Imports ZaltaLor.Extensions
 
 Namespace Common.Core
 
+    ''' <summary>
+    ''' Checks one value and returns the message to show for it (MessageType.None when it passes).
+    ''' </summary>
+    Public Delegate Function EndorsementDelegate(ByVal value As Double) As Common.String.Message
     Partial Public Class RockValidationObject
 
 #Region "Varible Declaration"

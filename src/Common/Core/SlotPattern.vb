@@ -6,6 +6,7 @@ Imports Serilog
 Imports ZaltaLor.Common.BlastObjects
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Common.Core.Interfaces
 Imports ZaltaLor.Common.Names
 Imports ZaltaLor.Common.Serialization
 Imports iRing.Aegis.Base
