@@ -54,8 +54,5 @@ Namespace Data.Core
         ''' <returns></returns>
         ''' <remarks></remarks>
         Function GetNewItem() As T
-
-        Event ItemAdded(ByVal sender As Object, ByVal e As RepositoryEventArgs)
-        Event ItemRemoved(ByVal sender As Object, ByVal e As RepositoryEventArgs)
     End Interface
 End Namespace
