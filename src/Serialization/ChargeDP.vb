@@ -101,7 +101,7 @@ Namespace Serialization
 
         Public Shared Function GetAcceptableTypeNames() As String()
             Return New String() {
-                ""
+                NameOf(ChargeDP)
                 }
         End Function
 

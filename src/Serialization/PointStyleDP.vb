@@ -52,7 +52,7 @@ Namespace Serialization
 
         Public Shared Function GetAcceptableTypeNames() As String()
             Return New String() {
-                ""
+                NameOf(PointStyleDP)
                 }
         End Function
     End Class

@@ -11,6 +11,7 @@ Partial Public Class BlastSchedule
     Implements ICloneable
 
 
+    Private Const CurrentVersion As Integer = 1
     Private version As Integer = CurrentVersion
 
     Private _estimatedDesignCompletionDate As DateTime

@@ -7,6 +7,7 @@ Namespace Common.BlastObjects
 <LicenseProvider(GetType(NetSuiteLicenseProvider))>
 Public Class Blastlocation
     Implements INotifyPropertyChanged
+    Private Const CurrentVersion As Integer = 1
     Private version As Integer = CurrentVersion
 
     Private _level As String = ""

@@ -118,6 +118,22 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
         End Get
     End Property
 
+    ''' <summary>
+    ''' Time from the earliest charge start to the latest charge end; 0 for a blast with no charges.
+    ''' </summary>
+    Protected Overridable Sub ComputeDuration()
+        If Me.IsEmpty Then
+            Me._duration = 0
+        Else
+            Me._duration = Me._charges.Max(Function(c) c.endTime()) - Me._charges.Min(Function(c) c.startTime())
+        End If
+    End Sub
+
+    Public ReadOnly Property IsEmpty As Boolean
+        Get
+            Return Me._charges Is Nothing OrElse Me._charges.Count = 0
+        End Get
+    End Property
     Public Const MASS_OF_EXPLOSIVES_PROPERTY_IDENTIFIER As String = "MassOfExplosives"
     ''' <summary>
     ''' Computed from the current charges on every read. No change event is raised for it.
@@ -526,6 +542,8 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
 #End Region
 
     Public Sub New()
+        Me._charges = New List(Of Charge)
+        Me._duration = Double.NaN
     End Sub
 
 End Class

@@ -53,7 +53,7 @@ Partial Public Class BlockModelDisplayParameters
         Set(ByVal value As Double)
             If _lineOpacity = value Then Return
             ' The stored value is clamped to 0..1, so 1.5 is kept as 1 and -0.2 as 0.
-            _lineOpacity = Math.Max(0, Math.Min(1, value))
+            _lineOpacity = System.Math.Max(0, System.Math.Min(1, value))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(LINE_OPACITY_PROPERTY_IDENTIFIER))
         End Set
     End Property
@@ -67,7 +67,7 @@ Partial Public Class BlockModelDisplayParameters
         End Get
         Set(ByVal value As Double)
             If _fillOpacity = value Then Return
-            _fillOpacity = Math.Max(0, Math.Min(1, value))
+            _fillOpacity = System.Math.Max(0, System.Math.Min(1, value))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(FILL_OPACITY_PROPERTY_IDENTIFIER))
         End Set
     End Property

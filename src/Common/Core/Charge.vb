@@ -123,6 +123,8 @@ Public Class Charge
         _BlastId = -1
         _cachedValue1 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateMass())
         _cachedValue2 = New LazyValue(Of Double)(Me, {PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateVOD())
+        _cachedValue3 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS}, Function() Me.CalculateVolume())
+        _cachedValue4 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateMassRelativeToAnfo())
     End Sub
 
     ''' <summary>Mass of explosive in the charge (kg).</summary>
@@ -136,6 +138,20 @@ Public Class Charge
     Public ReadOnly Property VOD As Double
         Get
             Return _cachedValue2.Value
+        End Get
+    End Property
+
+    ''' <summary>Volume of the charge (m3).</summary>
+    Public ReadOnly Property volume As Double
+        Get
+            Return _cachedValue3.Value
+        End Get
+    End Property
+
+    ''' <summary>Mass weighted by the explosive's weight strength, as kg of ANFO.</summary>
+    Public ReadOnly Property massRelativeToAnfo As Double
+        Get
+            Return _cachedValue4.Value
         End Get
     End Property
     Public Property chargePolyline As Polyline

@@ -884,7 +884,7 @@ Namespace Common.Core
                         For index = 1 To lengths
                             Dim point As ZaltaLor.Common.Math.Geometry.Point2 = reader.ReadPoint2()
                             Dim holeCount As Integer = reader.ReadInt32()
-                            Me._fixedPivots.Add(New ZaltaLor.RingGeneration.Pivot(Nothing, point, holeCount))
+                            Me._fixedPivots.Add(New Pivot(Nothing, point, holeCount))
                         Next
                     End If
                 End If

@@ -23,12 +23,12 @@ Namespace Common.Core
             If Not Pref.DeferredCalculationInProgress Then Exit Sub
             ' An empty property name means all properties changed. That case, and a change of VOD
             ' or density, clears the cached mass and exits here.
-            If e.PropertyName = "" OrElse e.PropertyName = Explosive.PI_VOD OrElse e.PropertyName = Explosive.PI_DENSITY Then
+            If e.PropertyName = "" OrElse e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetMass()
 
                 Exit Sub
             End If
-            If e.PropertyName = Explosive.PI_VOD OrElse e.PropertyName = Explosive.PI_DENSITY Then
+            If e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetVOD()
                 ResetLinearChargeConcentration()
             End If

@@ -670,6 +670,7 @@ Public Module HoleExtensions
 
 
 #End Region
+    <System.Runtime.CompilerServices.Extension()>
     Public Function TransformHole(ByVal current_hole As Hole, ByVal transformation As Matrix4) As Hole
         If current_hole Is Nothing Then Return Nothing
 

@@ -70,7 +70,7 @@ Namespace Common.Core
         ''' </summary>
         Public Function BinaryStreamClone(h As Hole) As Hole
             Dim hStream As New MemoryStream()
-            HoleSerialization.Write(h, hStream, Version.VersionControlV24)
+            HoleSerialization.Write(h, hStream, iRing.Aegis.Base.Version.VersionControlV24)
             ' Rewind after writing, or Read would start at the end of the stream and find nothing.
             hStream.Seek(0, SeekOrigin.Begin)
             Return HoleSerialization.Read(hStream)

@@ -138,7 +138,7 @@ Namespace Common.Core
 
                     Dim numberOfPrimingPoints = reader.ReadInt32()
 
-                    For j = 0 To numberOfPrimingPoints - 1
+                    For j As Integer = 0 To numberOfPrimingPoints - 1
                         Dim distanceFromCollar = reader.ReadDouble()
                         Dim primeTime = reader.ReadDouble()
                         Dim numberOfPrimers = reader.ReadInt32()
@@ -431,7 +431,7 @@ Namespace Common.Core
             End If
 
             Dim numberOfCharges = reader.ReadInt32()
-            For j = 0 To numberOfCharges - 1
+            For j As Integer = 0 To numberOfCharges - 1
                 Dim myCharge = ChargeSerialization.Deserialize(reader.ReadString())
                 h.addCharge(myCharge)
             Next
@@ -551,7 +551,7 @@ Namespace Common.Core
                 myHole.IsSlotHole = True
                 Dim chargeCount = reader.ReadByte()
 
-                For j = 0 To chargeCount - 1
+                For j As Integer = 0 To chargeCount - 1
                     ' These are two distances along the hole, collar then toe, as written through
                     ' getProjectionComponent.
                     Dim chargeSegment = myHole.Polyline.CloneSection(reader.ReadDouble(), reader.ReadDouble())

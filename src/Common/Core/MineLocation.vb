@@ -304,7 +304,7 @@ Partial Public Class MineLocation
         Dim ms As MemoryStream = Nothing
         ms = New MemoryStream
         ' 現在のバージョンから過去のバージョンへの変換
-        Write(ms, Version.LatestVersion)
+        Write(ms, iRing.Aegis.Base.Version.LatestVersion)
 
         ' 過去バージョンから現在のバージョンへの変換
         ms.Seek(0, SeekOrigin.Begin)

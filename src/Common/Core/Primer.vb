@@ -438,7 +438,7 @@ Partial Public Class Primer
         mStartObject = Me.Clone
     End Sub
     Public Sub Revert() Implements Interfaces.IDirty.Revert
-        CopyProperties(mStartObject, Me)
+        Reflection.CopyProperties(mStartObject, Me)
     End Sub
 
 #End Region

@@ -70,7 +70,7 @@ Public Class PrimingRuleComparer
 
         ' Comparison types are ordered by their localized description text, not by enum value, so
         ' the order follows what the user sees.
-        If String.Equals(_sortProperty, NameOf(PrimingRule.ComparisonType)) Then
+        If String.Equals(_sortProperty, NameOf(PrimingRule.MeasurementType)) Then
             Dim enumDescription1 As String = LocalizableDescriptionAttribute.GetEnumDescription(DirectCast(o1, [Enum]), 0)
             Dim enumDescription2 As String = LocalizableDescriptionAttribute.GetEnumDescription(DirectCast(o2, [Enum]), 0)
             ' Direction is handled inside the natural sort comparer, so the result is not flipped

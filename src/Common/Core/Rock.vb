@@ -920,7 +920,7 @@ Partial Public Class Rock
         ' The backup is restored by serializing it and reading the bytes back into this instance.
         ' Revert therefore restores exactly the fields Write and Read carry. Most are assigned
         ' directly without notification; the data sets and MR raise PropertyChanged.
-        _RevertBackup.Write(revertStream, Version.UU_RELEASE_10_0)
+        _RevertBackup.Write(revertStream, iRing.Aegis.Base.Version.UU_RELEASE_10_0)
         revertStream.Seek(0, SeekOrigin.Begin)
         Me.Read(revertStream)
     End Sub
@@ -1032,7 +1032,7 @@ Partial Public Class Rock
 
     Public Function Clone() As Rock
         Dim s As MemoryStream = New MemoryStream
-        Me.Write(s, Version.UU_RELEASE_10_0)
+        Me.Write(s, iRing.Aegis.Base.Version.UU_RELEASE_10_0)
         s.Seek(0, SeekOrigin.Begin)
         ' The copy is made by serializing at release 10.0 and constructing a new Rock from the
         ' stream. The clone holds only what Write carries.

@@ -27,6 +27,7 @@ Namespace Common.Core
         'additional information
         Private _errors As String
         Public Const PI_ERRORS As String = "ErrorData"
+        Private Const HSlotIsNothing As String = "Cannot restore a slot from a backup that is Nothing."
 
 
         'Relations

@@ -56,6 +56,7 @@ Public Function CalculateRingPlaneRotation(slot As Slot) As Double
     ''' <param name="reference_vector"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    <Runtime.CompilerServices.Extension()>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Public Function CalculateAverageSlotHoleAngle(ByVal slot As Slot, ByVal reference_point As Point3, ByVal reference_vector As Vector3) As Double
         ' A null slot, ring or hole list throws, while an empty hole list returns NaN below.
@@ -254,6 +255,7 @@ Public Function CalculateRingPlaneRotation(slot As Slot) As Double
     ''' <param name="s"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    <Runtime.CompilerServices.Extension()>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Public Function GetToePosition(ByVal s As Slot) As Point3
         Dim result As Point3
@@ -285,6 +287,7 @@ ReturnFinal:
     ''' <param name="s"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
+    <Runtime.CompilerServices.Extension()>
     <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
     Public Function GetOutterHoles(ByVal s As Slot) As Hole()
         Dim result As Hole()

@@ -370,7 +370,7 @@ Namespace Common.Core
       ' Cloning is a write and read round trip, so the clone gets fresh copies of everything the
       ' format stores. FileName is not part of the format, so it is copied by hand.
       Dim memoryStream = New MemoryStream()
-      Write(memoryStream, Version.Version1000)
+      Write(memoryStream, iRing.Aegis.Base.Version.Version1000)
       memoryStream.Seek(0L, SeekOrigin.Begin)
       Dim slotPattern As New SlotPattern(memoryStream)
       slotPattern.FileName = FileName

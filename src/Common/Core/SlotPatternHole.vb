@@ -29,6 +29,19 @@ Partial Public Class SlotPatternHole
 #End Region
 
 #Region " CONSTRUCTORS "
+    Public Sub New(ByVal id As String, _
+                   ByVal x As Double, _
+                   ByVal y As Double, _
+                   ByVal radii() As Double, _
+                   ByVal loaded As Boolean, _
+                   ByVal sequence As Integer)
+        _ID = id
+        _X = x
+        _Y = y
+        _Radii = radii
+        _Loaded = loaded
+        _Sequence = sequence
+    End Sub
 
     Public Sub New(ByVal x As Double, _
                    ByVal y As Double, _
@@ -208,8 +221,8 @@ Partial Public Class SlotPatternHole
             If x Is y Then Return 0
             ' Holes order by distance from the origin: (3,4) gives 5 and sorts before (6,8), which
             ' gives 10. Holes at equal distance compare as 0.
-            Dim xValue As Double = Math.Sqrt((x.X ^ 2 + x.Y ^ 2))
-            Dim yValue As Double = Math.Sqrt((y.X ^ 2 + y.Y ^ 2))
+            Dim xValue As Double = System.Math.Sqrt((x.X ^ 2 + x.Y ^ 2))
+            Dim yValue As Double = System.Math.Sqrt((y.X ^ 2 + y.Y ^ 2))
             If xValue > yValue Then Return 1
             If xValue < yValue Then Return -1
             Return 0

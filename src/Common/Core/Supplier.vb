@@ -49,7 +49,7 @@ Partial Public Class Supplier
         Set(ByVal value As List(Of SupplierContact))
             If _Contacts Is value Then Return
             _Contacts = value
-            OnPropertyChanged(SupplierContact.PI_ITEMS)
+            OnPropertyChanged(PI_CONTACTS)
         End Set
     End Property
     Public Property SupplierID As Integer

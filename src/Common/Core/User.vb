@@ -1,6 +1,11 @@
 Namespace Common.Core
 Partial Public Class User
 #Region "routines for handling a default department code"
+    ''' <summary>
+    ''' Department codes of the user; the first is the default when none is set.
+    ''' </summary>
+    Public Property AllDeptCodes As New List(Of String)
+
     Private _defaultDeptCode As String = Nothing
     Public Property DefaultDeptCode() As String
         Get

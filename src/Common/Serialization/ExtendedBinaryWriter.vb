@@ -123,6 +123,11 @@ Public Class ExtendedBinaryWriter
         Write(vector.z)
     End Sub
 
+    ''' <summary>
+    ''' The layout ExtendedBinaryReader.ReadDate parses.
+    ''' </summary>
+    Private Const sMsgDateFormat As String = "MM-dd-yyyy HH:mm:ss.fff"
+
     Public Overloads Sub Write(ByVal d As Date)
         Dim datestring As String
 
