@@ -1,5 +1,7 @@
 Imports System.IO
+Imports ZaltaLor.Common.Clone
 Imports ZaltaLor.Common.Email
+Imports ZaltaLor.Serialization
 
 Public Class CoreTests
 
@@ -27,6 +29,16 @@ Public Class CoreTests
     Assert.StartsWith("Text" & Environment.NewLine & Environment.NewLine & "Troubles with report:", mail.Body)
     Assert.Contains(big, mail.Body)
     File.Delete(big)
+  End Sub
+
+  ' J29: a deep clone is another object graph with the same values, also for types not marked serializable.
+  <Fact>
+  Public Sub DeepCloneCopiesTheWholeGraph()
+    Dim source As New List(Of TypeSpecifier) From {New TypeSpecifier("ZaltaLor", "Rock")}
+    Dim copy = DeepClone.Clone(source)
+    Assert.NotSame(source(0), copy(0))
+    Assert.Equal("ZaltaLor", copy(0).Assembly)
+    Assert.Equal("Rock", copy(0).Name)
   End Sub
 
 End Class
