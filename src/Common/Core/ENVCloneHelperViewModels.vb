@@ -11,6 +11,16 @@ Namespace Common.Core
         Implements INotifyPropertyChanged
         Private _Charge As Charge
 
+        ''' <summary>
+        ''' Figures of one charge; they are dropped when the charge or its priming points change.
+        ''' </summary>
+        Public Sub New(ByVal charge As Charge)
+            _Charge = charge
+            If charge Is Nothing Then Return
+            AddHandler charge.PropertyChanged, AddressOf Charge_PropertyChanged
+            AddHandler charge.primingPoints.CollectionChanged, AddressOf PrimingPointList_CollectionChanged
+        End Sub
+
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         Public Sub OnPropertyChanged(ByVal str As String)
