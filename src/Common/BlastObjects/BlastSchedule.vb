@@ -11,6 +11,7 @@ Partial Public Class BlastSchedule
     Implements ICloneable
 
 
+    Private Const CurrentVersion As Integer = 1
     Private version As Integer = CurrentVersion
 
     Private _estimatedDesignCompletionDate As DateTime
@@ -75,6 +76,12 @@ Partial Public Class BlastSchedule
     Public Function CloneImplementation() As Object Implements ICloneable.Clone
         Return Me.Clone
     End Function
+    Public Sub New()
+    End Sub
+
+    Public Sub New(inputStream As Stream)
+        readFromStream(inputStream)
+    End Sub
     ''' <summary>
     ''' Reads follow the order of writeToStream: version, design completion date, blasting date,
     ''' ring count.

@@ -53,7 +53,7 @@ Partial Public Class BlockModelDisplayParameters
         Set(ByVal value As Double)
             If _lineOpacity = value Then Return
             ' The stored value is clamped to 0..1, so 1.5 is kept as 1 and -0.2 as 0.
-            _lineOpacity = Math.Max(0, Math.Min(1, value))
+            _lineOpacity = System.Math.Max(0, System.Math.Min(1, value))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(LINE_OPACITY_PROPERTY_IDENTIFIER))
         End Set
     End Property
@@ -67,7 +67,7 @@ Partial Public Class BlockModelDisplayParameters
         End Get
         Set(ByVal value As Double)
             If _fillOpacity = value Then Return
-            _fillOpacity = Math.Max(0, Math.Min(1, value))
+            _fillOpacity = System.Math.Max(0, System.Math.Min(1, value))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(FILL_OPACITY_PROPERTY_IDENTIFIER))
         End Set
     End Property
@@ -118,6 +118,17 @@ Partial Public Class BlockModelDisplayParameters
     ''' apart.
     ''' </summary>
     Private Const CURRENT_VERSION As Integer = 1
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the BlockModelDisplayParameters from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As Stream) Implements iStreamable.Read
         Dim reader As New BinaryReader(inputStream)
         ' The version comes first so that it is checked before any field is read.

@@ -118,7 +118,7 @@ Namespace Common.Core
 #Region "Database Properties" 'SqlIgnore
 
         'SqlDBSchema(Version=4) disabled in version 3 (ID Changed to int to automatically increment)
-        Public Property DrillRigID As Integer Implements ICoreEntity.Id
+        Public Property DrillRigID As Integer
             Get
                 Return _drillrigid
             End Get
@@ -133,7 +133,7 @@ Namespace Common.Core
         End Property
 
         'SqlDBSchema(Version=4)
-        Public Property Name As String Implements ICoreEntity.Name 'SqlParameterBoundary
+        Public Property Name As String 'SqlParameterBoundary
             Get
                 Return _name
             End Get
@@ -538,7 +538,7 @@ Namespace Common.Core
         ''' <summary>
         ''' ID maps onto Name, so setting it renames the rig and raises the Name change.
         ''' </summary>
-        Public Property ID As String
+        Public Property ID As String Implements ICoreEntity.ID
             Get
                 Return Name
             End Get
@@ -733,6 +733,15 @@ Namespace Common.Core
             Me._availableHoleDiameters = New Generic.List(Of DrillRigHoleDiameter)
             Me._rotationAngularConvention = New Classes.AngularConverter()
             Me._dumpAngularConvention = New Classes.AngularConverter()
+            Me._guid = System.Guid.NewGuid().ToString()
+        End Sub
+
+        ''' <summary>
+        ''' Reads the drill rig from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
         End Sub
 
         ''' <summary>
@@ -875,7 +884,7 @@ Namespace Common.Core
                         For index = 1 To lengths
                             Dim point As ZaltaLor.Common.Math.Geometry.Point2 = reader.ReadPoint2()
                             Dim holeCount As Integer = reader.ReadInt32()
-                            Me._fixedPivots.Add(New ZaltaLor.RingGeneration.Pivot(Nothing, point, holeCount))
+                            Me._fixedPivots.Add(New Pivot(Nothing, point, holeCount))
                         Next
                     End If
                 End If

@@ -11,6 +11,16 @@ Namespace Common.Core
         Implements INotifyPropertyChanged
         Private _Charge As Charge
 
+        ''' <summary>
+        ''' Figures of one charge; they are dropped when the charge or its priming points change.
+        ''' </summary>
+        Public Sub New(ByVal charge As Charge)
+            _Charge = charge
+            If charge Is Nothing Then Return
+            AddHandler charge.PropertyChanged, AddressOf Charge_PropertyChanged
+            AddHandler charge.primingPoints.CollectionChanged, AddressOf PrimingPointList_CollectionChanged
+        End Sub
+
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
         Public Sub OnPropertyChanged(ByVal str As String)
@@ -23,12 +33,12 @@ Namespace Common.Core
             If Not Pref.DeferredCalculationInProgress Then Exit Sub
             ' An empty property name means all properties changed. That case, and a change of VOD
             ' or density, clears the cached mass and exits here.
-            If e.PropertyName = "" OrElse e.PropertyName = Explosive.PI_VOD OrElse e.PropertyName = Explosive.PI_DENSITY Then
+            If e.PropertyName = "" OrElse e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetMass()
 
                 Exit Sub
             End If
-            If e.PropertyName = Explosive.PI_VOD OrElse e.PropertyName = Explosive.PI_DENSITY Then
+            If e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetVOD()
                 ResetLinearChargeConcentration()
             End If

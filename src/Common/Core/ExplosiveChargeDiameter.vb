@@ -253,7 +253,7 @@ Partial Public Class ExplosiveChargeDiameter
         RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
     End Sub
 
-    Public Function Equals(other As ExplosiveChargeDiameter) As Boolean Implements IEquatable(Of ExplosiveChargeDiameter).Equals
+    Public Overloads Function Equals(other As ExplosiveChargeDiameter) As Boolean Implements IEquatable(Of ExplosiveChargeDiameter).Equals
         If other Is Nothing Then Return False
         If Object.ReferenceEquals(Me, other) Then Return True
         Dim result As Boolean
@@ -292,6 +292,18 @@ Partial Public Class ExplosiveChargeDiameter
         s.Seek(0, SeekOrigin.Begin)
         Return New ExplosiveChargeDiameter(s, True)
     End Function
+
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the ExplosiveChargeDiameter from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
 
     Public Sub Read(inputStream As Stream) Implements Interfaces.IStreamable.Read
         Dim r As New BinaryReader(inputStream)
@@ -440,6 +452,13 @@ Partial Public Class ExplosiveChargeDiameter
     Partial Public Class DataSaveClass
 
         Public Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Holds the save form of the velocity data set; Nothing stays Nothing.
+        ''' </summary>
+        Public Sub New(detonationVelocityDataSet As AnnotatedDataSet)
+            If detonationVelocityDataSet IsNot Nothing Then DetonationVelocityDataSetTransfer = detonationVelocityDataSet.GetDataSaveObject()
         End Sub
 
         Public Property ExplosiveChargeDiameterID As Integer

@@ -233,7 +233,7 @@ Namespace Common.Core
 #End Region
 
 
-        Public Property ID() As String
+        Public Property ID() As String Implements Interfaces.ICoreEntity.ID
             Get
                 Return Name
             End Get
@@ -286,7 +286,7 @@ Namespace Common.Core
         ''' </summary>
         '''--------------------------------------------------------------------------------
         Public Sub Revert() Implements Interfaces.IDirty.Revert
-            iRing.Utilities.Reflection.CopyProperties(m_Snapshot, Me)
+            Reflection.CopyProperties(m_Snapshot, Me)
         End Sub
 
 #End Region
@@ -370,6 +370,20 @@ Namespace Common.Core
         End Function
 
 #Region "IStreamable Implementation"
+        Public Sub New()
+            m_GUID = System.Guid.NewGuid().ToString()
+            m_Contacts = New List(Of MineContact)
+            m_Locations = New List(Of MineLocation)
+        End Sub
+
+        ''' <summary>
+        ''' Reads the Mine from the stream as Read does. isClone is True for the copy made by Clone.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
         Public Sub Read(ByVal inputStream As System.IO.Stream) Implements Interfaces.IStreamable.Read
             Dim version As Integer
 

@@ -304,7 +304,7 @@ Partial Public Class MineLocation
         Dim ms As MemoryStream = Nothing
         ms = New MemoryStream
         ' 現在のバージョンから過去のバージョンへの変換
-        Write(ms, Version.LatestVersion)
+        Write(ms, iRing.Aegis.Base.Version.LatestVersion)
 
         ' 過去バージョンから現在のバージョンへの変換
         ms.Seek(0, SeekOrigin.Begin)
@@ -336,6 +336,18 @@ Partial Public Class MineLocation
             .Write(Me.Division_)
             .Write(Me.GUID_)
         End With
+    End Sub
+
+    Public Sub New()
+        GUID_ = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the MineLocation from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
     End Sub
 
     ''' <summary>ストリームから読み込む</summary>

@@ -438,7 +438,7 @@ Partial Public Class Primer
         mStartObject = Me.Clone
     End Sub
     Public Sub Revert() Implements Interfaces.IDirty.Revert
-        CopyProperties(mStartObject, Me)
+        Reflection.CopyProperties(mStartObject, Me)
     End Sub
 
 #End Region
@@ -533,6 +533,18 @@ Partial Public Class Primer
 #End Region
 
 #Region "IStreamable Implementation"
+
+    Public Sub New()
+        mGUID = System.Guid.NewGuid().ToString()
+    End Sub
+
+    ''' <summary>
+    ''' Reads the Primer from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
 
     ''' <summary>
     ''' Fields are assigned directly, so reading raises no PropertyChanged events. Fields added in

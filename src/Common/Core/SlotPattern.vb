@@ -6,6 +6,7 @@ Imports Serilog
 Imports ZaltaLor.Common.BlastObjects
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Common.Core.Interfaces
 Imports ZaltaLor.Common.Names
 Imports ZaltaLor.Common.Serialization
 Imports iRing.Aegis.Base
@@ -19,6 +20,17 @@ Namespace Common.Core
   Partial Public Class SlotPattern
     Implements ICloneable, IGalleryObject
 
+    ''' <summary>
+    ''' Version 2 is the current format: holes are stored with their IDs.
+    ''' </summary>
+    Public Sub New()
+      _version = 2
+    End Sub
+
+    Public Sub New(inputStream As Stream)
+      Me.New()
+      Read(inputStream)
+    End Sub
     Public Sub New(name As String, description As String, holes As ObservableCollectionWithElementPropertyChanged(Of SlotPatternHole), boundary As PathF)
       Me.New()
       _name = name
@@ -192,7 +204,7 @@ Namespace Common.Core
     ''' Get/set the unique ID of the slot pattern.
     ''' </summary>
     ''' <returns></returns>
-    Public Property ID As String
+    Public Property ID As String Implements IGalleryObject.ID
       Get
         Return _name
       End Get
@@ -358,7 +370,7 @@ Namespace Common.Core
       ' Cloning is a write and read round trip, so the clone gets fresh copies of everything the
       ' format stores. FileName is not part of the format, so it is copied by hand.
       Dim memoryStream = New MemoryStream()
-      Write(memoryStream, Version.Version1000)
+      Write(memoryStream, iRing.Aegis.Base.Version.Version1000)
       memoryStream.Seek(0L, SeekOrigin.Begin)
       Dim slotPattern As New SlotPattern(memoryStream)
       slotPattern.FileName = FileName
@@ -377,7 +389,7 @@ Namespace Common.Core
     ''' Read data members from the input stream.
     ''' </summary>
     ''' <param name="inputStream">Stream to read the data from.</param>
-    Public Sub Read(inputStream As Stream) Implements IStreamable.Read
+    Public Sub Read(inputStream As Stream) Implements IGalleryObject.Read
       Dim reader As BinaryReader
       Dim version As Integer
       Dim sequence As Boolean
@@ -427,7 +439,7 @@ Namespace Common.Core
     ''' </summary>
     ''' <param name="outputStream">Stream to write the data to.</param>
     ''' <param name="saveAsReleaseVersion">Version of the data members to be written.</param>
-    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As Version) Implements IStreamable.Write
+    Public Sub Write(outputStream As Stream, saveAsReleaseVersion As Version) Implements IGalleryObject.Write
       Dim writer As BinaryWriter
       Dim flag As Boolean
 
@@ -650,6 +662,11 @@ Namespace Common.Core
 
       Public Property ID As String
       Public Property Holes As List(Of SlotPatternHole)
+
+      Public Sub New(id As String)
+        Me.ID = id
+        Holes = New List(Of SlotPatternHole)
+      End Sub
 
       ''' <summary>
       ''' Gives NaN for an empty row. Otherwise the row's Y is the Y of its first hole.

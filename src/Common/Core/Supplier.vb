@@ -49,7 +49,7 @@ Partial Public Class Supplier
         Set(ByVal value As List(Of SupplierContact))
             If _Contacts Is value Then Return
             _Contacts = value
-            OnPropertyChanged(SupplierContact.PI_ITEMS)
+            OnPropertyChanged(PI_CONTACTS)
         End Set
     End Property
     Public Property SupplierID As Integer
@@ -139,7 +139,7 @@ Partial Public Class Supplier
     ''' <summary>
     ''' ID is the same value as Name. Setting it raises a Name change.
     ''' </summary>
-    Public Property ID As String Implements INameID.ID
+    Public Property ID As String Implements ICoreEntity.ID
         Get
             Return Name
         End Get
@@ -184,7 +184,7 @@ Partial Public Class Supplier
     End Sub
 #End Region
 #Region "Equals"
-    Public ReadOnly Property GUID() As String
+    Public ReadOnly Property GUID() As String Implements IUnique.GUID
         Get
             Return _GUID
         End Get
@@ -229,7 +229,7 @@ Partial Public Class Supplier
     ''' The copy is made by writing to memory and reading back. Nested contacts are therefore copied
     ''' too, and the clone carries the same GUID.
     ''' </summary>
-    Public Shadows Function Clone() As Supplier Implements ICoreEntity.Clone
+    Public Shadows Function Clone() As Supplier
         Dim memory As MemoryStream
         Dim newSupplier As Supplier
         memory = New MemoryStream()
@@ -240,6 +240,19 @@ Partial Public Class Supplier
     End Function
 #End Region
 #Region "IStreamable"
+    Public Sub New()
+        _GUID = System.Guid.NewGuid().ToString()
+        _Contacts = New List(Of SupplierContact)
+    End Sub
+
+    ''' <summary>
+    ''' Reads the Supplier from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' </summary>
+    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+        Me.New()
+        Read(inputStream)
+    End Sub
+
     Public Sub Read(ByVal inputStream As IO.Stream) Implements IStreamable.Read
         ' After Read, Contacts is never Nothing. A count of zero leaves this empty list in place.
         _Contacts = New List(Of SupplierContact)
