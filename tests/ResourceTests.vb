@@ -1,0 +1,13 @@
+Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Common.Math.Units
+
+<Collection("Licensed")>
+Public Class ResourceTests
+
+  <Fact>
+  Public Sub EnumDescriptionAndUnitNameComeFromTheStringTable()
+    Assert.Equal("Direction Vector (Down)", LocalizableDescriptionAttribute.GetEnumDescription(VectorDirection.Down))
+    Assert.Equal("mm", Length.getName(Length.Unit.Millimeters))
+  End Sub
+
+End Class
