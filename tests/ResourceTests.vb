@@ -7,7 +7,7 @@ Public Class ResourceTests
   <Fact>
   Public Sub EnumDescriptionAndUnitNameComeFromTheStringTable()
     Assert.Equal("Direction Vector (Down)", LocalizableDescriptionAttribute.GetEnumDescription(VectorDirection.Down))
-    Assert.Equal("mm", Length.getName(Length.Unit.Millimeters))
+    Assert.Equal("m", Length.getName(Length.Unit.Meters))
   End Sub
 
 End Class

@@ -1635,7 +1635,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Unable to parse holes..
+        '''  Looks up a localized string similar to m.
         '''</summary>
         Friend Shared ReadOnly Property String38() As String
             Get
@@ -1644,7 +1644,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to MineRP Drill Pattern ({0}) version ({1}) is not supported..
+        '''  Looks up a localized string similar to t/m³.
         '''</summary>
         Friend Shared ReadOnly Property String43() As String
             Get
@@ -1671,7 +1671,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to dig point #: &quot;{0}&quot;.
+        '''  Looks up a localized string similar to °C.
         '''</summary>
         Friend Shared ReadOnly Property String68() As String
             Get
@@ -1680,7 +1680,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to &quot;{0}&quot; is zero; this may have an adverse effect on calculations..
+        '''  Looks up a localized string similar to °F.
         '''</summary>
         Friend Shared ReadOnly Property String69() As String
             Get
@@ -1689,7 +1689,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to cannot create ring vector at X: {0}.
+        '''  Looks up a localized string similar to m/s.
         '''</summary>
         Friend Shared ReadOnly Property String71() As String
             Get
@@ -1698,7 +1698,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Offset is less than zero..
+        '''  Looks up a localized string similar to m³.
         '''</summary>
         Friend Shared ReadOnly Property String75() As String
             Get
@@ -1707,7 +1707,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Could not create a line due to not enough entry points..
+        '''  Looks up a localized string similar to g.
         '''</summary>
         Friend Shared ReadOnly Property String78() As String
             Get
@@ -1716,7 +1716,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Intersection detected between &apos;{0}&apos; and &apos;{1}&apos;. Entry point not created..
+        '''  Looks up a localized string similar to t.
         '''</summary>
         Friend Shared ReadOnly Property String81() As String
             Get
@@ -1725,7 +1725,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Invalid &quot;from at index&quot; parameter was given. It must be less than the total length of the holes to index from, not allowing for offsets..
+        '''  Looks up a localized string similar to s.
         '''</summary>
         Friend Shared ReadOnly Property String85() As String
             Get
@@ -1734,7 +1734,7 @@ Namespace Global.aa
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to Could not parse the {0} back angle value..
+        '''  Looks up a localized string similar to N·s.
         '''</summary>
         Friend Shared ReadOnly Property String93() As String
             Get

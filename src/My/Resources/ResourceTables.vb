@@ -2,8 +2,8 @@ Option Strict On
 Option Explicit On
 
 ' The smaller string tables the files read by name. Their strings are in Resources.resx
-' (ZaltaLor.Resources). My.Resources.Strings and the My.Resources names below are the aa.Strings
-' table.
+' (ZaltaLor.Resources). My.Resources.Strings, DefaultLocalization and the My.Resources names below
+' are the aa.Strings table.
 
 Namespace My.Resources
 
@@ -220,6 +220,22 @@ Namespace My.Resources
             End Get
         End Property
     End Module
+End Namespace
+
+Namespace My
+    Friend Module InternalStrings
+        Friend ReadOnly Property str_Internal_exc() As String
+            Get
+                Return Resources.ResourceManager.GetString("str_Internal_exc", Resources.Culture)
+            End Get
+        End Property
+    End Module
+End Namespace
+
+Namespace localizations.controls.menus
+    Friend Class DefaultLocalization
+        Inherits Global.aa.Strings
+    End Class
 End Namespace
 
 Namespace GR.Message
