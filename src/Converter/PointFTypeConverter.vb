@@ -54,14 +54,14 @@ Public Class PointFTypeConverter
             ' en-US and ";" in de-DE.
             Dim sep = culture.TextInfo.ListSeparator(0)
             Dim values = stringValue.Split(sep)
-            Dim result = New Integer(values.Length - 1) {}
+            Dim result = New Single(values.Length - 1) {}
             Dim converter = TypeDescriptor.GetConverter(GetType(Single))
 
             Dim i As Integer
             For i = 0 To result.Length - 1
                 ' Parsing runs before the count check, so a non-numeric part fails in the Single
                 ' converter even when the count is also wrong.
-                result(i) = CInt(converter.ConvertFromString(context, culture, values(i)))
+                result(i) = CSng(converter.ConvertFromString(context, culture, values(i)))
             Next
 
             ' Exactly two parts are required, so "1;2;3" and "1" are both rejected.

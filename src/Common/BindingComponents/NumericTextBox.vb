@@ -31,7 +31,7 @@ Namespace Common.BindingComponents
     End Property
     Private _Value As Double
 
-    Protected Overridable Sub ValidatingHandler(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs)
+    Protected Overridable Sub ValidatingHandler(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Validating
       Dim d As Double = 0
       Dim cancel As Boolean = ValidatingEventHandler.CancelValidatingEvent(Me.Text)
       If cancel Then
