@@ -1,0 +1,120 @@
+Imports System.ComponentModel
+Imports System.Drawing
+Imports System.Globalization
+Imports System.Windows.Forms
+Imports ZaltaLor.Common.BindingComponents
+Imports ZaltaLor.Common.EqualityComparers
+Imports ZaltaLor.Common.Math
+
+<Collection("Licensed")>
+Public Class UnitsTests
+
+  ''' <summary>Exposes the control's own key, paste and validation handling.</summary>
+  Private Class TypedBox
+    Inherits NumericTextBox
+    Public Function Press(c As Char) As Boolean
+      Dim e As New KeyPressEventArgs(c)
+      OnKeyPress(e)
+      Return e.Handled
+    End Function
+    Public Function Validate() As Boolean
+      Dim e As New CancelEventArgs()
+      OnValidating(e)
+      Return e.Cancel
+    End Function
+  End Class
+
+  Private Class Model
+    Implements INotifyPropertyChanged
+    Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
+    Private _name As String
+    Private _child As Model
+    Public Property Name As String
+      Get
+        Return _name
+      End Get
+      Set(value As String)
+        _name = value
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
+      End Set
+    End Property
+    Public Property Child As Model
+      Get
+        Return _child
+      End Get
+      Set(value As Model)
+        _child = value
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Child"))
+      End Set
+    End Property
+  End Class
+
+  Private Enum Plain
+    First
+    Second
+  End Enum
+
+  ' J2
+  <Fact>
+  Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
+    Using box As New TypedBox With {
+        .KeyPressEventHandler = New DoubleKeyPressEventHandler(),
+        .PasteEventHandler = New DoublePasteEventHandler(),
+        .ValidatingEventHandler = New DoubleValidatingEventHandler(),
+        .MinMaxCompare = New DoubleMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
+      Assert.True(box.Press("a"c))
+      Assert.False(box.Press("5"c))
+      Assert.False(box.PasteEventHandler.HandlePasteEvent("12", "x", 2, 0))
+      box.Text = "abc"
+      Assert.True(box.Validate())
+      box.Text = "15"
+      Assert.False(box.Validate())
+      Assert.Equal(10, box.Value)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub RoundingFollowsItsOption()
+    Assert.Equal(1.5, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.5).Round(1.2), 10)
+    Assert.Equal(1.0, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.5).Round(1.2), 10)
+    Assert.Equal(1.3, New Rounding(Rounding.RoundingOptions.RoundNearest, 0.1).Round(1.25), 10)
+    Assert.Equal(1.234, New Rounding(Rounding.RoundingOptions.NoRounding, 0.1).Round(1.234), 10)
+    Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
+    Assert.Equal(1.0, r.RoundTo)
+    Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
+  End Sub
+
+  <Fact>
+  Public Sub NestedObserverHearsGrandchildChanges()
+    Dim root As New Model With {.Child = New Model}
+    Dim heard As New List(Of String)
+    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard.Add(e.PropertyName)
+    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "x"
+    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "y"
+    Assert.Equal({"Name"}, heard.ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub BitmapComparerNeedsSameSizeAndPixels()
+    Using a As New Bitmap(2, 2), b As New Bitmap(2, 2), c As New Bitmap(2, 3)
+      Assert.True(BitmapEqualityComparer.Equals(a, b))
+      b.SetPixel(1, 1, Color.Blue)
+      Assert.False(BitmapEqualityComparer.Equals(a, b))
+      Assert.False(BitmapEqualityComparer.Equals(a, c))
+      Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
+      Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
+    End Using
+  End Sub
+
+  ' J42
+  <Fact>
+  Public Sub PointFConverterRoundTrips()
+    Dim converter As New ZaltaLor.Converter.PointFTypeConverter
+    Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
+    Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
+    Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
+  End Sub
+
+End Class
