@@ -2,6 +2,7 @@ Imports System.ComponentModel
 Imports IDMKKFPHFONMHEOCJDHOGNANOCPBEACCHLBG
 Imports Protection
 Imports ZaltaLor.Licensing.Entities.Dongle
+Imports ZaltaLor.Licensing.Entities.Synelin
 
 <Collection("Licensed")>
 Public Class LicenceTests
@@ -81,6 +82,36 @@ Public Class LicenceTests
     b.RegisterBlocks = Nothing
     Assert.False(a.Equals(b))
     Assert.False(a.Equals(New KeyState With {.CustomSerialNumber = 5, .RegisterBlocks = a.RegisterBlocks}))
+  End Sub
+
+  <Fact>
+  Public Sub ThirdPartyLicenceServiceRefusesFindAndLock()
+    Dim service As New DmLicense()
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Function() service.Find(IntPtr.Zero, DmLicense.AegisFeature.Designer))
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Function() service.Find(IntPtr.Zero, DmLicense.AegisFeature.None))
+    Assert.Throws(Of ZaltaLor.Licensing.Exceptions.LicenseException)(Sub() service.Lock(IntPtr.Zero, DmLicense.AegisFeature.Analyzer))
+    Assert.False(service.Locked)
+    Assert.Equal("None ", service.LockType)
+  End Sub
+
+  <Fact>
+  Public Sub AegisKeyStateKeepsFeaturesTypeAndTrialDaysInRegisters()
+    Dim state As New AegisKeyState()
+    Assert.Equal(0, state.TrialDaysLeft)
+    state.SetBreak(True)
+    state.SetFieldFit(True)
+    state.SetBreak(False)
+    Assert.True(state.HasFitFields)
+    Assert.False(state.HasBreak)
+    Assert.Equal(CUShort(2), state.RegisterBlocks(35))
+    state.SetTrialDaysLeft(70000)
+    Assert.Equal(65535, state.TrialDaysLeft)
+    state.SetTrialDaysLeft(-5)
+    Assert.Equal(0, state.TrialDaysLeft)
+    state.RegisterBlocks(0) = 3
+    Assert.Equal(AegisKeyState.LicenseTypeOptions.None, state.LicenseType)
+    state.SetLicenseType(AegisKeyState.LicenseTypeOptions.Subscription)
+    Assert.Equal(AegisKeyState.LicenseTypeOptions.Subscription, state.LicenseType)
   End Sub
 
 End Class

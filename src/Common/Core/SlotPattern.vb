@@ -6,6 +6,7 @@ Imports Serilog
 Imports ZaltaLor.Common.BlastObjects
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Common.Core.Interfaces
 Imports ZaltaLor.Common.Names
 Imports ZaltaLor.Common.Serialization
 Imports iRing.Aegis.Base
@@ -369,7 +370,7 @@ Namespace Common.Core
       ' Cloning is a write and read round trip, so the clone gets fresh copies of everything the
       ' format stores. FileName is not part of the format, so it is copied by hand.
       Dim memoryStream = New MemoryStream()
-      Write(memoryStream, Version.Version1000)
+      Write(memoryStream, iRing.Aegis.Base.Version.Version1000)
       memoryStream.Seek(0L, SeekOrigin.Begin)
       Dim slotPattern As New SlotPattern(memoryStream)
       slotPattern.FileName = FileName
