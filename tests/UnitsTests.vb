@@ -3,8 +3,10 @@ Imports System.Drawing
 Imports System.Globalization
 Imports System.Windows.Forms
 Imports ZaltaLor.Common.BindingComponents
+Imports ZaltaLor.Common.Databinding
 Imports ZaltaLor.Common.EqualityComparers
 Imports ZaltaLor.Common.Math
+Imports ZaltaLor.Common.Math.Units
 
 <Collection("Licensed")>
 Public Class UnitsTests
@@ -115,6 +117,66 @@ Public Class UnitsTests
     Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
     Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
     Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
+  End Sub
+
+  ' J1
+  <Fact>
+  Public Sub LengthConverterConvertsBothWaysAndSurvivesClone()
+    Dim c As New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)
+    Assert.Equal(3.28084, c.ConvertFromBase(1), 5)
+    Assert.Equal(0.3048, c.ConvertToBase(1), 10)
+    Dim copy = c.Clone()
+    Assert.IsType(Of LengthConverter)(copy)
+    Assert.Equal(30.48, copy.ConvertToBase(100), 10)
+  End Sub
+
+  <Fact>
+  Public Sub ConverterIndexRulesAndStreaming()
+    Dim angle As New AngleConverter(AngleConverter.Unit.Radians, AngleConverter.Unit.Degrees)
+    Assert.Equal(180, angle.Clone().ConvertFromBase(System.Math.PI), 10)
+    angle.TargetIndex = 42
+    Assert.Equal(CInt(AngleConverter.Unit.Degrees), angle.TargetIndex)
+    Assert.Equal(String.Empty, angle.getName(42))
+    ' A converter missing from the serialised list writes index -1 and reads back as Nothing.
+    Assert.Null(New DensityConverter(0, 0).Clone())
+  End Sub
+
+  <Fact>
+  Public Sub UnitBoxShowsTargetOrBaseUnits()
+    Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)}
+      box.Value = 2
+      Assert.Equal(6.56168, Double.Parse(box.Text), 4)
+      box.UpdateUnits(True)
+      Assert.Equal("2", box.Text)
+      box.Value = Double.NaN
+      Assert.Equal(String.Empty, box.Text)
+    End Using
+  End Sub
+
+  ' J5
+  <Fact>
+  Public Sub ControllerBindsNestedPropertiesAndFollowsReassignment()
+    Dim root As New Model With {.Name = "a", .Child = New Model With {.Name = "b"}}
+    Using nameBox As New TextBox, childBox As New TextBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      controller.add(nameBox, "Text", "Name", True)
+      controller("Child").add(childBox, "Text", "Name", True)
+      Assert.Equal("a", nameBox.Text)
+      Assert.Equal("b", childBox.Text)
+      root.Child = New Model With {.Name = "c"}
+      Assert.Equal("c", childBox.Text)
+      controller.BoundObject = Nothing
+      Assert.False(nameBox.Enabled)
+      Assert.Throws(Of ArgumentException)(Sub() controller.add(nameBox, "Text", "Missing"))
+    End Using
+  End Sub
+
+  ' J42
+  <Fact>
+  Public Sub EnumDescriptionsFallBackToNames()
+    Assert.Equal("Second", ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(Plain.Second))
+    Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
+    Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
+    Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
   End Sub
 
 End Class

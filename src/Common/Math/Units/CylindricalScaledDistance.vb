@@ -1,3 +1,4 @@
+Imports aa.Strings
 Imports System.ComponentModel
 
 Namespace Common.Math.Units

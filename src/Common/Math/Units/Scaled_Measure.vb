@@ -1,6 +1,7 @@
 Option Explicit On
 
 Imports iRing.Utilities
+Imports aa.Strings
 Imports System.ComponentModel
 
 Namespace Common.Math.Units
