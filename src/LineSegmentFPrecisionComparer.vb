@@ -6,6 +6,10 @@ Public Class LineSegmentFPrecisionComparer : Inherits EqualityComparer(Of LineSe
 
     Private ReadOnly _tolerance As Double
 
+    Public Sub New(tolerance As Double)
+        _tolerance = tolerance
+    End Sub
+
     Public Overrides Function GetHashCode(obj As ZaltaLor.Common.Math.Geometry.LineSegmentF) As Integer
         Return HashCodes.CreateHashCode()
     End Function

@@ -3,7 +3,7 @@ Imports System.IO
 Imports iRing.Aegis.Base
 Imports iRing.Utilities
 Imports iRing.Utilities.Serialization.Binary
-Imports ZaltaLor.Absolute_System
+Imports ZaltaLor.Common.Math.Geometry
 Imports ZaltaLor.Absolute_System.Math
 Namespace Common
 Public Class PathF
@@ -160,7 +160,7 @@ Public Class PathF
             L(i - 1) = New LineSegmentF(mPoints(i - 1), mPoints(i))
 
             ' closed shape 일 때 마지막과 첫번째 point 값은 같기 때문
-            For j = 0 To i - 3
+            For j As Integer = 0 To i - 3
                 ' The first and last segments touch when the path is closed. This pair is skipped
                 ' whether or not the path is closed.
                 If ((j = 0) And (i = mPoints.Count - 1)) Then

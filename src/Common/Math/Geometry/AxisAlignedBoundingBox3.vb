@@ -41,6 +41,22 @@ Namespace Common.Math.Geometry
         Public Const PI_ZMAX As String = "ZMax"
         Private _zmax As Double
 
+        Public Sub New(xMin As Double, xMax As Double, yMin As Double, yMax As Double, zMin As Double, zMax As Double)
+            _xmin = xMin
+            _xmax = xMax
+            _ymin = yMin
+            _ymax = yMax
+            _zmin = zMin
+            _zmax = zMax
+        End Sub
+
+        ''' <summary>
+        ''' The box with corners p1 and p2.
+        ''' </summary>
+        Public Sub New(p1 As Point3, p2 As Point3)
+            Me.New(System.Math.Min(p1.x, p2.x), System.Math.Max(p1.x, p2.x), System.Math.Min(p1.y, p2.y), System.Math.Max(p1.y, p2.y), System.Math.Min(p1.z, p2.z), System.Math.Max(p1.z, p2.z))
+        End Sub
+
         Public Property XMin As Double
             Get
                 Return Me._xmin

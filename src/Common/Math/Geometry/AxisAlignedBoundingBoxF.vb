@@ -34,6 +34,13 @@ Partial Public Class AxisAlignedBoundingBoxF
     ' Property: y_max  the y-axis maximum
     Private m_ymax As Single
 
+    Public Sub New(xMin As Single, xMax As Single, yMin As Single, yMax As Single)
+        m_xmin = xMin
+        m_xmax = xMax
+        m_ymin = yMin
+        m_ymax = yMax
+    End Sub
+
     ''' <summary>
     ''' Property: x-axis minimum
     ''' </summary>

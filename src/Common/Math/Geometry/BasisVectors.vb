@@ -15,6 +15,18 @@ Public Class BasisVectors
     ''' </summary>
     Dim _v3 As Vector3
 
+    Public Sub New(v1 As Vector3, v2 As Vector3, v3 As Vector3)
+        _v1 = v1
+        _v2 = v2
+        _v3 = v3
+    End Sub
+
+    ''' <summary>
+    ''' The world axes East, North and Up.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
     Public ReadOnly Property V1() As Vector3
         Get
             ' An unset vector defaults to its unit axis on first read.

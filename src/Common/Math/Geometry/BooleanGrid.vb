@@ -42,6 +42,27 @@ Namespace Common.Math.Geometry
         ''' </summary>
         Private Const Tolerance As Double = 0.000001
 
+        ''' <summary>
+        ''' A uniform grid: every cell solid or every cell empty.
+        ''' </summary>
+        Public Sub New(ByVal origin As Point3, ByVal uVector As Vector3, ByVal vVector As Vector3, ByVal wVector As Vector3, ByVal uRes As Integer, ByVal vRes As Integer, ByVal wRes As Integer, ByVal allSolid As Boolean)
+            Me.New(origin, uVector, vVector, wVector, uRes, vRes, wRes, CType(Nothing, Byte()))
+            _allSolid = allSolid
+        End Sub
+
+        Public Sub New(ByVal origin As Point3, ByVal uVector As Vector3, ByVal vVector As Vector3, ByVal wVector As Vector3, ByVal uRes As Integer, ByVal vRes As Integer, ByVal wRes As Integer, ByVal data As Byte(), Optional ByVal potentialErrors As Boolean = False)
+            _origin = origin
+            _uVector = uVector
+            _vVector = vVector
+            _wVector = wVector
+            _uRes = uRes
+            _vRes = vRes
+            _wRes = wRes
+            _data = data
+            _potentialErrors = potentialErrors
+            _solidCount = -1
+        End Sub
+
         Public ReadOnly Property Origin As Point3
             Get
                 Return _origin
@@ -395,7 +416,7 @@ Namespace Common.Math.Geometry
             Dim oddRowCount As Integer = 0
 
             For k As Integer = 0 To wRes - 1
-                Dim uvIntersections As List(Of LineSegment) = mesh.intersect(New Plane3(origin + k * wVector, wVector), True)
+                Dim uvIntersections As List(Of LineSegment) = mesh.intersect(New Plane3(realOrigin + k * wVector, wVector), True)
 
                 For j As Integer = 0 To vRes - 1
                     ' Byte offset of row (j, k). Rows are uResPer8 bytes long and are laid out by

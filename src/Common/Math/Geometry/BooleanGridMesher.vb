@@ -53,6 +53,12 @@ Namespace Common.Math.Geometry
 
 #End Region
 
+
+			Public Sub New(ratio As Double, message As String)
+				_ratio = ratio
+				_message = message
+			End Sub
+
 #Region "Properties"
 
 			Public ReadOnly Property Ratio As Double
@@ -97,6 +103,17 @@ Namespace Common.Math.Geometry
 #End Region
 
 #Region "Constructor Summary"
+
+		Public Sub New(grid As BooleanGrid)
+			_gridOrg = grid.Origin
+			_i = grid.URes
+			_j = grid.VRes
+			_k = grid.WRes
+			_pointVector = grid.UVector
+			_widthVector = grid.VVector
+			_heightVector = grid.WVector
+			_bitData = grid.Data
+		End Sub
 
 #End Region
 

@@ -12,7 +12,7 @@ Public Module ComplexPolygonFExtensions
    ''' <inheritdoc cref="PolygonFExtensions.Offset"/>
    <Extension> _
    Public Function Offset(polygon As ComplexPolygonF, distance As Double) As List(Of ComplexPolygonF)
-      Return Clipping.Offset(polygon, distance)
+      Return BooleanGeometry.Offset(polygon, distance)
    End Function
 
 
@@ -43,7 +43,7 @@ Public Module ComplexPolygonFExtensions
    ''' <inheritdoc cref="Clipping.UnionPolygon"/>
    <Extension> _
    Public Function UnionPolygon(polygons As List(Of ComplexPolygonF)) As List(Of ComplexPolygonF)
-      Return Clipping.UnionPolygon(polygons)
+      Return BooleanGeometry.Fuse(polygons)
    End Function
 
    ''' <inheritdoc cref="Clipping.XorPolygons"/>
@@ -54,7 +54,7 @@ Public Module ComplexPolygonFExtensions
    Public Function XorPolygons(polygons1 As List(Of ComplexPolygonF),
                                polygons2 As List(Of ComplexPolygonF)) As List(Of ComplexPolygonF)
 
-      Return Clipping.XorPolygons(polygons1, polygons2)
+      Return BooleanGeometry.SymmetricDifference(polygons1, polygons2)
    End Function
 
 End Module

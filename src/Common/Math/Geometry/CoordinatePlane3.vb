@@ -9,6 +9,53 @@ Namespace Common.Math.Geometry
 
         Private origin_ As Point3
 
+        ''' <summary>
+        ''' The plane through origin spanned by uVector and vVector; the normal is u x v, normalized.
+        ''' </summary>
+        Public Sub New(origin As Point3, uVector As Vector3, vVector As Vector3)
+            MyBase.New(uVector.crossProduct(vVector).norm(), -origin.dotProduct(uVector.crossProduct(vVector).norm()))
+            origin_ = origin
+            uVector_ = uVector
+            vVector_ = vVector
+        End Sub
+
+        ''' <summary>
+        ''' The plane through origin with the given normal. uVector is horizontal (Up x normal) and
+        ''' vVector = normal x uVector leans upwards; a vertical normal takes East as uVector.
+        ''' </summary>
+        Public Sub New(origin As Point3, normal As Vector3)
+            Me.New(origin, horizontalAxis(normal.norm()), normal.norm().crossProduct(horizontalAxis(normal.norm())))
+        End Sub
+
+        ''' <summary>
+        ''' The plane with the given normal azimuth and dip (radians, as Vector3.CreateNormalVector
+        ''' takes them), its axes turned by rotation about the normal.
+        ''' </summary>
+        Public Sub New(origin As Point3, azimuth As Double, dip As Double, rotation As Double)
+            Me.New(origin, rotatedAxes(Vector3.CreateNormalVector(azimuth, dip), rotation)(0), rotatedAxes(Vector3.CreateNormalVector(azimuth, dip), rotation)(1))
+        End Sub
+
+        ''' <summary>
+        ''' The plane itself, with its point nearest the world origin as origin.
+        ''' </summary>
+        Public Sub New(plane As Plane3)
+            Me.New(plane.arbitraryPoint(), plane.normal)
+        End Sub
+
+        Public Sub New(plane As Plane3, origin As Point3)
+            Me.New(origin, plane.normal)
+        End Sub
+
+        Private Shared Function horizontalAxis(normal As Vector3) As Vector3
+            Dim u As Vector3 = Vector3.Up.crossProduct(normal)
+            Return If(u.magnitude() < Vector3.Epsilon, Vector3.East, u.norm())
+        End Function
+
+        Private Shared Function rotatedAxes(normal As Vector3, rotation As Double) As Vector3()
+            Dim u As Vector3 = normal.Rotate(rotation, horizontalAxis(normal))
+            Return {u, normal.crossProduct(u)}
+        End Function
+
         Public ReadOnly Property uVector() As Vector3
             Get
                 Return uVector_
@@ -237,6 +284,12 @@ Namespace Common.Math.Geometry
 
         Public Class DataSaveClass
             Public Sub New()
+            End Sub
+
+            Public Sub New(plane As CoordinatePlane3)
+                uVector = plane.uVector_.GetDataSaveObject()
+                vVector = plane.vVector_.GetDataSaveObject()
+                origin = ZaltaLor.Serialization.Point3DP.GetDataPackage(plane.origin_)
             End Sub
 
             ''' <summary>

@@ -141,6 +141,7 @@ Namespace Common.Math.Geometry
 			End While
 			Return complexPolygons
 		End Function
+		<System.Runtime.CompilerServices.Extension()>
 		Public Function GetRect(plane As Plane3, center_point As Point3, width As Double, height As Double, Optional rotation As Double = 0) As Polyline
 			Dim halfWidth As Double
 			Dim halfHeight As Double
@@ -166,7 +167,7 @@ Namespace Common.Math.Geometry
 			p2 = Point3Extensions.rotateAboutZ(p2, rotation)
 			p3 = Point3Extensions.rotateAboutZ(p3, rotation)
 			p4 = Point3Extensions.rotateAboutZ(p4, rotation)
-			Return New Polyline(New Point3() {LocalCoordinates.To_World(coordinate_plane, p1), LocalCoordinates.To_World(coordinate_plane, p2), LocalCoordinates.To_World(coordinate_plane, p3), LocalCoordinates.To_World(coordinate_plane, p4)})
+			Return New Polyline(New List(Of Point3)(New Point3() {LocalCoordinates.To_World(coordinate_plane, p1), LocalCoordinates.To_World(coordinate_plane, p2), LocalCoordinates.To_World(coordinate_plane, p3), LocalCoordinates.To_World(coordinate_plane, p4)}))
 		End Function
 		Public Function GetGeneralFormEquation(plane As Plane3, display_digits As Integer, display_trailing_zeros As Boolean) As String
 			Dim eQStr As String
@@ -221,6 +222,7 @@ Namespace Common.Math.Geometry
 			End If
 			Return retVal
 		End Function
+		<System.Runtime.CompilerServices.Extension()>
 		Public Function EffectivelyEqualValue(vector1 As Vector3, vector2 As Vector3, Optional precision As Double = 0.00001) As Boolean
 			Dim bX As Boolean
 			' Two nulls count as equal and one null as unequal; otherwise each component must

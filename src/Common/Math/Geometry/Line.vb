@@ -14,6 +14,37 @@ Namespace Common.Math.Geometry
         Private ReadOnly _direction As Vector3
 
         ''' <summary>
+        ''' A line through point along direction, which is normalized.
+        ''' </summary>
+        Public Sub New(ByVal point As Point3, ByVal direction As Vector3)
+            _point = point
+            _direction = direction.norm()
+        End Sub
+
+        ''' <summary>
+        ''' The line through p1 and p2, directed from p1 to p2.
+        ''' </summary>
+        Public Sub New(ByVal p1 As Point3, ByVal p2 As Point3)
+            Me.New(p1, p2 - p1)
+        End Sub
+
+        ''' <summary>
+        ''' The line where two planes meet; parallel planes give NaN.
+        ''' </summary>
+        Public Sub New(ByVal plane1 As Plane3, ByVal plane2 As Plane3)
+            Me.New(pointOnBoth(plane1, plane2), Vector3.cross(plane1.normal, plane2.normal))
+        End Sub
+
+        ''' <summary>
+        ''' With u = n1 x n2, the point (-d1 (n2 x u) - d2 (u x n1)) / u·u lies on both planes.
+        ''' </summary>
+        Private Shared Function pointOnBoth(ByVal plane1 As Plane3, ByVal plane2 As Plane3) As Point3
+            Dim u As Vector3 = Vector3.cross(plane1.normal, plane2.normal)
+            Dim p As Vector3 = (1 / u.dotProduct(u)) * (-plane1.d * Vector3.cross(plane2.normal, u) - plane2.d * Vector3.cross(u, plane1.normal))
+            Return CType(p, Point3)
+        End Function
+
+        ''' <summary>
         ''' Returns the normalized direction vector
         ''' </summary>
         Public ReadOnly Property Direction As Vector3
@@ -145,6 +176,12 @@ Namespace Common.Math.Geometry
         Inherits Line
 
         Private ReadOnly _length As Double
+
+        Public Sub New(ByVal p1 As Point3, ByVal p2 As Point3)
+            MyBase.New(p1, p2)
+            SecondPoint = p2
+            _length = Point3.distanceBetween(p1, p2)
+        End Sub
 
         ''' <summary>
         ''' Returns second point of segment

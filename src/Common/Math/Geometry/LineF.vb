@@ -11,6 +11,14 @@ Public Class LineF
 
     Private m_point As PointF
     Private m_dir As VectorF
+
+    ''' <summary>
+    ''' The line through p1 and p2; Direction runs from p1 to p2 with their distance as length.
+    ''' </summary>
+    Public Sub New(ByVal p1 As PointF, ByVal p2 As PointF)
+        m_point = p1
+        m_dir = New VectorF(p2.X - p1.X, p2.Y - p1.Y)
+    End Sub
     ''' <summary>
     ''' Direction
     ''' </summary>

@@ -382,7 +382,7 @@ Namespace Common.Math.Geometry
         ''' duplicate counts are ignored, and two empty lists compare equal.
         ''' </summary>
         Public Shared Function ScrambledEquals(ByVal list1 As IEnumerable(Of LineSegmentF), ByVal list2 As IEnumerable(Of LineSegmentF), ByVal precision As Double) As Boolean
-            Dim comparer As New Geometry.LineSegmentFPrecisionComparer(precision)
+            Dim comparer As New LineSegmentFPrecisionComparer(precision)
             Dim cnt1 = list1.Except(list2, comparer).Any() ' Viel schneller als Count
             Dim cnt2 = list2.Except(list1, comparer).Any() ' Viel schneller als Count
             Return Not cnt2 AndAlso Not cnt1

@@ -5,57 +5,18 @@ Imports iRing.Utilities.Math
 Namespace Common.Math.Geometry
 Partial Public Class Mesh
 
-#Region "CutByCurve private functions"
-
-    ''' <summary>
-    ''' This field and the ones below are Shared, so every Mesh instance uses the same state, and
-    ''' two cuts running at once would mix their data. This list collects the two-point segments
-    ''' found by AddTrianglesCut.
-    ''' </summary>
-    Private Shared _listOfCut As List(Of PiecewiseLinearPath3)
-    ''' <summary>
-    ''' Dictionary of preserved replaced triangles
-    ''' </summary>
-    Private Shared _replacedTriangles As Dictionary(Of TrianglePointIndexSet, TrianglePointIndexSet)
-    ''' <summary>
-    ''' Dictionary of preserved shared lines replacements for current point including parent hierrarchy
-    ''' </summary>
-    Private Shared _brokenLines As Dictionary(Of EdgeIndexSet, TrianglePointIndexSet)
-    ''' <summary>
-    ''' dictionary of shared lines parents, parent of parent and so on. Each element represent broken child line, it contains reference to parent one
-    ''' </summary>
-    Private Shared _brokenLinesHierarchy As Dictionary(Of EdgeIndexSet, EdgeIndexSet)
-    ''' <summary>
-    ''' Dictionary used for detection of new vertices that was already added. It contains also points of triangles intersections.
-    ''' </summary>
-    Private Shared _newVerticesDictionary As Dictionary(Of Tuple(Of EdgeIndexSet, TrianglePointIndexSet), Int32)
-    ''' <summary>
-    ''' Dictionary used for detection of new vertices that was already added.
-    ''' </summary>
-    Private Shared _addedIntersectionsToIndexDictionary As Dictionary(Of SubsequentIndeces, Int32)
-    ''' <summary>
-    ''' Every index set in this class indexes into this list, and new intersection points are
-    ''' appended to it.
-    ''' </summary>
-    Private Shared _newVerticesListSetAside As List(Of Point3)
-    ''' <summary>
-    ''' Counter handed out as the index of each new intersection point.
-    ''' </summary>
-    Private Shared _addedIntersections As Int32
-
-#End Region
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function AddLinesIntersection(ByVal pointIndexSet1 As EdgeIndexSet, ByVal pointIndexSet2 As EdgeIndexSet _
+    Private Function addIntersectionPoint(ByVal pointIndexSet1 As EdgeIndexSet, ByVal pointIndexSet2 As EdgeIndexSet _
     , ByVal edge As Line, ByVal tolerance As Double) As Int32
         ' When one edge has already been broken against a triangle, the crossing is taken as the
         ' point where the other edge meets that triangle's plane.
-        If _brokenLines.ContainsKey(pointIndexSet1) Then
-            Return AddPointLineIntersection(pointIndexSet2, _brokenLines(pointIndexSet1), edge, tolerance)
-        ElseIf _brokenLines.ContainsKey(pointIndexSet2) Then
-            Return AddPointLineIntersection(pointIndexSet1, _brokenLines(pointIndexSet2), edge, tolerance)
+        If keyPtIndexesToPtIndexSets.ContainsKey(pointIndexSet1) Then
+            Return addIntersectionPoint(pointIndexSet2, keyPtIndexesToPtIndexSets(pointIndexSet1), edge, tolerance)
+        ElseIf keyPtIndexesToPtIndexSets.ContainsKey(pointIndexSet2) Then
+            Return addIntersectionPoint(pointIndexSet1, keyPtIndexesToPtIndexSets(pointIndexSet2), edge, tolerance)
         Else
-            ' This is reached only when neither edge is in _brokenLines. Both edges are then
+            ' This is reached only when neither edge is in keyPtIndexesToPtIndexSets. Both edges are then
             ' mapped to their oldest ancestor, so every child piece of the same original edge
             ' yields the same cached key.
             pointIndexSet1 = GetParentOfBroken(pointIndexSet1)
@@ -66,8 +27,8 @@ Partial Public Class Mesh
         ' current intersection dictionary index
         Dim key As New SubsequentIndeces(pointIndexSet1, pointIndexSet2)
 
-        If _addedIntersectionsToIndexDictionary.ContainsKey(key) Then
-            Return _addedIntersectionsToIndexDictionary(key)
+        If newIntersectPtIndexAndAngularNightbor.ContainsKey(key) Then
+            Return newIntersectPtIndexAndAngularNightbor(key)
         End If
 
         ' Ordering the pair by hash code means the crossing point always comes from the same one
@@ -80,20 +41,20 @@ Partial Public Class Mesh
             pointIndexSet2 = swap
         End If
 
-        Dim l1 As New LineSegment(_newVerticesListSetAside(pointIndexSet1.V1), _newVerticesListSetAside(pointIndexSet1.V2))
-        Dim l2 As New LineSegment(_newVerticesListSetAside(pointIndexSet2.V1), _newVerticesListSetAside(pointIndexSet2.V2))
+        Dim l1 As New LineSegment(newPoints(pointIndexSet1.I0), newPoints(pointIndexSet1.I1))
+        Dim l2 As New LineSegment(newPoints(pointIndexSet2.I0), newPoints(pointIndexSet2.I1))
 
         ' calculate the intersection point and add it
         Dim ipoint As Point3 = l1.getPointAt(Line.getSkewComponents(l1, l2).Item1)
-        _newVerticesListSetAside.Add(ipoint)
+        newPoints.Add(ipoint)
 
         ' add this one to the dictionary of already added intersections
-        _addedIntersectionsToIndexDictionary.Add(key, _addedIntersections)
+        newIntersectPtIndexAndAngularNightbor.Add(key, startPtInx)
         ' The returned value is the running count taken before the increment. This counter is
-        ' shared with AddPointLineIntersection and counts only points added by these two methods,
-        ' independent of the length of _newVerticesListSetAside.
-        Dim index As Int32 = _addedIntersections
-        _addedIntersections += 1
+        ' shared with addIntersectionPoint and counts only points added by these two methods,
+        ' independent of the length of newPoints.
+        Dim index As Int32 = startPtInx
+        startPtInx += 1
         Return index
     End Function
 
@@ -108,8 +69,8 @@ Partial Public Class Mesh
         ' The walk goes from child to parent until an edge has no entry or maps to itself. The
         ' self-link check ends the walk, so the hierarchy must hold no cycle through two or more
         ' edges or this loop never ends.
-        While _brokenLinesHierarchy.ContainsKey(key)
-            parent = _brokenLinesHierarchy(key)
+        While ptIndexPairsToPairsToSplit.ContainsKey(key)
+            parent = ptIndexPairsToPairsToSplit(key)
             If parent.Equals(key) Then
                 Exit While
             End If
@@ -119,37 +80,37 @@ Partial Public Class Mesh
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function AddPointLineIntersection(ByVal pointIndexSet As EdgeIndexSet, ByVal triangleIndexes As TrianglePointIndexSet _
+    Private Function addIntersectionPoint(ByVal pointIndexSet As EdgeIndexSet, ByVal triangleIndexes As TrianglePointIndexSet _
         , ByVal edge As Line, ByVal tolerance As Double) As Int32
 
         ' Follows replacements to the newest triangle, so a triangle split earlier is keyed by
         ' whatever now stands in its place.
-        While _replacedTriangles.ContainsKey(triangleIndexes)
-            triangleIndexes = _replacedTriangles(triangleIndexes)
+        While ptIndexSetsToSplitPtIndexSets.ContainsKey(triangleIndexes)
+            triangleIndexes = ptIndexSetsToSplitPtIndexSets(triangleIndexes)
         End While
         pointIndexSet = GetParentOfBroken(pointIndexSet)
         Dim triangleIndexesWithEdgeInfo As Tuple(Of EdgeIndexSet, TrianglePointIndexSet) = New Tuple(Of EdgeIndexSet, TrianglePointIndexSet)(pointIndexSet, triangleIndexes)
 
         ' The cache is keyed by root edge and current triangle, so repeated calls for any piece of
         ' the same edge against the same triangle reuse one vertex.
-        If _newVerticesDictionary.ContainsKey(triangleIndexesWithEdgeInfo) Then
-            Return _newVerticesDictionary(triangleIndexesWithEdgeInfo)
+        If newIntersectPtIndexesToNewPtIndexSets.ContainsKey(triangleIndexesWithEdgeInfo) Then
+            Return newIntersectPtIndexesToNewPtIndexSets(triangleIndexesWithEdgeInfo)
         End If
-        Dim l1 As LineSegment = New LineSegment(_newVerticesListSetAside(pointIndexSet.V1), _newVerticesListSetAside(pointIndexSet.V2))
-        Dim pl2 As Plane3 = GetPlaneOfTriangle(triangleIndexes)
+        Dim l1 As LineSegment = New LineSegment(newPoints(pointIndexSet.I0), newPoints(pointIndexSet.I1))
+        Dim pl2 As Plane3 = getTrianglePlane(triangleIndexes)
         ' The point is where the edge's line meets the triangle's plane; its position inside the
         ' triangle is not tested here.
         Dim ipoint As Point3 = Intersections.LineIntersectionPoint(pl2, l1)
-        _newVerticesListSetAside.Add(ipoint)
-        _newVerticesDictionary.Add(triangleIndexesWithEdgeInfo, _addedIntersections)
-        Dim index As Int32 = _addedIntersections
-        _addedIntersections += 1
+        newPoints.Add(ipoint)
+        newIntersectPtIndexesToNewPtIndexSets.Add(triangleIndexesWithEdgeInfo, startPtInx)
+        Dim index As Int32 = startPtInx
+        startPtInx += 1
         Return index
 
     End Function
 
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function RemapScalarParameter(ByRef start As Double, ByRef [end] As Double) As Boolean
+    Private Function orderInterval(ByRef start As Double, ByRef [end] As Double) As Boolean
         Dim temp As Double
         Dim turn As Boolean = [end] < start
         If Not turn Then
@@ -165,14 +126,14 @@ Partial Public Class Mesh
     Private Sub SetTriangleLinkInformation(ByVal from As EdgeIndexSet, ByVal [to] As EdgeIndexSet())
         ' Child edges are linked only when the parent edge is already in the hierarchy; an edge
         ' with no entry gets no children recorded.
-        Dim exists As Boolean = _brokenLinesHierarchy.ContainsKey(from)
+        Dim exists As Boolean = ptIndexPairsToPairsToSplit.ContainsKey(from)
         If Not exists Then
             Return
         End If
         For Each member As EdgeIndexSet In [to]
             ' Existing entries are kept, so a child edge keeps the first parent it was linked to.
-            If Not _brokenLinesHierarchy.ContainsKey(member) Then
-                _brokenLinesHierarchy.Add(member, from)
+            If Not ptIndexPairsToPairsToSplit.ContainsKey(member) Then
+                ptIndexPairsToPairsToSplit.Add(member, from)
             End If
         Next
     End Sub
@@ -182,7 +143,7 @@ Partial Public Class Mesh
     ''' Either way four triangles result, and the broken edge's two halves are linked to it.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleFromEdgeToInnerPoint(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
+    Private Function splitTriangleEdgeToInterior(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
         , ByVal innerPoint As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint)
@@ -202,11 +163,11 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' Uses the same four-triangle layouts as SplitTriangleFromEdgeToInnerPoint with the meaning of
+    ''' Uses the same four-triangle layouts as splitTriangleEdgeToInterior with the meaning of
     ''' swapped reversed: True puts edgePoint on Vertex2–Vertex3, False on Vertex1–Vertex3.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleFromInnerPointToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
+    Private Function splitTriangleInteriorToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
         , ByVal innerPoint As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint)
@@ -230,7 +191,7 @@ Partial Public Class Mesh
     ''' is recorded. The result has five triangles.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleByTwoInnerPoints(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint1 As Int32 _
+    Private Function splitTriangleInteriorToInterior(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint1 As Int32 _
         , ByVal innerPoint2 As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint1)
@@ -255,7 +216,7 @@ Partial Public Class Mesh
     ''' broken edges are linked to their halves.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleByTwoEdgePoints(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint1 As Int32 _
+    Private Function splitTriangleEdgeToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint1 As Int32 _
         , ByVal edgePoint2 As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, edgePoint1)
@@ -279,7 +240,7 @@ Partial Public Class Mesh
     ''' edgePoint to Vertex3.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleAtEdgePoint(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32) As TrianglePointIndexSet()
+    Private Function splitEdgeTriangleAtPoint(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32) As TrianglePointIndexSet()
         Dim first As New TrianglePointIndexSet(triangle.Vertex1, edgePoint, triangle.Vertex3)
         Dim second As New TrianglePointIndexSet(edgePoint, triangle.Vertex2, triangle.Vertex3)
         SetTriangleLinkInformation(New EdgeIndexSet(triangle.Vertex1, triangle.Vertex2), New EdgeIndexSet() {New EdgeIndexSet(triangle.Vertex1, edgePoint), New EdgeIndexSet(edgePoint, triangle.Vertex2)})
@@ -291,7 +252,7 @@ Partial Public Class Mesh
     ''' swapped = True edgePoint1 is the one next to Vertex2, otherwise the one next to Vertex1.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleAtTwoEdgePoints(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint1 As Int32 _
+    Private Function splitEdgeTriangleAtPoints(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint1 As Int32 _
         , ByVal edgePoint2 As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(edgePoint1, triangle.Vertex2, triangle.Vertex3)
@@ -313,7 +274,7 @@ Partial Public Class Mesh
     ''' triangles, and only Vertex1–Vertex2 is recorded as broken.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleAtEdgePointAndInnerPoint(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint As Int32 _
+    Private Function splitVertexTriangleInteriorAndEdge(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint As Int32 _
         , ByVal edgePoint As Int32) As TrianglePointIndexSet()
         Dim first As New TrianglePointIndexSet(triangle.Vertex1, innerPoint, triangle.Vertex3)
         Dim second As New TrianglePointIndexSet(triangle.Vertex1, edgePoint, innerPoint)
@@ -324,10 +285,10 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' Produces the same two triangles and the same edge link as SplitTriangleAtEdgePoint.
+    ''' Produces the same two triangles and the same edge link as splitEdgeTriangleAtPoint.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleFromVertex(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32) As TrianglePointIndexSet()
+    Private Function splitVertexTriangleToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32) As TrianglePointIndexSet()
         Dim first As New TrianglePointIndexSet(triangle.Vertex1, edgePoint, triangle.Vertex3)
         Dim second As New TrianglePointIndexSet(edgePoint, triangle.Vertex2, triangle.Vertex3)
         SetTriangleLinkInformation(New EdgeIndexSet(triangle.Vertex1, triangle.Vertex2), New EdgeIndexSet() {New EdgeIndexSet(triangle.Vertex1, edgePoint), New EdgeIndexSet(edgePoint, triangle.Vertex2)})
@@ -338,7 +299,7 @@ Partial Public Class Mesh
     ''' Gives five triangles; no original edge is broken, so no link information is recorded.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleAtInnerPoints(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint1 As Int32 _
+    Private Function splitVertexTriangleAtInteriorPoints(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint1 As Int32 _
         , ByVal innerPoint2 As Int32) As TrianglePointIndexSet()
         Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint1)
         Dim second As New TrianglePointIndexSet(triangle.Vertex1, innerPoint1, innerPoint2)
@@ -352,7 +313,7 @@ Partial Public Class Mesh
     ''' Fans the triangle around innerPoint into three; no edge is broken.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function SplitTriangleAtInnerPoint(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint As Int32) As TrianglePointIndexSet()
+    Private Function splitVertexTriangleToInterior(ByVal triangle As TrianglePlaneIntersection, ByVal innerPoint As Int32) As TrianglePointIndexSet()
         Dim first As New TrianglePointIndexSet(triangle.Vertex1, innerPoint, triangle.Vertex3)
         Dim second As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint)
         Dim third As New TrianglePointIndexSet(innerPoint, triangle.Vertex2, triangle.Vertex3)
@@ -361,13 +322,13 @@ Partial Public Class Mesh
 
     ''' <summary>
     ''' Computes the segment where triangle1 and triangle2 overlap along their common line and
-    ''' appends it to _listOfCut. Both extents are expressed as parameters on one cutLine so they
+    ''' appends it to intersectionPaths. Both extents are expressed as parameters on one cutLine so they
     ''' can be compared.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
     Private Sub AddTrianglesCut(ByVal triangle1 As TrianglePointIndexSet, ByVal triangle2 As TrianglePointIndexSet)
-        Dim plane1 As Plane3 = GetPlaneOfTriangle(triangle1)
-        Dim intersection2 As TrianglePlaneIntersection = GetTrianglePlaneIntersection(triangle2, plane1)
+        Dim plane1 As Plane3 = getTrianglePlane(triangle1)
+        Dim intersection2 As TrianglePlaneIntersection = classifyTriangleAgainstPlane(triangle2, plane1)
         Dim cutLine As Line = Nothing
         Select Case intersection2.Kind
             ' A triangle that misses plane1 or lies in it produces no cut.
@@ -375,8 +336,8 @@ Partial Public Class Mesh
                 Return
         End Select
 
-        Dim plane2 As Plane3 = GetPlaneOfTriangle(triangle2)
-        Dim intersection1 As TrianglePlaneIntersection = GetTrianglePlaneIntersection(triangle1, plane2)
+        Dim plane2 As Plane3 = getTrianglePlane(triangle2)
+        Dim intersection1 As TrianglePlaneIntersection = classifyTriangleAgainstPlane(triangle1, plane2)
         If intersection1.Kind = TrianglePlaneIntersectionKind.None Then
             Return
         End If
@@ -387,10 +348,10 @@ Partial Public Class Mesh
             ' cutLine meets edges Vertex1–Vertex3 and Vertex2–Vertex3.
             Case TrianglePlaneIntersectionKind.CrossesTwoEdges
                 cutLine = New Line(plane2, plane1)
-                start2 = Line.getSkewComponents(cutLine, New Line(_newVerticesListSetAside(intersection2.Vertex1), _newVerticesListSetAside(intersection2.Vertex3))).Item1
-                end2 = Line.getSkewComponents(cutLine, New Line(_newVerticesListSetAside(intersection2.Vertex2), _newVerticesListSetAside(intersection2.Vertex3))).Item1
+                start2 = Line.getSkewComponents(cutLine, New Line(newPoints(intersection2.Vertex1), newPoints(intersection2.Vertex3))).Item1
+                end2 = Line.getSkewComponents(cutLine, New Line(newPoints(intersection2.Vertex2), newPoints(intersection2.Vertex3))).Item1
             Case TrianglePlaneIntersectionKind.EdgeInPlane
-                Dim edgeSegment As New LineSegment(_newVerticesListSetAside(intersection2.Vertex1), _newVerticesListSetAside(intersection2.Vertex2))
+                Dim edgeSegment As New LineSegment(newPoints(intersection2.Vertex1), newPoints(intersection2.Vertex2))
                 ' Here cutLine is the edge itself, so its range is taken as 0 to the edge length,
                 ' and the parameters for triangle1 below are measured on this segment.
                 start2 = 0.0
@@ -399,9 +360,9 @@ Partial Public Class Mesh
             ' Vertex3 lies in plane1 and edge Vertex1–Vertex2 crosses it, so the cut runs from
             ' Vertex3 to that crossing.
             Case TrianglePlaneIntersectionKind.VertexInPlane
-                Dim edgeLine As New Line(_newVerticesListSetAside(intersection2.Vertex1), _newVerticesListSetAside(intersection2.Vertex2))
+                Dim edgeLine As New Line(newPoints(intersection2.Vertex1), newPoints(intersection2.Vertex2))
                 Dim crossing As Point3 = Intersections.LineIntersectionPoint(plane1, edgeLine)
-                Dim vertexSegment As New LineSegment(_newVerticesListSetAside(intersection2.Vertex3), crossing)
+                Dim vertexSegment As New LineSegment(newPoints(intersection2.Vertex3), crossing)
                 start2 = 0.0
                 end2 = vertexSegment.Length
                 cutLine = vertexSegment
@@ -412,21 +373,21 @@ Partial Public Class Mesh
             Case TrianglePlaneIntersectionKind.CrossesTwoEdges
                 ' triangle1 is measured on the cutLine chosen above, never on a line of its own,
                 ' so both intervals share one parameter.
-                start1 = Line.getSkewComponents(cutLine, New Line(_newVerticesListSetAside(intersection1.Vertex1), _newVerticesListSetAside(intersection1.Vertex3))).Item1
-                end1 = Line.getSkewComponents(cutLine, New Line(_newVerticesListSetAside(intersection1.Vertex2), _newVerticesListSetAside(intersection1.Vertex3))).Item1
+                start1 = Line.getSkewComponents(cutLine, New Line(newPoints(intersection1.Vertex1), newPoints(intersection1.Vertex3))).Item1
+                end1 = Line.getSkewComponents(cutLine, New Line(newPoints(intersection1.Vertex2), newPoints(intersection1.Vertex3))).Item1
             Case TrianglePlaneIntersectionKind.EdgeInPlane
-                start1 = cutLine.getProjectionComponentOf(_newVerticesListSetAside(intersection1.Vertex1))
-                end1 = cutLine.getProjectionComponentOf(_newVerticesListSetAside(intersection1.Vertex2))
+                start1 = cutLine.getProjectionComponentOf(newPoints(intersection1.Vertex1))
+                end1 = cutLine.getProjectionComponentOf(newPoints(intersection1.Vertex2))
             Case TrianglePlaneIntersectionKind.VertexInPlane
-                Dim edgeLine1 As New Line(_newVerticesListSetAside(intersection1.Vertex1), _newVerticesListSetAside(intersection1.Vertex2))
-                start1 = cutLine.getProjectionComponentOf(_newVerticesListSetAside(intersection1.Vertex3))
+                Dim edgeLine1 As New Line(newPoints(intersection1.Vertex1), newPoints(intersection1.Vertex2))
+                start1 = cutLine.getProjectionComponentOf(newPoints(intersection1.Vertex3))
                 end1 = Line.getSkewComponents(cutLine, edgeLine1).Item1
         End Select
 
         ' Both intervals are put in ascending order so the test below can compare each end with
         ' the other start.
-        Dim turned2 As Boolean = RemapScalarParameter(start2, end2)
-        Dim turned1 As Boolean = RemapScalarParameter(start1, end1)
+        Dim turned2 As Boolean = orderInterval(start2, end2)
+        Dim turned1 As Boolean = orderInterval(start1, end1)
 
         ' Intervals that overlap by less than Epsilon count as disjoint. For example, [0, 1] and
         ' [1, 2] give 1 - 0.00000001 < 1, so triangles that only touch at a point yield no cut.
@@ -441,7 +402,7 @@ Partial Public Class Mesh
             Return
         End If
         ' The cut is a two-point path from the start to the end of the overlap on cutLine.
-        _listOfCut.Add(New PiecewiseLinearPath3(New Point3() {cutLine.getPointAt(overlap.Item1), cutLine.getPointAt(overlap.Item2)}))
+        intersectionPaths.Add(New PiecewiseLinearPath3(New Point3() {cutLine.getPointAt(overlap.Item1), cutLine.getPointAt(overlap.Item2)}))
     End Sub
 
     <MethodImpl(MethodImplOptions.NoInlining)>

@@ -1,6 +1,7 @@
 Imports ZaltaLor.Common.Math.LinearAlgebra
 Imports System.Runtime.CompilerServices
 Imports ZaltaLor.Common.Math
+Imports PointIndexSet = ZaltaLor.Common.Math.Geometry.EdgeIndexSet
 
 Namespace Common.Math.Geometry
 Partial Public Class Mesh
@@ -42,8 +43,8 @@ Partial Public Class Mesh
                 curves.Add(
                     New PiecewiseLinearPath3(
                         New Point3() {
-                            _points(edge.Key.p1),
-                            _points(edge.Key.p2)
+                            _points(edge.Key.I0),
+                            _points(edge.Key.I1)
                         }
                     )
                 )
@@ -62,8 +63,8 @@ Partial Public Class Mesh
                 curves.Add(
                     New PiecewiseLinearPath3(
                         New Point3() {
-                            _points(edge.Key.p1),
-                            _points(edge.Key.p2)
+                            _points(edge.Key.I0),
+                            _points(edge.Key.I1)
                         }
                     )
                 )
@@ -82,8 +83,8 @@ Partial Public Class Mesh
                 curves.Add(
                     New PiecewiseLinearPath3(
                         New Point3() {
-                            _points(edge.Key.p1),
-                            _points(edge.Key.p2)
+                            _points(edge.Key.I0),
+                            _points(edge.Key.I1)
                         }
                     )
                 )
@@ -300,7 +301,7 @@ Partial Public Class Mesh
                 ' neighbour is paired with the nearest unmatched neighbour of the partner point in
                 ' mesh2, as long as the two are closer than the limit.
                 For Each edge As PointIndexSet In mesh1Edges(mesh1PointIndex)
-                    Dim newMesh1PointIndex As Integer = edge.getOtherPointIndex(mesh1PointIndex)
+                    Dim newMesh1PointIndex As Integer = edge.Other(mesh1PointIndex)
                     If meshOneVerticesDone.Contains(newMesh1PointIndex) Then Continue For
 
                     shortestLength = Double.PositiveInfinity
@@ -309,7 +310,7 @@ Partial Public Class Mesh
                     Dim newMesh2PointIndex As Integer = 0
                     If mesh2Edges.ContainsKey(mesh2PointIndex) Then
                         For Each edge2 As PointIndexSet In mesh2Edges(mesh2PointIndex)
-                            Dim mesh2PointIndexTemp As Integer = edge2.getOtherPointIndex(mesh2PointIndex)
+                            Dim mesh2PointIndexTemp As Integer = edge2.Other(mesh2PointIndex)
                             If meshTwoVerticesDone.Contains(mesh2PointIndexTemp) Then Continue For
                             Dim edgeLengthBetweenMeshes As Double = mesh1._points(newMesh1PointIndex).distanceTo(mesh2._points(mesh2PointIndexTemp))
                             If edgeLengthBetweenMeshes < shortestLength Then

@@ -1,4 +1,5 @@
 Imports System.Threading.Tasks
+Imports VertexKey = System.Int32
 
 Namespace Common.Math.Geometry
 Partial Public Class Mesh
@@ -361,6 +362,19 @@ nextjLoop:
   Private Class Edge
     Private vertex1 As VertexKey
     Private vertex2 As VertexKey
+
+    Public Sub New(startIndex As Integer, endIndex As Integer)
+      vertex1 = startIndex
+      vertex2 = endIndex
+    End Sub
+
+    Public Function StartIndex() As Integer
+      Return vertex1
+    End Function
+
+    Public Function EndIndex() As Integer
+      Return vertex2
+    End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
       If Not TypeOf obj Is Edge Then

@@ -18,10 +18,10 @@ Partial Public Class Mesh
     Private Shared splitNumber As Integer
     Private Shared intersectionPaths As List(Of PiecewiseLinearPath3)
     Private Shared ptIndexSetsToSplitPtIndexSets As Dictionary(Of TrianglePointIndexSet, TrianglePointIndexSet)
-    Private Shared keyPtIndexesToPtIndexSets As Dictionary(Of Global.ZaltaLor.OrderedNumberPair, TrianglePointIndexSet)
-    Private Shared ptIndexPairsToPairsToSplit As Dictionary(Of Global.ZaltaLor.OrderedNumberPair, Global.ZaltaLor.OrderedNumberPair)
-    Private Shared newIntersectPtIndexesToNewPtIndexSets As Dictionary(Of Tuple(Of Global.ZaltaLor.OrderedNumberPair, TrianglePointIndexSet), Integer)
-    Private Shared newIntersectPtIndexAndAngularNightbor As Dictionary(Of PointInTriangleMesh, Integer)
+    Private Shared keyPtIndexesToPtIndexSets As Dictionary(Of EdgeIndexSet, TrianglePointIndexSet)
+    Private Shared ptIndexPairsToPairsToSplit As Dictionary(Of EdgeIndexSet, EdgeIndexSet)
+    Private Shared newIntersectPtIndexesToNewPtIndexSets As Dictionary(Of Tuple(Of EdgeIndexSet, TrianglePointIndexSet), Integer)
+    Private Shared newIntersectPtIndexAndAngularNightbor As Dictionary(Of SubsequentIndeces, Integer)
     Private Shared newPoints As List(Of Point3)
     Private Shared startPtInx As Integer
     Private Shared newTriPtIndexSets As List(Of TrianglePointIndexSet)
@@ -54,9 +54,9 @@ Partial Public Class Mesh
 
         Dim center As Point3 = Point3.midpoint(boundingBox.Item1, boundingBox.Item2)
 
-        Dim rootCell As New Cell(center.x - dxyz / 2, center.x + dxyz / 2, center.y - dxyz / 2, center.y + dxyz / 2, center.z - dxyz / 2, center.z + dxyz / 2)
+        Dim rootCell As New octreebound(center.x - dxyz / 2, center.x + dxyz / 2, center.y - dxyz / 2, center.y + dxyz / 2, center.z - dxyz / 2, center.z + dxyz / 2)
 
-        Dim rootNode As New CellNode()
+        Dim rootNode As New OctreeNode()
 
         ' Restart the shared subdivision counter before building a new cell tree.
         splitNumber = 1
@@ -91,14 +91,14 @@ Partial Public Class Mesh
     End Function
 
     Private Sub CellMain()
-        Dim cellBoundaryPoints As Cell
-        Dim redueOrReturnCellNode As CellNode
+        Dim cellBoundaryPoints As octreebound
+        Dim redueOrReturnCellNode As OctreeNode
 
         splitNumber = 1
 
         cellBoundaryPoints = CellGetCell(points)
 
-        redueOrReturnCellNode = New CellNode()
+        redueOrReturnCellNode = New OctreeNode()
 
         For Each newTriPTIndexSet As TrianglePointIndexSet In Me._triangleIndices
             CellSplitMeshInTriangleideCell(newTriPTIndexSet, redueOrReturnCellNode, cellBoundaryPoints, 0)
@@ -113,8 +113,8 @@ Partial Public Class Mesh
     ''' This is the same root cube as in findSelfIntersections: the side is the largest bounding box
     ''' extent, centred on the box.
     ''' </summary>
-    Private Function CellGetCell(points As IEnumerable(Of Point3)) As Cell
-        Dim cellBoundaryPoints As Cell
+    Private Function CellGetCell(points As IEnumerable(Of Point3)) As octreebound
+        Dim cellBoundaryPoints As octreebound
         Dim boundingBox As Tuple(Of Point3, Point3) = Point3ListExtensions.boundingBox(points)
 
         Dim dx As Double = boundingBox.Item2.x - boundingBox.Item1.x
@@ -124,7 +124,7 @@ Partial Public Class Mesh
 
         Dim center As Point3 = Point3.midpoint(boundingBox.Item1, boundingBox.Item2)
 
-        cellBoundaryPoints = New Cell(center.x - dxyz / 2, center.x + dxyz / 2, center.y - dxyz / 2, center.y + dxyz / 2, center.z - dxyz / 2, center.z + dxyz / 2)
+        cellBoundaryPoints = New octreebound(center.x - dxyz / 2, center.x + dxyz / 2, center.y - dxyz / 2, center.y + dxyz / 2, center.z - dxyz / 2, center.z + dxyz / 2)
 
         Return cellBoundaryPoints
     End Function
@@ -134,13 +134,13 @@ Partial Public Class Mesh
     ''' </summary>
     Public Function withoutSelfIntersections() As Mesh
 
-        Dim cellBoundaryPoints As Cell
-        Dim highLevelCellNode As CellNode
+        Dim cellBoundaryPoints As octreebound
+        Dim highLevelCellNode As OctreeNode
         Dim mesh As Mesh
 
-        newIntersectPtIndexesToNewPtIndexSets = New Dictionary(Of Tuple(Of Global.ZaltaLor.OrderedNumberPair, TrianglePointIndexSet), Integer)
+        newIntersectPtIndexesToNewPtIndexSets = New Dictionary(Of Tuple(Of EdgeIndexSet, TrianglePointIndexSet), Integer)
 
-        newIntersectPtIndexAndAngularNightbor = New Dictionary(Of PointInTriangleMesh, Integer)
+        newIntersectPtIndexAndAngularNightbor = New Dictionary(Of SubsequentIndeces, Integer)
 
         newPoints = New List(Of Point3)(Me._points)
         newTriPtIndexSets = New List(Of TrianglePointIndexSet)
@@ -151,7 +151,7 @@ Partial Public Class Mesh
 
         cellBoundaryPoints = CellGetCell(Me._points)
 
-        highLevelCellNode = New CellNode()
+        highLevelCellNode = New OctreeNode()
 
         splitNumber = 1
 
@@ -169,8 +169,8 @@ Partial Public Class Mesh
             ' The per-triangle lookups are rebuilt for every triangle, so splits found for one
             ' triangle never leak into the next.
             ptIndexSetsToSplitPtIndexSets = New Dictionary(Of TrianglePointIndexSet, TrianglePointIndexSet)()
-            keyPtIndexesToPtIndexSets = New Dictionary(Of Global.ZaltaLor.OrderedNumberPair, TrianglePointIndexSet)
-            ptIndexPairsToPairsToSplit = New Dictionary(Of Global.ZaltaLor.OrderedNumberPair, Global.ZaltaLor.OrderedNumberPair)
+            keyPtIndexesToPtIndexSets = New Dictionary(Of EdgeIndexSet, TrianglePointIndexSet)
+            ptIndexPairsToPairsToSplit = New Dictionary(Of EdgeIndexSet, EdgeIndexSet)
             splitPtIndexSets = New HashSet(Of TrianglePointIndexSet)
 
             ' Starts with the whole triangle. Whatever this list holds after the split call is
@@ -180,7 +180,7 @@ Partial Public Class Mesh
             ' Registers the three edges P1-P2, P2-P3 and P3-P1. (pairInx + 1) Mod 3 wraps the last
             ' pair back to P1.
             For pairInx = 0 To 2
-                Dim vertexPair1 As Global.ZaltaLor.OrderedNumberPair = New Global.ZaltaLor.OrderedNumberPair(vertexIndexes(pairInx), vertexIndexes((pairInx + 1) Mod 3))
+                Dim vertexPair1 As EdgeIndexSet = New EdgeIndexSet(vertexIndexes(pairInx), vertexIndexes((pairInx + 1) Mod 3))
 
                 ' A pair already present is skipped, because Dictionary.Add throws
                 ' ArgumentException on a duplicate key.
@@ -313,7 +313,7 @@ Partial Public Class Mesh
         Dim startA, endA, startB, endB As Double
         Dim swappedA, swappedB As Boolean
         Dim pointAtStartA, pointAtEndA, pointAtStartB, pointAtEndB As Integer
-        Dim edgeAtStartA, edgeAtEndA, edgeAtStartB, edgeAtEndB As Global.ZaltaLor.OrderedNumberPair
+        Dim edgeAtStartA, edgeAtEndA, edgeAtStartB, edgeAtEndB As EdgeIndexSet
 
         ' B's plane is computed first, so that if A misses it or lies in it the function returns
         ' before planeA is computed.
@@ -398,15 +398,15 @@ Partial Public Class Mesh
 
         Select Case relationA.kind
             Case TrianglePlaneRelation.Crossing
-                edgeAtStartA = If(swappedA, New Global.ZaltaLor.OrderedNumberPair(relationA.index2, relationA.index3), New Global.ZaltaLor.OrderedNumberPair(relationA.index1, relationA.index3))
-                edgeAtEndA = If(swappedA, New Global.ZaltaLor.OrderedNumberPair(relationA.index1, relationA.index3), New Global.ZaltaLor.OrderedNumberPair(relationA.index2, relationA.index3))
+                edgeAtStartA = If(swappedA, New EdgeIndexSet(relationA.index2, relationA.index3), New EdgeIndexSet(relationA.index1, relationA.index3))
+                edgeAtEndA = If(swappedA, New EdgeIndexSet(relationA.index1, relationA.index3), New EdgeIndexSet(relationA.index2, relationA.index3))
             Case TrianglePlaneRelation.VertexOnPlane
                 If swappedA Then
                     pointAtEndA = relationA.index3
-                    edgeAtStartA = New Global.ZaltaLor.OrderedNumberPair(relationA.index1, relationA.index2)
+                    edgeAtStartA = New EdgeIndexSet(relationA.index1, relationA.index2)
                 Else
                     pointAtStartA = relationA.index3
-                    edgeAtEndA = New Global.ZaltaLor.OrderedNumberPair(relationA.index1, relationA.index2)
+                    edgeAtEndA = New EdgeIndexSet(relationA.index1, relationA.index2)
                 End If
             Case TrianglePlaneRelation.EdgeOnPlane
                 pointAtStartA = If(swappedA, relationA.index2, relationA.index1)
@@ -415,15 +415,15 @@ Partial Public Class Mesh
 
         Select Case relationB.kind
             Case TrianglePlaneRelation.Crossing
-                edgeAtStartB = If(swappedB, New Global.ZaltaLor.OrderedNumberPair(relationB.index2, relationB.index3), New Global.ZaltaLor.OrderedNumberPair(relationB.index1, relationB.index3))
-                edgeAtEndB = If(swappedB, New Global.ZaltaLor.OrderedNumberPair(relationB.index1, relationB.index3), New Global.ZaltaLor.OrderedNumberPair(relationB.index2, relationB.index3))
+                edgeAtStartB = If(swappedB, New EdgeIndexSet(relationB.index2, relationB.index3), New EdgeIndexSet(relationB.index1, relationB.index3))
+                edgeAtEndB = If(swappedB, New EdgeIndexSet(relationB.index1, relationB.index3), New EdgeIndexSet(relationB.index2, relationB.index3))
             Case TrianglePlaneRelation.VertexOnPlane
                 If swappedB Then
                     pointAtEndB = relationB.index3
-                    edgeAtStartB = New Global.ZaltaLor.OrderedNumberPair(relationB.index1, relationB.index2)
+                    edgeAtStartB = New EdgeIndexSet(relationB.index1, relationB.index2)
                 Else
                     pointAtStartB = relationB.index3
-                    edgeAtEndB = New Global.ZaltaLor.OrderedNumberPair(relationB.index1, relationB.index2)
+                    edgeAtEndB = New EdgeIndexSet(relationB.index1, relationB.index2)
                 End If
             Case TrianglePlaneRelation.EdgeOnPlane
                 pointAtStartB = If(swappedB, relationB.index2, relationB.index1)
@@ -585,13 +585,13 @@ Partial Public Class Mesh
         Throw New IntersectionIntervalNotFoundException("")
     End Function
 
-    Private Function getIntersectionPointIndex(ByVal edge As Global.ZaltaLor.OrderedNumberPair, ByVal parameter As Double, ByVal relation As TrianglePlaneIntersection, ByVal intersectionLine As Line, ByVal otherTriangle As TrianglePointIndexSet) As Integer
+    Private Function getIntersectionPointIndex(ByVal edge As EdgeIndexSet, ByVal parameter As Double, ByVal relation As TrianglePlaneIntersection, ByVal intersectionLine As Line, ByVal otherTriangle As TrianglePointIndexSet) As Integer
         If relation.kind <> TrianglePlaneRelation.EdgeOnPlane Then
             ' For a crossing or vertex-on-plane triangle, the point lies on one of its edges
             ' inside the other triangle, so that edge is paired with the other triangle.
             Return addIntersectionPoint(edge, otherTriangle, intersectionLine, parameter)
         End If
-        Return addIntersectionPoint(edge, New Global.ZaltaLor.OrderedNumberPair(relation.index1, relation.index2), intersectionLine, parameter)
+        Return addIntersectionPoint(edge, New EdgeIndexSet(relation.index1, relation.index2), intersectionLine, parameter)
     End Function
 
     Private Sub exch(ByRef a As Integer, ByRef b As Integer)

@@ -8,6 +8,9 @@ Partial Public Class PiecewiseLinearPath3
     Private _length As Double
     Public Property ImportedColor As Color = Color.Empty
     Const Tolerance As Double = 0.0000001
+    Private Sub New()
+    End Sub
+
     Public Sub New(ByVal points As ICollection(Of Point3))
         If points Is Nothing OrElse points.Count < 2 Then
             Throw New Exception("cannot create a curve with less than 2 elements")
@@ -427,6 +430,14 @@ Partial Public Class PiecewiseLinearPath3
     Partial Public Class DataSaveClass
         Property points As List(Of ZaltaLor.Serialization.Point3DP)
         Property ImportedColor As Color
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(path As PiecewiseLinearPath3)
+            points = path.points.Select(Function(p) ZaltaLor.Serialization.Point3DP.GetDataPackage(p)).ToList()
+            ImportedColor = path.ImportedColor
+        End Sub
 
         Public Shared Function LoadToPiecewiseLinearPath3(ByVal data As DataSaveClass) As PiecewiseLinearPath3
 

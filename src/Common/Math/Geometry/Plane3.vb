@@ -200,6 +200,13 @@ Public Class Plane3
         _d = d
     End Sub
 
+    ''' <summary>
+    ''' The plane through point with the given normal, stored as given.
+    ''' </summary>
+    Public Sub New(point As Point3, normal As Vector3)
+        Me.New(normal, -point.dotProduct(normal))
+    End Sub
+
     Public Function GetFacingVector() As Vector3
         ' Keeps only the normal's horizontal part; a normal along z leaves a zero vector to
         ' normalize.
@@ -220,18 +227,18 @@ Public Class Plane3
         End If
         ' Compares d and each normal component within PRECISION, so a reversed plane is not equal
         ' even though it holds the same points.
-        If Not Me.d.DoubleEquals(other.d, PRECISION) Then
+        If Not DoubleHelper.DoubleEquals(Me.d, other.d, PRECISION) Then
             Return False
         End If
-        If Not Me.normal.x.DoubleEquals(other.normal.x, PRECISION) Then
-            Return False
-        End If
-
-        If Not Me.normal.y.DoubleEquals(other.normal.y, PRECISION) Then
+        If Not DoubleHelper.DoubleEquals(Me.normal.x, other.normal.x, PRECISION) Then
             Return False
         End If
 
-        If Not Me.normal.z.DoubleEquals(other.normal.z, PRECISION) Then
+        If Not DoubleHelper.DoubleEquals(Me.normal.y, other.normal.y, PRECISION) Then
+            Return False
+        End If
+
+        If Not DoubleHelper.DoubleEquals(Me.normal.z, other.normal.z, PRECISION) Then
             Return False
         End If
         Return True

@@ -31,6 +31,11 @@ Namespace Common.Math.Geometry
         Private ReadOnly _x As Double
         Private ReadOnly _y As Double
 
+        Public Sub New(x As Double, y As Double)
+            _x = x
+            _y = y
+        End Sub
+
         ''' <summary>
         ''' Runs once before the first use of Point2. If the licence check throws, the type stays
         ''' unusable and later accesses fail with TypeInitializationException.
@@ -297,6 +302,11 @@ Namespace Common.Math.Geometry
             ''' Lets the object be created empty and then filled through x and y.
             ''' </summary>
             Public Sub New()
+            End Sub
+
+            Public Sub New(p As Point2)
+                x = p.x
+                y = p.y
             End Sub
 
             ''' <summary>

@@ -18,7 +18,7 @@ Namespace Common.Math.Geometry
         Public Function Contains([outer] As PolygonF, point As PointF, Optional includeBoundary As Boolean = False) As Boolean
             ' Whether a point on an edge counts as inside is decided entirely by Clipper1.Contains
             ' through includeBoundary.
-            Return Clipper1.Contains([outer], point, includeBoundary)
+            Return BooleanGeometry.Contains([outer], point, includeBoundary)
         End Function
 
 
@@ -74,7 +74,7 @@ Namespace Common.Math.Geometry
         ''' <returns>A list containing the intersecting polygons.</returns>
         <Extension()>
         Public Function Intersect(polygon As PolygonF, other As PolygonF) As List(Of PolygonF)
-            Return Clipper1.Intersect(polygon, other)
+            Return BooleanGeometry.Intersection(polygon, other)
         End Function
 
         ''' <summary>
@@ -83,7 +83,7 @@ Namespace Common.Math.Geometry
         ''' <returns>A list containing the intersecting line segments.</returns>
         <Extension()>
         Public Function Intersect(polygon As PolygonF, other As LineSegmentF) As List(Of LineSegmentF)
-            Return Clipper1.Intersect(polygon, other)
+            Return BooleanGeometry.Intersection(polygon, other)
         End Function
 
 
@@ -95,7 +95,7 @@ Namespace Common.Math.Geometry
         ''' <returns>A list containing the resulting complex polygons.</returns>
         <Extension()>
         Public Function Difference(subject As PolygonF, clip As PolygonF) As List(Of ComplexPolygonF)
-            Return Clipper1.Difference(subject, clip)
+            Return BooleanGeometry.Difference(subject, clip)
         End Function
 
         ''' <summary>
@@ -106,7 +106,7 @@ Namespace Common.Math.Geometry
         ''' <returns>The result of the offset.</returns>
         <Extension()>
         Public Function Offset(polygon As PolygonF, distance As Double) As List(Of PolygonF)
-            Return Clipper1.Offset(polygon, distance)
+            Return BooleanGeometry.Offset(polygon, distance)
         End Function
     End Module
 End Namespace

@@ -121,7 +121,7 @@ Namespace Common.Math.Geometry
                 pt1 = pointsQ.Dequeue
                 pt2 = pointsQ.Peek
 
-                Dim currentDistance = pt1.distanceBetween(pt2)
+                Dim currentDistance = pt1.distanceTo(pt2)
 
                 Dim currentArea = currentDistance + prevDistance
 

@@ -143,7 +143,7 @@ Namespace Common.Math.Geometry
 
             Else
 
-                dp = GetDataPackage(p)
+                dp = p.GetDataPackage()
 
             End If
 

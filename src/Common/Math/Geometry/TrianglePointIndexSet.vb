@@ -7,6 +7,12 @@ Namespace Common.Math.Geometry
         Public ReadOnly Property P2 As Integer
         Public ReadOnly Property P3 As Integer
 
+        Public Sub New(p1 As Integer, p2 As Integer, p3 As Integer)
+            Me.P1 = p1
+            Me.P2 = p2
+            Me.P3 = p3
+        End Sub
+
         Public Overrides Function Equals(obj As Object) As Boolean
 
             If TypeOf obj IsNot TrianglePointIndexSet Then

@@ -7,6 +7,11 @@ Namespace Common.Math.Geometry
         Public ReadOnly Property x As Double
         Public ReadOnly Property y As Double
 
+        Public Sub New(x As Double, y As Double)
+            Me.x = x
+            Me.y = y
+        End Sub
+
         Public Shared Operator -(v1 As Vector2, v2 As Vector2) As Vector2
             If v1 Is Nothing Then Throw New ArgumentNullException(NameOf(v1))
             If v2 Is Nothing Then Throw New ArgumentNullException(NameOf(v2))

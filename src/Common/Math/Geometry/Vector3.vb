@@ -9,6 +9,12 @@ Partial Public Class Vector3
     Public Const Epsilon As Double = 0.00000000001
     Private ReadOnly _x, _y, _z As Double
 
+    Public Sub New(ByVal x As Double, ByVal y As Double, ByVal z As Double)
+        _x = x
+        _y = y
+        _z = z
+    End Sub
+
     ''' <summary>
     ''' This runs once before the first use of the type. If validation throws, every later access to
     ''' Vector3 fails with TypeInitializationException.
@@ -396,6 +402,12 @@ Partial Public Class Vector3
         End Sub
 
         Public Sub New() ' Parameterless ctor for XML-Deserialization.
+        End Sub
+
+        Public Sub New(ByVal v As Vector3)
+            x = v.x
+            y = v.y
+            z = v.z
         End Sub
 
         ''' <summary>

@@ -205,7 +205,7 @@ Public Class BestFit
         For i = 0 To Me.coefficients.Length - 1
             If Me.fixedIndices.Contains(i) Then Continue For
             Dim col As Integer = 0
-            For j = 0 To Me.coefficients.Length - 1
+            For j As Integer = 0 To Me.coefficients.Length - 1
                 If Me.fixedIndices.Contains(j) Then Continue For
                 Me.correlationMatrix(row, col) = ComputeCorrelationValue(i, j)
                 col += 1

@@ -3,6 +3,11 @@ Imports System.Math
 Imports ZaltaLor.Extensions
 
 Namespace Common.Math.NumericalMethods
+''' <summary>
+''' A continuous scalar function of one scalar variable, as the root finders take it.
+''' </summary>
+Public Delegate Function continuousScalarFunction(ByVal x As Double) As Double
+
 Partial Public Class RootFinder
 
     ''' <summary>
