@@ -99,4 +99,96 @@ Public Class GeometryTests
     Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
   End Sub
 
+  ' Point3 arithmetic and equality: = allows 1e-11 per axis while Equals is exact; a Nothing
+  ' operand of - gives the other point's coordinates as they are.
+  <Fact>
+  Public Sub PointDifferenceAndEqualityRules()
+    Dim p As New Point3(1, 2, 3), q As New Point3(1, 2, 3 + 0.000000000001)
+    Assert.True(p = q)
+    Assert.False(p.Equals(q))
+    Assert.True(CType(Nothing, Point3) = Nothing)
+    Dim d As Vector3 = p - CType(Nothing, Point3)
+    Assert.True(d = New Vector3(1, 2, 3))
+    Assert.True(p + (q - p) = q)
+    Assert.Equal(5.0, Point3.distanceBetween(New Point3(0, 0, 0), New Point3(3, 4, 0)))
+    Assert.True(Point3.midpoint(p, New Point3(3, 4, 5)) = New Point3(2, 3, 4))
+  End Sub
+
+  ' Bisection: a bracket whose ends share a sign has no root (NaN); ends within the tolerance
+  ' give x0 only when f(x0) is near zero. A fixed coefficient stays as given while the rest fit.
+  <Fact>
+  Public Sub RootAndFitBranches()
+    Assert.True(Double.IsNaN(RootFinder.bisectionMethod(Function(x) x * x + 1, -1, 1)))
+    Assert.Equal(2.0, RootFinder.bisectionMethod(Function(x) x - 2, 2, 2.000000001))
+    Assert.True(Double.IsNaN(RootFinder.bisectionMethod(Function(x) x - 3, 2, 2.000000001)))
+    Dim data As Point2() = {New Point2(0, 1), New Point2(1, 3), New Point2(2, 5)}
+    Dim fit As New BestFit(AddressOf FittableFunctions.LinearFunc, data, {3.0, 0.0})
+    fit.FixParameters({0})
+    Dim c As List(Of Double) = fit.Fit()
+    Assert.Equal(3.0, c(0))
+    Assert.Equal(0.0, c(1), 4)
+  End Sub
+
+  ' Boundary points count as inside only when asked; a hole excludes its inside; the difference
+  ' and union of two overlapping squares, and the round offset of a square, have the expected areas.
+  <Fact>
+  Public Sub PolygonBooleanRules()
+    Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
+    Assert.True(a.Contains(New PointF(2, 1), True))
+    Assert.False(a.Contains(New PointF(2, 1), False))
+    Dim holed As New ComplexPolygonF(Square(0, 0, 4), New List(Of PolygonF) From {Square(1, 1, 2)})
+    Assert.False(holed.Contains(New PointF(2, 2)))
+    Assert.True(holed.Contains(New PointF(0.5F, 0.5F)))
+    Dim rest As List(Of ComplexPolygonF) = a.Difference(b)
+    Assert.Single(rest)
+    Assert.Equal(3.0, Area(rest(0).OutsidePolygon), 4)
+    Dim union As List(Of ComplexPolygonF) = New List(Of ComplexPolygonF) From {New ComplexPolygonF(a, New List(Of PolygonF)), New ComplexPolygonF(b, New List(Of PolygonF))}.UnionPolygon()
+    Assert.Single(union)
+    Assert.Equal(7.0, Area(union(0).OutsidePolygon), 4)
+    Dim grown As List(Of PolygonF) = a.Offset(1)
+    Assert.Single(grown)
+    Assert.Equal(4 + 8 + System.Math.PI, Area(grown(0)), 2)
+  End Sub
+
+  ' Grid booleans: all-solid and all-empty operands short-cut, the complement holds the other
+  ' cells, and grids that do not match throw.
+  <Fact>
+  Public Sub GridBooleanRules()
+    Dim o As New Point3(-1, -1, -1)
+    Dim cells As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Dim solid As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, True)
+    Assert.Same(cells, cells.Intersection(solid))
+    Assert.Equal(56L, cells.Compliment().SolidCount)
+    Assert.Equal(56L, solid.Minus(cells).SolidCount)
+    Assert.Equal(64L, cells.Union(cells.Compliment()).SolidCount)
+    Assert.True(cells.Intersection(cells.Compliment()).IsEmpty())
+    Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
+    Assert.Throws(Of Exception)(Function() cells.Union(other))
+  End Sub
+
+  ' An open strip of two triangles has one boundary loop of four points; closing fans a cap over
+  ' it, which leaves no boundary once welded; two triangles apart are two surfaces; welding merges equal points; a box sliced through its middle
+  ' gives one segment per side triangle; at its floor only the edges lying on it count, and none
+  ' when touching counts as above.
+  <Fact>
+  Public Sub MeshBoundaryAndSliceRules()
+    Dim strip As New Mesh(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(1, 1, 0), New Point3(0, 1, 0)},
+                          {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(0, 2, 3)})
+    Assert.Single(strip.getBoundaries())
+    Assert.Equal(4, strip.getBoundaries()(0).Count)
+    strip.closeBoundaries()
+    Assert.Equal(6, strip.triangleIndices.Length)
+    Assert.Empty(strip.withDuplicatePointsRemoved().getBoundaries())
+    Dim apart As New Mesh(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(0, 1, 0), New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(0, 0, 1)},
+                          {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(3, 4, 5)})
+    Assert.Equal(2, apart.surfaces().Length)
+    Dim welded As Mesh = apart.withDuplicatePointsRemoved()
+    Assert.Equal(4, welded.points.Length)
+    Assert.Single(welded.surfaces())
+    Assert.Equal(8, Box(0, 2, 0, 2).getSegments(New Plane3(New Point3(0, 0, 1), Vector3.Up)).Count)
+    Dim floor As New Plane3(New Point3(0, 0, 0), Vector3.Up)
+    Assert.Equal(4, Box(0, 2, 0, 2).getSegments(floor).Count)
+    Assert.Empty(Box(0, 2, 0, 2).intersect(floor, True))
+  End Sub
+
 End Class

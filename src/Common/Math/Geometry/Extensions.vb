@@ -19,6 +19,7 @@ Namespace Common.Math.Geometry
 			Dim retval = New Matrix4(basis.V1.x, basis.V2.x, basis.V3.x, origin.x, basis.V1.y, basis.V2.y, basis.V3.y, origin.y, basis.V1.z, basis.V2.z, basis.V3.z, origin.z, 0, 0, 0, 1)
 			Return retval
 		End Function
+		<System.Runtime.CompilerServices.Extension()>
 		Public Function CalculateOrthoNormalBasis(plane As Plane3) As BasisVectors
 			If plane Is Nothing Then
 				Return Nothing
