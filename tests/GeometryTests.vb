@@ -1,0 +1,194 @@
+Imports System.Drawing
+Imports System.Threading
+Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Common.Math.NumericalMethods
+
+<Collection("Licensed")>
+Public Class GeometryTests
+
+  Private Shared Function Box(a As Double, b As Double, low As Double, high As Double) As Mesh
+    Dim points As New List(Of Point3) From {
+      New Point3(a, a, low), New Point3(b, a, low), New Point3(b, b, low), New Point3(a, b, low),
+      New Point3(a, a, high), New Point3(b, a, high), New Point3(b, b, high), New Point3(a, b, high)}
+    Dim faces As Integer(,) = {{0, 2, 1}, {0, 3, 2}, {4, 5, 6}, {4, 6, 7}, {0, 1, 5}, {0, 5, 4},
+                               {3, 7, 6}, {3, 6, 2}, {0, 4, 7}, {0, 7, 3}, {1, 2, 6}, {1, 6, 5}}
+    Dim triangles As New List(Of TrianglePointIndexSet)
+    For i As Integer = 0 To 11
+      triangles.Add(New TrianglePointIndexSet(faces(i, 0), faces(i, 1), faces(i, 2)))
+    Next
+    Return New Mesh(points, triangles)
+  End Function
+
+  Private Shared Function Square(x As Single, y As Single, side As Single) As PolygonF
+    Return New PolygonF(New List(Of PointF) From {New PointF(x, y), New PointF(x + side, y), New PointF(x + side, y + side), New PointF(x, y + side)})
+  End Function
+
+  Private Shared Function Area(p As PolygonF) As Double
+    Dim sum As Double = 0
+    For i As Integer = 0 To p.Points.Count - 1
+      Dim a As PointF = p.Points(i), b As PointF = p.Points((i + 1) Mod p.Points.Count)
+      sum += CDbl(a.X) * b.Y - CDbl(b.X) * a.Y
+    Next
+    Return System.Math.Abs(sum / 2)
+  End Function
+
+  ' J16: a straight line fitted to points on y = 2x + 1, and the root of x^2 - 2 by bisection.
+  <Fact>
+  Public Sub FitsLineAndFindsRoot()
+    Dim data As Point2() = {New Point2(0, 1), New Point2(1, 3), New Point2(2, 5), New Point2(3, 7)}
+    Dim fit As New BestFit(AddressOf FittableFunctions.LinearFunc, AddressOf FittableFunctions.LinearPartialDerivativeFunc, data, {0.0, 0.0})
+    Dim c As List(Of Double) = fit.Fit()
+    Assert.Equal(2.0, c(0), 4)
+    Assert.Equal(1.0, c(1), 4)
+    Assert.True(fit.ComputeMeanSquareError() < 0.000001)
+    Assert.Equal(System.Math.Sqrt(2), RootFinder.bisectionMethod(Function(x) x * x - 2, 0, 2), 6)
+  End Sub
+
+  ' J22: a vertical triangle piercing a flat one meets it along (1,1,0)-(1,2,0); cutting the mesh
+  ' along that line leaves no crossing.
+  <Fact>
+  Public Sub FindsAndRemovesSelfIntersection()
+    Dim points As New List(Of Point3) From {New Point3(0, 0, 0), New Point3(4, 0, 0), New Point3(0, 4, 0),
+                                            New Point3(1, 1, -1), New Point3(1, 1, 1), New Point3(1, 3, -1)}
+    Dim m As New Mesh(points, {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(3, 4, 5)})
+    Dim paths As List(Of PiecewiseLinearPath3) = m.findSelfIntersections()
+    Assert.Equal(1, paths.Count)
+    Dim ends As Point3() = paths(0).points.OrderBy(Function(p) p.y).ToArray()
+    Assert.True(ends(0) = New Point3(1, 1, 0), ends(0).ToString())
+    Assert.True(ends(1) = New Point3(1, 2, 0), ends(1).ToString())
+
+    Dim cut As Mesh = m.withoutSelfIntersections()
+    Assert.True(cut.triangleIndices.Count > 2)
+    Assert.Empty(cut.findSelfIntersections())
+  End Sub
+
+  ' J23: a box over the middle 2x2x2 cells of a 4x4x4 grid fills exactly those cells, and the
+  ' mesh around them has 6 faces of 4 quads.
+  <Fact>
+  Public Sub VoxelisesCubeAndMeshesIt()
+    Dim grid As BooleanGrid = BooleanGrid.CreateGrid(New Point3(-1, -1, -1), Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Assert.Equal(8L, grid.SolidCount)
+    Assert.False(grid.PotentialErrors)
+    Dim surface As Mesh = grid.MeshAroundSolid(CancellationToken.None)
+    Assert.Equal(48, surface.triangleIndices.Count)
+    Assert.Equal(0.0, surface.XMin, 9)
+    Assert.Equal(2.0, surface.ZMax, 9)
+  End Sub
+
+  ' J25: two unit-offset 2x2 squares overlap in a 1x1 square; the point (0.5, 0.5) lies in the
+  ' first only.
+  <Fact>
+  Public Sub IntersectsAndContainsPolygons()
+    Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
+    Dim overlap As List(Of PolygonF) = a.Intersect(b)
+    Assert.Single(overlap)
+    Assert.Equal(1.0, Area(overlap(0)), 4)
+    Assert.True(a.Contains(New PointF(0.5F, 0.5F)))
+    Assert.False(b.Contains(New PointF(0.5F, 0.5F)))
+  End Sub
+
+  ' J26: a point given in a plane's own axes goes to local (2, 5, 0) and back through the inverse
+  ' matrix.
+  <Fact>
+  Public Sub MapsPointIntoPlaneAndBack()
+    Dim plane As New CoordinatePlane3(New Point3(1, 2, 3), Vector3.East, Vector3.Up)
+    Dim world As Point3 = plane.getPointAt(2, 5)
+    Assert.True(world = New Point3(3, 2, 8), world.ToString())
+    Dim local As Point3 = New Matrix4(plane.getXYTransform()) * world
+    Assert.True(local = New Point3(2, 5, 0), local.ToString())
+    Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
+  End Sub
+
+  ' Point3 arithmetic and equality: = allows 1e-11 per axis while Equals is exact; a Nothing
+  ' operand of - gives the other point's coordinates as they are.
+  <Fact>
+  Public Sub PointDifferenceAndEqualityRules()
+    Dim p As New Point3(1, 2, 3), q As New Point3(1, 2, 3 + 0.000000000001)
+    Assert.True(p = q)
+    Assert.False(p.Equals(q))
+    Assert.True(CType(Nothing, Point3) = Nothing)
+    Dim d As Vector3 = p - CType(Nothing, Point3)
+    Assert.True(d = New Vector3(1, 2, 3))
+    Assert.True(p + (q - p) = q)
+    Assert.Equal(5.0, Point3.distanceBetween(New Point3(0, 0, 0), New Point3(3, 4, 0)))
+    Assert.True(Point3.midpoint(p, New Point3(3, 4, 5)) = New Point3(2, 3, 4))
+  End Sub
+
+  ' Bisection: a bracket whose ends share a sign has no root (NaN); ends within the tolerance
+  ' give x0 only when f(x0) is near zero. A fixed coefficient stays as given while the rest fit.
+  <Fact>
+  Public Sub RootAndFitBranches()
+    Assert.True(Double.IsNaN(RootFinder.bisectionMethod(Function(x) x * x + 1, -1, 1)))
+    Assert.Equal(2.0, RootFinder.bisectionMethod(Function(x) x - 2, 2, 2.000000001))
+    Assert.True(Double.IsNaN(RootFinder.bisectionMethod(Function(x) x - 3, 2, 2.000000001)))
+    Dim data As Point2() = {New Point2(0, 1), New Point2(1, 3), New Point2(2, 5)}
+    Dim fit As New BestFit(AddressOf FittableFunctions.LinearFunc, data, {3.0, 0.0})
+    fit.FixParameters({0})
+    Dim c As List(Of Double) = fit.Fit()
+    Assert.Equal(3.0, c(0))
+    Assert.Equal(0.0, c(1), 4)
+  End Sub
+
+  ' Boundary points count as inside only when asked; a hole excludes its inside; the difference
+  ' and union of two overlapping squares, and the round offset of a square, have the expected areas.
+  <Fact>
+  Public Sub PolygonBooleanRules()
+    Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
+    Assert.True(a.Contains(New PointF(2, 1), True))
+    Assert.False(a.Contains(New PointF(2, 1), False))
+    Dim holed As New ComplexPolygonF(Square(0, 0, 4), New List(Of PolygonF) From {Square(1, 1, 2)})
+    Assert.False(holed.Contains(New PointF(2, 2)))
+    Assert.True(holed.Contains(New PointF(0.5F, 0.5F)))
+    Dim rest As List(Of ComplexPolygonF) = a.Difference(b)
+    Assert.Single(rest)
+    Assert.Equal(3.0, Area(rest(0).OutsidePolygon), 4)
+    Dim union As List(Of ComplexPolygonF) = New List(Of ComplexPolygonF) From {New ComplexPolygonF(a, New List(Of PolygonF)), New ComplexPolygonF(b, New List(Of PolygonF))}.UnionPolygon()
+    Assert.Single(union)
+    Assert.Equal(7.0, Area(union(0).OutsidePolygon), 4)
+    Dim grown As List(Of PolygonF) = a.Offset(1)
+    Assert.Single(grown)
+    Assert.Equal(4 + 8 + System.Math.PI, Area(grown(0)), 2)
+  End Sub
+
+  ' Grid booleans: all-solid and all-empty operands short-cut, the complement holds the other
+  ' cells, and grids that do not match throw.
+  <Fact>
+  Public Sub GridBooleanRules()
+    Dim o As New Point3(-1, -1, -1)
+    Dim cells As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Dim solid As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, True)
+    Assert.Same(cells, cells.Intersection(solid))
+    Assert.Equal(56L, cells.Compliment().SolidCount)
+    Assert.Equal(56L, solid.Minus(cells).SolidCount)
+    Assert.Equal(64L, cells.Union(cells.Compliment()).SolidCount)
+    Assert.True(cells.Intersection(cells.Compliment()).IsEmpty())
+    Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
+    Assert.Throws(Of Exception)(Function() cells.Union(other))
+  End Sub
+
+  ' An open strip of two triangles has one boundary loop of four points; closing fans a cap over
+  ' it, which leaves no boundary once welded; two triangles apart are two surfaces; welding merges equal points; a box sliced through its middle
+  ' gives one segment per side triangle; at its floor only the edges lying on it count, and none
+  ' when touching counts as above.
+  <Fact>
+  Public Sub MeshBoundaryAndSliceRules()
+    Dim strip As New Mesh(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(1, 1, 0), New Point3(0, 1, 0)},
+                          {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(0, 2, 3)})
+    Assert.Single(strip.getBoundaries())
+    Assert.Equal(4, strip.getBoundaries()(0).Count)
+    strip.closeBoundaries()
+    Assert.Equal(6, strip.triangleIndices.Length)
+    Assert.Empty(strip.withDuplicatePointsRemoved().getBoundaries())
+    Dim apart As New Mesh(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(0, 1, 0), New Point3(0, 0, 0), New Point3(1, 0, 0), New Point3(0, 0, 1)},
+                          {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(3, 4, 5)})
+    Assert.Equal(2, apart.surfaces().Length)
+    Dim welded As Mesh = apart.withDuplicatePointsRemoved()
+    Assert.Equal(4, welded.points.Length)
+    Assert.Single(welded.surfaces())
+    Assert.Equal(8, Box(0, 2, 0, 2).getSegments(New Plane3(New Point3(0, 0, 1), Vector3.Up)).Count)
+    Dim floor As New Plane3(New Point3(0, 0, 0), Vector3.Up)
+    Assert.Equal(4, Box(0, 2, 0, 2).getSegments(floor).Count)
+    Assert.Empty(Box(0, 2, 0, 2).intersect(floor, True))
+  End Sub
+
+End Class
