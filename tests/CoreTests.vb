@@ -1,8 +1,10 @@
 Imports System.IO
 Imports ZaltaLor.Common.Clone
+Imports ZaltaLor.Common.Core.Calculations
 Imports ZaltaLor.Common.Email
 Imports ZaltaLor.Serialization
 
+<Collection("Licensed")>
 Public Class CoreTests
 
   ' J38: the helpdesk mail goes through Outlook (the stand-in records it) with the attachment.
@@ -39,6 +41,19 @@ Public Class CoreTests
     Assert.NotSame(source(0), copy(0))
     Assert.Equal("ZaltaLor", copy(0).Assembly)
     Assert.Equal("Rock", copy(0).Name)
+  End Sub
+
+  ' VOD rule: 0 below the critical diameter, the critical velocity at it, the ideal velocity from
+  ' the ideal diameter on, and the fitted curve clamped to those two in between.
+  <Fact>
+  Public Sub VodFollowsTheDiameterBands()
+    Dim vod = Function(d As Double) ExplosiveCalculations.CalculateVOD(d, 50, 3000, 150, 5000, 1.2, 1, 1, 1, 2000, 5000, 1)
+    Assert.Equal(0.0, vod(49))
+    Assert.Equal(3000.0, vod(50))
+    Assert.Equal(5000.0, vod(200))
+    Assert.InRange(vod(100), 3000.0, 5000.0)
+    Assert.Equal(0.0, ExplosiveCalculations.CalculateIdealVOD(Double.NaN, 5000, 1.2))
+    Assert.Equal(2.0, ExplosiveCalculations.RelativeBulkStrengthCalculation(880, 1.7), 6)
   End Sub
 
 End Class
