@@ -1,5 +1,9 @@
 Imports System.Threading
+Imports System.Windows.Forms
+Imports System.Drawing
 Imports ZaltaLor
+Imports ZaltaLor.Notification
+Imports ZaltaLor.SVG
 
 Public Class TreeTests
 
@@ -131,6 +135,118 @@ Public Class TreeTests
     Dim ex = Assert.Throws(Of AbstractUndoableCommand.CommandException)(Sub() command.Execute())
     Assert.Contains(AbstractUndoableCommand.ErrorCodes.AlreadyExecuted, ex.Errors)
     Assert.Equal({"a"}, items)
+  End Sub
+
+#End Region
+
+#Region "J32 notifications"
+
+  Private Shared Sub PumpUntil(done As Func(Of Boolean))
+    Dim watch = Stopwatch.StartNew()
+    While Not done() AndAlso watch.ElapsedMilliseconds < 5000
+      Application.DoEvents()
+      Thread.Sleep(10)
+    End While
+  End Sub
+
+  <Fact>
+  Public Sub NotificationsShowAutoHideAndClear()
+    Using owner As New Form With {.StartPosition = FormStartPosition.Manual, .Bounds = New Drawing.Rectangle(100, 100, 800, 600)}
+      owner.Show()
+      NotificationManager.DisplaySingleFaddingNotification("Saved", "Project saved", owner)
+      Dim fading = Application.OpenForms.OfType(Of FaddingNotification)().Single()
+      Assert.Equal("Saved", fading.Text)
+      Assert.Equal(owner.Left + owner.Width - fading.Width - 25, fading.Left)
+
+      NotificationManager.AutoHideFaddingNotification("Saved", "Gone soon", 50, owner)
+      Assert.True(fading.IsDisposed)
+      Dim autoHiding = Application.OpenForms.OfType(Of FaddingNotification)().Single()
+      PumpUntil(Function() autoHiding.IsDisposed)
+      Assert.True(autoHiding.IsDisposed)
+
+      NotificationManager.DisplayNotificationControl("Hello", owner)
+      Dim notice = owner.Controls.OfType(Of NotificationControl2)().Single()
+      Assert.Equal(owner.ClientSize.Height - notice.Height - 30, notice.Top)
+      NotificationManager.ClearAllNotifications()
+      Assert.True(notice.IsDisposed)
+      Assert.Empty(owner.Controls)
+    End Using
+  End Sub
+
+#End Region
+
+#Region "J34 SVG stamps"
+
+  Private Const RED_CIRCLE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" width=""10"" height=""10"" viewBox=""0 0 10 10""><circle cx=""5"" cy=""5"" r=""5"" fill=""#FF0000"" stroke=""none""/></svg>"
+  Private Const OUTLINE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" viewBox=""0 0 10 10""><rect x=""1"" y=""1"" width=""8"" height=""8"" fill=""none"" stroke=""#00FF00""/></svg>"
+
+  Private Shared Function ZipOf(ParamArray entries As String()) As Byte()
+    Using buffer As New IO.MemoryStream()
+      Using zip As New IO.Compression.ZipArchive(buffer, IO.Compression.ZipArchiveMode.Create, True)
+        For i = 0 To entries.Length - 1 Step 2
+          Using writer As New IO.StreamWriter(zip.CreateEntry(entries(i)).Open())
+            writer.Write(entries(i + 1))
+          End Using
+        Next
+      End Using
+      Return buffer.ToArray()
+    End Using
+  End Function
+
+  <Fact>
+  Public Sub StampsLoadFromZipRecolourDrawAndExport()
+    Dim stamps = SVGFactory.LoadSVGsFromZIP(ZipOf("circle.svg", RED_CIRCLE, "readme.txt", "not a stamp", "box.svg", OUTLINE))
+    Assert.Equal(2, stamps.Count)
+    Using bmp = stamps(0).DrawBitmap(Color.Blue, 32)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(16, 16).ToArgb())
+      Assert.Equal(0, bmp.GetPixel(0, 0).A)
+    End Using
+    Dim again = SVGFactory.FromXmlString(stamps(0).XMLString)
+    Assert.Contains("circle", again.XMLString)
+    again.DefaultSize = New Size(20, 20)
+    Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
+      again.Draw(g, New Point(20, 20))
+      Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub RecolourKeepsUnpaintedPartsAndTheFullColourDocument()
+    Dim box = SVGFactory.FromXmlString(OUTLINE)
+    Using bmp = box.DrawBitmap(Color.Blue, 45)
+      Assert.Equal(0, bmp.GetPixel(22, 22).A)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(22, 6).ToArgb())
+    End Using
+    Dim circle = SVGFactory.FromXmlString(RED_CIRCLE)
+    Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
+      circle.Draw(g, New Point(20, 20), Color.Blue, 0)
+      Assert.Equal(0, bmp.GetPixel(20, 20).A)
+      circle.Draw(g, New Point(20, 20), Color.Blue, 20)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+      circle.DefaultSize = New Size(20, 20)
+      circle.Draw(g, New Point(20, 20))
+      Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub FolderScanTakesSubfoldersFirstAndSkipsWhatItCannotRead()
+    Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+    Try
+      IO.Directory.CreateDirectory(IO.Path.Combine(root, "sub"))
+      IO.File.WriteAllText(IO.Path.Combine(root, "a.svg"), OUTLINE)
+      IO.File.WriteAllText(IO.Path.Combine(root, "b.SVG"), OUTLINE)
+      IO.File.WriteAllText(IO.Path.Combine(root, "broken.svg"), "<svg")
+      IO.File.WriteAllText(IO.Path.Combine(root, "broken.zip"), "not a zip")
+      IO.File.WriteAllBytes(IO.Path.Combine(root, "sub", "c.zip"), ZipOf("c.svg", RED_CIRCLE))
+      Dim stamps = SVGFactory.LoadSVGFilesFromFolder(root, False)
+      Assert.Equal(2, stamps.Count)
+      Assert.Contains("circle", stamps(0).XMLString)
+      Assert.Contains("rect", stamps(1).XMLString)
+      Assert.ThrowsAny(Of IO.IOException)(Sub() SVGFactory.LoadSVGFilesFromFolder(IO.Path.Combine(root, "missing"), False))
+    Finally
+      IO.Directory.Delete(root, True)
+    End Try
   End Sub
 
 #End Region

@@ -54,7 +54,7 @@ Namespace ProjectTree
         ''' Read from the localized menu strings once, when the type is first used. The command text
         ''' therefore follows the UI language at that moment.
         ''' </summary>
-        Public Shared ReadOnly GROUP_MESHES_COMMAND As String = ZaltaLor.localizations.controls.menus.DefaultLocalization.str_Group
+        Public Shared ReadOnly GROUP_MESHES_COMMAND As String = My.Resources.str_Group
 
         ''' <summary>
         ''' LicenseManager.Validate throws when no valid license is found, so type initialization
