@@ -4,6 +4,7 @@ Imports System.Drawing
 Imports ZaltaLor
 Imports ZaltaLor.Notification
 Imports ZaltaLor.SVG
+Imports ZaltaLor.ProjectTree
 
 Public Class TreeTests
 
@@ -250,5 +251,94 @@ Public Class TreeTests
   End Sub
 
 #End Region
+
+End Class
+
+<Collection("Licensed")>
+Public Class ProjectTreeTests
+
+  Private Class Entity
+    Implements Common.Core.Interfaces.ICoreEntity, System.ComponentModel.INotifyPropertyChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Private _id As String
+    Public Property ID As String Implements Common.Interfaces.IDentifiable.ID
+      Get
+        Return _id
+      End Get
+      Set(value As String)
+        _id = value
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ID"))
+      End Set
+    End Property
+  End Class
+
+  <Fact>
+  Public Sub TreeShowsRingsAndMeshesWithTextStatusAndState()
+    Dim root As New ProjectTreeRoot
+    Dim scenario As New ScenarioTreeNode With {.Id = "Stope 1"}
+    Dim rings As New RingCollectionTreeNode
+    Dim meshes As New MeshCollectionTreeNode
+    root.AddNode(scenario)
+    scenario.AddNode(rings)
+    scenario.AddNode(meshes)
+    Dim ring As New Entity With {.ID = "R1"}
+    Dim ringNode As New GenericProjectTreeNode(Of Entity)("Ring", ring, True)
+    rings.AddNode(ringNode)
+    rings.AddNode(New GenericProjectTreeNode(Of Entity)("Ring", New Entity With {.ID = "R2"}, True))
+
+    Assert.Equal("Stope 1", scenario.Text)
+    Assert.Equal("2 Rings", rings.Text)
+    Assert.Equal("Ring - R1", ringNode.Text)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, ringNode.Status)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, meshes.Status)
+    Assert.False(rings.Enabled)
+    scenario.SetEnabled(True)
+    Assert.True(rings.Enabled)
+
+    Dim changed As New List(Of AbstractProjectTreeNode)
+    AddHandler root.TreeNodeContentsChanged, Sub(node) changed.Add(node)
+    ring.ID = "R9"
+    Assert.Equal("Ring - R9", ringNode.Text)
+    Assert.Equal({ringNode}, changed)
+  End Sub
+
+  <Fact>
+  Public Sub NodeWithoutObjectWarnsAndReplacedObjectIsNoLongerFollowed()
+    Dim root As New ProjectTreeRoot
+    Dim node As New GenericProjectTreeNode(Of Entity)("Ring", Nothing, False)
+    root.AddNode(node)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.WarningStatus, node.Status)
+    Assert.Equal("Ring", node.Text)
+    Assert.False(node.AllowSelect)
+
+    Dim first As New Entity With {.ID = "R1"}
+    Dim second As New Entity With {.ID = "R2"}
+    node.BlastObject = first
+    node.BlastObject = first
+    Dim changed As Integer
+    AddHandler root.TreeNodeContentsChanged, Sub(n) changed += 1
+    first.ID = "R3"
+    Assert.Equal(1, changed)
+    node.BlastObject = second
+    first.ID = "R4"
+    Assert.Equal(3, changed)
+    Assert.Equal("R2", New GenericProjectTreeNode(Of Entity)(" ", second, True).Text)
+  End Sub
+
+  <Fact>
+  Public Sub StateFollowsTheParentAndUnchangedStateIsNotReported()
+    Dim rings As New RingCollectionTreeNode
+    Assert.False(rings.Enabled)
+    Assert.Equal("0 Rings", rings.Text)
+    Dim root As New ProjectTreeRoot
+    Dim scenario As New ScenarioTreeNode
+    root.AddNode(scenario)
+    Dim changed As Integer
+    AddHandler root.TreeNodeContentsChanged, Sub(n) changed += 1
+    scenario.SetEnabled(False)
+    Assert.Equal(0, changed)
+    scenario.SetEnabled(True)
+    Assert.Equal(1, changed)
+  End Sub
 
 End Class
