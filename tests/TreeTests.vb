@@ -245,6 +245,10 @@ Public Class TreeTests
       Assert.Contains("circle", stamps(0).XMLString)
       Assert.Contains("rect", stamps(1).XMLString)
       Assert.ThrowsAny(Of IO.IOException)(Sub() SVGFactory.LoadSVGFilesFromFolder(IO.Path.Combine(root, "missing"), False))
+      Dim seeded = IO.Path.Combine(root, "stamps")
+      Assert.NotEmpty(SVGFactory.LoadSVGFilesFromFolder(seeded, True))
+      Assert.True(IO.File.Exists(IO.Path.Combine(seeded, "SVGIcons.zip")))
+      Assert.False(SVGStamp.DefaultStamp().IsEmpty)
     Finally
       IO.Directory.Delete(root, True)
     End Try
