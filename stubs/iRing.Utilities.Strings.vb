@@ -32,6 +32,21 @@ Namespace Global.iRing.Utilities.Strings
             Dim extra As String = String.Concat(allowed)
             Return value.All(Function(c) Char.IsLetterOrDigit(c) OrElse extra.IndexOf(c) >= 0)
         End Function
+        ''' <summary>
+        ''' name itself when no existing name matches it; otherwise name followed by the first
+        ''' free number after first_number (with a space between when separate is set).
+        ''' </summary>
+        Public Function GetUniqueName(name As String, existing_names As IEnumerable(Of String), ignore_case As Boolean, first_number As Integer, separate As Boolean) As String
+            Dim taken As New HashSet(Of String)(existing_names.Where(Function(n) n IsNot Nothing), If(ignore_case, StringComparer.CurrentCultureIgnoreCase, StringComparer.CurrentCulture))
+            If Not taken.Contains(name) Then Return name
+            Dim number As Integer = first_number
+            Dim candidate As String
+            Do
+                number += 1
+                candidate = name & If(separate, " ", String.Empty) & number.ToString()
+            Loop While taken.Contains(candidate)
+            Return candidate
+        End Function
     End Module
 
 End Namespace

@@ -48,6 +48,18 @@ Public Module DoubleExtensions
     End Function
 
     ''' <summary>
+    ''' Formats a value in the converter's target unit: converted from the base unit when
+    ''' convert_from_base is set, then given decimals, and followed by the unit name after the
+    ''' separator when show_unit is set, e.g. "25 ms".
+    ''' </summary>
+    <Extension()>
+    Public Function FormatDecimal(value As Double, converter As Common.Math.Units.UnitConverter, convert_from_base As Boolean, digits As Integer, show_trailing_zeros As Boolean, show_unit As Boolean, separator As Char) As String
+        Dim shown As Double = If(convert_from_base, converter.ConvertFromBase(value), value)
+        Dim text As String = shown.FormatDecimal(digits, show_trailing_zeros)
+        Return If(show_unit, text & separator & converter.TargetUnit, text)
+    End Function
+
+    ''' <summary>
     ''' The value held within [minimum, maximum], as Ranges.Clamp gives it.
     ''' </summary>
     <Extension()>
