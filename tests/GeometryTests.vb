@@ -62,6 +62,17 @@ Public Class GeometryTests
     Assert.Empty(cut.findSelfIntersections())
   End Sub
 
+  ' The sample mesh holds piercing, partly overlapping, edge-on and vertex-on triangle pairs; once
+  ' cut, none of them crosses any more.
+  <Fact>
+  Public Sub CutsEveryCrossingOfTheSampleMesh()
+    Dim sample As Mesh = Mesh.testMesh()
+    Assert.NotEmpty(sample.findSelfIntersections())
+    Dim cut As Mesh = sample.withoutSelfIntersections()
+    Assert.True(cut.triangleIndices.Length > sample.triangleIndices.Length)
+    Assert.Empty(cut.findSelfIntersections())
+  End Sub
+
   ' J23: a box over the middle 2x2x2 cells of a 4x4x4 grid fills exactly those cells, and the
   ' mesh around them has 6 faces of 4 quads.
   <Fact>

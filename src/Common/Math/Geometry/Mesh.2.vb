@@ -143,7 +143,7 @@ Partial Public Class Mesh
     ''' Either way four triangles result, and the broken edge's two halves are linked to it.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function splitTriangleEdgeToInterior(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
+    Private Function splitTriangleInteriorToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
         , ByVal innerPoint As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint)
@@ -163,11 +163,11 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' Uses the same four-triangle layouts as splitTriangleEdgeToInterior with the meaning of
+    ''' Uses the same four-triangle layouts as splitTriangleInteriorToEdge with the meaning of
     ''' swapped reversed: True puts edgePoint on Vertex2–Vertex3, False on Vertex1–Vertex3.
     ''' </summary>
     <MethodImpl(MethodImplOptions.NoInlining)>
-    Private Function splitTriangleInteriorToEdge(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
+    Private Function splitTriangleEdgeToInterior(ByVal triangle As TrianglePlaneIntersection, ByVal edgePoint As Int32 _
         , ByVal innerPoint As Int32, ByVal swapped As Boolean) As TrianglePointIndexSet()
         If swapped Then
             Dim first As New TrianglePointIndexSet(triangle.Vertex1, triangle.Vertex2, innerPoint)
