@@ -1,5 +1,10 @@
 Imports System.Threading
+Imports System.Windows.Forms
+Imports System.Drawing
 Imports ZaltaLor
+Imports ZaltaLor.Notification
+Imports ZaltaLor.SVG
+Imports ZaltaLor.ProjectTree
 
 Public Class TreeTests
 
@@ -134,5 +139,210 @@ Public Class TreeTests
   End Sub
 
 #End Region
+
+#Region "J32 notifications"
+
+  Private Shared Sub PumpUntil(done As Func(Of Boolean))
+    Dim watch = Stopwatch.StartNew()
+    While Not done() AndAlso watch.ElapsedMilliseconds < 5000
+      Application.DoEvents()
+      Thread.Sleep(10)
+    End While
+  End Sub
+
+  <Fact>
+  Public Sub NotificationsShowAutoHideAndClear()
+    Using owner As New Form With {.StartPosition = FormStartPosition.Manual, .Bounds = New Drawing.Rectangle(100, 100, 800, 600)}
+      owner.Show()
+      NotificationManager.DisplaySingleFaddingNotification("Saved", "Project saved", owner)
+      Dim fading = Application.OpenForms.OfType(Of FaddingNotification)().Single()
+      Assert.Equal("Saved", fading.Text)
+      Assert.Equal(owner.Left + owner.Width - fading.Width - 25, fading.Left)
+
+      NotificationManager.AutoHideFaddingNotification("Saved", "Gone soon", 50, owner)
+      Assert.True(fading.IsDisposed)
+      Dim autoHiding = Application.OpenForms.OfType(Of FaddingNotification)().Single()
+      PumpUntil(Function() autoHiding.IsDisposed)
+      Assert.True(autoHiding.IsDisposed)
+
+      NotificationManager.DisplayNotificationControl("Hello", owner)
+      Dim notice = owner.Controls.OfType(Of NotificationControl2)().Single()
+      Assert.Equal(owner.ClientSize.Height - notice.Height - 30, notice.Top)
+      NotificationManager.ClearAllNotifications()
+      Assert.True(notice.IsDisposed)
+      Assert.Empty(owner.Controls)
+    End Using
+  End Sub
+
+#End Region
+
+#Region "J34 SVG stamps"
+
+  Private Const RED_CIRCLE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" width=""10"" height=""10"" viewBox=""0 0 10 10""><circle cx=""5"" cy=""5"" r=""5"" fill=""#FF0000"" stroke=""none""/></svg>"
+  Private Const OUTLINE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" viewBox=""0 0 10 10""><rect x=""1"" y=""1"" width=""8"" height=""8"" fill=""none"" stroke=""#00FF00""/></svg>"
+
+  Private Shared Function ZipOf(ParamArray entries As String()) As Byte()
+    Using buffer As New IO.MemoryStream()
+      Using zip As New IO.Compression.ZipArchive(buffer, IO.Compression.ZipArchiveMode.Create, True)
+        For i = 0 To entries.Length - 1 Step 2
+          Using writer As New IO.StreamWriter(zip.CreateEntry(entries(i)).Open())
+            writer.Write(entries(i + 1))
+          End Using
+        Next
+      End Using
+      Return buffer.ToArray()
+    End Using
+  End Function
+
+  <Fact>
+  Public Sub StampsLoadFromZipRecolourDrawAndExport()
+    Dim stamps = SVGFactory.LoadSVGsFromZIP(ZipOf("circle.svg", RED_CIRCLE, "readme.txt", "not a stamp", "box.svg", OUTLINE))
+    Assert.Equal(2, stamps.Count)
+    Using bmp = stamps(0).DrawBitmap(Color.Blue, 32)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(16, 16).ToArgb())
+      Assert.Equal(0, bmp.GetPixel(0, 0).A)
+    End Using
+    Dim again = SVGFactory.FromXmlString(stamps(0).XMLString)
+    Assert.Contains("circle", again.XMLString)
+    again.DefaultSize = New Size(20, 20)
+    Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
+      again.Draw(g, New Point(20, 20))
+      Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub RecolourKeepsUnpaintedPartsAndTheFullColourDocument()
+    Dim box = SVGFactory.FromXmlString(OUTLINE)
+    Using bmp = box.DrawBitmap(Color.Blue, 45)
+      Assert.Equal(0, bmp.GetPixel(22, 22).A)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(22, 6).ToArgb())
+    End Using
+    Dim circle = SVGFactory.FromXmlString(RED_CIRCLE)
+    Using bmp As New Bitmap(40, 40), g = Graphics.FromImage(bmp)
+      circle.Draw(g, New Point(20, 20), Color.Blue, 0)
+      Assert.Equal(0, bmp.GetPixel(20, 20).A)
+      circle.Draw(g, New Point(20, 20), Color.Blue, 20)
+      Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+      circle.DefaultSize = New Size(20, 20)
+      circle.Draw(g, New Point(20, 20))
+      Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(20, 20).ToArgb())
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub FolderScanTakesSubfoldersFirstAndSkipsWhatItCannotRead()
+    Dim root = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())
+    Try
+      IO.Directory.CreateDirectory(IO.Path.Combine(root, "sub"))
+      IO.File.WriteAllText(IO.Path.Combine(root, "a.svg"), OUTLINE)
+      IO.File.WriteAllText(IO.Path.Combine(root, "b.SVG"), OUTLINE)
+      IO.File.WriteAllText(IO.Path.Combine(root, "broken.svg"), "<svg")
+      IO.File.WriteAllText(IO.Path.Combine(root, "broken.zip"), "not a zip")
+      IO.File.WriteAllBytes(IO.Path.Combine(root, "sub", "c.zip"), ZipOf("c.svg", RED_CIRCLE))
+      Dim stamps = SVGFactory.LoadSVGFilesFromFolder(root, False)
+      Assert.Equal(2, stamps.Count)
+      Assert.Contains("circle", stamps(0).XMLString)
+      Assert.Contains("rect", stamps(1).XMLString)
+      Assert.ThrowsAny(Of IO.IOException)(Sub() SVGFactory.LoadSVGFilesFromFolder(IO.Path.Combine(root, "missing"), False))
+      Dim seeded = IO.Path.Combine(root, "stamps")
+      Assert.NotEmpty(SVGFactory.LoadSVGFilesFromFolder(seeded, True))
+      Assert.True(IO.File.Exists(IO.Path.Combine(seeded, "SVGIcons.zip")))
+      Assert.False(SVGStamp.DefaultStamp().IsEmpty)
+    Finally
+      IO.Directory.Delete(root, True)
+    End Try
+  End Sub
+
+#End Region
+
+End Class
+
+<Collection("Licensed")>
+Public Class ProjectTreeTests
+
+  Private Class Entity
+    Implements Common.Core.Interfaces.ICoreEntity, System.ComponentModel.INotifyPropertyChanged
+    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+    Private _id As String
+    Public Property ID As String Implements Common.Interfaces.IDentifiable.ID
+      Get
+        Return _id
+      End Get
+      Set(value As String)
+        _id = value
+        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ID"))
+      End Set
+    End Property
+  End Class
+
+  <Fact>
+  Public Sub TreeShowsRingsAndMeshesWithTextStatusAndState()
+    Dim root As New ProjectTreeRoot
+    Dim scenario As New ScenarioTreeNode With {.Id = "Stope 1"}
+    Dim rings As New RingCollectionTreeNode
+    Dim meshes As New MeshCollectionTreeNode
+    root.AddNode(scenario)
+    scenario.AddNode(rings)
+    scenario.AddNode(meshes)
+    Dim ring As New Entity With {.ID = "R1"}
+    Dim ringNode As New GenericProjectTreeNode(Of Entity)("Ring", ring, True)
+    rings.AddNode(ringNode)
+    rings.AddNode(New GenericProjectTreeNode(Of Entity)("Ring", New Entity With {.ID = "R2"}, True))
+
+    Assert.Equal("Stope 1", scenario.Text)
+    Assert.Equal("2 Rings", rings.Text)
+    Assert.Equal("Ring - R1", ringNode.Text)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, ringNode.Status)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, meshes.Status)
+    Assert.False(rings.Enabled)
+    scenario.SetEnabled(True)
+    Assert.True(rings.Enabled)
+
+    Dim changed As New List(Of AbstractProjectTreeNode)
+    AddHandler root.TreeNodeContentsChanged, Sub(node) changed.Add(node)
+    ring.ID = "R9"
+    Assert.Equal("Ring - R9", ringNode.Text)
+    Assert.Equal({ringNode}, changed)
+  End Sub
+
+  <Fact>
+  Public Sub NodeWithoutObjectWarnsAndReplacedObjectIsNoLongerFollowed()
+    Dim root As New ProjectTreeRoot
+    Dim node As New GenericProjectTreeNode(Of Entity)("Ring", Nothing, False)
+    root.AddNode(node)
+    Assert.Equal(AbstractProjectTreeNode.StatusTypes.WarningStatus, node.Status)
+    Assert.Equal("Ring", node.Text)
+    Assert.False(node.AllowSelect)
+
+    Dim first As New Entity With {.ID = "R1"}
+    Dim second As New Entity With {.ID = "R2"}
+    node.BlastObject = first
+    node.BlastObject = first
+    Dim changed As Integer
+    AddHandler root.TreeNodeContentsChanged, Sub(n) changed += 1
+    first.ID = "R3"
+    Assert.Equal(1, changed)
+    node.BlastObject = second
+    first.ID = "R4"
+    Assert.Equal(3, changed)
+    Assert.Equal("R2", New GenericProjectTreeNode(Of Entity)(" ", second, True).Text)
+  End Sub
+
+  <Fact>
+  Public Sub StateFollowsTheParentAndUnchangedStateIsNotReported()
+    Dim rings As New RingCollectionTreeNode
+    Assert.False(rings.Enabled)
+    Assert.Equal("0 Rings", rings.Text)
+    Dim root As New ProjectTreeRoot
+    Dim scenario As New ScenarioTreeNode
+    root.AddNode(scenario)
+    Dim changed As Integer
+    AddHandler root.TreeNodeContentsChanged, Sub(n) changed += 1
+    scenario.SetEnabled(False)
+    Assert.Equal(0, changed)
+    scenario.SetEnabled(True)
+    Assert.Equal(1, changed)
+  End Sub
 
 End Class
