@@ -162,7 +162,7 @@ Public Class GeometryTests
   End Sub
 
   ' Grid booleans: all-solid and all-empty operands short-cut, the complement holds the other
-  ' cells, and grids that do not match throw.
+  ' cells (also for rows of exactly one byte), and grids that do not match throw.
   <Fact>
   Public Sub GridBooleanRules()
     Dim o As New Point3(-1, -1, -1)
@@ -173,6 +173,9 @@ Public Class GeometryTests
     Assert.Equal(56L, solid.Minus(cells).SolidCount)
     Assert.Equal(64L, cells.Union(cells.Compliment()).SolidCount)
     Assert.True(cells.Intersection(cells.Compliment()).IsEmpty())
+    Dim wide As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 8, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Assert.Equal(8L, wide.SolidCount)
+    Assert.Equal(120L, wide.Compliment().SolidCount)
     Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
     Assert.Throws(Of Exception)(Function() cells.Union(other))
   End Sub

@@ -145,7 +145,7 @@ Namespace Common.Math.Geometry
                             ' For widths that are not a multiple of 8 this is uRes / 8 rounded up,
                             ' e.g. 11 gives 2 and 17 gives 3 bytes per row. Every row starts on a
                             ' fresh byte.
-                            Dim uResPer8 As Integer = CInt(_uRes / 8 + 0.5)
+                            Dim uResPer8 As Integer = (_uRes + 7) \ 8
                             Dim lastByteMask As Byte = CByte(255) >> (8 - _uRes Mod 8)
                             Dim lastByte As Integer = uResPer8 * _vRes * _wRes - 1
 
@@ -215,7 +215,7 @@ Namespace Common.Math.Geometry
 
             ' Both arrays have this length because ValidateMatchingGrids matched the resolutions.
             ' Padding bits are combined too, and SolidCount and Equals mask them.
-            Dim numBytes As Integer = CInt(_uRes / 8 + 0.5) * _vRes * _wRes
+            Dim numBytes As Integer = ((_uRes + 7) \ 8) * _vRes * _wRes
             Dim result As Byte() = New Byte(numBytes - 1) {}
 
             For i As Integer = 0 To numBytes - 1
@@ -245,7 +245,7 @@ Namespace Common.Math.Geometry
                 Return Me
             End If
 
-            Dim numBytes As Integer = CInt(_uRes / 8 + 0.5) * _vRes * _wRes
+            Dim numBytes As Integer = ((_uRes + 7) \ 8) * _vRes * _wRes
             Dim result As Byte() = New Byte(numBytes - 1) {}
 
             For i As Integer = 0 To numBytes - 1
@@ -276,7 +276,7 @@ Namespace Common.Math.Geometry
                 Return Me
             End If
 
-            Dim numBytes As Integer = CInt(_uRes / 8 + 0.5) * _vRes * _wRes
+            Dim numBytes As Integer = ((_uRes + 7) \ 8) * _vRes * _wRes
             Dim result As Byte() = New Byte(numBytes - 1) {}
 
             For i As Integer = 0 To numBytes - 1
@@ -311,7 +311,7 @@ Namespace Common.Math.Geometry
                 Return Me
             End If
 
-            Dim numBytes As Integer = CInt(_uRes / 8 + 0.5) * _vRes * _wRes
+            Dim numBytes As Integer = ((_uRes + 7) \ 8) * _vRes * _wRes
             Dim result As Byte() = New Byte(numBytes - 1) {}
 
             For i As Integer = 0 To numBytes - 1
@@ -330,7 +330,7 @@ Namespace Common.Math.Geometry
                 Return New BooleanGrid(_origin, _uVector, _vVector, _wVector, _uRes, _vRes, _wRes, Not _allSolid)
             End If
 
-            Dim numBytes As Integer = CInt(_uRes / 8 + 0.5) * _vRes * _wRes
+            Dim numBytes As Integer = ((_uRes + 7) \ 8) * _vRes * _wRes
             Dim result As Byte() = New Byte(numBytes - 1) {}
 
             For i As Integer = 0 To numBytes - 1
@@ -408,7 +408,7 @@ Namespace Common.Math.Geometry
             Dim oneResEmpty As Boolean = False
             Dim oneResSolid As Boolean = False
             'Store about 8 cells in each byte
-            Dim uResPer8 As Integer = CInt(uRes / 8 + 0.5)
+            Dim uResPer8 As Integer = (uRes + 7) \ 8
             Dim numBytes As Byte() = New Byte(uResPer8 * vRes * wRes - 1) {}
             Dim uVectorSize As Double = uVector.magnitude()
             ' Centre of cell (0, 0, 0). Rows are cast through cell centres.
@@ -773,7 +773,7 @@ Namespace Common.Math.Geometry
             cancellationToken.ThrowIfCancellationRequested()
 
             'Store about 8 cells in each byte
-            Dim uResPer8 As Integer = CInt(uRes / 8 + 0.5)
+            Dim uResPer8 As Integer = (uRes + 7) \ 8
             setcount = 0
 
             Dim numBytes As Byte() = New Byte(uResPer8 * vRes * wRes - 1) {}
@@ -883,7 +883,7 @@ Namespace Common.Math.Geometry
                 Next
             Else
                 ' Same row padding and mask as in SolidCount.
-                Dim uResPer8 As Integer = CInt(_uRes / 8 + 0.5)
+                Dim uResPer8 As Integer = (_uRes + 7) \ 8
                 Dim lastByteMask As Byte = CByte(255) >> (8 - _uRes Mod 8)
                 Dim lastByte As Integer = uResPer8 * _vRes * _wRes - 1
 

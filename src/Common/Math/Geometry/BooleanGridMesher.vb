@@ -146,8 +146,8 @@ Namespace Common.Math.Geometry
 				_grid(k) = -1
 			Next
 
-			' For example, _i = 10 gives 1.25 + 0.5 = 1.75, which rounds to 2 bytes per row.
-			Dim byteAddressCoeff As Integer = CInt(_i / 8 + 0.5) 'Bytes per row: one byte holds 8 bits.
+			' For example, _i = 10 gives (10 + 7) \ 8 = 2 bytes per row.
+			Dim byteAddressCoeff As Integer = (_i + 7) \ 8 'Bytes per row: one byte holds 8 bits.
 			Dim byteAddress As Integer
 			Dim maxRow As Integer = _j - 1
 			Dim row As Integer

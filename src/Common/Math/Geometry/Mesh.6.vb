@@ -33,39 +33,42 @@ Partial Public Class Mesh
         End Get
     End Property
 
+    ''' <summary>
+    ''' Bounds of the points; a mesh without points reaches from +Infinity to -Infinity.
+    ''' </summary>
     Public ReadOnly Property XMin As Double
         Get
-            Return _points.Min(Function(p) p.x)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.x))
         End Get
     End Property
 
     Public ReadOnly Property XMax As Double
         Get
-            Return _points.Max(Function(p) p.x)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.x))
         End Get
     End Property
 
     Public ReadOnly Property YMin As Double
         Get
-            Return _points.Min(Function(p) p.y)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.y))
         End Get
     End Property
 
     Public ReadOnly Property YMax As Double
         Get
-            Return _points.Max(Function(p) p.y)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.y))
         End Get
     End Property
 
     Public ReadOnly Property ZMin As Double
         Get
-            Return _points.Min(Function(p) p.z)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.z))
         End Get
     End Property
 
     Public ReadOnly Property ZMax As Double
         Get
-            Return _points.Max(Function(p) p.z)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.z))
         End Get
     End Property
 
