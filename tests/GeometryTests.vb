@@ -86,6 +86,20 @@ Public Class GeometryTests
     Assert.Equal(2.0, surface.ZMax, 9)
   End Sub
 
+  ' Marching over distances from the centre of an 11^3 lattice gives a closed sphere whose
+  ' vertices lie on the isolevel radius, up to the chord of a cell.
+  <Fact>
+  Public Sub MeshesIsosurfaceOfDistanceField()
+    Dim values(1330) As Single
+    For i As Integer = 0 To 1330
+      values(i) = CSng(System.Math.Sqrt((i Mod 11 - 5) ^ 2 + ((i \ 11) Mod 11 - 5) ^ 2 + (i \ 121 - 5) ^ 2))
+    Next
+    Dim sphere As Mesh = New Mesher(New Point3(0, 0, 0), Vector3.East, Vector3.North, Vector3.Up, 11, 11, 11, values).Mesh(3.5F, CancellationToken.None)
+    Assert.NotEmpty(sphere.triangleIndices)
+    Assert.Empty(sphere.withDuplicatePointsRemoved().getBoundaries())
+    Assert.All(sphere.points, Sub(p) Assert.InRange(Point3.distanceBetween(p, New Point3(5, 5, 5)), 3.4, 3.5001))
+  End Sub
+
   ' J25: two unit-offset 2x2 squares overlap in a 1x1 square; the point (0.5, 0.5) lies in the
   ' first only.
   <Fact>

@@ -19,6 +19,19 @@ Public Class BooleanSimplexMesher
     Dim iDX As Vector3, iDY As Vector3, iDZ As Vector3
     Dim iI As Integer, iJ As Integer, iK As Integer
 
+    ''' <summary>
+    ''' One code byte per cell of a numX x numY x numZ grid of cubes spacing wide, x fastest, then
+    ''' y, then z, starting at origin.
+    ''' </summary>
+    Public Sub New(ByVal origin As Point3, ByVal numX As Integer, ByVal numY As Integer, ByVal numZ As Integer, ByVal spacing As Double, ByVal map As Byte())
+        iOrigin = origin
+        iNumX = numX
+        iNumY = numY
+        iNumZ = numZ
+        iSpacing = spacing
+        iMap = map
+    End Sub
+
     Public Function Mesh(ByVal cancellationToken As CancellationToken, ByVal relax As Boolean) As Mesh
         iPoints = New List(Of Point3)
         iTris = New List(Of TrianglePointIndexSet)

@@ -22,6 +22,21 @@ Namespace Common.Math.Geometry
         Private _ct As CancellationToken
 
         ''' <summary>
+        ''' A field of values at numx x numy x numz grid points, x fastest, then y, then z; point
+        ''' (x, y, z) lies at origin + x dx + y dy + z dz.
+        ''' </summary>
+        Public Sub New(origin As Point3, dx As Vector3, dy As Vector3, dz As Vector3, numx As Integer, numy As Integer, numz As Integer, values As Single())
+            _origin = origin
+            _dx = dx
+            _dy = dy
+            _dz = dz
+            _numx = numx
+            _numy = numy
+            _numz = numz
+            _values = values
+        End Sub
+
+        ''' <summary>
         ''' Reports progress out of 1
         ''' </summary>
         Public Event Progress(value As Double)
