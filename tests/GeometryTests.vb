@@ -155,7 +155,8 @@ Public Class GeometryTests
   End Sub
 
   ' Boundary points count as inside only when asked; a hole excludes its inside; the difference
-  ' and union of two overlapping squares, and the round offset of a square, have the expected areas.
+  ' and union of two overlapping squares, and the round offset of a square, have the expected
+  ' areas; a line through a square keeps only its part inside.
   <Fact>
   Public Sub PolygonBooleanRules()
     Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
@@ -170,6 +171,9 @@ Public Class GeometryTests
     Dim union As List(Of ComplexPolygonF) = New List(Of ComplexPolygonF) From {New ComplexPolygonF(a, New List(Of PolygonF)), New ComplexPolygonF(b, New List(Of PolygonF))}.UnionPolygon()
     Assert.Single(union)
     Assert.Equal(7.0, Area(union(0).OutsidePolygon), 4)
+    Dim inside As List(Of LineSegmentF) = a.Intersect(New LineSegmentF(New PointF(-1, 1), New PointF(3, 1)))
+    Assert.Single(inside)
+    Assert.Equal(2.0, System.Math.Abs(inside(0).P2.X - inside(0).P1.X), 4)
     Dim grown As List(Of PolygonF) = a.Offset(1)
     Assert.Single(grown)
     Assert.Equal(4 + 8 + System.Math.PI, Area(grown(0)), 2)
