@@ -124,6 +124,17 @@ Public Class GeometryTests
     Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
   End Sub
 
+  ' A polyline keeps its points through the binary and JSON clones, and the section from 2 to 10
+  ' starts inside its first segment and ends inside its second.
+  <Fact>
+  Public Sub ClonesAndCutsPolyline()
+    Dim line As New Polyline(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(3, 4, 0), New Point3(3, 4, 12)})
+    Assert.Equal(line.Points, PolylineFactory.BinaryStreamClone(line).Points)
+    Assert.Equal(line.Points, PolylineFactory.JSONClone(line).Points)
+    Dim section As Polyline = PolylineFactory.CreateSection(line, 2, 10)
+    Assert.Equal({New Point3(1.2, 1.6, 0), New Point3(3, 4, 0), New Point3(3, 4, 5)}, section.Points.ToArray())
+  End Sub
+
   ' Point3 arithmetic and equality: = allows 1e-11 per axis while Equals is exact; a Nothing
   ' operand of - gives the other point's coordinates as they are.
   <Fact>
