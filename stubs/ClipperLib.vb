@@ -149,32 +149,51 @@ Namespace Global.ClipperLib
         End Function
     End Class
 
+    ''' <summary>
+    ''' Like Clipper 6, all paths added are offset together, so a hole among them is told by its
+    ''' orientation (Clipper2 would judge the paths of each AddPath call on their own).
+    ''' </summary>
     Public Class ClipperOffset
-        Private ReadOnly engine As Clipper2Lib.ClipperOffset
+        Private ReadOnly miterLimit, arcTolerance As Double
+        Private ReadOnly groups As New List(Of Tuple(Of JoinType, EndType, Clipper2Lib.Paths64))
         Private Shared ReadOnly joinTypes As Clipper2Lib.JoinType() = {Clipper2Lib.JoinType.Square, Clipper2Lib.JoinType.Round, Clipper2Lib.JoinType.Miter}
         Private Shared ReadOnly endTypes As Clipper2Lib.EndType() = {Clipper2Lib.EndType.Polygon, Clipper2Lib.EndType.Joined, Clipper2Lib.EndType.Butt, Clipper2Lib.EndType.Square, Clipper2Lib.EndType.Round}
 
         Public Sub New(Optional miterLimit As Double = 2, Optional arcTolerance As Double = 0.25)
-            engine = New Clipper2Lib.ClipperOffset(miterLimit, arcTolerance)
+            Me.miterLimit = miterLimit
+            Me.arcTolerance = arcTolerance
         End Sub
 
         Public Sub AddPath(path As List(Of IntPoint), joinType As JoinType, endType As EndType)
-            engine.AddPath(ToPath64(path), joinTypes(joinType), endTypes(endType))
+            AddPaths(New List(Of List(Of IntPoint)) From {path}, joinType, endType)
         End Sub
 
         Public Sub AddPaths(paths As List(Of List(Of IntPoint)), joinType As JoinType, endType As EndType)
-            engine.AddPaths(ToPaths64(paths), joinTypes(joinType), endTypes(endType))
+            Dim group As Tuple(Of JoinType, EndType, Clipper2Lib.Paths64) = groups.FirstOrDefault(Function(g) g.Item1 = joinType AndAlso g.Item2 = endType)
+            If group Is Nothing Then
+                group = Tuple.Create(joinType, endType, New Clipper2Lib.Paths64())
+                groups.Add(group)
+            End If
+            group.Item3.AddRange(ToPaths64(paths))
         End Sub
+
+        Private Function Engine() As Clipper2Lib.ClipperOffset
+            Dim result As New Clipper2Lib.ClipperOffset(miterLimit, arcTolerance)
+            For Each g As Tuple(Of JoinType, EndType, Clipper2Lib.Paths64) In groups
+                result.AddPaths(g.Item3, joinTypes(g.Item1), endTypes(g.Item2))
+            Next
+            Return result
+        End Function
 
         Public Sub Execute(ByRef solution As List(Of List(Of IntPoint)), delta As Double)
             Dim paths As New Clipper2Lib.Paths64()
-            engine.Execute(delta, paths)
+            Engine().Execute(delta, paths)
             solution = paths.Select(AddressOf ToIntPoints).ToList()
         End Sub
 
         Public Sub Execute(ByRef solution As PolyTree, delta As Double)
             Dim tree As New Clipper2Lib.PolyTree64()
-            engine.Execute(delta, tree)
+            Engine().Execute(delta, tree)
             solution.Load(tree, New Clipper2Lib.Paths64())
         End Sub
     End Class

@@ -165,9 +165,9 @@ Public Class GeometryTests
     Assert.Equal(0.0, c(1), 4)
   End Sub
 
-  ' Boundary points count as inside only when asked; a hole excludes its inside; the difference
-  ' and union of two overlapping squares, and the round offset of a square, have the expected
-  ' areas; a line through a square keeps only its part inside.
+  ' Boundary points count as inside only when asked; a hole excludes its inside and narrows when
+  ' its polygon grows; the difference and union of two overlapping squares, and the round offset
+  ' of a square, have the expected areas; a line through a square keeps only its part inside.
   <Fact>
   Public Sub PolygonBooleanRules()
     Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
@@ -176,6 +176,9 @@ Public Class GeometryTests
     Dim holed As New ComplexPolygonF(Square(0, 0, 4), New List(Of PolygonF) From {Square(1, 1, 2)})
     Assert.False(holed.Contains(New PointF(2, 2)))
     Assert.True(holed.Contains(New PointF(0.5F, 0.5F)))
+    Dim thicker As List(Of ComplexPolygonF) = holed.Offset(0.25)
+    Assert.Single(thicker)
+    Assert.Equal(2.25, Area(thicker(0).PolygonHoles.Single()), 4)
     Dim rest As List(Of ComplexPolygonF) = a.Difference(b)
     Assert.Single(rest)
     Assert.Equal(3.0, Area(rest(0).OutsidePolygon), 4)
