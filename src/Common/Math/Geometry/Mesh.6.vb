@@ -83,14 +83,14 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' The segments where the triangles meet the plane, one per triangle.
+    ''' The segments where the triangles meet the plane, at most one per triangle.
     ''' </summary>
     Public Function getSegments(plane As Plane3) As List(Of LineSegment)
         Return intersect(plane, False)
     End Function
 
     ''' <summary>
-    ''' The segments where the triangles meet the plane, one per triangle. With halfOpen, a vertex
+    ''' The segments where the triangles meet the plane, at most one per triangle. With halfOpen, a vertex
     ''' within Epsilon of the plane counts as lying above it, so a surface crossing the plane gives
     ''' each crossing once and a triangle only touching the plane gives none; otherwise such a
     ''' triangle gives its edge on the plane, and coplanar triangles are skipped either way.
