@@ -90,10 +90,10 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' The segments where the triangles meet the plane, at most one per triangle. With halfOpen, a vertex
-    ''' within Epsilon of the plane counts as lying above it, so a surface crossing the plane gives
-    ''' each crossing once and a triangle only touching the plane gives none; otherwise such a
-    ''' triangle gives its edge on the plane, and coplanar triangles are skipped either way.
+    ''' The segments where the triangles meet the plane, at most one per triangle. With halfOpen,
+    ''' a vertex within Epsilon of the plane counts as lying above it, so a surface crossing the
+    ''' plane gives each crossing once and a triangle only touching the plane gives none; otherwise
+    ''' such a triangle gives its edge on the plane, and coplanar triangles are skipped either way.
     ''' </summary>
     Public Function intersect(plane As Plane3, halfOpen As Boolean) As List(Of LineSegment)
         Dim result As New List(Of LineSegment)
