@@ -1,7 +1,10 @@
+Imports System.Drawing
 Imports System.IO
 Imports ZaltaLor.Common.Clone
 Imports ZaltaLor.Common.Core.Calculations
+Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Email
+Imports ZaltaLor.Common.Serialization
 Imports ZaltaLor.Serialization
 
 <Collection("Licensed")>
@@ -54,6 +57,72 @@ Public Class CoreTests
     Assert.InRange(vod(100), 3000.0, 5000.0)
     Assert.Equal(0.0, ExplosiveCalculations.CalculateIdealVOD(Double.NaN, 5000, 1.2))
     Assert.Equal(2.0, ExplosiveCalculations.RelativeBulkStrengthCalculation(880, 1.7), 6)
+  End Sub
+
+  Private Shared Function MakeDetonator(pyrotechnic As Boolean) As Detonator
+    Dim delays As New List(Of DetonatorDelay) From {
+      New DetonatorDelay With {.DelayNumber = 1, .DelayTime = 25, .Comment = ""},
+      New DetonatorDelay With {.DelayNumber = 2, .DelayTime = 50, .Comment = ""}}
+    Dim legs As New List(Of DetonatorLegLength)
+    For Each l In {6.0, 8.0, 10.0}
+      legs.Add(New DetonatorLegLength With {.LegLength = l, .Comment = "", .Color = If(l = 8, Color.Orange, Color.Gray)})
+    Next
+    Return New Detonator(7, "nonel", "Acme", "UG", "Lab", "", pyrotechnic, delays, 0.1, 0, legs, 2, "Red", Color.Red)
+  End Function
+
+  ' J19: delays by number and time, and the shortest leg longer than the hole length plus slack.
+  <Fact>
+  Public Sub DetonatorCatalogueGivesDelaysAndLegs()
+    Dim d = MakeDetonator(True)
+    Assert.Equal(50.0, d.GetDelayFromDelayNumber(2))
+    Assert.Equal(1.0, d.GetDelayNumberFromDelayTime(25))
+    Assert.Equal(8.0, d.GetLegLength(5))
+    Assert.Equal(Color.Orange.ToArgb(), d.GetLegLengthColor(8, Color.Black).ToArgb())
+  End Sub
+
+  ' Electronic detonators have no delay numbers; unknown delays, too-long holes and unmatched legs give NaN or the default.
+  <Fact>
+  Public Sub DetonatorCatalogueRefusesWhatItDoesNotHold()
+    Assert.True(Double.IsNaN(MakeDetonator(False).GetDelayFromDelayNumber(2)))
+    Dim d = MakeDetonator(True)
+    Assert.True(Double.IsNaN(d.GetDelayFromDelayNumber(3)))
+    Assert.True(Double.IsNaN(d.GetDelayNumberFromDelayTime(25.5)))
+    Assert.True(Double.IsNaN(d.GetLegLength(8)))
+    Assert.Equal(Color.Black.ToArgb(), d.GetLegLengthColor(7, Color.Black).ToArgb())
+  End Sub
+
+  ' J28: a supplier with a contact written as a versioned stream reads back equal, GUID included.
+  <Fact>
+  Public Sub SupplierStreamRoundTrip()
+    Dim s As New Supplier With {.SupplierID = 3, .Name = "Acme", .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
+    s.Contacts.Add(New SupplierContact With {.Name = "Ann", .Title = "Eng", .Phone = "1", .Mobile = "2", .Fax = "3", .Email = "a@b.c"})
+    Dim ms As New IO.MemoryStream()
+    s.Write(ms, iRing.Aegis.Base.Version.Latest)
+    ms.Position = 0
+    Dim back As New Supplier(ms)
+    Assert.True(back.Equals(s))
+    Assert.Equal(s.GUID, back.GUID)
+    Assert.Equal("a@b.c", back.Contacts.Single().Email)
+    back.City = "Kalgoorlie"
+    Assert.False(back.Equals(s))
+  End Sub
+
+  ' A stream from a newer version, or one without a version, is refused before any field is read.
+  <Fact>
+  Public Sub StreamsOfUnknownVersionAreRefused()
+    For Each v In {0, 99}
+      Dim ms As New IO.MemoryStream(BitConverter.GetBytes(v))
+      Assert.Throws(Of NotSupportedVersionException)(Function() New Detonator(ms))
+    Next
+  End Sub
+
+  ' J28: a detonator clone keeps its delays and legs, and the name comes back upper-cased.
+  <Fact>
+  Public Sub DetonatorCloneKeepsItsCatalogue()
+    Dim copy = MakeDetonator(True).Clone()
+    Assert.Equal("NONEL", copy.ID)
+    Assert.Equal(50.0, copy.GetDelayFromDelayNumber(2))
+    Assert.Equal(8.0, copy.GetLegLength(5))
   End Sub
 
 End Class
