@@ -4,6 +4,8 @@ Imports ZaltaLor.Common.Clone
 Imports ZaltaLor.Common.Core.Calculations
 Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Email
+Imports ZaltaLor.Common.files
+Imports ZaltaLor.Encryption
 Imports ZaltaLor.Common.Serialization
 Imports ZaltaLor.Serialization
 
@@ -123,6 +125,32 @@ Public Class CoreTests
     Assert.Equal("NONEL", copy.ID)
     Assert.Equal(50.0, copy.GetDelayFromDelayNumber(2))
     Assert.Equal(8.0, copy.GetLegLength(5))
+  End Sub
+
+  ' J37: gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
+  <Fact>
+  Public Sub CompressHashEncryptAndName()
+    Dim text = "ring R1; hole H1, 12.5 m"
+    Assert.Equal(text, Zip.Decompress(Zip.Compress(text), System.Text.Encoding.UTF8))
+    Assert.Equal(Of Integer)(&HCBF43926, New CRC32().Calculate("123456789"))
+    Dim helper As New SymetricEncryptionHelper With {.Salt = New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, .Iterations = 1000}
+    Dim secret = helper.Transform(New Byte() {1, 2, 3}, helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 256).CreateEncryptor())
+    Assert.NotEqual(New Byte() {1, 2, 3}, secret)
+    Assert.Equal(New Byte() {1, 2, 3}, helper.Transform(secret, helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 256).CreateDecryptor()))
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    IO.File.WriteAllText(IO.Path.Combine(dir, "report.txt"), "")
+    Assert.Equal("report0.txt", Paths.GenerateNewFileName(dir, "report", ".txt"))
+  End Sub
+
+  ' Empty input compresses to Nothing, a missing key is refused, and a CRC sees any changed byte.
+  <Fact>
+  Public Sub CompressAndEncryptEdgeCases()
+    Assert.Null(Zip.Compress(""))
+    Assert.Throws(Of ArgumentNullException)(Function() EncryptionHelper.EncryptAES256(New Byte() {1}, ""))
+    Dim helper As New SymetricEncryptionHelper With {.Salt = New Byte(7) {}, .Iterations = 10}
+    Assert.Throws(Of InvalidOperationException)(Function() helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 100))
+    Dim crc As New CRC32()
+    Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
   End Sub
 
 End Class

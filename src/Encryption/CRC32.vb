@@ -11,6 +11,27 @@ Namespace Encryption
         Public Property DefaultEncoding As System.Text.Encoding
 #End Region
 
+#Region " Constructors "
+        ''' <summary>
+        ''' Builds the lookup table of the reflected CRC-32 polynomial (&amp;HEDB88320); text is read
+        ''' as UTF-8 unless DefaultEncoding is changed.
+        ''' </summary>
+        Public Sub New()
+            DefaultEncoding = System.Text.Encoding.UTF8
+            table = New Integer(255) {}
+            For i As Integer = 0 To 255
+                Dim crc As Integer = i
+                For bit As Integer = 1 To 8
+                    If (crc And 1) = 1 Then
+                        crc = ((crc And &HFFFFFFFE) \ 2 And &H7FFFFFFF) Xor &HEDB88320
+                    Else
+                        crc = (crc And &HFFFFFFFE) \ 2 And &H7FFFFFFF
+                    End If
+                Next
+                table(i) = crc
+            Next
+        End Sub
+#End Region
 #Region " Methods "
         '	Calculates the CRC32 checksum of a stream.
         Public Function Calculate(ByRef s As Stream, begin As Long, length As Long) As Integer
