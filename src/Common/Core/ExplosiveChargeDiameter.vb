@@ -322,7 +322,7 @@ Partial Public Class ExplosiveChargeDiameter
                 _chargeDiameter = .ReadDouble
                 ' Assigned through the property, so the data set's change handler is attached and
                 ' change events fire during the read.
-                DetonationVelocityDataSet = New AnnotatedDataSet(.ReadDouble)
+                DetonationVelocityDataSet = New AnnotatedDataSet(New List(Of Double) From {.ReadDouble})
                 _reactionExtent = .ReadDouble
                 _detonationPressure = .ReadDouble
                 _packageCaseWeight = .ReadDouble

@@ -1085,7 +1085,7 @@ Partial Public Class Rock
                 ' Version 1 stored only one density value, so it is wrapped in a one-element data
                 ' set. Assigning through the property attaches the change handler and raises
                 ' PropertyChanged.
-                DensityDataSet = New AnnotatedDataSet({.ReadDouble()})
+                DensityDataSet = New AnnotatedDataSet(New List(Of Double) From {.ReadDouble()})
 
                 _PoissonsRatio = .ReadDouble()
                 _YoungsModulus = .ReadDouble()
@@ -1094,8 +1094,8 @@ Partial Public Class Rock
                 _StaticTensileStrength = .ReadDouble()
                 _StaticCompressiveStrength = .ReadDouble()
 
-                PWaveVelocityDataSet = New AnnotatedDataSet({.ReadDouble()})
-                SWaveVelocityDataSet = New AnnotatedDataSet({.ReadDouble()})
+                PWaveVelocityDataSet = New AnnotatedDataSet(New List(Of Double) From {.ReadDouble()})
+                SWaveVelocityDataSet = New AnnotatedDataSet(New List(Of Double) From {.ReadDouble()})
 
                 _FractureIndex = .ReadDouble()
                 _CrackVelocity = .ReadDouble()

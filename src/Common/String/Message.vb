@@ -11,6 +11,11 @@ Namespace Common.String
         Private _MessageString As String
         Private _MessageType As MessageType
 
+        Public Sub New(ByVal messageString As String, ByVal messageType As MessageType)
+            _MessageString = messageString
+            _MessageType = messageType
+        End Sub
+
 
         Public ReadOnly Property MessageString() As String
             Get
