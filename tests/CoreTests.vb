@@ -2,6 +2,8 @@ Imports System.Drawing
 Imports System.IO
 Imports ZaltaLor.Common.Clone
 Imports ZaltaLor.Common.Core.Calculations
+Imports ZaltaLor.Common.DataStructures
+Imports ZaltaLor.Common.String
 Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Email
 Imports ZaltaLor.Common.files
@@ -151,6 +153,68 @@ Public Class CoreTests
     Assert.Throws(Of InvalidOperationException)(Function() helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 100))
     Dim crc As New CRC32()
     Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
+  End Sub
+
+  Private Shared Function DataSet(value As Double) As AnnotatedDataSet
+    Return New AnnotatedDataSet(New List(Of Double) From {value})
+  End Function
+
+  Private Shared Function MakeRock(density As Double) As Rock
+    Return New Rock With {.DensityDataSet = DataSet(density), .PWaveVelocityDataSet = DataSet(5196), .SWaveVelocityDataSet = DataSet(3000)}
+  End Function
+
+  ' J17: shear and Young's moduli and Poisson's ratio derived from density and wave velocities.
+  <Fact>
+  Public Sub RockDerivesModuliFromWaveVelocities()
+    Dim r = MakeRock(2.7)
+    Rock.UpdateCalculations(r)
+    Assert.Equal(0.25, r.PoissonsRatio, 3)
+    Assert.Equal(24.3, r.ShearModulus, 6)
+    Assert.Equal(2 * r.ShearModulus * (1 + r.PoissonsRatio), r.YoungsModulus, 6)
+  End Sub
+
+  ' Validation refuses a density of 0.0005 g/cc, lets empty values through only when asked, and
+  ' flags a negative tensile strength as an error.
+  <Fact>
+  Public Sub RockValidationRefusesImpossibleValues()
+    Dim v As New RockValidationObject With {.DensityRequired = True}
+    Assert.True(v.isValid(MakeRock(2.7), False))
+    Assert.False(v.isValid(MakeRock(0.0005), False))
+    Assert.True(v.isValid(New Rock(), True))
+    Assert.False(v.isValid(New Rock(), False))
+    Assert.Equal(Message.MessageType.Err, RockValidationObject.StaticTensileStrength(-1).TypeOfMessage)
+  End Sub
+
+  Private Shared Function MakeExplosive(name As String) As Explosive
+    Dim vod As New VODParameters With {.Name = "ANFO", .Vi_Slope = 3871, .Vi_Intercept = 4877, .m_Term = 3, .n_Term = 3.86,
+      .VelocityParameter = 2133.6, .CriticalDiameter = 38.1, .IdealDiameter = 304.8, .Density = 0.8}
+    vod.AutoCalculateVelocities()
+    Return New Explosive("Acme", 1, name, "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Color.Blue, vod)
+  End Function
+
+  ' J18: the VOD curve of a product and the bulk energy at the ideal velocity.
+  <Fact>
+  Public Sub ExplosiveVodCurveAndEnergy()
+    Dim e = MakeExplosive("ANFO")
+    Assert.Equal(2133.6, e.CriticalVelocity, 6)
+    Assert.Equal(4877 + 3871 * (0.8 - 1), e.IdealVelocity, 6)
+    Assert.Equal(0.0, e.GetVOD(30))
+    Assert.Equal(e.IdealVelocity, e.GetVOD(400), 6)
+    Assert.InRange(e.GetVOD(100), e.CriticalVelocity, e.IdealVelocity)
+    Assert.Equal(0.8 * 880 * 4.184, e.CalculateBulkInternalEnergy(e.IdealVelocity), 6)
+  End Sub
+
+  ' Products saved one gzip file each load back with their curve; a missing folder loads empty.
+  <Fact>
+  Public Sub ExplosiveCollectionSavesAndLoads()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Dim products As New ExplosiveCollection(New List(Of Explosive) From {MakeExplosive("Anfo"), MakeExplosive("Emulsion")})
+    products.Save(dir, ".exp")
+    Dim back = ExplosiveCollection.Load(dir, ".exp")
+    Assert.Equal({"Anfo", "Emulsion"}, back.Select(Function(x) x.Name).OrderBy(Function(n) n).ToArray())
+    Assert.Equal("ACME", back.First().ManufacturerName)
+    Assert.Equal(products(0).GetVOD(100), back.First().GetVOD(100), 6)
+    Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
   End Sub
 
 End Class
