@@ -5,6 +5,8 @@ Imports ZaltaLor
 Imports ZaltaLor.Notification
 Imports ZaltaLor.SVG
 Imports ZaltaLor.ProjectTree
+Imports ZaltaLor.Rendering
+Imports ZaltaLor.Common.Math.Geometry
 
 Public Class TreeTests
 
@@ -343,6 +345,52 @@ Public Class ProjectTreeTests
     Assert.Equal(0, changed)
     scenario.SetEnabled(True)
     Assert.Equal(1, changed)
+  End Sub
+
+End Class
+
+<Collection("Licensed")>
+Public Class CoordinatesTests
+
+  ' The viewing plane x = 10 looks along +x: u runs along world y, v along world z. One unit is two
+  ' pixels, screen y grows downwards and the plane's origin sits at pixel (100, 300).
+  Private ReadOnly viewing As New CoordinatePlane3(New Point3(10, 20, 5), New Vector3(0, 1, 0), New Vector3(0, 0, 1))
+  Private ReadOnly ground As New CoordinatePlane3(New Point3(0, 0, 0), New Vector3(1, 0, 0), New Vector3(0, 1, 0))
+  Private ReadOnly viewport As New Viewport With {.Matrix = New Drawing.Drawing2D.Matrix(2, 0, 0, -2, 100, 300)}
+
+  Private Shared Sub AssertPoint(x As Double, y As Double, z As Double, p As Point3)
+    Assert.Equal(x, p.x, 6)
+    Assert.Equal(y, p.y, 6)
+    Assert.Equal(z, p.z, 6)
+  End Sub
+
+  <Fact>
+  Public Sub PointsGoFromWorldAndLocalToScreenAndBack()
+    Dim screen = WorldCoordinates.Project_To_Screen(New Point3(3, 22, 8), viewing, viewport)
+    Assert.Equal(New PointF(104, 294), screen)
+    Assert.Equal(screen, LocalCoordinates.Project_To_Screen(New Point3(3, 22, 8), ground, viewing, viewport))
+    AssertPoint(10, 22, 8, ScreenCoordinates.To_World(viewport, viewing, screen))
+    AssertPoint(10, 22, 8, ScreenCoordinates.To_Local(viewport, viewing, ground, screen))
+    AssertPoint(2, 3, 0, ScreenCoordinates.To_ViewingCoordinates(viewport, screen))
+  End Sub
+
+  <Fact>
+  Public Sub MissingInputsGiveNaNNothingOrThrowByMethod()
+    Assert.True(Single.IsNaN(WorldCoordinates.Project_To_Screen(CType(Nothing, Point3), viewing, viewport).X))
+    Assert.True(Single.IsNaN(LocalCoordinates.Project_To_Screen(New Point3(0, 0, 0), ground, viewing, Nothing).Y))
+    Assert.Null(WorldCoordinates.Project_To_Screen(New Polyline(New List(Of Point3)), viewing, Nothing))
+    Assert.Null(ScreenCoordinates.To_ViewingCoordinates(New Viewport, New PointF(1, 2)))
+    Assert.True(Double.IsNaN(ScreenCoordinates.To_World(Nothing, viewing, New PointF(1, 2)).x))
+    Assert.Equal(New PointF(1, 2), ScreenCoordinates.To_Viewing_Plane(Nothing, New PointF(1, 2)))
+    Assert.Throws(Of ArgumentNullException)(Function() ViewingCoordinates.To_World(CType(Nothing, Frame), New Point3(0, 0, 0)))
+  End Sub
+
+  <Fact>
+  Public Sub ScreenVectorsDropTheViewportOffset()
+    Dim local = ScreenCoordinates.To_Local(viewport, viewing, ground, New PointF(110, 290), New PointF(100, 300))
+    Assert.Equal(0, local.x, 6)
+    Assert.Equal(5, local.y, 6)
+    Assert.Equal(5, local.z, 6)
   End Sub
 
 End Class
