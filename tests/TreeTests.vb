@@ -140,6 +140,17 @@ Public Class TreeTests
     Assert.Equal({"a"}, items)
   End Sub
 
+  <Fact>
+  Public Sub ActionRunsWithItsArgumentsAndTheLatestParent()
+    Dim seen As New List(Of String)
+    Dim action As New Commands.ActionInstance(Of String, Integer)(
+      Sub(args) seen.Add(args.Item & args.NewValue & args.ParentControl.Name),
+      New Commands.InputParameters(Of String, Integer)("ring", 5, False))
+    action.Invoke(New Control With {.Name = "grid1"})
+    action.Invoke(New Control With {.Name = "grid2"})
+    Assert.Equal({"ring5grid1", "ring5grid2"}, seen)
+  End Sub
+
 #End Region
 
 #Region "J32 notifications"
