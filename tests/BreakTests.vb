@@ -52,4 +52,31 @@ Public Class BreakTests
     Assert.ThrowsAny(Of Exception)(Function() New ArbitraryDistribution(ms).evaluateCumulative(100))
   End Sub
 
+  Private Shared Function Csv(text As String) As MemoryStream
+    Return New MemoryStream(System.Text.Encoding.UTF8.GetBytes(text))
+  End Function
+
+  ' J21: measured sieve curves read from CSV; percent passing interpolates between sieves.
+  <Fact>
+  Public Sub SieveCurvesFromCsvInterpolateAndRoundTrip()
+    Dim curves = WipFragDataCurves.FromCSVStream(Csv("year,month,day,HH,Mi,SS,x50,c10inP,c50inP,c90inP" & vbLf &
+                                                     "2024,5,6,15,8,9,0.4,20,40,80" & vbLf))
+    Dim c = curves.Single()
+    Assert.Equal(New DateTime(2024, 5, 6, 15, 8, 9), c.RecordedDate)
+    Assert.Equal(0.05, c.evaluateCumulative(10), 12)
+    Assert.Equal(0.3, c.evaluateCumulative(30), 12)
+    Assert.Equal(1.0, c.evaluateCumulative(100), 12)
+    Assert.Equal(0.0, c.evaluateCumulative(0), 12)
+    Assert.Throws(Of ArgumentOutOfRangeException)(Function() c.evaluateCumulative(-1))
+    Dim copy = curves.Clone().Single()
+    Assert.Equal(c, copy)
+    Assert.Equal(0.3, copy.evaluateCumulative(30), 12)
+  End Sub
+
+  <Fact>
+  Public Sub CsvLineShortOfTheHeaderIsRejected()
+    Assert.Empty(WipFragDataCurves.FromCSVStream(Csv("")))
+    Assert.Throws(Of IndexOutOfRangeException)(Function() WipFragDataCurves.FromCSVStream(Csv("year,month,x50" & vbLf & "2024,5" & vbLf)))
+  End Sub
+
 End Class

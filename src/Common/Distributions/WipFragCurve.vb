@@ -299,7 +299,7 @@ Namespace Common.Distributions
                     ' kind as UTC. This matches the UTC text that Write stores. Text that does not
                     ' match the pattern falls back to the current time instead of failing the
                     ' read.
-                    dateValue = Date.ParseExact(dateStr, "yyyy-MM-dd hh:mm:ss", CultureInfo.InvariantCulture)
+                    dateValue = Date.ParseExact(dateStr, "yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
                     dValue = CType(dateValue, DateTime).ToLocalTime()
                     RecordedDate = dValue
                 Catch fe
@@ -376,7 +376,7 @@ Namespace Common.Distributions
             writer.Write(_currentVersion)
 
             'version 1
-            tmpstr = RecordedDate.ToUniversalTime.ToString("yyyy-MM-dd hh:mm:ss", CultureInfo.InvariantCulture)
+            tmpstr = RecordedDate.ToUniversalTime.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
             ' The date is stored as UTC text in invariant culture.
             writer.Write(tmpstr)
             writer.Write(CharacteristicSize)
