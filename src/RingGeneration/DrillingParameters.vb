@@ -40,6 +40,19 @@ Partial Public Class DrillingParameters
         LicenseManager.Validate(GetType(DrillingParameters))
     End Sub
 
+    ''' <summary>
+    ''' The radius is kept in metres and the diameter shown in millimetres.
+    ''' </summary>
+    Public Sub New()
+        VERSION = 11
+        uiUnitsConverter = New LengthConverter(Length.Unit.Meters, Length.Unit.Millimeters)
+    End Sub
+
+    Public Sub New(inputStream As IO.Stream)
+        Me.New()
+        readFromStream(inputStream)
+    End Sub
+
     Public Const SPACING_PROPERTY_IDENTIFIER As String = "Spacing"
     Dim _Spacing As Double
     Public Property Spacing As Double
@@ -612,6 +625,29 @@ Partial Public Class DrillingParameters
         End Sub
 
         Public Sub New()
+        End Sub
+
+        Public Sub New(source As DrillingParameters)
+            Spacing = source.Spacing
+            HoleDiameter = source.HoleDiameter
+            MinAngle = source.MinAngle
+            MaxAngle = source.MaxAngle
+            MinCollarSpacing = source.MinCollarSpacing
+            MinHoleLength = source.MinHoleLength
+            ParallelHoles = source.ParallelHoles
+            DicingParameter = source.DicingParameter
+            IgnoreContacts = source.IgnoreContacts
+            Rotation = source.Rotation
+            ExtendToBreakthrough = source.ExtendToBreakthrough
+            MaxHoleLength = source.MaxHoleLength
+            OffsetToContact = source.OffsetToContact
+            IntervalWidth = source.IntervalWidth
+            IntervalOffset = source.IntervalOffset
+            UseInterval = source.UseInterval
+            UseOffsetLine = source.UseOffsetLine
+            UseTrueOffset = source.UseTrueOffset
+            UseTrueBurdens = source.UseTrueBurdens
+            IsDrillRegionAlignedReferencePoint = source.IsDrillRegionAlignedReferencePoint
         End Sub
 
         ''' <summary>

@@ -33,6 +33,14 @@ Partial Public Class SequencingParameters
     Private m_maximumWeightPerDelay As Double
     Private m_version As Integer
 
+    Public Sub New()
+        m_version = 2
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        Me.New()
+        readFromStream(inputStream)
+    End Sub
 
     ''' <summary>
     ''' Each setter raises PropertyChanged only when the value actually changes, so assigning the

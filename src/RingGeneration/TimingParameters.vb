@@ -163,6 +163,15 @@ Namespace RingGeneration
 
 #End Region
 
+        Public Sub New()
+            Me.version = 4
+        End Sub
+
+        Public Sub New(ByVal inputStream As IO.Stream)
+            Me.New()
+            Me.initializeFromStream(inputStream)
+        End Sub
+
 #Region "Events"
         Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 #End Region
