@@ -17,6 +17,25 @@ Partial Public Class RingEditState
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(str))
     End Sub
 
+    Public Sub New()
+    End Sub
+
+    ''' <summary>
+    ''' The flags in the order RingStateSerialization.Write puts them in the stream.
+    ''' </summary>
+    Public Sub New(holesManuallyEdited As Boolean, chargesManuallyEdited As Boolean, primersManuallyEdited As Boolean,
+                   slotManuallyEdited As Boolean, surveyedHolesImported As Boolean)
+        _holesManuallyEdited = holesManuallyEdited
+        _chargesManuallyEdited = chargesManuallyEdited
+        _primersManuallyEdited = primersManuallyEdited
+        _slotManuallyEdited = slotManuallyEdited
+        _surveyedHolesImported = surveyedHolesImported
+    End Sub
+
+    Public Sub New(other As RingEditState)
+        Load(other)
+    End Sub
+
 #Region " Manually Edited Settings "
 
     ''' <summary>

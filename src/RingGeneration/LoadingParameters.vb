@@ -51,6 +51,13 @@ Namespace RingGeneration
         LicenseManager.Validate(GetType(LoadingParameters))
     End Sub
 
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        readFromStream(inputStream)
+    End Sub
+
 #Region "Properties"
     Public Property Explosive As Common.Core.Explosive
         Get
@@ -317,6 +324,19 @@ Namespace RingGeneration
         End Sub
 
         Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal source As LoadingParameters)
+            ChargeRadius = source.ChargeRadius
+            Decked = source.Decked
+            Explosive = Serialization.ExplosiveDP.GetDataPackage(source.Explosive)
+            LoadingDelta = source.LoadingDelta
+            MaximumChargeLength = source.MaximumChargeLength
+            MinimumChargeLength = source.MinChargeLength
+            MinimumInertDeckLength = source.MinimumInertDeckLength
+            Plugdistance = source.PlugDistance
+            Staggered = source.Staggered
+            MinimumCollarLength = source.MinCollarLength
         End Sub
 
         ''' <summary>

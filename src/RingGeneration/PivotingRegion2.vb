@@ -101,6 +101,21 @@ Partial Public Class PivotingRegion2
     End Sub
 
     ''' <summary>
+    ''' The region spans the placement boundary: from its left wall to its right wall, its bottom
+    ''' below the pivot level and its top above it, as Read rebuilds the boundary.
+    ''' </summary>
+    Public Sub New(ByVal boundary As DrillRigPlacementBoundary, ByVal leftOffset As Double, ByVal rightOffset As Double,
+                   ByVal mast As List(Of PointF), ByVal minWidth As Double, ByVal minHeight As Double)
+        Me.New(boundary.PlaneOrigin, boundary.PlaneAzimuth, leftOffset, rightOffset, -boundary.DistanceToLeftWall, boundary.DistanceToRightWall,
+               boundary.DistanceToBottom, boundary.DistanceToTop, mast, minWidth, minHeight)
+        placementBoundaries = boundary
+    End Sub
+
+    Public Sub New(ByVal inputStream As System.IO.Stream)
+        Read(inputStream)
+    End Sub
+
+    ''' <summary>
     ''' Defines the allowed pivot region as FixedPivots or ConstantElevation.
     ''' </summary>
     ''' <value></value>

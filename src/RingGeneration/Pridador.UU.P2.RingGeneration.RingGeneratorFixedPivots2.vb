@@ -483,7 +483,7 @@ Public Class RingGeneratorFixedPivots2
                 End If
                 Dim sortSlot As Slot = Nothing
                 ' Sorted by position so the trim below removes holes from one end of the fan.
-                Dim sortedHolesA As List(Of Hole) = HoleListExtension.SortHolesByPosition(holesA, Me._pivotPlane, drillDirection, HoleSortOrderEnum.HoleSortOrderReference.None, sortSlot)
+                Dim sortedHolesA As List(Of Hole) = HoleListExtension.SortHolesByPosition(holesA, Me._pivotPlane, drillDirection, HoleSortOrderEnum.HoleSortOrderReference.descending, sortSlot)
                 If holesA IsNot Nothing Then
                     If pivotA.MaximumHoleCount > 0 AndAlso holesA.Count > pivotA.MaximumHoleCount Then
                         ' Keeps the last MaximumHoleCount holes in sorted order. Example: 7 holes
@@ -513,7 +513,7 @@ Public Class RingGeneratorFixedPivots2
                     Throw taskB.Exception
                 End If
                 Dim sortSlot As Slot = Nothing
-                Dim sortedHolesB As List(Of Hole) = HoleListExtension.SortHolesByPosition(holesB, Me._pivotPlane, drillDirection, HoleSortOrderEnum.HoleSortOrderReference.None, sortSlot)
+                Dim sortedHolesB As List(Of Hole) = HoleListExtension.SortHolesByPosition(holesB, Me._pivotPlane, drillDirection, HoleSortOrderEnum.HoleSortOrderReference.descending, sortSlot)
                 If holesB IsNot Nothing AndAlso pivotB.MaximumHoleCount > 0 AndAlso holesB.Count > pivotB.MaximumHoleCount Then
                     ' Reverse, remove, reverse keeps the first MaximumHoleCount sorted holes: 7
                     ' holes with a maximum of 5 keep the first 5.

@@ -62,6 +62,17 @@ Namespace RingGeneration
         Private m_fractionalSpacing As Double
         Private m_minimumChargeLength As Double
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(fractionalSpacing As Double)
+            Me.FractionalSpacing = fractionalSpacing
+        End Sub
+
+        Public Sub New(inputStream As Stream)
+            Read(inputStream)
+        End Sub
+
 
         ''' <summary>
         ''' Fields are set directly here, so values come back exactly as written, without the
@@ -165,6 +176,11 @@ Namespace RingGeneration
 
             End Sub
 
+            Public Sub New(source As PrimerFractionalSpacing)
+                FractionalSpacing = source.FractionalSpacing
+                MinimumChargeLength = source.MinimumChargeLength
+            End Sub
+
             Public Property FractionalSpacing As Double
             Public Property MinimumChargeLength As Double
 
@@ -196,6 +212,21 @@ Namespace RingGeneration
 
         Private Shared mut As Mutex
         Private ReadOnly logger As ILogger
+
+        Shared Sub New()
+            mut = New Mutex()
+        End Sub
+
+        ''' <summary>
+        ''' Logs through Serilog's shared logger, which writes nowhere until the host configures it.
+        ''' </summary>
+        Public Sub New()
+            Me.New(Log.Logger)
+        End Sub
+
+        Public Sub New(logger As ILogger)
+            Me.logger = logger
+        End Sub
 
         Public Sub primeHoles(holes As IEnumerable(Of Hole), parameters As PrimingParameters)
             Dim id = Thread.CurrentThread.ManagedThreadId

@@ -13,6 +13,15 @@ Partial Public Class PrimingParameters
     ''' </summary>
     Private EXPECTED_STREAM_VERSION As Integer
 
+    Public Sub New()
+        EXPECTED_STREAM_VERSION = 5
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        Me.New()
+        readFromStream(inputStream)
+    End Sub
+
     Private Sub readFromStream(ByVal inputStream As Stream)
         Dim reader As BinaryReader
         Dim usingFractionalSpacing As Boolean
@@ -152,6 +161,20 @@ Partial Public Class PrimingParameters
 
         Public Sub New()
 
+        End Sub
+
+        Public Sub New(source As PrimingParameters)
+            MaxPrimerSpacing = source.MaxPrimerSpacing
+            NumberOfPrimers = source.NumberOfPrimers
+            NumberOfDetonators = source.NumberOfDetonators
+            DistanceToEndOfCharge = source.DistanceToEndOfCharge
+            MinimumDistanceToVoid = source.MinimumDistanceToVoid
+            StartPosition = source.StartPosition
+            Primer = PrimerDP.GetDataPackage(source.Primer)
+            Detonator = DetonatorDP.GetDataPackage(source.Detonator)
+            If source.FractionalDistances IsNot Nothing Then
+                FractionalDistances = source.FractionalDistances.Select(Function(pf) pf.GetDataSaveObject()).ToList()
+            End If
         End Sub
 
         Public Shared Function LoadToPrimingParametersObject(data As PrimingParameters.DataSaveClass) As PrimingParameters

@@ -21,6 +21,16 @@ Public Class SlotModule
 
     Private fwh As PiecewiseLinearPath3
 
+    ''' <summary>
+    ''' The drill placement module sets up the drill for each slot row, the ring generator drills
+    ''' the holes, and the reference line gives each row's first pivot where it crosses the row.
+    ''' </summary>
+    Public Sub New(drillPlacementModule As DrillPlacementModule, ringGenerator As RingGenerator, referenceLine As PiecewiseLinearPath3)
+        fwf = drillPlacementModule
+        fwg = ringGenerator
+        fwh = referenceLine
+    End Sub
+
     Public Sub LoadSlotDecks(slot As Slot, parameters As SlotParameters)
         If slot Is Nothing OrElse parameters.Explosive Is Nothing Then
             Return

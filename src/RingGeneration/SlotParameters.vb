@@ -43,6 +43,15 @@ Namespace RingGeneration
         Shared Sub New()
             LicenseManager.Validate(GetType(SlotParameters))
         End Sub
+
+        Public Sub New()
+            m_VersionNumber = 4
+        End Sub
+
+        Public Sub New(inputStream As Stream)
+            Me.New()
+            readFromStream(inputStream)
+        End Sub
 #End Region
 
 #Region "Properties"

@@ -356,6 +356,16 @@ Partial Public Class StopeLayoutParameters
     ''' </summary>
     Private m_serializationVersion As Integer
 
+    Public Sub New()
+        m_serializationVersion = 7
+        m_burden = New List(Of Double)
+    End Sub
+
+    Public Sub New(ByVal inputStream As Stream)
+        Me.New()
+        initializeFromStream(inputStream)
+    End Sub
+
     Private Sub initializeFromStream(ByVal inputStream As Stream)
         Dim _binaryReader As BinaryReader
         Dim _serializationVersion As Integer
@@ -528,6 +538,27 @@ Partial Public Class StopeLayoutParameters
         Public Property RingLimit As Integer
         Public Property PlaceRingsPerpendicular As Boolean
         Public Property StopDrillingIfOutsideStopeLimit As Boolean
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal source As StopeLayoutParameters)
+            ReferenceLine = If(source.ReferenceLine Is Nothing, Nothing, source.ReferenceLine.GetDataSaveObject())
+            DrillRig = If(source.DrillRig Is Nothing, Nothing, DrillRigDP.GetDataPackage(source.DrillRig))
+            Burden = If(source.Burden Is Nothing, New List(Of Double), New List(Of Double)(source.Burden))
+            StartOffset = source.StartOffset
+            EndOffset = source.EndOffset
+            StartDump = source.StartDump
+            EndDump = source.EndDump
+            StartAzimuth = source.StartAzimuth
+            EndAzimuth = source.EndAzimuth
+            Dice = source.Dice
+            FlipLookDirection = source.FlipLookDirection
+            UseRingLimit = source.UseRingLimit
+            RingLimit = source.RingLimit
+            PlaceRingsPerpendicular = source.PlaceRingsPerpendicular
+            StopDrillingIfOutsideStopeLimit = source.StopDrillingIfOutsideStopeLimit
+        End Sub
 
 #Region "Loaders"
 
