@@ -13,8 +13,12 @@ Partial Public Class PrimingParameters
     ''' </summary>
     Private EXPECTED_STREAM_VERSION As Integer
 
+    ''' <summary>
+    ''' The fractional list starts empty; the stream reader adds to it and the writer counts it.
+    ''' </summary>
     Public Sub New()
         EXPECTED_STREAM_VERSION = 5
+        _fractionalDistances = New List(Of PrimerFractionalSpacing)
     End Sub
 
     Public Sub New(ByVal inputStream As Stream)
