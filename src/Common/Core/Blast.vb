@@ -97,11 +97,10 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
 	End Sub
 
     ''' <summary>
-    ''' The base class cannot build rings. A subclass must override this before Rings or RingCount
-    ''' is used.
+    ''' The rings whose holes hold the blast's charges, each once, in charge order.
     ''' </summary>
     Protected Overridable Function GetRingsInvolved() As List(Of Ring)
-        Throw New NotImplementedException()
+        Return Me._charges.Where(Function(c) c.Hole IsNot Nothing AndAlso c.Hole.Ring IsNot Nothing).Select(Function(c) c.Hole.Ring).Distinct().ToList()
     End Function
 
     Protected _boundingBox As Tuple(Of Point3, Point3)
