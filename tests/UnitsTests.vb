@@ -3,10 +3,13 @@ Imports System.Drawing
 Imports System.Globalization
 Imports System.Windows.Forms
 Imports ZaltaLor.Common.BindingComponents
+Imports ZaltaLor.Common.Classes
 Imports ZaltaLor.Common.Databinding
 Imports ZaltaLor.Common.EqualityComparers
 Imports ZaltaLor.Common.Math
 Imports ZaltaLor.Common.Math.Units
+Imports ZaltaLor.Common.Names
+Imports ZaltaLor.Common.ObjectStyles
 
 <Collection("Licensed")>
 Public Class UnitsTests
@@ -177,6 +180,41 @@ Public Class UnitsTests
     Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
     Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
     Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  ' J3
+  <Fact>
+  Public Sub AngleConventionFormatsAndParsesRotation()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Assert.Equal(System.Math.PI / 4, signBased.Parse("R45"), 10)
+    Assert.Equal(3 * System.Math.PI / 2, signBased.Parse("T90"), 10)
+    Assert.Equal(System.Math.PI / 8, signBased.Clone().Parse(signBased.Format(System.Math.PI / 8)), 6)
+    Assert.True(Double.IsNaN(signBased.Parse("X45")))
+    Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
+  End Sub
+
+  ' J33
+  <Fact>
+  Public Sub LineStyleSurvivesCloneAndInvisibleIsHidden()
+    Dim style As New LineStyle2(Color.Red, 2.5F, Drawing2D.DashStyle.Dash)
+    Dim copy = style.Clone()
+    Assert.Equal(Color.Red.ToArgb(), copy.Color.ToArgb())
+    Assert.Equal(2.5F, copy.Thickness)
+    Assert.Equal(Drawing2D.DashStyle.Dash, copy.DashStyle)
+    Assert.False(LineStyle2.Invisible().isVisible)
+  End Sub
+
+  ' J35
+  <Fact>
+  Public Sub SequentialNamesCountAndSpellLetters()
+    Dim names As New SequentialNamingConvention("R", "-A", True, 1, 2, False, SequentialNamingConvention.RingNamingOriginPosition.Collar, 0)
+    Assert.Equal({"R1-A", "R3-A"}, {names.GetNextName(), names.GetNextName()})
+    names.Reset()
+    Assert.Equal("R1-A", names.GetNextName())
+    Dim down As New SequentialNamingConvention("", "", False, 27, 1, True, SequentialNamingConvention.RingNamingOriginPosition.Toe, 5)
+    Assert.Equal({"AA", "Z"}, {down.GetNextName(), down.GetNextName()})
+    Assert.Equal("BA", SequentialNamingConvention.GetAlphaName(53))
+    Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
   End Sub
 
 End Class

@@ -1,5 +1,6 @@
 Imports System.ComponentModel
 Imports ZaltaLor.BaseDef
+Imports aa.Strings
 
 Namespace Converter
 ''' <summary>

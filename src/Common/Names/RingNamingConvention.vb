@@ -3,6 +3,7 @@ Imports System.Text.RegularExpressions
 
 Imports iRing.Aegis.Base
 Imports iRing.GlobalResources
+Imports q
 
 Imports ZaltaLor.Common.Math
 Imports ZaltaLor.Common.Math.Geometry
