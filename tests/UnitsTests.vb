@@ -29,6 +29,15 @@ Public Class UnitsTests
     End Function
   End Class
 
+  Private Class TypedCombo
+    Inherits NumericComboBox
+    Public Function Validate() As Boolean
+      Dim e As New CancelEventArgs()
+      OnValidating(e)
+      Return e.Cancel
+    End Function
+  End Class
+
   Private Class Model
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -59,69 +68,6 @@ Public Class UnitsTests
     Second
   End Enum
 
-  ' J2
-  <Fact>
-  Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
-    Using box As New TypedBox With {
-        .KeyPressEventHandler = New DoubleKeyPressEventHandler(),
-        .PasteEventHandler = New DoublePasteEventHandler(),
-        .ValidatingEventHandler = New DoubleValidatingEventHandler(),
-        .MinMaxCompare = New DoubleMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
-      Assert.True(box.Press("a"c))
-      Assert.False(box.Press("5"c))
-      Assert.False(box.PasteEventHandler.HandlePasteEvent("12", "x", 2, 0))
-      box.Text = "abc"
-      Assert.True(box.Validate())
-      box.Text = "15"
-      Assert.False(box.Validate())
-      Assert.Equal(10, box.Value)
-    End Using
-  End Sub
-
-  <Fact>
-  Public Sub RoundingFollowsItsOption()
-    Assert.Equal(1.5, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.5).Round(1.2), 10)
-    Assert.Equal(1.0, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.5).Round(1.2), 10)
-    Assert.Equal(1.3, New Rounding(Rounding.RoundingOptions.RoundNearest, 0.1).Round(1.25), 10)
-    Assert.Equal(1.234, New Rounding(Rounding.RoundingOptions.NoRounding, 0.1).Round(1.234), 10)
-    Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
-    Assert.Equal(1.0, r.RoundTo)
-    Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
-  End Sub
-
-  <Fact>
-  Public Sub NestedObserverHearsGrandchildChanges()
-    Dim root As New Model With {.Child = New Model}
-    Dim heard As New List(Of String)
-    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard.Add(e.PropertyName)
-    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
-    root.Child.Name = "x"
-    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
-    root.Child.Name = "y"
-    Assert.Equal({"Name"}, heard.ToArray())
-  End Sub
-
-  <Fact>
-  Public Sub BitmapComparerNeedsSameSizeAndPixels()
-    Using a As New Bitmap(2, 2), b As New Bitmap(2, 2), c As New Bitmap(2, 3)
-      Assert.True(BitmapEqualityComparer.Equals(a, b))
-      b.SetPixel(1, 1, Color.Blue)
-      Assert.False(BitmapEqualityComparer.Equals(a, b))
-      Assert.False(BitmapEqualityComparer.Equals(a, c))
-      Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
-      Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
-    End Using
-  End Sub
-
-  ' J42
-  <Fact>
-  Public Sub PointFConverterRoundTrips()
-    Dim converter As New ZaltaLor.Converter.PointFTypeConverter
-    Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
-    Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
-    Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
-  End Sub
-
   ' J1
   <Fact>
   Public Sub LengthConverterConvertsBothWaysAndSurvivesClone()
@@ -144,6 +90,25 @@ Public Class UnitsTests
     Assert.Null(New DensityConverter(0, 0).Clone())
   End Sub
 
+  ' J2
+  <Fact>
+  Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
+    Using box As New TypedBox With {
+        .KeyPressEventHandler = New DoubleKeyPressEventHandler(),
+        .PasteEventHandler = New DoublePasteEventHandler(),
+        .ValidatingEventHandler = New DoubleValidatingEventHandler(),
+        .MinMaxCompare = New DoubleMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
+      Assert.True(box.Press("a"c))
+      Assert.False(box.Press("5"c))
+      Assert.False(box.PasteEventHandler.HandlePasteEvent("12", "x", 2, 0))
+      box.Text = "abc"
+      Assert.True(box.Validate())
+      box.Text = "15"
+      Assert.False(box.Validate())
+      Assert.Equal(10, box.Value)
+    End Using
+  End Sub
+
   <Fact>
   Public Sub UnitBoxShowsTargetOrBaseUnits()
     Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)}
@@ -154,6 +119,55 @@ Public Class UnitsTests
       box.Value = Double.NaN
       Assert.Equal(String.Empty, box.Text)
     End Using
+  End Sub
+
+  <Fact>
+  Public Sub NumberComboShowsItemsInTargetUnitsAndKeepsRange()
+    Using combo As New TypedCombo With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
+      combo.Items.add(1)
+      Assert.Equal(3.28, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+      combo.Text = "6.5616798"
+      Assert.False(combo.Validate())
+      Assert.Equal(2, combo.Value, 6)
+      combo.Text = "11"
+      Assert.True(combo.Validate())
+      Assert.Equal(6.5616798, Double.Parse(combo.Text), 6)
+      combo.UpdateUnits(True)
+      Assert.Equal(1, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+    End Using
+  End Sub
+
+  ' J3
+  <Fact>
+  Public Sub AngleConventionFormatsAndParsesRotation()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Assert.Equal(System.Math.PI / 4, signBased.Parse("R45"), 10)
+    Assert.Equal(3 * System.Math.PI / 2, signBased.Parse("T90"), 10)
+    Assert.Equal(System.Math.PI / 8, signBased.Clone().Parse(signBased.Format(System.Math.PI / 8)), 6)
+    Assert.True(Double.IsNaN(signBased.Parse("X45")))
+    Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
+  End Sub
+
+  <Fact>
+  Public Sub DumpConventionRoundTripsBothSidesOfHorizontal()
+    Dim mathematical = AngularConverter.GetDefaultDumpConventions()(0)
+    For Each dump In {System.Math.PI / 4, -System.Math.PI / 4, -System.Math.PI / 2}
+      Assert.Equal(dump, mathematical.Parse(mathematical.Format(dump, True), True), 6)
+    Next
+    Assert.Equal(0.0, mathematical.ConvertDumpRadiansToRotationRadians(0.0005))
+    Assert.True(Double.IsNaN(mathematical.Parse("", True)))
+  End Sub
+
+  ' J4
+  <Fact>
+  Public Sub RoundingFollowsItsOption()
+    Assert.Equal(1.5, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.5).Round(1.2), 10)
+    Assert.Equal(1.0, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.5).Round(1.2), 10)
+    Assert.Equal(1.3, New Rounding(Rounding.RoundingOptions.RoundNearest, 0.1).Round(1.25), 10)
+    Assert.Equal(1.234, New Rounding(Rounding.RoundingOptions.NoRounding, 0.1).Round(1.234), 10)
+    Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
+    Assert.Equal(1.0, r.RoundTo)
+    Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
   End Sub
 
   ' J5
@@ -173,24 +187,16 @@ Public Class UnitsTests
     End Using
   End Sub
 
-  ' J42
   <Fact>
-  Public Sub EnumDescriptionsFallBackToNames()
-    Assert.Equal("Second", ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(Plain.Second))
-    Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
-    Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
-    Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
-  End Sub
-
-  ' J3
-  <Fact>
-  Public Sub AngleConventionFormatsAndParsesRotation()
-    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
-    Assert.Equal(System.Math.PI / 4, signBased.Parse("R45"), 10)
-    Assert.Equal(3 * System.Math.PI / 2, signBased.Parse("T90"), 10)
-    Assert.Equal(System.Math.PI / 8, signBased.Clone().Parse(signBased.Format(System.Math.PI / 8)), 6)
-    Assert.True(Double.IsNaN(signBased.Parse("X45")))
-    Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
+  Public Sub NestedObserverHearsGrandchildChanges()
+    Dim root As New Model With {.Child = New Model}
+    Dim heard As New List(Of String)
+    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard.Add(e.PropertyName)
+    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "x"
+    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "y"
+    Assert.Equal({"Name"}, heard.ToArray())
   End Sub
 
   ' J33
@@ -204,6 +210,18 @@ Public Class UnitsTests
     Assert.False(LineStyle2.Invisible().isVisible)
   End Sub
 
+  <Fact>
+  Public Sub BitmapComparerNeedsSameSizeAndPixels()
+    Using a As New Bitmap(2, 2), b As New Bitmap(2, 2), c As New Bitmap(2, 3)
+      Assert.True(BitmapEqualityComparer.Equals(a, b))
+      b.SetPixel(1, 1, Color.Blue)
+      Assert.False(BitmapEqualityComparer.Equals(a, b))
+      Assert.False(BitmapEqualityComparer.Equals(a, c))
+      Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
+      Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
+    End Using
+  End Sub
+
   ' J35
   <Fact>
   Public Sub SequentialNamesCountAndSpellLetters()
@@ -215,6 +233,23 @@ Public Class UnitsTests
     Assert.Equal({"AA", "Z"}, {down.GetNextName(), down.GetNextName()})
     Assert.Equal("BA", SequentialNamingConvention.GetAlphaName(53))
     Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
+  End Sub
+
+  ' J42
+  <Fact>
+  Public Sub EnumDescriptionsFallBackToNames()
+    Assert.Equal("Second", ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(Plain.Second))
+    Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
+    Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
+    Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  <Fact>
+  Public Sub PointFConverterRoundTrips()
+    Dim converter As New ZaltaLor.Converter.PointFTypeConverter
+    Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
+    Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
+    Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
   End Sub
 
 End Class
