@@ -86,6 +86,12 @@ Public Class UnitsTests
     angle.TargetIndex = 42
     Assert.Equal(CInt(AngleConverter.Unit.Degrees), angle.TargetIndex)
     Assert.Equal(String.Empty, angle.getName(42))
+    ' Every listed converter is rebuilt from its stream index with its base and target.
+    For i = 0 To 23
+      Dim listed = CType(Activator.CreateInstance(UnitConverter.GetUnitConverterFromIndex(i), 0, 1), UnitConverter)
+      Assert.IsType(listed.GetType(), listed.Clone())
+      Assert.Equal(2.5, listed.Clone().ConvertToBase(listed.ConvertFromBase(2.5)), 6)
+    Next
     ' A converter missing from the serialised list writes index -1 and reads back as Nothing.
     Assert.Null(New DensityConverter(0, 0).Clone())
   End Sub
@@ -220,6 +226,18 @@ Public Class UnitsTests
       Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
       Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
     End Using
+  End Sub
+
+  <Fact>
+  Public Sub StylesBuildDefaultsOnFirstReadAndStreamTheirParts()
+    Dim arrow As New ArrowLineStyle()
+    Assert.Equal(Color.Black.ToArgb(), arrow.LineStyle.Color.ToArgb())
+    Dim polygon As New PolygonStyle()
+    polygon.Fill.BackgroundColor = Color.Blue
+    polygon.Outline = New LineStyle2(Color.Green, 3, Drawing2D.DashStyle.Dot)
+    Dim copy = polygon.Clone()
+    Assert.Equal(Color.Blue.ToArgb(), copy.Fill.BackgroundColor.ToArgb())
+    Assert.Equal(3.0F, copy.Outline.Thickness)
   End Sub
 
   ' J35

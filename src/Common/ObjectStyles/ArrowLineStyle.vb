@@ -27,7 +27,7 @@ Public Class ArrowLineStyle
             If m_lineStyle Is Nothing Then
                 ' Reading the property while the field is empty builds the default through the
                 ' setter, so the first read raises PropertyChanged and hooks the change handler.
-                LineStyle = New LineStyle2(Color.Black, 1, Drawing2D.DashStyle.Solid)
+                Me.LineStyle = New LineStyle2(Color.Black, 1, Drawing2D.DashStyle.Solid)
             End If
             Return m_lineStyle
         End Get

@@ -134,7 +134,7 @@ Namespace Common.ObjectStyles
 				If _fill Is Nothing Then
 					' This goes through the setter so the change handler gets attached. No event
 					' is raised because _fill is still Nothing.
-					Fill = New FillStyle
+					Me.Fill = New FillStyle
 				End If
 				Return _fill
 			End Get
