@@ -176,6 +176,18 @@ Public Class UnitsTests
     Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
   End Sub
 
+  <Fact>
+  Public Sub TextAndCostFormatting()
+    Dim text = ZaltaLor.Common.String.Convert.ToBase32String(System.Text.Encoding.ASCII.GetBytes("foobar"), True)
+    Assert.Equal("MZXW6YTBOI======", text)
+    Assert.Equal("foobar", System.Text.Encoding.ASCII.GetString(ZaltaLor.Common.String.Convert.FromBase32StringToByte(text)))
+    Assert.Equal("1,234.50", New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01).RoundToString(1234.5, True, CultureInfo.InvariantCulture))
+    Dim cost As New CostUnitValue With {.Value = 10, .Unit = Cost.unit.costPerKg}
+    cost.Unit = Cost.unit.costPerLbs
+    Assert.Equal(4.5359237, cost.Value, 6)
+    Assert.Equal(-12.5, CType("-12.5", CostUnitValue).Value)
+  End Sub
+
   ' J5
   <Fact>
   Public Sub ControllerBindsNestedPropertiesAndFollowsReassignment()
