@@ -265,6 +265,15 @@ Public Class UnitsTests
     Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
   End Sub
 
+  <Fact>
+  Public Sub RingNamesUseUpAnIndexPerCall()
+    Dim rings As New RingNamingConvention With {.Prefix = "R", .IsNumeric = True, .StartIndex = 5, .Increment = 5}
+    rings.Reset()
+    rings.GetNextName(New ZaltaLor.Common.Math.Geometry.Point3(1, 2, 3))
+    rings.GetUniqueNextName(Nothing, Nothing)
+    Assert.Equal("R15", CType(rings, SequentialNamingConvention).GetNextName())
+  End Sub
+
   ' J42
   <Fact>
   Public Sub EnumDescriptionsFallBackToNames()
@@ -272,6 +281,16 @@ Public Class UnitsTests
     Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
     Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
     Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  <Fact>
+  Public Sub PropertyGridShowsAndReadsLocalisedEnumText()
+    Dim converter = TypeDescriptor.GetConverter(GetType(UnitEnumerations.GeneralUnitType))
+    Assert.IsType(Of ZaltaLor.LocalizableEnumDescriptionTypeConverter)(converter)
+    Dim shown = converter.ConvertToString(UnitEnumerations.GeneralUnitType.Imperial)
+    Assert.Equal("Imperial", shown)
+    Assert.Equal(UnitEnumerations.GeneralUnitType.Imperial, converter.ConvertFromString(shown))
+    Assert.Equal({"Priming Point", "Toe", "Collar"}, ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(ZaltaLor.Common.Positioning.TablePositionOptions.TimingPositioning)).ToArray())
   End Sub
 
   <Fact>
