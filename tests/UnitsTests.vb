@@ -143,6 +143,21 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub CheckedGroupBoxesEnableChildrenWithTheirTitle()
+    Using box As New CheckedGroupBox, box2 As New CheckedGroupBox2, inner As New TextBox, inner2 As New TextBox
+      box.Controls.Add(inner)
+      box2.Controls.Add(inner2)
+      box.Checked = False
+      box2.Checked = False
+      Assert.False(inner.Enabled)
+      Assert.False(inner2.Enabled)
+      Assert.True(box.CheckBox.Enabled)
+      box2.Checked = True
+      Assert.True(inner2.Enabled)
+    End Using
+  End Sub
+
   ' J3
   <Fact>
   Public Sub AngleConventionFormatsAndParsesRotation()

@@ -14,6 +14,17 @@ Namespace Common.BindingComponents
 
       Public Event CheckChanged(ByVal Sender As System.Object, ByVal e As System.EventArgs)
 
+      ''' <summary>
+      ''' Builds the title check box, checked, and wires its handlers.
+      ''' </summary>
+      Public Sub New()
+         InitializeComponent()
+         m_Checkbox = New CheckBox With {.AutoSize = True, .Location = New Point(8, 0), .Checked = True}
+         AddHandler m_Checkbox.CheckedChanged, AddressOf Handle_CheckedChanged
+         AddHandler m_Checkbox.Click, AddressOf Handle_Click
+         Controls.Add(m_Checkbox)
+      End Sub
+
       <System.ComponentModel.Category("Custom"), _
       System.ComponentModel.DisplayName("Checked"), _
       System.ComponentModel.DefaultValue("Checked"), _
