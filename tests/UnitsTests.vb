@@ -179,6 +179,26 @@ Public Class UnitsTests
     Assert.True(Double.IsNaN(mathematical.Parse("", True)))
   End Sub
 
+  <Fact>
+  Public Sub AngleBoxShowsAndReadsThroughItsConvention()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Using angle As New AngleDisplayTextbox With {.AngularConvention = signBased}
+      Dim inner = angle.Controls.OfType(Of StromaTextbox)().Single()
+      Dim validated = GetType(Control).GetMethod("OnValidated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+      angle.Value = System.Math.PI / 4
+      Assert.Equal(signBased.Format(System.Math.PI / 4), inner.Text)
+      inner.Text = "T90"
+      validated.Invoke(inner, {EventArgs.Empty})
+      Assert.Equal(3 * System.Math.PI / 2, angle.Value, 10)
+      inner.Text = "X1"
+      validated.Invoke(inner, {EventArgs.Empty})
+      Assert.Equal(signBased.Format(3 * System.Math.PI / 2), inner.Text)
+      angle.IsDumpConvention = True
+      angle.Value = 5 * System.Math.PI / 4
+      Assert.Equal(System.Math.PI / 4, angle.Value, 10)
+    End Using
+  End Sub
+
   ' J4
   <Fact>
   Public Sub RoundingFollowsItsOption()
