@@ -1,7 +1,14 @@
+Imports System.Drawing
 Imports System.IO
 Imports ZaltaLor.Common.Clone
 Imports ZaltaLor.Common.Core.Calculations
+Imports ZaltaLor.Common.DataStructures
+Imports ZaltaLor.Common.String
+Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Email
+Imports ZaltaLor.Common.files
+Imports ZaltaLor.Encryption
+Imports ZaltaLor.Common.Serialization
 Imports ZaltaLor.Serialization
 
 <Collection("Licensed")>
@@ -54,6 +61,160 @@ Public Class CoreTests
     Assert.InRange(vod(100), 3000.0, 5000.0)
     Assert.Equal(0.0, ExplosiveCalculations.CalculateIdealVOD(Double.NaN, 5000, 1.2))
     Assert.Equal(2.0, ExplosiveCalculations.RelativeBulkStrengthCalculation(880, 1.7), 6)
+  End Sub
+
+  Private Shared Function MakeDetonator(pyrotechnic As Boolean) As Detonator
+    Dim delays As New List(Of DetonatorDelay) From {
+      New DetonatorDelay With {.DelayNumber = 1, .DelayTime = 25, .Comment = ""},
+      New DetonatorDelay With {.DelayNumber = 2, .DelayTime = 50, .Comment = ""}}
+    Dim legs As New List(Of DetonatorLegLength)
+    For Each l In {6.0, 8.0, 10.0}
+      legs.Add(New DetonatorLegLength With {.LegLength = l, .Comment = "", .Color = If(l = 8, Color.Orange, Color.Gray)})
+    Next
+    Return New Detonator(7, "nonel", "Acme", "UG", "Lab", "", pyrotechnic, delays, 0.1, 0, legs, 2, "Red", Color.Red)
+  End Function
+
+  ' J19: delays by number and time, and the shortest leg longer than the hole length plus slack.
+  <Fact>
+  Public Sub DetonatorCatalogueGivesDelaysAndLegs()
+    Dim d = MakeDetonator(True)
+    Assert.Equal(50.0, d.GetDelayFromDelayNumber(2))
+    Assert.Equal(1.0, d.GetDelayNumberFromDelayTime(25))
+    Assert.Equal(8.0, d.GetLegLength(5))
+    Assert.Equal(Color.Orange.ToArgb(), d.GetLegLengthColor(8, Color.Black).ToArgb())
+  End Sub
+
+  ' Electronic detonators have no delay numbers; unknown delays, too-long holes and unmatched legs give NaN or the default.
+  <Fact>
+  Public Sub DetonatorCatalogueRefusesWhatItDoesNotHold()
+    Assert.True(Double.IsNaN(MakeDetonator(False).GetDelayFromDelayNumber(2)))
+    Dim d = MakeDetonator(True)
+    Assert.True(Double.IsNaN(d.GetDelayFromDelayNumber(3)))
+    Assert.True(Double.IsNaN(d.GetDelayNumberFromDelayTime(25.5)))
+    Assert.True(Double.IsNaN(d.GetLegLength(8)))
+    Assert.Equal(Color.Black.ToArgb(), d.GetLegLengthColor(7, Color.Black).ToArgb())
+  End Sub
+
+  ' J28: a supplier with a contact written as a versioned stream reads back equal, GUID included.
+  <Fact>
+  Public Sub SupplierStreamRoundTrip()
+    Dim s As New Supplier With {.SupplierID = 3, .Name = "Acme", .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
+    s.Contacts.Add(New SupplierContact With {.Name = "Ann", .Title = "Eng", .Phone = "1", .Mobile = "2", .Fax = "3", .Email = "a@b.c"})
+    Dim ms As New IO.MemoryStream()
+    s.Write(ms, iRing.Aegis.Base.Version.Latest)
+    ms.Position = 0
+    Dim back As New Supplier(ms)
+    Assert.True(back.Equals(s))
+    Assert.Equal(s.GUID, back.GUID)
+    Assert.Equal("a@b.c", back.Contacts.Single().Email)
+    back.City = "Kalgoorlie"
+    Assert.False(back.Equals(s))
+  End Sub
+
+  ' A stream from a newer version, or one without a version, is refused before any field is read.
+  <Fact>
+  Public Sub StreamsOfUnknownVersionAreRefused()
+    For Each v In {0, 99}
+      Dim ms As New IO.MemoryStream(BitConverter.GetBytes(v))
+      Assert.Throws(Of NotSupportedVersionException)(Function() New Detonator(ms))
+    Next
+  End Sub
+
+  ' J28: a detonator clone keeps its delays and legs, and the name comes back upper-cased.
+  <Fact>
+  Public Sub DetonatorCloneKeepsItsCatalogue()
+    Dim copy = MakeDetonator(True).Clone()
+    Assert.Equal("NONEL", copy.ID)
+    Assert.Equal(50.0, copy.GetDelayFromDelayNumber(2))
+    Assert.Equal(8.0, copy.GetLegLength(5))
+  End Sub
+
+  ' J37: gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
+  <Fact>
+  Public Sub CompressHashEncryptAndName()
+    Dim text = "ring R1; hole H1, 12.5 m"
+    Assert.Equal(text, Zip.Decompress(Zip.Compress(text), System.Text.Encoding.UTF8))
+    Assert.Equal(Of Integer)(&HCBF43926, New CRC32().Calculate("123456789"))
+    Dim helper As New SymetricEncryptionHelper With {.Salt = New Byte() {1, 2, 3, 4, 5, 6, 7, 8}, .Iterations = 1000}
+    Dim secret = helper.Transform(New Byte() {1, 2, 3}, helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 256).CreateEncryptor())
+    Assert.NotEqual(New Byte() {1, 2, 3}, secret)
+    Assert.Equal(New Byte() {1, 2, 3}, helper.Transform(secret, helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 256).CreateDecryptor()))
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    IO.File.WriteAllText(IO.Path.Combine(dir, "report.txt"), "")
+    Assert.Equal("report0.txt", Paths.GenerateNewFileName(dir, "report", ".txt"))
+  End Sub
+
+  ' Empty input compresses to Nothing, a missing key is refused, and a CRC sees any changed byte.
+  <Fact>
+  Public Sub CompressAndEncryptEdgeCases()
+    Assert.Null(Zip.Compress(""))
+    Assert.Throws(Of ArgumentNullException)(Function() EncryptionHelper.EncryptAES256(New Byte() {1}, ""))
+    Dim helper As New SymetricEncryptionHelper With {.Salt = New Byte(7) {}, .Iterations = 10}
+    Assert.Throws(Of InvalidOperationException)(Function() helper.InitSymmetric(Security.Cryptography.Aes.Create(), "key", 100))
+    Dim crc As New CRC32()
+    Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
+  End Sub
+
+  Private Shared Function DataSet(value As Double) As AnnotatedDataSet
+    Return New AnnotatedDataSet(New List(Of Double) From {value})
+  End Function
+
+  Private Shared Function MakeRock(density As Double) As Rock
+    Return New Rock With {.DensityDataSet = DataSet(density), .PWaveVelocityDataSet = DataSet(5196), .SWaveVelocityDataSet = DataSet(3000)}
+  End Function
+
+  ' J17: shear and Young's moduli and Poisson's ratio derived from density and wave velocities.
+  <Fact>
+  Public Sub RockDerivesModuliFromWaveVelocities()
+    Dim r = MakeRock(2.7)
+    Rock.UpdateCalculations(r)
+    Assert.Equal(0.25, r.PoissonsRatio, 3)
+    Assert.Equal(24.3, r.ShearModulus, 6)
+    Assert.Equal(2 * r.ShearModulus * (1 + r.PoissonsRatio), r.YoungsModulus, 6)
+  End Sub
+
+  ' Validation refuses a density of 0.0005 g/cc, lets empty values through only when asked, and
+  ' flags a negative tensile strength as an error.
+  <Fact>
+  Public Sub RockValidationRefusesImpossibleValues()
+    Dim v As New RockValidationObject With {.DensityRequired = True}
+    Assert.True(v.isValid(MakeRock(2.7), False))
+    Assert.False(v.isValid(MakeRock(0.0005), False))
+    Assert.True(v.isValid(New Rock(), True))
+    Assert.False(v.isValid(New Rock(), False))
+    Assert.Equal(Message.MessageType.Err, RockValidationObject.StaticTensileStrength(-1).TypeOfMessage)
+  End Sub
+
+  Private Shared Function MakeExplosive(name As String) As Explosive
+    Dim vod As New VODParameters With {.Name = "ANFO", .Vi_Slope = 3871, .Vi_Intercept = 4877, .m_Term = 3, .n_Term = 3.86,
+      .VelocityParameter = 2133.6, .CriticalDiameter = 38.1, .IdealDiameter = 304.8, .Density = 0.8}
+    vod.AutoCalculateVelocities()
+    Return New Explosive("Acme", 1, name, "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Color.Blue, vod)
+  End Function
+
+  ' J18: the VOD curve of a product and the bulk energy at the ideal velocity.
+  <Fact>
+  Public Sub ExplosiveVodCurveAndEnergy()
+    Dim e = MakeExplosive("ANFO")
+    Assert.Equal(2133.6, e.CriticalVelocity, 6)
+    Assert.Equal(4877 + 3871 * (0.8 - 1), e.IdealVelocity, 6)
+    Assert.Equal(0.0, e.GetVOD(30))
+    Assert.Equal(e.IdealVelocity, e.GetVOD(400), 6)
+    Assert.InRange(e.GetVOD(100), e.CriticalVelocity, e.IdealVelocity)
+    Assert.Equal(0.8 * 880 * 4.184, e.CalculateBulkInternalEnergy(e.IdealVelocity), 6)
+  End Sub
+
+  ' Products saved one gzip file each load back with their curve; a missing folder loads empty.
+  <Fact>
+  Public Sub ExplosiveCollectionSavesAndLoads()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Dim products As New ExplosiveCollection(New List(Of Explosive) From {MakeExplosive("Anfo"), MakeExplosive("Emulsion")})
+    products.Save(dir, ".exp")
+    Dim back = ExplosiveCollection.Load(dir, ".exp")
+    Assert.Equal({"Anfo", "Emulsion"}, back.Select(Function(x) x.Name).OrderBy(Function(n) n).ToArray())
+    Assert.Equal("ACME", back.First().ManufacturerName)
+    Assert.Equal(products(0).GetVOD(100), back.First().GetVOD(100), 6)
+    Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
   End Sub
 
 End Class
