@@ -48,6 +48,19 @@ Public Module DoubleExtensions
     End Function
 
     ''' <summary>
+    ''' The value taken through the unit converter (from its base unit when fromBase is True,
+    ''' otherwise back to it) and formatted as above; with showUnit the target unit's name follows
+    ''' after the separator.
+    ''' </summary>
+    <Extension()>
+    Public Function FormatDecimal(value As Double, converter As Common.Math.Units.UnitConverter, fromBase As Boolean, digits As Integer, show_trailing_zeros As Boolean, showUnit As Boolean, separator As Char) As String
+        Dim converted As Double = If(fromBase, converter.ConvertFromBase(value), converter.ConvertToBase(value))
+        Dim text As String = converted.FormatDecimal(digits, show_trailing_zeros)
+        If showUnit Then text &= separator & converter.getName(converter.TargetIndex)
+        Return text
+    End Function
+
+    ''' <summary>
     ''' The value held within [minimum, maximum], as Ranges.Clamp gives it.
     ''' </summary>
     <Extension()>

@@ -175,11 +175,11 @@ Public Module ChargeExtensions
 
   <Extension()>
   Public Function GetId(c As Charge, Optional includeHoleId As Boolean = True) As String
-    If c Is Nothing OrElse c.Hole Is Nothing OrElse c.Hole.Charges Is Nothing Then Return str_Charge
+    If c Is Nothing OrElse c.Hole Is Nothing OrElse c.Hole.Charges Is Nothing Then Return SR.str_Charge
     Dim holestr As String = If(includeHoleId, $"{c.Hole.GetId()}-", String.Empty)
     ' A charge missing from its hole's collection gets -1 here, so it shows as 0.
     Dim index As Integer = GetIndexFromHoleToeToHoleCollar(c) + 1 ' not zero-indexed
-    Return $"{holestr}{str_Charge} {index}"
+    Return $"{holestr}{SR.str_Charge} {index}"
   End Function
 
   <Extension()>

@@ -239,6 +239,19 @@ Namespace Common.Core
         End Function
 
 
+        Public Sub New()
+            breaks = New List(Of Double)
+            _entries = New BindingList(Of LegendEntry)
+        End Sub
+
+        ''' <summary>
+        ''' Reads the Legend from the stream as Read does.
+        ''' </summary>
+        Public Sub New(ByVal inputStream As IO.Stream)
+            Me.New()
+            Read(inputStream)
+        End Sub
+
         ''' <summary>
         ''' Fields are set directly, so no PropertyChanged is raised. New breaks and Entries lists
         ''' replace the old ones, so a reference taken earlier keeps the old list.

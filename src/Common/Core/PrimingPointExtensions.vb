@@ -96,14 +96,14 @@ Public Module PrimingPointExtensions
     <Runtime.CompilerServices.Extension()>
     Public Function GetId(pp As PrimingPoint, Optional includeChargeId As Boolean = True, Optional includeHoleId As Boolean = True) As String
         If pp Is Nothing _
-            OrElse pp.Charge Is Nothing OrElse pp.Charge.Hole Is Nothing Then Return str_Priming_Point
+            OrElse pp.Charge Is Nothing OrElse pp.Charge.Hole Is Nothing Then Return SR.str_Priming_Point
         Dim charge_id As String = If(includeChargeId, String.Format("{0}", pp.Charge.GetId(False)), String.Empty)
         Dim hole_id As String = If(includeHoleId, String.Format("{0}", pp.Charge.Hole.GetId()), String.Empty)
         ' The number is 1-based, with the highest position first, whatever the collection order. A
         ' point not in its charge gets #0.
         Dim idx_pp As Integer = (From pp_i As PrimingPoint In pp.Charge.primingPoints
             Order By pp_i.relativePosition Descending Select pp_i).ToList().IndexOf(pp) + 1
-        Return String.Format("{0} - {1} {2} #{3}", hole_id, charge_id, str_Priming_Point, idx_pp)
+        Return String.Format("{0} - {1} {2} #{3}", hole_id, charge_id, SR.str_Priming_Point, idx_pp)
     End Function
 
     <Runtime.CompilerServices.Extension()>
