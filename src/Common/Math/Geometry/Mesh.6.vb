@@ -33,39 +33,42 @@ Partial Public Class Mesh
         End Get
     End Property
 
+    ''' <summary>
+    ''' Bounds of the points; a mesh without points reaches from +Infinity to -Infinity.
+    ''' </summary>
     Public ReadOnly Property XMin As Double
         Get
-            Return _points.Min(Function(p) p.x)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.x))
         End Get
     End Property
 
     Public ReadOnly Property XMax As Double
         Get
-            Return _points.Max(Function(p) p.x)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.x))
         End Get
     End Property
 
     Public ReadOnly Property YMin As Double
         Get
-            Return _points.Min(Function(p) p.y)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.y))
         End Get
     End Property
 
     Public ReadOnly Property YMax As Double
         Get
-            Return _points.Max(Function(p) p.y)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.y))
         End Get
     End Property
 
     Public ReadOnly Property ZMin As Double
         Get
-            Return _points.Min(Function(p) p.z)
+            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.z))
         End Get
     End Property
 
     Public ReadOnly Property ZMax As Double
         Get
-            Return _points.Max(Function(p) p.z)
+            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.z))
         End Get
     End Property
 
@@ -80,17 +83,17 @@ Partial Public Class Mesh
     End Function
 
     ''' <summary>
-    ''' The segments where the triangles meet the plane, one per triangle.
+    ''' The segments where the triangles meet the plane, at most one per triangle.
     ''' </summary>
     Public Function getSegments(plane As Plane3) As List(Of LineSegment)
         Return intersect(plane, False)
     End Function
 
     ''' <summary>
-    ''' The segments where the triangles meet the plane, one per triangle. With halfOpen, a vertex
-    ''' within Epsilon of the plane counts as lying above it, so a surface crossing the plane gives
-    ''' each crossing once and a triangle only touching the plane gives none; otherwise such a
-    ''' triangle gives its edge on the plane, and coplanar triangles are skipped either way.
+    ''' The segments where the triangles meet the plane, at most one per triangle. With halfOpen,
+    ''' a vertex within Epsilon of the plane counts as lying above it, so a surface crossing the
+    ''' plane gives each crossing once and a triangle only touching the plane gives none; otherwise
+    ''' such a triangle gives its edge on the plane, and coplanar triangles are skipped either way.
     ''' </summary>
     Public Function intersect(plane As Plane3, halfOpen As Boolean) As List(Of LineSegment)
         Dim result As New List(Of LineSegment)
