@@ -1,5 +1,6 @@
 Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Math
+Imports ZaltaLor.Common.Math.Geometry
 Namespace Common.Core
 Public Module PrimingPointExtensions
 
