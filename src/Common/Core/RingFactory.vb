@@ -40,7 +40,7 @@ Public Module RingFactory
 
         ' The ring round-trips through the current binary format, so the copy holds only what
         ' Write stores.
-        RingSerialization.Write(ring, _ms, iRing.Aegis.Base.Version.Unknown)
+        RingSerialization.Write(ring, _ms, iRing.Aegis.Base.Version.Latest)
         ' Write leaves the position at the end; without rewinding, Read would start past the data.
         _ms.Seek(0, IO.SeekOrigin.Begin)
 
