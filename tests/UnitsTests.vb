@@ -252,6 +252,24 @@ Public Class UnitsTests
     Assert.Equal({"Name"}, heard.ToArray())
   End Sub
 
+  <Fact>
+  Public Sub BindingListRangesActOnlyInEngineeringMode()
+    Dim list As New ZaltaLor.Common.DataStructures.ExtendedBindingList(Of Integer)(New List(Of Integer))
+    Dim added = 0
+    AddHandler list.ItemAdded, Sub(sender, e) added += 1
+    list.AddRange({1, 2, 3})
+    Assert.Empty(list)
+    ZaltaLor.Common.DataStructures.EngineeringMode.SetValue(True)
+    Try
+      list.AddRange({1, 2, 3})
+      list.RemoveRange({2})
+      Assert.Equal({1, 3}, list.ToArray())
+      Assert.Equal(3, added)
+    Finally
+      ZaltaLor.Common.DataStructures.EngineeringMode.SetValue(False)
+    End Try
+  End Sub
+
   ' J33
   <Fact>
   Public Sub LineStyleSurvivesCloneAndInvisibleIsHidden()
@@ -285,6 +303,9 @@ Public Class UnitsTests
     Dim copy = polygon.Clone()
     Assert.Equal(Color.Blue.ToArgb(), copy.Fill.BackgroundColor.ToArgb())
     Assert.Equal(3.0F, copy.Outline.Thickness)
+    Dim viewport As New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}
+    Assert.True(viewport.Equals(New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}))
+    Assert.False(viewport.Equals(New ViewportStyle With {.TopColor = Color.White}))
   End Sub
 
   ' J35
