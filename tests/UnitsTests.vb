@@ -96,6 +96,17 @@ Public Class UnitsTests
     Assert.Null(New DensityConverter(0, 0).Clone())
   End Sub
 
+  <Fact>
+  Public Sub DoubleWithUnitKeepsBaseValueAcrossDisplayUnits()
+    Dim distance As New DoubleWithUnit(New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)) With {.BaseValue = 1}
+    Assert.Equal(3.28084, distance.DisplayValue, 5)
+    distance.DisplayUnitIndex = Length.Unit.Inches
+    Assert.Equal(39.3701, distance.DisplayValue, 4)
+    Assert.Equal(Length.getName(Length.Unit.Inches), distance.DisplayUnitString)
+    distance.DisplayValue = 12
+    Assert.Equal(0.3048, distance.BaseValue, 10)
+  End Sub
+
   ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()

@@ -19,6 +19,14 @@ Public Class DoubleWithUnit
     ''' <remarks></remarks>
     Private m_base_value, m_display_value As Double
 
+    ''' <summary>
+    ''' Values are converted with converter; the display unit starts as its target unit.
+    ''' </summary>
+    Public Sub New(ByVal converter As UnitConverter)
+        m_connverter = converter
+        Display_unit_index = converter.TargetIndex
+    End Sub
+
 #Region "Properties"
     ''' <summary>
     ''' The string representing the value of the property <see cref="DoubleWithUnit.DisplayValue" /> in 
