@@ -341,6 +341,13 @@ Public Class UnitsTests
     Assert.Equal("R15", CType(rings, SequentialNamingConvention).GetNextName())
   End Sub
 
+  <Fact>
+  Public Sub NaturalSortOrdersNumbersInsideNames()
+    Dim names = {"R10", "R2", "R2A", "R1"}
+    Assert.Equal({"R1", "R2", "R2A", "R10"}, names.OrderBy(Function(n) n, New ZaltaLor.Common.Sorting.NaturalSortComparer(True)).ToArray())
+    Assert.Equal({"R10", "R2A", "R2", "R1"}, names.OrderBy(Function(n) n, New ZaltaLor.Common.Sorting.NaturalSortComparer(False)).ToArray())
+  End Sub
+
   ' J42
   <Fact>
   Public Sub EnumDescriptionsFallBackToNames()

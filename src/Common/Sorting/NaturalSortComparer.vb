@@ -15,6 +15,11 @@ Namespace Common.Sorting
         Private _SortOrderAscending As Boolean
         Private _valueCache As Dictionary(Of String, String())
 
+        Public Sub New(ByVal sortOrderAscending As Boolean)
+            _SortOrderAscending = sortOrderAscending
+            _valueCache = New Dictionary(Of String, String())
+        End Sub
+
         ''' <summary>
         ''' Nothing is treated as an empty string, so Nothing and "" compare equal. Each distinct
         ''' value is split once and cached.
