@@ -38,6 +38,15 @@ Public Class UnitsTests
     End Function
   End Class
 
+  Private Class TypedList
+    Inherits UnitNumericDelimitedTextbox
+    Public Function Validate() As Boolean
+      Dim e As New CancelEventArgs()
+      OnValidating(e)
+      Return e.Cancel
+    End Function
+  End Class
+
   Private Class Model
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -151,6 +160,22 @@ Public Class UnitsTests
       Assert.Equal(6.5616798, Double.Parse(combo.Text), 6)
       combo.UpdateUnits(True)
       Assert.Equal(1, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub DelimitedUnitBoxConvertsClampsAndRejectsEachEntry()
+    Using box As New TypedList With {
+        .Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet),
+        .ValidatingEventHandler = New DoubleDelimitedValidatingEventHandler(),
+        .MinMaxCompare = New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
+      box.ValueList = New List(Of Double) From {1, 2}
+      Assert.Equal({3.28084, 6.56168}, box.Text.Split(";"c).Select(Function(t) System.Math.Round(Double.Parse(t), 5)).ToArray())
+      box.Text = "3.28084;x"
+      Assert.True(box.Validate())
+      box.Text = "3.2808398950131;65.6167979002625"
+      Assert.False(box.Validate())
+      Assert.Equal({1.0, 10.0}, box.ValueList.Select(Function(v) System.Math.Round(v, 9)).ToArray())
     End Using
   End Sub
 
