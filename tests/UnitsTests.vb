@@ -38,6 +38,15 @@ Public Class UnitsTests
     End Function
   End Class
 
+  Private Class TypedList
+    Inherits UnitNumericDelimitedTextbox
+    Public Function Validate() As Boolean
+      Dim e As New CancelEventArgs()
+      OnValidating(e)
+      Return e.Cancel
+    End Function
+  End Class
+
   Private Class Model
     Implements INotifyPropertyChanged
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
@@ -96,6 +105,17 @@ Public Class UnitsTests
     Assert.Null(New DensityConverter(0, 0).Clone())
   End Sub
 
+  <Fact>
+  Public Sub DoubleWithUnitKeepsBaseValueAcrossDisplayUnits()
+    Dim distance As New DoubleWithUnit(New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)) With {.BaseValue = 1}
+    Assert.Equal(3.28084, distance.DisplayValue, 5)
+    distance.DisplayUnitIndex = Length.Unit.Inches
+    Assert.Equal(39.3701, distance.DisplayValue, 4)
+    Assert.Equal(Length.getName(Length.Unit.Inches), distance.DisplayUnitString)
+    distance.DisplayValue = 12
+    Assert.Equal(0.3048, distance.BaseValue, 10)
+  End Sub
+
   ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
@@ -140,6 +160,22 @@ Public Class UnitsTests
       Assert.Equal(6.5616798, Double.Parse(combo.Text), 6)
       combo.UpdateUnits(True)
       Assert.Equal(1, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub DelimitedUnitBoxConvertsClampsAndRejectsEachEntry()
+    Using box As New TypedList With {
+        .Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet),
+        .ValidatingEventHandler = New DoubleDelimitedValidatingEventHandler(),
+        .MinMaxCompare = New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
+      box.ValueList = New List(Of Double) From {1, 2}
+      Assert.Equal({3.28084, 6.56168}, box.Text.Split(";"c).Select(Function(t) System.Math.Round(Double.Parse(t), 5)).ToArray())
+      box.Text = "3.28084;x"
+      Assert.True(box.Validate())
+      box.Text = "3.2808398950131;65.6167979002625"
+      Assert.False(box.Validate())
+      Assert.Equal({1.0, 10.0}, box.ValueList.Select(Function(v) System.Math.Round(v, 9)).ToArray())
     End Using
   End Sub
 
@@ -252,6 +288,24 @@ Public Class UnitsTests
     Assert.Equal({"Name"}, heard.ToArray())
   End Sub
 
+  <Fact>
+  Public Sub BindingListRangesActOnlyInEngineeringMode()
+    Dim list As New ZaltaLor.Common.DataStructures.ExtendedBindingList(Of Integer)(New List(Of Integer))
+    Dim added = 0
+    AddHandler list.ItemAdded, Sub(sender, e) added += 1
+    list.AddRange({1, 2, 3})
+    Assert.Empty(list)
+    ZaltaLor.Common.DataStructures.EngineeringMode.SetValue(True)
+    Try
+      list.AddRange({1, 2, 3})
+      list.RemoveRange({2})
+      Assert.Equal({1, 3}, list.ToArray())
+      Assert.Equal(3, added)
+    Finally
+      ZaltaLor.Common.DataStructures.EngineeringMode.SetValue(False)
+    End Try
+  End Sub
+
   ' J33
   <Fact>
   Public Sub LineStyleSurvivesCloneAndInvisibleIsHidden()
@@ -285,6 +339,9 @@ Public Class UnitsTests
     Dim copy = polygon.Clone()
     Assert.Equal(Color.Blue.ToArgb(), copy.Fill.BackgroundColor.ToArgb())
     Assert.Equal(3.0F, copy.Outline.Thickness)
+    Dim viewport As New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}
+    Assert.True(viewport.Equals(New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}))
+    Assert.False(viewport.Equals(New ViewportStyle With {.TopColor = Color.White}))
   End Sub
 
   ' J35
@@ -307,6 +364,13 @@ Public Class UnitsTests
     rings.GetNextName(New ZaltaLor.Common.Math.Geometry.Point3(1, 2, 3))
     rings.GetUniqueNextName(Nothing, Nothing)
     Assert.Equal("R15", CType(rings, SequentialNamingConvention).GetNextName())
+  End Sub
+
+  <Fact>
+  Public Sub NaturalSortOrdersNumbersInsideNames()
+    Dim names = {"R10", "R2", "R2A", "R1"}
+    Assert.Equal({"R1", "R2", "R2A", "R10"}, names.OrderBy(Function(n) n, New ZaltaLor.Common.Sorting.NaturalSortComparer(True)).ToArray())
+    Assert.Equal({"R10", "R2A", "R2", "R1"}, names.OrderBy(Function(n) n, New ZaltaLor.Common.Sorting.NaturalSortComparer(False)).ToArray())
   End Sub
 
   ' J42
