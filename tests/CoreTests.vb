@@ -10,6 +10,7 @@ Imports ZaltaLor.Common.files
 Imports ZaltaLor.Encryption
 Imports ZaltaLor.Common.Serialization
 Imports ZaltaLor.Serialization
+Imports ZaltaLor.Common.Math.Geometry
 
 <Collection("Licensed")>
 Public Class CoreTests
@@ -215,6 +216,156 @@ Public Class CoreTests
     Assert.Equal("ACME", back.First().ManufacturerName)
     Assert.Equal(products(0).GetVOD(100), back.First().GetVOD(100), 6)
     Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
+  End Sub
+
+  Private Shared Function MakeHole(id As String, length As Double) As Hole
+    Return HoleFactory.NewStraightHole(id, New Point3(0, 0, 0), New Point3(0, 0, -length), 0.05, False)
+  End Function
+
+  Private Shared Function AddCharge(h As Hole, fromCollar As Double, toCollar As Double) As Charge
+    Dim c As New Charge(h.Polyline.CloneSection(fromCollar, toCollar), MakeExplosive("ANFO"), 0.05)
+    h.addCharge(c)
+    Return c
+  End Function
+
+  ' J12: charge mass from its volume and loaded density, and the ring totals over its holes.
+  <Fact>
+  Public Sub ChargeMassAndRingTotals()
+    Dim ring As New Ring("R1")
+    Dim h1 = MakeHole("H1", 10)
+    Dim h2 = MakeHole("H2", 12)
+    ring.Holes.Add(h1)
+    ring.Holes.Add(h2)
+    Dim c = AddCharge(h1, 2, 6)
+    AddCharge(h2, 1, 11)
+    Assert.Equal(4.0, c.length, 6)
+    Assert.Equal(2.0, c.From, 6)
+    Assert.Equal(System.Math.PI * 0.05 ^ 2 * 4 * 0.8 * 1000, c.mass, 6)
+    Assert.Equal(System.Math.PI * 0.05 ^ 2 * 14 * 0.8 * 1000, ring.CalculateMassOfExplosives(), 6)
+    Assert.Equal(22.0, ring.CalculateTotalLengthDrilled(), 6)
+    Assert.Equal(2, ring.GetChargeCount())
+  End Sub
+
+  ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
+  <Fact>
+  Public Sub SurveyLocksAndUnlocksAHole()
+    Dim h = MakeHole("H1", 10)
+    Assert.False(h.IsLocked)
+    h.ManuallyLocked = True
+    Assert.True(h.IsLocked)
+    h.ManuallyLocked = False
+    h.ConvertToSurveyedHoleWithNewLength(8, Hole.SurveyChargeRule.NoCopy)
+    Assert.True(h.IsSurveyed)
+    Assert.True(h.IsLocked)
+    Assert.False(h.CanBeUnlocked)
+    Assert.Equal(8.0, h.length, 6)
+    h.RemoveSurveyedHole()
+    Assert.False(h.IsLocked)
+    Assert.Equal(10.0, h.length, 6)
+  End Sub
+
+  ' Survey charge rules on a hole shortened from 20 to 18. ToeAndLength shifts every charge by the
+  ' drift, clipping at the collar and dropping those before it; CollarAndLength keeps the collar
+  ' offsets, cutting at the new toe and dropping those past it.
+  <Fact>
+  Public Sub SurveyChargeRulesRefitCharges()
+    Dim spans = Function(h As Hole) h.Charges.Select(Function(c) System.Math.Round(c.From, 6) & "-" & System.Math.Round(c.To, 6)).OrderBy(Function(s) s).ToArray()
+    Dim a = MakeHole("A", 20)
+    AddCharge(a, 5, 10)
+    AddCharge(a, 1, 4)
+    AddCharge(a, 0, 1)
+    a.ConvertToSurveyedHoleWithNewLength(18, Hole.SurveyChargeRule.ToeAndLength)
+    Assert.Equal({"0-2", "3-8"}, spans(a))
+    Dim b = MakeHole("B", 20)
+    AddCharge(b, 5, 10)
+    AddCharge(b, 12, 19)
+    AddCharge(b, 19.5, 20)
+    b.ConvertToSurveyedHoleWithNewLength(18, Hole.SurveyChargeRule.CollarAndLength)
+    Assert.Equal({"12-18", "5-10"}, spans(b))
+  End Sub
+
+  ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
+  ' comparison finds an unchanged copy equal and a changed one different.
+  <Fact>
+  Public Sub RingStreamRoundTrip()
+    Dim ring As New Ring("R7")
+    ring.Holes.Add(MakeHole("H1", 10))
+    Dim h2 = MakeHole("H2", 12)
+    ring.Holes.Add(h2)
+    Assert.True(Ring.Equals(ring, RingFactory.BinaryStreamClone(ring)))
+    AddCharge(h2, 2, 6)
+    Dim copy = RingFactory.BinaryStreamClone(ring)
+    Assert.Equal("R7", copy.ID)
+    Assert.Equal({"H1", "H2"}, copy.Holes.Select(Function(x) x.Id).ToArray())
+    Assert.Equal(12.0, copy.Holes(1).length, 6)
+    Assert.Equal(ring.CalculateMassOfExplosives(), copy.CalculateMassOfExplosives(), 6)
+    copy.Holes(0).ManuallyLocked = True
+    Assert.False(Ring.Equals(ring, copy))
+  End Sub
+
+  ' J29: a charge goes to JSON through the type binder and back with its explosive and radius.
+  <Fact>
+  Public Sub ChargeJsonRoundTrip()
+    Dim h = MakeHole("H1", 10)
+    Dim c = AddCharge(h, 2, 6)
+    Dim text = ChargeSerialization.Serialize(c)
+    Dim back = ChargeSerialization.Deserialize(text)
+    Assert.Equal(0.05, back.Radius)
+    Assert.Equal("ANFO", back.Explosive.Name)
+    Assert.Equal(c.mass, back.mass, 6)
+  End Sub
+
+  ' The binder writes only registered type names and refuses to load any other.
+  <Fact>
+  Public Sub BinderRefusesUnregisteredTypes()
+    Dim binder As New SerializationBinder()
+    Dim assemblyName As String = Nothing, typeName As String = Nothing
+    Assert.ThrowsAny(Of Exception)(Sub() binder.BindToName(GetType(Uri), assemblyName, typeName))
+    Assert.ThrowsAny(Of Exception)(Function() binder.BindToType("Other", "Rock"))
+    Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
+  End Sub
+
+  Private Shared Function MakeSupplier(name As String) As Supplier
+    Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
+  End Function
+
+  ' J36: the local library is created on first load, saved with a supplier and a product, and
+  ' loads again with both.
+  <Fact>
+  Public Sub LibrarySavesAndLoadsAgain()
+    Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "library.dat")
+    Dim library As New Data.Core.Files.CompressedFlatFileRepositoryService()
+    library.Load(path)
+    Assert.True(IO.File.Exists(path))
+    library.Suppliers.Add(MakeSupplier("Acme"))
+    library.Explosives.Add(MakeExplosive("ANFO"))
+    Assert.True(library.IsDirty())
+    library.Save(path)
+    Assert.False(library.IsDirty())
+    Dim again As New Data.Core.Files.CompressedFlatFileRepositoryService()
+    again.Load(path)
+    Assert.Equal("Acme", again.Suppliers.Items().Single().Name)
+    Assert.Equal(library.Explosives.Items().Single().GetVOD(100), again.Explosives.Items().Single().GetVOD(100), 6)
+    Assert.Empty(again.Rocks.Items())
+  End Sub
+
+  ' An edited item makes the library dirty until it is reverted; a second item of the same name
+  ' gets a unique one.
+  <Fact>
+  Public Sub LibraryRevertsEditsAndKeepsNamesUnique()
+    Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "library.dat")
+    Dim library As New Data.Core.Files.CompressedFlatFileRepositoryService()
+    library.Load(path)
+    library.Suppliers.Add(MakeSupplier("Acme"))
+    library.Save(path)
+    Dim s = library.Suppliers.Items().Single()
+    s.City = "Kalgoorlie"
+    Assert.True(library.IsDirty())
+    library.RevertDirtyItems()
+    Assert.Equal("Perth", s.City)
+    Assert.False(library.IsDirty())
+    library.Suppliers.AddItemWithUniqueName(MakeSupplier("Acme"))
+    Assert.Equal(2, library.Suppliers.Items().Select(Function(x) x.Name).Distinct().Count())
   End Sub
 
 End Class

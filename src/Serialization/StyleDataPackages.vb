@@ -182,8 +182,8 @@ Namespace Serialization
             If dataPackage Is Nothing Then
                 tl = Nothing
             Else
-                ' A missing TextStyle package reaches the TextLabel constructor as Nothing.
-                tl = New TextLabel(dataPackage.Text, TextStyleDP.LoadFromDataPackage(dataPackage.TextStyle))
+                ' A missing TextStyle package is set on the label as Nothing.
+                tl = New TextLabel With {.Text = dataPackage.Text, .TextStyle = TextStyleDP.LoadFromDataPackage(dataPackage.TextStyle)}
             End If
             Return tl
         End Function
