@@ -62,6 +62,17 @@ Public Class GeometryTests
     Assert.Empty(cut.findSelfIntersections())
   End Sub
 
+  ' The sample mesh holds piercing, partly overlapping, edge-on and vertex-on triangle pairs; once
+  ' cut, none of them crosses any more.
+  <Fact>
+  Public Sub CutsEveryCrossingOfTheSampleMesh()
+    Dim sample As Mesh = Mesh.testMesh()
+    Assert.NotEmpty(sample.findSelfIntersections())
+    Dim cut As Mesh = sample.withoutSelfIntersections()
+    Assert.True(cut.triangleIndices.Length > sample.triangleIndices.Length)
+    Assert.Empty(cut.findSelfIntersections())
+  End Sub
+
   ' J23: a box over the middle 2x2x2 cells of a 4x4x4 grid fills exactly those cells, and the
   ' mesh around them has 6 faces of 4 quads.
   <Fact>
@@ -73,6 +84,20 @@ Public Class GeometryTests
     Assert.Equal(48, surface.triangleIndices.Count)
     Assert.Equal(0.0, surface.XMin, 9)
     Assert.Equal(2.0, surface.ZMax, 9)
+  End Sub
+
+  ' Marching over distances from the centre of an 11^3 lattice gives a closed sphere whose
+  ' vertices lie on the isolevel radius, up to the chord of a cell.
+  <Fact>
+  Public Sub MeshesIsosurfaceOfDistanceField()
+    Dim values(1330) As Single
+    For i As Integer = 0 To 1330
+      values(i) = CSng(System.Math.Sqrt((i Mod 11 - 5) ^ 2 + ((i \ 11) Mod 11 - 5) ^ 2 + (i \ 121 - 5) ^ 2))
+    Next
+    Dim sphere As Mesh = New Mesher(New Point3(0, 0, 0), Vector3.East, Vector3.North, Vector3.Up, 11, 11, 11, values).Mesh(3.5F, CancellationToken.None)
+    Assert.NotEmpty(sphere.triangleIndices)
+    Assert.Empty(sphere.withDuplicatePointsRemoved().getBoundaries())
+    Assert.All(sphere.points, Sub(p) Assert.InRange(Point3.distanceBetween(p, New Point3(5, 5, 5)), 3.4, 3.5001))
   End Sub
 
   ' J25: two unit-offset 2x2 squares overlap in a 1x1 square; the point (0.5, 0.5) lies in the
@@ -97,6 +122,17 @@ Public Class GeometryTests
     Dim local As Point3 = New Matrix4(plane.getXYTransform()) * world
     Assert.True(local = New Point3(2, 5, 0), local.ToString())
     Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
+  End Sub
+
+  ' A polyline keeps its points through the binary and JSON clones, and the section from 2 to 10
+  ' starts inside its first segment and ends inside its second.
+  <Fact>
+  Public Sub ClonesAndCutsPolyline()
+    Dim line As New Polyline(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(3, 4, 0), New Point3(3, 4, 12)})
+    Assert.Equal(line.Points, PolylineFactory.BinaryStreamClone(line).Points)
+    Assert.Equal(line.Points, PolylineFactory.JSONClone(line).Points)
+    Dim section As Polyline = PolylineFactory.CreateSection(line, 2, 10)
+    Assert.Equal({New Point3(1.2, 1.6, 0), New Point3(3, 4, 0), New Point3(3, 4, 5)}, section.Points.ToArray())
   End Sub
 
   ' Point3 arithmetic and equality: = allows 1e-11 per axis while Equals is exact; a Nothing
@@ -129,8 +165,9 @@ Public Class GeometryTests
     Assert.Equal(0.0, c(1), 4)
   End Sub
 
-  ' Boundary points count as inside only when asked; a hole excludes its inside; the difference
-  ' and union of two overlapping squares, and the round offset of a square, have the expected areas.
+  ' Boundary points count as inside only when asked; a hole excludes its inside and narrows when
+  ' its polygon grows; the difference and union of two overlapping squares, and the round offset
+  ' of a square, have the expected areas; a line through a square keeps only its part inside.
   <Fact>
   Public Sub PolygonBooleanRules()
     Dim a As PolygonF = Square(0, 0, 2), b As PolygonF = Square(1, 1, 2)
@@ -139,19 +176,25 @@ Public Class GeometryTests
     Dim holed As New ComplexPolygonF(Square(0, 0, 4), New List(Of PolygonF) From {Square(1, 1, 2)})
     Assert.False(holed.Contains(New PointF(2, 2)))
     Assert.True(holed.Contains(New PointF(0.5F, 0.5F)))
+    Dim thicker As List(Of ComplexPolygonF) = holed.Offset(0.25)
+    Assert.Single(thicker)
+    Assert.Equal(2.25, Area(thicker(0).PolygonHoles.Single()), 4)
     Dim rest As List(Of ComplexPolygonF) = a.Difference(b)
     Assert.Single(rest)
     Assert.Equal(3.0, Area(rest(0).OutsidePolygon), 4)
     Dim union As List(Of ComplexPolygonF) = New List(Of ComplexPolygonF) From {New ComplexPolygonF(a, New List(Of PolygonF)), New ComplexPolygonF(b, New List(Of PolygonF))}.UnionPolygon()
     Assert.Single(union)
     Assert.Equal(7.0, Area(union(0).OutsidePolygon), 4)
+    Dim inside As List(Of LineSegmentF) = a.Intersect(New LineSegmentF(New PointF(-1, 1), New PointF(3, 1)))
+    Assert.Single(inside)
+    Assert.Equal(2.0, System.Math.Abs(inside(0).P2.X - inside(0).P1.X), 4)
     Dim grown As List(Of PolygonF) = a.Offset(1)
     Assert.Single(grown)
     Assert.Equal(4 + 8 + System.Math.PI, Area(grown(0)), 2)
   End Sub
 
   ' Grid booleans: all-solid and all-empty operands short-cut, the complement holds the other
-  ' cells, and grids that do not match throw.
+  ' cells (also for rows of exactly one byte), and grids that do not match throw.
   <Fact>
   Public Sub GridBooleanRules()
     Dim o As New Point3(-1, -1, -1)
@@ -162,6 +205,9 @@ Public Class GeometryTests
     Assert.Equal(56L, solid.Minus(cells).SolidCount)
     Assert.Equal(64L, cells.Union(cells.Compliment()).SolidCount)
     Assert.True(cells.Intersection(cells.Compliment()).IsEmpty())
+    Dim wide As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 8, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Assert.Equal(8L, wide.SolidCount)
+    Assert.Equal(120L, wide.Compliment().SolidCount)
     Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
     Assert.Throws(Of Exception)(Function() cells.Union(other))
   End Sub

@@ -3,10 +3,13 @@ Imports System.Drawing
 Imports System.Globalization
 Imports System.Windows.Forms
 Imports ZaltaLor.Common.BindingComponents
+Imports ZaltaLor.Common.Classes
 Imports ZaltaLor.Common.Databinding
 Imports ZaltaLor.Common.EqualityComparers
 Imports ZaltaLor.Common.Math
 Imports ZaltaLor.Common.Math.Units
+Imports ZaltaLor.Common.Names
+Imports ZaltaLor.Common.ObjectStyles
 
 <Collection("Licensed")>
 Public Class UnitsTests
@@ -19,6 +22,15 @@ Public Class UnitsTests
       OnKeyPress(e)
       Return e.Handled
     End Function
+    Public Function Validate() As Boolean
+      Dim e As New CancelEventArgs()
+      OnValidating(e)
+      Return e.Cancel
+    End Function
+  End Class
+
+  Private Class TypedCombo
+    Inherits NumericComboBox
     Public Function Validate() As Boolean
       Dim e As New CancelEventArgs()
       OnValidating(e)
@@ -56,6 +68,34 @@ Public Class UnitsTests
     Second
   End Enum
 
+  ' J1
+  <Fact>
+  Public Sub LengthConverterConvertsBothWaysAndSurvivesClone()
+    Dim c As New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)
+    Assert.Equal(3.28084, c.ConvertFromBase(1), 5)
+    Assert.Equal(0.3048, c.ConvertToBase(1), 10)
+    Dim copy = c.Clone()
+    Assert.IsType(Of LengthConverter)(copy)
+    Assert.Equal(30.48, copy.ConvertToBase(100), 10)
+  End Sub
+
+  <Fact>
+  Public Sub ConverterIndexRulesAndStreaming()
+    Dim angle As New AngleConverter(AngleConverter.Unit.Radians, AngleConverter.Unit.Degrees)
+    Assert.Equal(180, angle.Clone().ConvertFromBase(System.Math.PI), 10)
+    angle.TargetIndex = 42
+    Assert.Equal(CInt(AngleConverter.Unit.Degrees), angle.TargetIndex)
+    Assert.Equal(String.Empty, angle.getName(42))
+    ' Every listed converter is rebuilt from its stream index with its base and target.
+    For i = 0 To 23
+      Dim listed = CType(Activator.CreateInstance(UnitConverter.GetUnitConverterFromIndex(i), 0, 1), UnitConverter)
+      Assert.IsType(listed.GetType(), listed.Clone())
+      Assert.Equal(2.5, listed.Clone().ConvertToBase(listed.ConvertFromBase(2.5)), 6)
+    Next
+    ' A converter missing from the serialised list writes index -1 and reads back as Nothing.
+    Assert.Null(New DensityConverter(0, 0).Clone())
+  End Sub
+
   ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
@@ -76,6 +116,91 @@ Public Class UnitsTests
   End Sub
 
   <Fact>
+  Public Sub UnitBoxShowsTargetOrBaseUnits()
+    Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)}
+      box.Value = 2
+      Assert.Equal(6.56168, Double.Parse(box.Text), 4)
+      box.UpdateUnits(True)
+      Assert.Equal("2", box.Text)
+      box.Value = Double.NaN
+      Assert.Equal(String.Empty, box.Text)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub NumberComboShowsItemsInTargetUnitsAndKeepsRange()
+    Using combo As New TypedCombo With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
+      combo.Items.add(1)
+      Assert.Equal(3.28, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+      combo.Text = "6.5616798"
+      Assert.False(combo.Validate())
+      Assert.Equal(2, combo.Value, 6)
+      combo.Text = "11"
+      Assert.True(combo.Validate())
+      Assert.Equal(6.5616798, Double.Parse(combo.Text), 6)
+      combo.UpdateUnits(True)
+      Assert.Equal(1, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub CheckedGroupBoxesEnableChildrenWithTheirTitle()
+    Using box As New CheckedGroupBox, box2 As New CheckedGroupBox2, inner As New TextBox, inner2 As New TextBox
+      box.Controls.Add(inner)
+      box2.Controls.Add(inner2)
+      box.Checked = False
+      box2.Checked = False
+      Assert.False(inner.Enabled)
+      Assert.False(inner2.Enabled)
+      Assert.True(box.CheckBox.Enabled)
+      box2.Checked = True
+      Assert.True(inner2.Enabled)
+    End Using
+  End Sub
+
+  ' J3
+  <Fact>
+  Public Sub AngleConventionFormatsAndParsesRotation()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Assert.Equal(System.Math.PI / 4, signBased.Parse("R45"), 10)
+    Assert.Equal(3 * System.Math.PI / 2, signBased.Parse("T90"), 10)
+    Assert.Equal(System.Math.PI / 8, signBased.Clone().Parse(signBased.Format(System.Math.PI / 8)), 6)
+    Assert.True(Double.IsNaN(signBased.Parse("X45")))
+    Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
+  End Sub
+
+  <Fact>
+  Public Sub DumpConventionRoundTripsBothSidesOfHorizontal()
+    Dim mathematical = AngularConverter.GetDefaultDumpConventions()(0)
+    For Each dump In {System.Math.PI / 4, -System.Math.PI / 4, -System.Math.PI / 2}
+      Assert.Equal(dump, mathematical.Parse(mathematical.Format(dump, True), True), 6)
+    Next
+    Assert.Equal(0.0, mathematical.ConvertDumpRadiansToRotationRadians(0.0005))
+    Assert.True(Double.IsNaN(mathematical.Parse("", True)))
+  End Sub
+
+  <Fact>
+  Public Sub AngleBoxShowsAndReadsThroughItsConvention()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Using angle As New AngleDisplayTextbox With {.AngularConvention = signBased}
+      Dim inner = angle.Controls.OfType(Of StromaTextbox)().Single()
+      Dim validated = GetType(Control).GetMethod("OnValidated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+      angle.Value = System.Math.PI / 4
+      Assert.Equal(signBased.Format(System.Math.PI / 4), inner.Text)
+      inner.Text = "T90"
+      validated.Invoke(inner, {EventArgs.Empty})
+      Assert.Equal(3 * System.Math.PI / 2, angle.Value, 10)
+      inner.Text = "X1"
+      validated.Invoke(inner, {EventArgs.Empty})
+      Assert.Equal(signBased.Format(3 * System.Math.PI / 2), inner.Text)
+      angle.IsDumpConvention = True
+      angle.Value = 5 * System.Math.PI / 4
+      Assert.Equal(System.Math.PI / 4, angle.Value, 10)
+    End Using
+  End Sub
+
+  ' J4
+  <Fact>
   Public Sub RoundingFollowsItsOption()
     Assert.Equal(1.5, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.5).Round(1.2), 10)
     Assert.Equal(1.0, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.5).Round(1.2), 10)
@@ -87,70 +212,15 @@ Public Class UnitsTests
   End Sub
 
   <Fact>
-  Public Sub NestedObserverHearsGrandchildChanges()
-    Dim root As New Model With {.Child = New Model}
-    Dim heard As New List(Of String)
-    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard.Add(e.PropertyName)
-    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
-    root.Child.Name = "x"
-    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
-    root.Child.Name = "y"
-    Assert.Equal({"Name"}, heard.ToArray())
-  End Sub
-
-  <Fact>
-  Public Sub BitmapComparerNeedsSameSizeAndPixels()
-    Using a As New Bitmap(2, 2), b As New Bitmap(2, 2), c As New Bitmap(2, 3)
-      Assert.True(BitmapEqualityComparer.Equals(a, b))
-      b.SetPixel(1, 1, Color.Blue)
-      Assert.False(BitmapEqualityComparer.Equals(a, b))
-      Assert.False(BitmapEqualityComparer.Equals(a, c))
-      Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
-      Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
-    End Using
-  End Sub
-
-  ' J42
-  <Fact>
-  Public Sub PointFConverterRoundTrips()
-    Dim converter As New ZaltaLor.Converter.PointFTypeConverter
-    Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
-    Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
-    Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
-  End Sub
-
-  ' J1
-  <Fact>
-  Public Sub LengthConverterConvertsBothWaysAndSurvivesClone()
-    Dim c As New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)
-    Assert.Equal(3.28084, c.ConvertFromBase(1), 5)
-    Assert.Equal(0.3048, c.ConvertToBase(1), 10)
-    Dim copy = c.Clone()
-    Assert.IsType(Of LengthConverter)(copy)
-    Assert.Equal(30.48, copy.ConvertToBase(100), 10)
-  End Sub
-
-  <Fact>
-  Public Sub ConverterIndexRulesAndStreaming()
-    Dim angle As New AngleConverter(AngleConverter.Unit.Radians, AngleConverter.Unit.Degrees)
-    Assert.Equal(180, angle.Clone().ConvertFromBase(System.Math.PI), 10)
-    angle.TargetIndex = 42
-    Assert.Equal(CInt(AngleConverter.Unit.Degrees), angle.TargetIndex)
-    Assert.Equal(String.Empty, angle.getName(42))
-    ' A converter missing from the serialised list writes index -1 and reads back as Nothing.
-    Assert.Null(New DensityConverter(0, 0).Clone())
-  End Sub
-
-  <Fact>
-  Public Sub UnitBoxShowsTargetOrBaseUnits()
-    Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)}
-      box.Value = 2
-      Assert.Equal(6.56168, Double.Parse(box.Text), 4)
-      box.UpdateUnits(True)
-      Assert.Equal("2", box.Text)
-      box.Value = Double.NaN
-      Assert.Equal(String.Empty, box.Text)
-    End Using
+  Public Sub TextAndCostFormatting()
+    Dim text = ZaltaLor.Common.String.Convert.ToBase32String(System.Text.Encoding.ASCII.GetBytes("foobar"), True)
+    Assert.Equal("MZXW6YTBOI======", text)
+    Assert.Equal("foobar", System.Text.Encoding.ASCII.GetString(ZaltaLor.Common.String.Convert.FromBase32StringToByte(text)))
+    Assert.Equal("1,234.50", New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01).RoundToString(1234.5, True, CultureInfo.InvariantCulture))
+    Dim cost As New CostUnitValue With {.Value = 10, .Unit = Cost.unit.costPerKg}
+    cost.Unit = Cost.unit.costPerLbs
+    Assert.Equal(4.5359237, cost.Value, 6)
+    Assert.Equal(-12.5, CType("-12.5", CostUnitValue).Value)
   End Sub
 
   ' J5
@@ -170,6 +240,75 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  <Fact>
+  Public Sub NestedObserverHearsGrandchildChanges()
+    Dim root As New Model With {.Child = New Model}
+    Dim heard As New List(Of String)
+    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard.Add(e.PropertyName)
+    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "x"
+    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
+    root.Child.Name = "y"
+    Assert.Equal({"Name"}, heard.ToArray())
+  End Sub
+
+  ' J33
+  <Fact>
+  Public Sub LineStyleSurvivesCloneAndInvisibleIsHidden()
+    Dim style As New LineStyle2(Color.Red, 2.5F, Drawing2D.DashStyle.Dash)
+    Dim copy = style.Clone()
+    Assert.Equal(Color.Red.ToArgb(), copy.Color.ToArgb())
+    Assert.Equal(2.5F, copy.Thickness)
+    Assert.Equal(Drawing2D.DashStyle.Dash, copy.DashStyle)
+    Assert.False(LineStyle2.Invisible().isVisible)
+  End Sub
+
+  <Fact>
+  Public Sub BitmapComparerNeedsSameSizeAndPixels()
+    Using a As New Bitmap(2, 2), b As New Bitmap(2, 2), c As New Bitmap(2, 3)
+      Assert.True(BitmapEqualityComparer.Equals(a, b))
+      b.SetPixel(1, 1, Color.Blue)
+      Assert.False(BitmapEqualityComparer.Equals(a, b))
+      Assert.False(BitmapEqualityComparer.Equals(a, c))
+      Assert.False(BitmapEqualityComparer.Equals(a, Nothing))
+      Assert.True(BitmapEqualityComparer.Equals(Nothing, Nothing))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub StylesBuildDefaultsOnFirstReadAndStreamTheirParts()
+    Dim arrow As New ArrowLineStyle()
+    Assert.Equal(Color.Black.ToArgb(), arrow.LineStyle.Color.ToArgb())
+    Dim polygon As New PolygonStyle()
+    polygon.Fill.BackgroundColor = Color.Blue
+    polygon.Outline = New LineStyle2(Color.Green, 3, Drawing2D.DashStyle.Dot)
+    Dim copy = polygon.Clone()
+    Assert.Equal(Color.Blue.ToArgb(), copy.Fill.BackgroundColor.ToArgb())
+    Assert.Equal(3.0F, copy.Outline.Thickness)
+  End Sub
+
+  ' J35
+  <Fact>
+  Public Sub SequentialNamesCountAndSpellLetters()
+    Dim names As New SequentialNamingConvention("R", "-A", True, 1, 2, False, SequentialNamingConvention.RingNamingOriginPosition.Collar, 0)
+    Assert.Equal({"R1-A", "R3-A"}, {names.GetNextName(), names.GetNextName()})
+    names.Reset()
+    Assert.Equal("R1-A", names.GetNextName())
+    Dim down As New SequentialNamingConvention("", "", False, 27, 1, True, SequentialNamingConvention.RingNamingOriginPosition.Toe, 5)
+    Assert.Equal({"AA", "Z"}, {down.GetNextName(), down.GetNextName()})
+    Assert.Equal("BA", SequentialNamingConvention.GetAlphaName(53))
+    Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
+  End Sub
+
+  <Fact>
+  Public Sub RingNamesUseUpAnIndexPerCall()
+    Dim rings As New RingNamingConvention With {.Prefix = "R", .IsNumeric = True, .StartIndex = 5, .Increment = 5}
+    rings.Reset()
+    rings.GetNextName(New ZaltaLor.Common.Math.Geometry.Point3(1, 2, 3))
+    rings.GetUniqueNextName(Nothing, Nothing)
+    Assert.Equal("R15", CType(rings, SequentialNamingConvention).GetNextName())
+  End Sub
+
   ' J42
   <Fact>
   Public Sub EnumDescriptionsFallBackToNames()
@@ -177,6 +316,24 @@ Public Class UnitsTests
     Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
     Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
     Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  <Fact>
+  Public Sub PropertyGridShowsAndReadsLocalisedEnumText()
+    Dim converter = TypeDescriptor.GetConverter(GetType(UnitEnumerations.GeneralUnitType))
+    Assert.IsType(Of ZaltaLor.LocalizableEnumDescriptionTypeConverter)(converter)
+    Dim shown = converter.ConvertToString(UnitEnumerations.GeneralUnitType.Imperial)
+    Assert.Equal("Imperial", shown)
+    Assert.Equal(UnitEnumerations.GeneralUnitType.Imperial, converter.ConvertFromString(shown))
+    Assert.Equal({"Priming Point", "Toe", "Collar"}, ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(ZaltaLor.Common.Positioning.TablePositionOptions.TimingPositioning)).ToArray())
+  End Sub
+
+  <Fact>
+  Public Sub PointFConverterRoundTrips()
+    Dim converter As New ZaltaLor.Converter.PointFTypeConverter
+    Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))
+    Assert.Equal(New PointF(1.5F, -2.25F), converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, text))
+    Assert.Throws(Of ArgumentException)(Sub() converter.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1,2,3"))
   End Sub
 
 End Class
