@@ -303,7 +303,8 @@ Public Class CoreTests
     Assert.False(Ring.Equals(ring, copy))
   End Sub
 
-  ' J29: a charge goes to JSON through the type binder and back with its explosive and radius.
+  ' J29: a charge goes to JSON through the type binder and back with its explosive and radius;
+  ' an explosive's JSON clone equals it.
   <Fact>
   Public Sub ChargeJsonRoundTrip()
     Dim h = MakeHole("H1", 10)
@@ -313,6 +314,7 @@ Public Class CoreTests
     Assert.Equal(0.05, back.Radius)
     Assert.Equal("ANFO", back.Explosive.Name)
     Assert.Equal(c.mass, back.mass, 6)
+    Assert.True(c.Explosive.JSONClone().Equals(c.Explosive))
   End Sub
 
   ' The binder writes only registered type names and refuses to load any other.
