@@ -90,7 +90,7 @@ Public Class VODDataPoint_DEPRECATED
     ''' </summary>
     ''' <param name="outputstream"></param>
     ''' <remarks></remarks>
-    Public Sub Write(ByVal outputStream As IO.Stream) Implements Interfaces.IStreamable.Write
+    Public Sub Write(ByVal outputStream As IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements Interfaces.IStreamable.Write
         Dim binaryWriter As IO.BinaryWriter = Nothing
 
         ' Disposing this writer would also close the caller's stream.
@@ -199,7 +199,7 @@ Public Class VODDataPoint_DEPRECATED
         Dim member As VODDataPoint_DEPRECATED
 
         Dim stream As New IO.MemoryStream
-        Write(stream)
+        Write(stream, iRing.Aegis.Base.Version.Latest)
         ' The stream is rewound so that reading starts at the version header.
         stream.Seek(0, IO.SeekOrigin.Begin)
 
