@@ -96,6 +96,21 @@ Public Class CoreTests
     Assert.Equal(Color.Black.ToArgb(), d.GetLegLengthColor(7, Color.Black).ToArgb())
   End Sub
 
+  ' A catalogue primer keeps a clean copy from its last Reset: an edit makes it dirty and Revert
+  ' brings the copy's values back.
+  <Fact>
+  Public Sub PrimerEditsAreRevertedToTheLastReset()
+    Dim p As New Primer With {.ID = "Pentolite 400", .PrimerType = "Cast", .ManufacturerName = "Acme", .MiningMethod = "UG",
+      .Datasource = "Lab", .Comments = "", .FumeClass = "1", .Diameter = 0.05, .Length = 0.1, .Color = Color.Red}
+    p.Reset()
+    Assert.False(p.IsDirty())
+    p.Diameter = 0.06
+    Assert.True(p.IsDirty())
+    p.Revert()
+    Assert.Equal(0.05, p.Diameter)
+    Assert.False(p.IsDirty())
+  End Sub
+
   ' J28: a supplier with a contact written as a versioned stream reads back equal, GUID included.
   <Fact>
   Public Sub SupplierStreamRoundTrip()
