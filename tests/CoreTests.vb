@@ -261,6 +261,18 @@ Public Class CoreTests
     Assert.Equal(2, ring.GetChargeCount())
   End Sub
 
+  ' The cached charge figures are recomputed after a change of radius or explosive.
+  <Fact>
+  Public Sub ChargeFiguresFollowRadiusAndExplosive()
+    Dim c = AddCharge(MakeHole("H1", 10), 2, 6)
+    Dim before = c.mass
+    c.Radius = 0.1
+    Assert.Equal(4 * before, c.mass, 6)
+    Assert.Equal(System.Math.PI * 0.1 ^ 2 * 0.8 * 1000, c.linearChargeConcentration, 6)
+    c.Explosive = Nothing
+    Assert.True(Double.IsNaN(c.mass))
+  End Sub
+
   ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
   <Fact>
   Public Sub SurveyLocksAndUnlocksAHole()

@@ -125,6 +125,7 @@ Public Class Charge
         _cachedValue2 = New LazyValue(Of Double)(Me, {PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateVOD())
         _cachedValue3 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS}, Function() Me.CalculateVolume())
         _cachedValue4 = New LazyValue(Of Double)(Me, {PI_POLYLINE, PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateMassRelativeToAnfo())
+        _cachedValue5 = New LazyValue(Of Double)(Me, {PI_RADIUS, PI_EXPLOSIVE}, Function() Me.CalculateLinearChargeConcentration())
     End Sub
 
     ''' <summary>Mass of explosive in the charge (kg).</summary>
@@ -152,6 +153,13 @@ Public Class Charge
     Public ReadOnly Property massRelativeToAnfo As Double
         Get
             Return _cachedValue4.Value
+        End Get
+    End Property
+
+    ''' <summary>Mass of explosive per metre of charge (kg/m).</summary>
+    Public ReadOnly Property linearChargeConcentration As Double
+        Get
+            Return _cachedValue5.Value
         End Get
     End Property
     Public Property chargePolyline As Polyline
