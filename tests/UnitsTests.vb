@@ -116,6 +116,22 @@ Public Class UnitsTests
     Assert.Equal(0.3048, distance.BaseValue, 10)
   End Sub
 
+  <Fact>
+  Public Sub UnitNumbersCompareAndMultiplyInBaseUnits()
+    Dim kilometres As New ZaltaLor.Common.Math.UnitNumbers.Unit()
+    kilometres.Units.Add(ZaltaLor.Common.Math.UnitNumbers.UnitType.Length, New ZaltaLor.Common.Math.UnitNumbers.LengthUnit With {.Prefix = ZaltaLor.Common.Math.UnitNumbers.UnitPrefix.kilo})
+    Dim feet As New ZaltaLor.Common.Math.UnitNumbers.Unit()
+    feet.Units.Add(ZaltaLor.Common.Math.UnitNumbers.UnitType.Length, New ZaltaLor.Common.Math.UnitNumbers.LengthUnit With {.Unit = ZaltaLor.Common.Math.UnitNumbers.LengthUnit.LengthUnits.foot})
+    Dim road As New ZaltaLor.Common.Math.UnitNumbers.Number(2, kilometres)
+    Dim copy = road.Clone()
+    copy.ConvertToBase()
+    Assert.Equal(2000, copy.Value, 9)
+    Assert.Equal(2, road.Value)
+    Dim wall As New ZaltaLor.Common.Math.UnitNumbers.Number(1000, feet)
+    Assert.True(road > wall)
+    Assert.Equal(609600, (road * wall).Value, 6)
+  End Sub
+
   ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()

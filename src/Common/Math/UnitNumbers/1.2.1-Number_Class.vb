@@ -25,6 +25,15 @@ Namespace Common.Math.UnitNumbers
             LicenseManager.Validate(GetType(Number))
         End Sub
 
+        Public Sub New(ByVal value As Double, ByVal units As Unit)
+            _Value = value
+            _Units = New Unit(units)
+        End Sub
+
+        Public Sub New(ByVal other As Number)
+            Me.New(other.Value, other.Units)
+        End Sub
+
 #Region "Variables"
 
 #Region "Properties"

@@ -17,6 +17,23 @@ Public MustInherit Class AbstractBaseUnit
     ' quasi the fact of 1 Unit[] * ConversionValue = unit[to] * 1
     Public ConversionTable As Dictionary(Of Tuple(Of Int32, Int32), Double)
 
+    ''' <summary>
+    ''' A unit of the given kind with exponent 1 and no prefix; the subclass fills the conversion table.
+    ''' </summary>
+    Protected Sub New(ByVal unitsType As UnitNumberConstants.UnitType)
+        Brandnew_UnitsType = unitsType
+        Brandnew_Exponent = 1
+        ConversionTable = New Dictionary(Of Tuple(Of Int32, Int32), Double)
+        SetupConversionTable()
+    End Sub
+
+    Protected Sub New(ByVal other As AbstractBaseUnit)
+        Me.New(other.UnitsType)
+        _Prefix = other.Prefix
+        Brandnew_Exponent = other.Exponent
+        Brandnew_BaseUnitIndex = other.BaseUnitIndex
+    End Sub
+
 #Region "Properties"
     ''' <summary>
     ''' Bindingname for PropertyChange

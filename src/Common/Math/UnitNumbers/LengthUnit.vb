@@ -25,6 +25,15 @@ Partial Public Class LengthUnit
 
     Dim _lengthUnit As LengthUnits
 
+    Public Sub New()
+        MyBase.New(UnitNumberConstants.UnitType.Length)
+    End Sub
+
+    Public Sub New(ByVal other As LengthUnit)
+        MyBase.New(other)
+        _lengthUnit = other.Unit
+    End Sub
+
     ''' <summary>
     ''' validate the license
     ''' </summary>

@@ -36,6 +36,15 @@ Namespace Common.Math.UnitNumbers
         End Sub
 #Region "Details"
         Private mUnit As MassUnits
+
+        Public Sub New()
+            MyBase.New(UnitNumberConstants.UnitType.Mass)
+        End Sub
+
+        Public Sub New(ByVal other As MassUnit)
+            MyBase.New(other)
+            mUnit = other.Unit
+        End Sub
         Public Property Unit As MassUnits
             Get
                 Return mUnit

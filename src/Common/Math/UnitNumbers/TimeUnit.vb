@@ -16,6 +16,15 @@ Namespace Common.Math.UnitNumbers
 
         Private _unit As TimeUnits
 
+        Public Sub New()
+            MyBase.New(UnitNumberConstants.UnitType.Time)
+        End Sub
+
+        Public Sub New(ByVal other As TimeUnit)
+            MyBase.New(other)
+            _unit = other.Unit
+        End Sub
+
 #End Region
 
         Shared Sub New()

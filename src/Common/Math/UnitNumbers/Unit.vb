@@ -19,6 +19,23 @@ Partial Public Class Unit
     Private _compoundUnit As Dictionary(Of UnitNumberConstants.UnitType, AbstractBaseUnit)
     Public Const PI_COMPOUND_UNIT = "CompoundUnit"
 
+    Public Sub New()
+        _baseUnits = New Dictionary(Of UnitNumberConstants.UnitType, AbstractBaseUnit)
+    End Sub
+
+    ''' <summary>
+    ''' A copy with its own base units; the compound unit table is shared.
+    ''' </summary>
+    Public Sub New(ByVal other As Unit)
+        Me.New()
+        For Each kvp As KeyValuePair(Of UnitNumberConstants.UnitType, AbstractBaseUnit) In other.Units
+            _baseUnits.Add(kvp.Key, kvp.Value.Clone())
+        Next
+        _standaloneUnit = other.CompoundUnitString
+        _compoundUnitExponent = other.CompoundUnitExponent
+        _compoundUnit = other.CompoundUnit
+    End Sub
+
     ''' <summary>
     ''' List of all units contained, ordered by their type.
     ''' </summary>

@@ -5,6 +5,16 @@ Namespace Common.Math.UnitNumbers
 ''' </summary>
 Public Module UnitNumberConstants
 
+    ''' <summary>
+    ''' Multiplication sign between the parts of a unit string, as in N·m.
+    ''' </summary>
+    Public Const SEPARATOR As String = "·"
+
+    ''' <summary>
+    ''' Message key of a comparison between numbers whose units differ.
+    ''' </summary>
+    Public Const IsGreaterThanUnit As String = "IsGreaterThanUnit"
+
     Public Enum UnitPrefix
         Giga = 9
         Mega = 6
@@ -23,7 +33,7 @@ Public Module UnitNumberConstants
         Time
     End Enum
 
-    Public Function GetCastorConversionException(ByVal fromUnit As Unit, ByVal toUnit As Unit, ByVal message As String) As InvalidCastException
+    Public Function GetCastorConversionException(ByVal fromUnit As Object, ByVal toUnit As Object, ByVal message As String) As InvalidCastException
         Return New InvalidCastException(String.Format("{0} -> {1}: {2}", fromUnit, toUnit, message))
     End Function
 
