@@ -168,7 +168,7 @@ Public Class UnitsTests
     Using combo As New TypedCombo With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
       combo.Items.add(1)
       Assert.Equal(3.28, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
-      combo.Text = "6.5616798"
+      combo.Text = 6.5616798.ToString()
       Assert.False(combo.Validate())
       Assert.Equal(2, combo.Value, 6)
       combo.Text = "11"
@@ -187,9 +187,9 @@ Public Class UnitsTests
         .MinMaxCompare = New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
       box.ValueList = New List(Of Double) From {1, 2}
       Assert.Equal({3.28084, 6.56168}, box.Text.Split(";"c).Select(Function(t) System.Math.Round(Double.Parse(t), 5)).ToArray())
-      box.Text = "3.28084;x"
+      box.Text = 3.28084.ToString() & ";x"
       Assert.True(box.Validate())
-      box.Text = "3.2808398950131;65.6167979002625"
+      box.Text = 3.2808398950131.ToString() & ";" & 65.6167979002625.ToString()
       Assert.False(box.Validate())
       Assert.Equal({1.0, 10.0}, box.ValueList.Select(Function(v) System.Math.Round(v, 9)).ToArray())
     End Using
@@ -272,7 +272,7 @@ Public Class UnitsTests
     Dim cost As New CostUnitValue With {.Value = 10, .Unit = Cost.unit.costPerKg}
     cost.Unit = Cost.unit.costPerLbs
     Assert.Equal(4.5359237, cost.Value, 6)
-    Assert.Equal(-12.5, CType("-12.5", CostUnitValue).Value)
+    Assert.Equal(-12.5, CType((-12.5).ToString(), CostUnitValue).Value)
   End Sub
 
   ' J5
