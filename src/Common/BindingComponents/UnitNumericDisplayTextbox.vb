@@ -3,18 +3,17 @@ Imports ZaltaLor.Common.Math.Units
 
 Namespace Common.BindingComponents
     ''' <summary>
-    ''' A UnitNumericTextbox with a label after it that names the unit shown (base or target unit of Units).
+    ''' A unit box with a label after it that names the unit shown (base or target unit of Units).
     ''' Text, Value and the unit settings are those of the inner box.
     ''' </summary>
-    <Designer(GetType(UnitNumericDisplayTextboxDesigner))>
-    Public Class UnitNumericDisplayTextbox
+    Public MustInherit Class UnitNumericDisplayBox(Of TBox As {TextBox, IUnitDisplay, New})
         Inherits UserControl
         Implements IUnitDisplay
 
-        Public ReadOnly Property NumericTextBox As New UnitNumericTextbox With {.Dock = DockStyle.Fill}
+        Public ReadOnly Property NumericTextBox As New TBox With {.Dock = DockStyle.Fill}
         Public ReadOnly Property UnitLabel As New Label With {.Dock = DockStyle.Right, .AutoSize = True, .TextAlign = ContentAlignment.MiddleLeft}
 
-        Public Sub New()
+        Protected Sub New()
             Controls.Add(NumericTextBox)
             Controls.Add(UnitLabel)
             Height = NumericTextBox.Height
@@ -70,5 +69,10 @@ Namespace Common.BindingComponents
                 UnitLabel.Text = If(DisplayBaseUnits, Units.BaseUnit, Units.TargetUnit)
             End If
         End Sub
+    End Class
+
+    <Designer(GetType(UnitNumericDisplayTextboxDesigner))>
+    Public Class UnitNumericDisplayTextbox
+        Inherits UnitNumericDisplayBox(Of UnitNumericTextbox)
     End Class
 End Namespace
