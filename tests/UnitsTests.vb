@@ -14,38 +14,19 @@ Imports ZaltaLor.Common.ObjectStyles
 <Collection("Licensed")>
 Public Class UnitsTests
 
-  ''' <summary>Exposes the control's own key, paste and validation handling.</summary>
-  Private Class TypedBox
-    Inherits NumericTextBox
-    Public Function Press(c As Char) As Boolean
-      Dim e As New KeyPressEventArgs(c)
-      OnKeyPress(e)
-      Return e.Handled
-    End Function
-    Public Function Validate() As Boolean
-      Dim e As New CancelEventArgs()
-      OnValidating(e)
-      Return e.Cancel
-    End Function
-  End Class
+  ''' <summary>Raises a control's own Validating handling and tells whether it cancelled.</summary>
+  Private Shared Function Validate(control As Control) As Boolean
+    Dim e As New CancelEventArgs()
+    GetType(Control).GetMethod("OnValidating", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {e})
+    Return e.Cancel
+  End Function
 
-  Private Class TypedCombo
-    Inherits NumericComboBox
-    Public Function Validate() As Boolean
-      Dim e As New CancelEventArgs()
-      OnValidating(e)
-      Return e.Cancel
-    End Function
-  End Class
-
-  Private Class TypedList
-    Inherits UnitNumericDelimitedTextbox
-    Public Function Validate() As Boolean
-      Dim e As New CancelEventArgs()
-      OnValidating(e)
-      Return e.Cancel
-    End Function
-  End Class
+  ''' <summary>Sends a key to a control's own key handling and tells whether it was refused.</summary>
+  Private Shared Function Press(control As Control, c As Char) As Boolean
+    Dim e As New KeyPressEventArgs(c)
+    GetType(Control).GetMethod("OnKeyPress", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(control, {e})
+    Return e.Handled
+  End Function
 
   Private Class Model
     Implements INotifyPropertyChanged
@@ -135,18 +116,18 @@ Public Class UnitsTests
   ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
-    Using box As New TypedBox With {
+    Using box As New NumericTextBox With {
         .KeyPressEventHandler = New DoubleKeyPressEventHandler(),
         .PasteEventHandler = New DoublePasteEventHandler(),
         .ValidatingEventHandler = New DoubleValidatingEventHandler(),
         .MinMaxCompare = New DoubleMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
-      Assert.True(box.Press("a"c))
-      Assert.False(box.Press("5"c))
+      Assert.True(Press(box, "a"c))
+      Assert.False(Press(box, "5"c))
       Assert.False(box.PasteEventHandler.HandlePasteEvent("12", "x", 2, 0))
       box.Text = "abc"
-      Assert.True(box.Validate())
+      Assert.True(Validate(box))
       box.Text = "15"
-      Assert.False(box.Validate())
+      Assert.False(Validate(box))
       Assert.Equal(10, box.Value)
     End Using
   End Sub
@@ -165,14 +146,14 @@ Public Class UnitsTests
 
   <Fact>
   Public Sub NumberComboShowsItemsInTargetUnitsAndKeepsRange()
-    Using combo As New TypedCombo With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
+    Using combo As New NumericComboBox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
       combo.Items.add(1)
       Assert.Equal(3.28, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
       combo.Text = 6.5616798.ToString()
-      Assert.False(combo.Validate())
+      Assert.False(Validate(combo))
       Assert.Equal(2, combo.Value, 6)
       combo.Text = "11"
-      Assert.True(combo.Validate())
+      Assert.True(Validate(combo))
       Assert.Equal(6.5616798, Double.Parse(combo.Text), 6)
       combo.UpdateUnits(True)
       Assert.Equal(1, Double.Parse(CStr(DirectCast(combo, ComboBox).Items(0))), 10)
@@ -181,16 +162,16 @@ Public Class UnitsTests
 
   <Fact>
   Public Sub DelimitedUnitBoxConvertsClampsAndRejectsEachEntry()
-    Using box As New TypedList With {
+    Using box As New UnitNumericDelimitedTextbox With {
         .Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet),
         .ValidatingEventHandler = New DoubleDelimitedValidatingEventHandler(),
         .MinMaxCompare = New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0, .MaximumValue = 10}}
       box.ValueList = New List(Of Double) From {1, 2}
       Assert.Equal({3.28084, 6.56168}, box.Text.Split(";"c).Select(Function(t) System.Math.Round(Double.Parse(t), 5)).ToArray())
       box.Text = 3.28084.ToString() & ";x"
-      Assert.True(box.Validate())
+      Assert.True(Validate(box))
       box.Text = 3.2808398950131.ToString() & ";" & 65.6167979002625.ToString()
-      Assert.False(box.Validate())
+      Assert.False(Validate(box))
       Assert.Equal({1.0, 10.0}, box.ValueList.Select(Function(v) System.Math.Round(v, 9)).ToArray())
     End Using
   End Sub
