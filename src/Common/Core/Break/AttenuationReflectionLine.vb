@@ -305,7 +305,7 @@ Namespace Common.Core.Break
 					fittableCoordinates.Add(New Point2(System.Math.Log10(pt.X), System.Math.Log10(pt.Y)))
 				Next
 				Dim initialCoeffs() As Double = New Double() {1, 1}
-				Dim solver As New BestFit(AddressOf FittableFunctions.LinearFunc, fittableCoordinates.ToArray, initialCoeffs, AddressOf FittableFunctions.LinearPartialDerivativeFunc)
+				Dim solver As New BestFit(AddressOf FittableFunctions.LinearFunc, AddressOf FittableFunctions.LinearPartialDerivativeFunc, fittableCoordinates.ToArray, initialCoeffs)
 				Dim values As List(Of Double) = solver.Fit()
 
 

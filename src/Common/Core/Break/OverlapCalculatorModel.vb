@@ -109,18 +109,18 @@ Namespace Common.Core.Break
         ''' </summary>
         Private Shared Function CalculateSpacingOverlapRatio(breakRadius As Double, spacing As Double) As Double
             ' Two circles, each of the break radius, with centres one spacing apart.
-            Return CircleOverlap.CalculateOverlapRatio(breakRadius, breakRadius, spacing)
+            Return Math.Geometry.CircleOverlap.CalculateOverlapRatio(breakRadius, breakRadius, spacing)
         End Function
 
         Private Shared Function CalculateBurdenOverlapRatio(breakRadius As Double, spacing As Double, burden As Double) As Double
             Dim xc1 As Double
             ' Diagonal centre distance to the neighbouring hole. Spacing 4 and burden 3 give 5.
             xc1 = System.Math.Sqrt(System.Math.Pow(spacing, 2) + System.Math.Pow(burden, 2))
-            Return CircleOverlap.CalculateOverlapRatio(breakRadius, breakRadius, xc1)
+            Return Math.Geometry.CircleOverlap.CalculateOverlapRatio(breakRadius, breakRadius, xc1)
         End Function
 
         Private Shared Function GetMaxBreakArea(breakRadius As Double, spacingOverlap As Double) As Double
-            Return CircleOverlap.CalculateDistanceFromTargetOverlap(spacingOverlap, breakRadius)
+            Return Math.Geometry.CircleOverlap.CalculateDistanceFromTargetOverlap(spacingOverlap, breakRadius)
         End Function
 
         ''' <summary>
