@@ -1,8 +1,114 @@
 Imports System.IO
+Imports ZaltaLor.Common.Core
+Imports ZaltaLor.Common.Core.Break
+Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Distributions
+Imports ZaltaLor.Common.Math.Geometry
 
 <Collection("Licensed")>
 Public Class BreakTests
+
+  ' ANFO (ideal VOD 4102.8 m/s at 0.8 g/cc) in a 102 mm hole; rock 2.7 g/cc, Vp 5196, Vs 3000, STS 10 MPa.
+  Private Shared Function Anfo(diameter As Double) As LoadedExplosive
+    Dim vod As New VODParameters With {.Name = "ANFO", .Vi_Slope = 3871, .Vi_Intercept = 4877, .m_Term = 3, .n_Term = 3.86,
+      .VelocityParameter = 2133.6, .CriticalDiameter = 38.1, .IdealDiameter = 304.8, .Density = 0.8}
+    vod.AutoCalculateVelocities()
+    Dim e As New Explosive("Acme", 1, "ANFO", "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Drawing.Color.Blue, vod)
+    Return LoadedExplosiveFactory.ConstructLoadedExplosive(e, diameter)
+  End Function
+
+  Private Shared Function Granite(sts As Double) As Rock
+    Dim ds = Function(v As Double) New AnnotatedDataSet(New List(Of Double) From {v})
+    Dim r As New Rock With {.DensityDataSet = ds(2.7), .PWaveVelocityDataSet = ds(5196), .SWaveVelocityDataSet = ds(3000), .StaticTensileStrength = sts, .MR = 1,
+      .Name = "Granite", .RockType = "", .DataSource = "", .Comments = "", .MineLocation = "", .OreBody = "", .Level = "", .RockAlias = ""}
+    Rock.UpdateCalculations(r)
+    Return r
+  End Function
+
+  ' J14: radii, volumes, tonnage, powder factor and equivalent pattern for a 3.5 m x 2.8 m pattern.
+  <Fact>
+  Public Sub BreakModelOfOnePattern()
+    Dim ex = Anfo(102)
+    Dim bm = BreakModelFactory.ConstructBreakModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), ex)
+    Assert.Equal(4102.8, ex.DetonationVelocity, 6)
+    Assert.Equal(3.44761, ex.DetonationPressure, 4)
+    ' 0.102/(2*sqrt 2) * sqrt((3447.6 - 369.08)/369.08 / 0.60656 * 4102.8/5196)
+    Assert.Equal(0.118834, bm.RadialBreakModel.CrushZoneRadius, 5)
+    Assert.Equal(2.8 / 5196 * 4102.8, bm.UnitCharge.Length, 9)
+    Assert.Equal(14.4527, bm.UnitCharge.Weight, 3)
+    Dim r = bm.RadialBreakModel.PatternBreakRadius
+    Assert.Equal(bm.UnitCharge.Length * Math.PI * r * r, bm.PatternBreakVolume, 9)
+    Assert.Equal(bm.PatternBreakVolume * 2.7, bm.PatternBreakTonnage, 9)
+    Assert.Equal(bm.UnitCharge.Weight / bm.PatternBreakTonnage, bm.PatternBreakMassPowderFactor, 9)
+    Dim eq = bm.PatternBreakEquivalentPattern
+    Assert.Equal(Math.PI * r * r, eq.EquivalentBurden * eq.EquivalentSpacing, 9)
+    Assert.Equal(1.25, eq.EquivalentSpacing / eq.EquivalentBurden, 9)
+  End Sub
+
+  <Fact>
+  Public Sub BreakModelFactoryRejectsWhatCannotBreak()
+    Dim ex = Anfo(102)
+    Dim rock = Granite(10)
+    Assert.Null(BreakModelFactory.ConstructBreakModel(BasicPatternFactory.CreateBasicPattern(30, 3.5, 2.8), rock, ex))
+    Assert.Null(BreakModelFactory.ConstructBreakModel(BasicPatternFactory.CreateBasicPattern(102, 2.8, 3.5), rock, ex))
+    Assert.Null(BreakModelFactory.ConstructBreakModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(0), ex))
+    Assert.Null(BreakModelFactory.ConstructBreakModel(102, Double.NaN, rock, ex))
+    Assert.Null(BreakModelFactory.ConstructBreakModel(102, 0.9, rock, ex))
+    Assert.Null(BasicPatternFactory.CreateBasicPattern(Double.NaN, 3.5, 2.8))
+    Assert.Equal(4.0, BasicPatternFactory.CreatePatternFromSpacingAndRatio(102, 6, 1.5).Burden, 12)
+    Dim holeOnly = BreakModelFactory.ConstructBreakModel(102, rock, ex)
+    Assert.Equal(0.118834, holeOnly.RadialBreakModel.CrushZoneRadius, 5)
+    Assert.Equal(0.0, holeOnly.UnitCharge.Length)
+  End Sub
+
+  <Fact>
+  Public Sub VaryingBreakModelsScaleOnlyTheTensileStrength()
+    Dim bm = BreakModelFactory.ConstructBreakModel(102, 1.25, Granite(10), Anfo(102))
+    Dim models = BreakModel2.VaryingBreakModels(bm)
+    Assert.Equal(5, models.Count)
+    Assert.Contains(bm, models.Values)
+    Assert.Equal(7.0, models("StrengthMinus2StdDev_MinusStrain").Rock.StaticTensileStrength, 9)
+    Assert.Equal(13.0, models("StrengthPlus2StdDev_PlusStrain").Rock.StaticTensileStrength, 9)
+    Assert.True(models("StrengthPlus2StdDev_PlusStrain").RadialBreakModel.MaximumBreakRadius < bm.RadialBreakModel.MaximumBreakRadius)
+    Assert.Equal(10.0, bm.Rock.StaticTensileStrength, 9)
+  End Sub
+
+  ' J15: weight-scaled attenuation with slope 1.6, its reflection at the free face and the hyperbolic break.
+  <Fact>
+  Public Sub AttenuationReflectionAndHyperbolicBreak()
+    Dim model = AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), True, 1.6)
+    Dim line = model.ReflectionLine
+    Dim curve = line.DefaultCurve
+    Assert.Equal(2.8 / Math.Sqrt(14.45272), curve.FreeFace, 5)
+    Assert.Equal(3447.61, curve.getStressAt(curve.SDBoreholeWall), 1)
+    Assert.Equal(5.67777, curve.FreeFaceStress, 4)
+    Assert.Equal(curve.FreeFaceStress, line.ReflectionCurve.getStressAt(curve.FreeFace), 9)
+    Assert.Equal(0.434159, line.DTSIntersectFromFreeFace, 5)
+    Dim hb = model.ConstructHyperbolicBreakModel()
+    Assert.Equal(1.65053, hb.ReflectionDistance, 4)
+    Assert.Equal(61.0366, hb.BreakoutAngle, 3)
+    Assert.Equal(3.30746, hb.BreakArea, 4)
+    Assert.Equal(hb.BreakArea * model.UnitCharge.Length * 2.7, hb.Tonnage, 9)
+    Assert.Equal(2.5, model.StressToVelocity(model.VelocityToStress(2.5)), 12)
+    Assert.Equal(2700 * 5196, model.VelocityToStress(1), 6)
+  End Sub
+
+  <Fact>
+  Public Sub AttenuationRulesAndFits()
+    Dim p = BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8)
+    Assert.Null(AttenuationReflectionFactory.ConstructReflectionModel(p, Granite(10), Anfo(102), True, 0))
+    Dim custom = AttenuationReflectionFactory.ConstructReflectionModel(p, Granite(10), Anfo(102), False, 1.6, True, 2.0)
+    Assert.Equal(2000.0, custom.ReflectionLine.DefaultCurve.getStressAt(custom.ReflectionLine.DefaultCurve.SDBoreholeWall), 6)
+    Dim flat As New AttenuationLine With {.BValue = 1.6, .KValue = 1000}
+    Assert.Null(flat.Reflect())
+    Assert.Equal(4.0, flat.getSDAt(flat.getStressAt(4.0)), 9)
+    Dim fitted As New AttenuationReflectionLine()
+    fitted.DataPoints = {1.0, 2.0, 5.0}.Select(Function(x) New Point3(x, 1000 * x ^ -1.6, 0)).ToList()
+    Assert.Equal(1.6, fitted.DefaultCurve.BValue, 4)
+    Assert.Equal(1000.0, fitted.DefaultCurve.KValue, 1)
+    Dim copy = custom.ReflectionLine.Clone()
+    Assert.Equal(custom.ReflectionLine, copy)
+  End Sub
 
   Private Shared Function Doubles(ParamArray values As Double()) As MemoryStream
     Dim ms As New MemoryStream

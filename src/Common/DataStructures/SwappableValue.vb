@@ -183,7 +183,7 @@ Namespace Common.DataStructures
 
         Public Sub New(ByVal inputStream As IO.Stream)
             Read(inputStream)
-            _lastSaved = Clone()
+            _lastSaved = CType(MemberwiseClone(), SwappableValue)
         End Sub
 
         Public Const PI_DEFAULTVALUE As String = "DefaultValue"
