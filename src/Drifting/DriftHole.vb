@@ -57,7 +57,7 @@ Namespace Drifting
         ' World coordinates need the round's coordinate system, so this is Nothing until the hole
         ' belongs to a round.
         If Me.DriftRound Is Nothing Then Return Nothing
-        Return DriftRound.CoordinateSystem.To_World(Polyline)
+        Return LocalCoordinates.To_World(DriftRound.CoordinateSystem, Polyline)
       End Get
     End Property
 

@@ -12,6 +12,11 @@ Public Class Circle
 
     Private _radius As Double
 
+    Public Sub New(centerPoint As Point2, radius As Double)
+        _centerPoint = centerPoint
+        _radius = radius
+    End Sub
+
     Public Property CenterPoint() As Point2
         Get
             Return _centerPoint

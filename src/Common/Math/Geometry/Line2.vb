@@ -16,6 +16,15 @@ Namespace Common.Math.Geometry
             LicenseManager.Validate(GetType(Line2))
         End Sub
 
+        ''' <summary>
+        ''' The segment from startPoint to endPoint: a unit direction, so t runs over the distance.
+        ''' </summary>
+        Public Sub New(startPoint As Point2, endPoint As Point2)
+            MyBase.New(startPoint, (endPoint - startPoint).norm())
+            _point = endPoint
+            _length = (endPoint - startPoint).magnitude()
+        End Sub
+
         Public ReadOnly Property Point As Point2
             Get
                 Return _point

@@ -34,6 +34,15 @@ Partial Public Class Mesh
     End Property
 
     ''' <summary>
+    ''' The two extremities of the axis-aligned box around the points (minimum, maximum).
+    ''' </summary>
+    Public ReadOnly Property BoundingBox As Tuple(Of Point3, Point3)
+        Get
+            Return _points.boundingBox()
+        End Get
+    End Property
+
+    ''' <summary>
     ''' Bounds of the points; a mesh without points reaches from +Infinity to -Infinity.
     ''' </summary>
     Public ReadOnly Property XMin As Double

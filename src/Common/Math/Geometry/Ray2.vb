@@ -18,6 +18,11 @@ Namespace Common.Math.Geometry
             LicenseManager.Validate(GetType(Ray2))
         End Sub
 
+        Public Sub New(origin As Point2, direction As Vector2)
+            _origin = origin
+            _direction = direction
+        End Sub
+
         Public ReadOnly Property Direction As Vector2
             Get
                 Return _direction

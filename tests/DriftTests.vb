@@ -1,0 +1,75 @@
+Imports System.IO
+Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.Drifting
+
+<Collection("Licensed")>
+Public Class DriftTests
+
+  Private Shared Function ArchedTemplate() As DriftShapeTemplate
+    Dim shape As New DriftShape() With {.Height = 4, .Width = 5, .Radius1 = 1.5}
+    Return New DriftShapeTemplate() With {.Name = "5x4 arched", .Description = "corner arcs", .Shape = shape}
+  End Function
+
+  Private Shared Function NewHole(x As Double, y As Double) As DriftHole
+    Return New DriftHole() With {.Diameter = 0.045F, .Polyline = New Polyline(New List(Of Point3) From {New Point3(x, y, 0), New Point3(x, y, 3.5)})}
+  End Function
+
+  <Fact>
+  Public Sub ScenarioBuiltFromATemplateSavesToAStreamAndReadsBack()
+    Dim scenario As New DriftScenario() With {.ID = "Level 420"}
+    Dim drift As New Drift() With {.Name = "Access"}
+    scenario.Drifts.Add(drift)
+    Dim round As New DriftRound() With {.Name = "R1", .Location = New Point3(10, 20, 0), .Length = 3.5F, .DriftShape = ArchedTemplate().Geometry.Clone()}
+    drift.DriftRounds.Add(round)
+    Dim hole = NewHole(0, 0)
+    round.Holes.Add(hole)
+    Dim charge As New DriftCharge()
+    hole.Charges.Add(charge)
+    charge.Collar = 0.5
+
+    Assert.Same(scenario, drift.Scenario)
+    Assert.Same(drift, round.Drift)
+    Assert.Same(round, hole.DriftRound)
+    Assert.Same(hole, charge.Hole)
+    Assert.Equal(0.5, charge.Collar)
+
+    Dim stream As New MemoryStream()
+    scenario.Write(stream, iRing.Aegis.Base.Version.Current)
+    stream.Position = 0
+    Dim loaded As New DriftScenario(stream)
+    Assert.Equal(stream.Length, stream.Position)
+    Assert.Equal("Level 420", loaded.ID)
+    Assert.Same(loaded, loaded.Drifts.Single().Scenario)
+    Assert.Equal("Access", loaded.Drifts.Single().Name)
+  End Sub
+
+  <Fact>
+  Public Sub ClonesOfTemplatesAndRoundsKeepTheShape()
+    Dim template = ArchedTemplate()
+    Dim copy = template.Clone()
+    Assert.Equal("corner arcs", copy.Description)
+    Assert.Equal(template.Shape, copy.Shape)
+
+    Dim round As New DriftRound() With {.Name = "R2", .Location = New Point3(1, 2, 3), .Length = 4.0F, .DriftShape = template.Shape}
+    Dim roundCopy = round.Clone()
+    Assert.Equal(4.0F, roundCopy.Length)
+    Assert.Equal(round.Location, roundCopy.Location)
+    Assert.Equal(template.Shape, roundCopy.DriftShape)
+  End Sub
+
+  <Fact>
+  Public Sub HoleValidityRejectsOverlapsAndHolesOutsideTheDrift()
+    Dim round As New DriftRound() With {.DriftShape = ArchedTemplate().Shape}
+    Dim first = NewHole(0, 0)
+    round.Holes.Add(first)
+    Assert.Null(round.isHoleValid(first))
+
+    Dim overlapping = NewHole(0.02, 0)
+    round.Holes.Add(overlapping)
+    Assert.Equal("Hole intersects another hole.", round.isHoleValid(overlapping).MessageString)
+
+    Dim outside = NewHole(3, 0)
+    Assert.Equal("Hole is outside of drift boundary.", round.isHoleValid(outside).MessageString)
+  End Sub
+
+End Class
