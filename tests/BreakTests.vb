@@ -4,17 +4,21 @@ Imports ZaltaLor.Common.Core.Break
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Distributions
 Imports ZaltaLor.Common.Math.Geometry
+Imports ZaltaLor.FragmentationCalculation
 
 <Collection("Licensed")>
 Public Class BreakTests
 
   ' ANFO (ideal VOD 4102.8 m/s at 0.8 g/cc) in a 102 mm hole; rock 2.7 g/cc, Vp 5196, Vs 3000, STS 10 MPa.
   Private Shared Function Anfo(diameter As Double) As LoadedExplosive
+    Return LoadedExplosiveFactory.ConstructLoadedExplosive(AnfoProduct(), diameter)
+  End Function
+
+  Private Shared Function AnfoProduct() As Explosive
     Dim vod As New VODParameters With {.Name = "ANFO", .Vi_Slope = 3871, .Vi_Intercept = 4877, .m_Term = 3, .n_Term = 3.86,
       .VelocityParameter = 2133.6, .CriticalDiameter = 38.1, .IdealDiameter = 304.8, .Density = 0.8}
     vod.AutoCalculateVelocities()
-    Dim e As New Explosive("Acme", 1, "ANFO", "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Drawing.Color.Blue, vod)
-    Return LoadedExplosiveFactory.ConstructLoadedExplosive(e, diameter)
+    Return New Explosive("Acme", 1, "ANFO", "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Drawing.Color.Blue, vod)
   End Function
 
   Private Shared Function Granite(sts As Double) As Rock
@@ -108,6 +112,68 @@ Public Class BreakTests
     Assert.Equal(1000.0, fitted.DefaultCurve.KValue, 1)
     Dim copy = custom.ReflectionLine.Clone()
     Assert.Equal(custom.ReflectionLine, copy)
+  End Sub
+
+  Private Shared Function Box(a As Double, b As Double) As Mesh
+    Dim points As New List(Of Point3) From {
+      New Point3(a, a, a), New Point3(b, a, a), New Point3(b, b, a), New Point3(a, b, a),
+      New Point3(a, a, b), New Point3(b, a, b), New Point3(b, b, b), New Point3(a, b, b)}
+    Dim faces As Integer() = {0, 2, 1, 0, 3, 2, 4, 5, 6, 4, 6, 7, 0, 1, 5, 0, 5, 4, 3, 7, 6, 3, 6, 2, 0, 4, 7, 0, 7, 3, 1, 2, 6, 1, 6, 5}
+    Return New Mesh(points, Enumerable.Range(0, 12).Select(Function(i) New TrianglePointIndexSet(faces(3 * i), faces(3 * i + 1), faces(3 * i + 2))))
+  End Function
+
+  Private Shared ReadOnly Identity As Double(,) = {{1, 0, 0, 0}, {0, 1, 0, 0}, {0, 0, 1, 0}, {0, 0, 0, 1}}
+
+  ' Ore cube 0.3..3.7 around a void cube 1.1..2.9, in 1 m voxels; a 4 m ANFO charge hangs at x 0.5, y 0.8.
+  Private Shared Function OreAroundVoid() As VoxelRockDefinition
+    Dim vrd As New VoxelRockDefinition({Box(1.1, 2.9)}, {Box(0.3, 3.7)}, 1.0, Identity, Identity, False)
+    vrd.compute()
+    Return vrd
+  End Function
+
+  Private Shared Function HangingCharge(radius As Double) As Charge
+    Return New Charge(New Polyline(New List(Of Point3) From {New Point3(0.5, 0.8, 3.5), New Point3(0.5, 0.8, -0.5)}), AnfoProduct(), radius)
+  End Function
+
+  ' J24: a Klein energy field over a voxel rock model, with its progress events.
+  <Fact>
+  Public Sub KleinFieldOverVoxelRock()
+    Dim vrd = OreAroundVoid()
+    Assert.True(vrd.Computed)
+    Assert.Equal({6, 6, 6}, {vrd.XRes, vrd.YRes, vrd.ZRes})
+    Dim slice = vrd.unpackSlice(2)
+    Assert.Equal({2S, 1S, 0S, 0S, 1S, 2S}, Enumerable.Range(0, 6).Select(Function(x) slice(x, 2)).ToArray())
+    Dim ms As New MemoryStream
+    vrd.writeToStream(ms)
+    ms.Position = 0
+    Assert.Equal(slice, New VoxelRockDefinition(ms).unpackSlice(2))
+    Dim builder As New KleinFieldBuilder(vrd, {HangingCharge(0.05)})
+    Dim ratios As New List(Of Double)
+    AddHandler builder.Progress, Sub(r) ratios.Add(r)
+    Dim field = builder.Compute(Threading.CancellationToken.None)
+    Assert.Equal(216, field.Length)
+    Assert.Equal(1.0, ratios.Last(), 12)
+    Assert.Equal(6, ratios.Count)
+    Assert.True(Single.IsNaN(field(2 + 6 * 2 + 36 * 2)))
+    ' cell (2.5, 0.8, 1.5): 2 m off the axis, 2 m below the collar of a 4 m charge of 6.283 kg/m
+    Assert.Equal(3 * 6.2832 / 16 * (2 / Math.Sqrt(8) + 2 / Math.Sqrt(8)), field(3 + 6 * 1 + 36 * 2), 3)
+    Assert.False(builder.Errors)
+  End Sub
+
+  <Fact>
+  Public Sub FieldBuildersRefuseWhatTheyCannotEvaluate()
+    Dim vrd = OreAroundVoid()
+    Dim charges = {HangingCharge(0.01)}
+    Dim holmberg As New HolmbergFieldBuilder(vrd, charges, New Dictionary(Of Tuple(Of String, Double), Tuple(Of Double, Double, Double)))
+    Assert.Throws(Of KeyNotFoundException)(Function() holmberg.Compute(Threading.CancellationToken.None))
+    Dim liu As New LiuFieldBuilder2(vrd, charges, 1, 1, 1, 1, 1, 1, Granite(10))
+    Assert.Throws(Of LiuFieldBuilder2.LiuFieldBuilderVODException)(Function() liu.Compute(Threading.CancellationToken.None))
+    Dim cancelled As New Threading.CancellationToken(True)
+    Assert.ThrowsAny(Of OperationCanceledException)(Function() New KleinFieldBuilder(vrd, charges).Compute(cancelled))
+    Dim idle As New VoxelRockDefinition({Box(1.1, 2.9)}, {Box(0.3, 3.7)}, 1.0, Identity, Identity, True)
+    Assert.ThrowsAny(Of OperationCanceledException)(Sub() idle.compute(cancelled))
+    Assert.False(idle.Computed)
+    Assert.Equal(5, idle.YRes)
   End Sub
 
   Private Shared Function Doubles(ParamArray values As Double()) As MemoryStream

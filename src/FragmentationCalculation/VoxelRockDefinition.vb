@@ -68,7 +68,7 @@ Public Class VoxelRockDefinition
     Private Const CurrentFileFormatVersion As Integer = 2
 
     ''' <summary>
-    ''' The rock bounded by meshes, with ore inside originalMeshes, both taken into the frame of transformation
+    ''' The rock around the voids inside meshes, with ore inside originalMeshes, both taken into the frame of transformation
     ''' (inverseTransformation takes that frame back to the world), in voxels of size delta with a margin of one voxel.
     ''' Nothing is sliced until compute or ComputeInBackground runs.
     ''' </summary>
@@ -81,7 +81,7 @@ Public Class VoxelRockDefinition
         Me.originalMeshes = transformationOverList(originalMeshes, tran)
         _errorMeshes = New List(Of Mesh)()
         initMinMax()
-        For Each m As Mesh In Me.meshes
+        For Each m As Mesh In Me.meshes.Concat(Me.originalMeshes)
             For Each p As Point3 In m.points
                 initMinMaxWithPoint(p)
             Next
