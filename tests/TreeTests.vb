@@ -274,21 +274,6 @@ End Class
 <Collection("Licensed")>
 Public Class ProjectTreeTests
 
-  Private Class Entity
-    Implements Common.Core.Interfaces.ICoreEntity, System.ComponentModel.INotifyPropertyChanged
-    Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
-    Private _id As String
-    Public Property ID As String Implements Common.Interfaces.IDentifiable.ID
-      Get
-        Return _id
-      End Get
-      Set(value As String)
-        _id = value
-        RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("ID"))
-      End Set
-    End Property
-  End Class
-
   <Fact>
   Public Sub TreeShowsRingsAndMeshesWithTextStatusAndState()
     Dim root As New ProjectTreeRoot
@@ -298,19 +283,24 @@ Public Class ProjectTreeTests
     root.AddNode(scenario)
     scenario.AddNode(rings)
     scenario.AddNode(meshes)
-    Dim ring As New Entity With {.ID = "R1"}
-    Dim ringNode As New GenericProjectTreeNode(Of Entity)("Ring", ring, True)
+    Dim ring As New Common.Core.Ring("R1")
+    Dim ringNode As New GenericProjectTreeNode(Of Common.Core.Ring)("Ring", ring, True)
     rings.AddNode(ringNode)
-    rings.AddNode(New GenericProjectTreeNode(Of Entity)("Ring", New Entity With {.ID = "R2"}, True))
+    rings.AddNode(New GenericProjectTreeNode(Of Common.Core.Ring)("Ring", New Common.Core.Ring("R2"), True))
 
     Assert.Equal("Stope 1", scenario.Text)
     Assert.Equal("2 Rings", rings.Text)
     Assert.Equal("Ring - R1", ringNode.Text)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, ringNode.Status)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, meshes.Status)
+    Dim rig As New DrillRigTreeNode("Rig", New Common.Core.DrillRig With {.Name = "Simba"})
+    scenario.AddNode(rig)
+    Assert.Equal("Rig - Simba", rig.Text)
     Assert.False(rings.Enabled)
+    Assert.False(rig.AllowSelect)
     scenario.SetEnabled(True)
     Assert.True(rings.Enabled)
+    Assert.True(rig.AllowSelect)
 
     Dim changed As New List(Of AbstractProjectTreeNode)
     AddHandler root.TreeNodeContentsChanged, Sub(node) changed.Add(node)
@@ -322,14 +312,14 @@ Public Class ProjectTreeTests
   <Fact>
   Public Sub NodeWithoutObjectWarnsAndReplacedObjectIsNoLongerFollowed()
     Dim root As New ProjectTreeRoot
-    Dim node As New GenericProjectTreeNode(Of Entity)("Ring", Nothing, False)
+    Dim node As New GenericProjectTreeNode(Of Common.Core.Ring)("Ring", Nothing, False)
     root.AddNode(node)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.WarningStatus, node.Status)
     Assert.Equal("Ring", node.Text)
     Assert.False(node.AllowSelect)
 
-    Dim first As New Entity With {.ID = "R1"}
-    Dim second As New Entity With {.ID = "R2"}
+    Dim first As New Common.Core.Ring("R1")
+    Dim second As New Common.Core.Ring("R2")
     node.BlastObject = first
     node.BlastObject = first
     Dim changed As Integer
@@ -339,7 +329,7 @@ Public Class ProjectTreeTests
     node.BlastObject = second
     first.ID = "R4"
     Assert.Equal(3, changed)
-    Assert.Equal("R2", New GenericProjectTreeNode(Of Entity)(" ", second, True).Text)
+    Assert.Equal("R2", New GenericProjectTreeNode(Of Common.Core.Ring)(" ", second, True).Text)
   End Sub
 
   <Fact>

@@ -98,7 +98,7 @@ Namespace ProjectTree
 
         Sub blastObjectPropertyHandler(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
             ' Only ID changes are forwarded, because Text is built from the ID.
-            If e.PropertyName = "ID" And Not Me._RootProject Is Nothing Then
+            If e.PropertyName = "Id" And Not Me._RootProject Is Nothing Then
                 Me._RootProject.checkForProperty(Me)
             End If
         End Sub
