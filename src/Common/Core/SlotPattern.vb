@@ -24,7 +24,7 @@ Namespace Common.Core
     ''' Version 2 is the current format: holes are stored with their IDs.
     ''' </summary>
     Public Sub New()
-      _version = 2
+      Me.New(Nothing, Nothing, New ObservableCollectionWithElementPropertyChanged(Of SlotPatternHole), Nothing)
     End Sub
 
     Public Sub New(inputStream As Stream)
@@ -32,7 +32,7 @@ Namespace Common.Core
       Read(inputStream)
     End Sub
     Public Sub New(name As String, description As String, holes As ObservableCollectionWithElementPropertyChanged(Of SlotPatternHole), boundary As PathF)
-      Me.New()
+      _version = 2
       _name = name
       _description = description
       ' The passed collection is kept, not copied, so later changes to it show up here. Handlers
