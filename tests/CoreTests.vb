@@ -358,8 +358,8 @@ Public Class CoreTests
     Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
   End Function
 
-  ' J36: the local library is created on first load, saved with a supplier and a product, and
-  ' loads again with both.
+  ' J36: the local library is created on first load, saved with a supplier, a product and a
+  ' drill rig, and loads again with them.
   <Fact>
   Public Sub LibrarySavesAndLoadsAgain()
     Dim path = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString(), "library.dat")
@@ -368,6 +368,7 @@ Public Class CoreTests
     Assert.True(IO.File.Exists(path))
     library.Suppliers.Add(MakeSupplier("Acme"))
     library.Explosives.Add(MakeExplosive("ANFO"))
+    library.DrillRigs.Add(New DrillRig() With {.Name = "Rig 1", .Manufacturer = "Acme", .Comments = ""})
     Assert.True(library.IsDirty())
     library.Save(path)
     Assert.False(library.IsDirty())
@@ -375,6 +376,7 @@ Public Class CoreTests
     again.Load(path)
     Assert.Equal("Acme", again.Suppliers.Items().Single().Name)
     Assert.Equal(library.Explosives.Items().Single().GetVOD(100), again.Explosives.Items().Single().GetVOD(100), 6)
+    Assert.Equal("Rig 1", again.DrillRigs.Items().Single().Name)
     Assert.Empty(again.Rocks.Items())
   End Sub
 

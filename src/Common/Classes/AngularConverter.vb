@@ -131,7 +131,11 @@ Partial Public Class AngularConverter
         LicenseManager.Validate(GetType(AngularConverter))
     End Sub
 
+    ''' <summary>
+    ''' A default converter: empty prefixes and postfixes (Write needs them non-null) and zero values.
+    ''' </summary>
     Public Sub New()
+        Me.New(String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty, String.Empty, 0, String.Empty)
     End Sub
 
     Public Sub New(ByVal inputStream As Stream)
