@@ -25,7 +25,7 @@ Public Class RingTests
   End Function
 
   Private Shared Function NewRig() As DrillRig
-    Return New DrillRig With {.Name = "Rig", .Manufacturer = "", .Comments = "", .Width = 2, .Height = 3, .PivotPointHeight = 1.5, .LeftWallOffset = 0.5, .RightWallOffset = 0.5,
+    Return New DrillRig With {.Width = 2, .Height = 3, .PivotPointHeight = 1.5, .LeftWallOffset = 0.5, .RightWallOffset = 0.5,
                               .MastLength = 3, .MastWidth = 0.4, .MastRockDrillLength = 1, .MaximumHoleLength = 25}
   End Function
 
@@ -201,6 +201,8 @@ Public Class RingTests
   End Sub
 
   Private Shared Function Priming(start As PrimingParameters.PrimerPlacementStart) As PrimingParameters
+    ' PrimeCharges works on a copy made through the stream, which writes the texts of the primer and
+    ' detonator.
     Dim primer As New Primer With {.ID = "P", .PrimerType = "", .Datasource = "", .Comments = "", .FumeClass = "", .ManufacturerName = "", .MiningMethod = ""}
     Dim detonator As New Detonator With {.ID = "D", .ManufacturerName = "", .MiningMethod = "", .DataSource = "", .Comments = "", .PhysicalDetonatorColorDescription = ""}
     Return New PrimingParameters With {.Primer = primer, .Detonator = detonator, .MaxPrimerSpacing = 5, .DistanceToEndOfCharge = 0.5,
