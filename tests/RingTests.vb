@@ -82,6 +82,25 @@ Public Class RingTests
     Next
   End Sub
 
+  ' Two fixed pivots a metre apart, six holes each: the left one fans to the left side, the right
+  ' one to the right side, mirror images of each other.
+  <Fact>
+  Public Sub SplitsFanBetweenTwoFixedPivots()
+    Dim rig As DrillRig = NewRig()
+    rig.UseFixedPivots = True
+    rig.FixedPivots = New List(Of Pivot) From {New Pivot(New Point2(-0.5, 0)) With {.MaximumHoleCount = 6}, New Pivot(New Point2(0.5, 0)) With {.MaximumHoleCount = 6}}
+    Dim ring As Ring = GenerateRing(rig, Fan(3), New Mesh() {})
+    Assert.Equal(12, ring.Holes.Count)
+    For i As Integer = 0 To 5
+      Dim left As Hole = ring.Holes(i), right As Hole = ring.Holes(11 - i)
+      Assert.True(Line.getDistance(New Point3(-0.5, 0, 1.5), New Line(left.Collar, left.Toe)) < 0.0001)
+      Assert.True(Line.getDistance(New Point3(0.5, 0, 1.5), New Line(right.Collar, right.Toe)) < 0.0001)
+      Assert.Equal(-left.Toe.x, right.Toe.x, 6)
+      Assert.Equal(left.Toe.z, right.Toe.z, 6)
+      If i > 0 Then Assert.InRange(left.CalculateToeSpacing(ring.Holes(i - 1)), 2.999, 3.1)
+    Next
+  End Sub
+
   ' Contact meshes that the ring plane misses leave no ore to drill to unless contacts are ignored.
   <Fact>
   Public Sub RejectsContactsOutsideRingPlane()
