@@ -1,7 +1,20 @@
 ' Stands in for the maker's iRing.Utilities.Serialization.Binary (outside code that cannot be had):
-' the exception a writer throws for a release it cannot write, and the sequence comparison the
-' stream classes use in their equality checks.
+' the version check (handed on to the project's ExtendedBinaryReader.CheckVersion), the exception
+' a writer throws for a release it cannot write, and the sequence comparison the stream classes use
+' in their equality checks.
 Namespace Global.iRing.Utilities.Serialization.Binary
+
+    Public NotInheritable Class VersionHelpers
+        Private Sub New()
+        End Sub
+
+        ''' <summary>
+        ''' Throws when version_read is not between 1 and current_version.
+        ''' </summary>
+        Public Shared Sub CheckVersion(current_version As Integer, version_read As Integer, object_name As String)
+            Global.ZaltaLor.Common.Serialization.ExtendedBinaryReader.CheckVersion(current_version, version_read, object_name)
+        End Sub
+    End Class
 
     ''' <summary>
     ''' Thrown when an object is asked to write itself for a release it has no stream layout for.

@@ -4,7 +4,8 @@ Imports ZaltaLor.Common.Math.Geometry
 
 Namespace Common.Serialization
 ''' <summary>
-''' Geometry reads on a plain BinaryReader. Each hands on to ExtendedBinaryReader over the same
+''' Drawing and geometry reads on a plain BinaryReader, for every file (the module is a project
+''' import). Each hands on to ExtendedBinaryReader over the same
 ''' stream (BinaryReader reads no further ahead than each value, so the position is shared); the
 ''' helper reader is not disposed, which would close the caller's stream.
 ''' </summary>
@@ -32,6 +33,27 @@ Public Module BinaryReaderExtensions
     <Extension()>
     Public Function ReadPointF(reader As BinaryReader) As PointF
         Return Extended(reader).ReadPointF()
+    End Function
+
+    <Extension()>
+    Public Function ReadColor(reader As BinaryReader) As Color
+        Return Extended(reader).ReadColor()
+    End Function
+
+    <Extension()>
+    Public Function ReadFont(reader As BinaryReader) As Font
+        Return Extended(reader).ReadFont()
+    End Function
+
+    <Extension()>
+    Public Function ReadImage(reader As BinaryReader) As Image
+        Return Extended(reader).ReadImage()
+    End Function
+
+    <Extension()>
+    Public Function ReadDate(reader As BinaryReader) As Date
+        Dim e As ExtendedBinaryReader = Extended(reader)
+        Return e.ReadDate(e)
     End Function
 
 End Module

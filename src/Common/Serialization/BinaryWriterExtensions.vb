@@ -4,7 +4,8 @@ Imports ZaltaLor.Common.Math.Geometry
 
 Namespace Common.Serialization
 ''' <summary>
-''' Geometry writes on a plain BinaryWriter, through an ExtendedBinaryWriter on the same stream
+''' Drawing and geometry writes on a plain BinaryWriter, for every file (the module is a project
+''' import), through an ExtendedBinaryWriter on the same stream
 ''' (BinaryWriter holds no buffer of its own, so the byte order is kept). The helper writer is not
 ''' disposed.
 ''' </summary>
@@ -32,6 +33,26 @@ Public Module BinaryWriterExtensions
     <Extension()>
     Public Sub Write(writer As BinaryWriter, point As PointF)
         Extended(writer).Write(point)
+    End Sub
+
+    <Extension()>
+    Public Sub Write(writer As BinaryWriter, value As Color)
+        Extended(writer).Write(value)
+    End Sub
+
+    <Extension()>
+    Public Sub Write(writer As BinaryWriter, value As Font)
+        Extended(writer).Write(value)
+    End Sub
+
+    <Extension()>
+    Public Sub Write(writer As BinaryWriter, value As Image)
+        Extended(writer).Write(value)
+    End Sub
+
+    <Extension()>
+    Public Sub Write(writer As BinaryWriter, value As Date)
+        Extended(writer).Write(value)
     End Sub
 
 End Module
