@@ -390,6 +390,19 @@ Public Class UnitsTests
   End Sub
 
   <Fact>
+  Public Sub AxisAndScaleConvertersReadTheGridsText()
+    Dim axis As New ZaltaLor.Converter.AxisTypeConverter
+    Assert.Equal("Automatic", axis.ConvertFrom(Nothing, CultureInfo.InvariantCulture, 0))
+    Assert.Equal("Coarse", axis.ConvertFrom(Nothing, CultureInfo.InvariantCulture, 2))
+    Assert.Equal("Center", axis.ConvertFrom(Nothing, CultureInfo.InvariantCulture, 7))
+    Dim scale As New ZaltaLor.Converter.ScaleTypeConverter
+    Assert.Equal(50.0F, scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1:50"))
+    Assert.Equal(0, scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "automatic"))
+    Assert.True(Single.IsNaN(scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "2:50")))
+    Assert.Equal("Automatic", scale.ConvertTo(Nothing, CultureInfo.InvariantCulture, 0.0F, GetType(String)))
+  End Sub
+
+  <Fact>
   Public Sub PointFConverterRoundTrips()
     Dim converter As New ZaltaLor.Converter.PointFTypeConverter
     Dim text = converter.ConvertTo(Nothing, CultureInfo.InvariantCulture, New PointF(1.5F, -2.25F), GetType(String))

@@ -294,6 +294,15 @@ Namespace Global.aa
         End Property
         
         '''<summary>
+        '''  Looks up a localized string similar to Center.
+        '''</summary>
+        Friend Shared ReadOnly Property str_Center() As String
+            Get
+                Return ResourceManager.GetString("Center", resourceCulture)
+            End Get
+        End Property
+        
+        '''<summary>
         '''  Looks up a localized string similar to Charge.
         '''</summary>
         Friend Shared ReadOnly Property str_Charge() As String
