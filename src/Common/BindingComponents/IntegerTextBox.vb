@@ -10,16 +10,6 @@ Namespace Common.BindingComponents
             KeyPressEventHandler = Me
         End Sub
 
-        Public Property IntegerValue As Integer
-            Get
-                Dim value_out As Integer
-                Return If(Integer.TryParse(Text, value_out), value_out, 0)
-            End Get
-            Set(value As Integer)
-                Text = value.ToString
-            End Set
-        End Property
-
         Private Function ValidateCharacter(current_text As String, user_input_character As Char, selection_start As Integer, selection_length As Integer) As Boolean Implements IKeyPressEvent.ValidateCharacter
             If Char.IsControl(user_input_character) OrElse Char.IsDigit(user_input_character) Then Return True
             Return user_input_character = CultureHelper.NegativeSign AndAlso selection_start = 0 AndAlso Not current_text.Remove(selection_start, selection_length).Contains(CultureHelper.NegativeSign)

@@ -4,14 +4,5 @@ Namespace Common.BindingComponents
     ''' </summary>
     Public Class UnitNumericDisplayDelimitedTextbox
         Inherits UnitNumericDisplayBox(Of UnitNumericDelimitedTextbox)
-
-        Public Property ValueList As List(Of Double)
-            Get
-                Return NumericTextBox.ValueList
-            End Get
-            Set(value As List(Of Double))
-                NumericTextBox.ValueList = value
-            End Set
-        End Property
     End Class
 End Namespace

@@ -38,7 +38,7 @@ Public Module UnitNumberConstants
     End Function
 
     Public Function GetBaseUnitCastorConversionException(ByVal fromUnit As AbstractBaseUnit, ByVal toUnit As AbstractBaseUnit, ByVal message As String) As InvalidCastException
-        Return New InvalidCastException(String.Format("{0} -> {1}: {2}", fromUnit, toUnit, message))
+        Return GetCastorConversionException(fromUnit, toUnit, message)
     End Function
 
 End Module

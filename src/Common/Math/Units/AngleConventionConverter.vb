@@ -6,15 +6,15 @@ Partial Public Class AngleConventionConverter
 
     Private m_base_type, m_target_type As AngleConvention.Unit
 
-    ''' <summary>
-    ''' Base and target start equal, so conversions return the value unchanged until TargetIndex is
-    ''' set.
-    ''' </summary>
     Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
         m_base_type = CType(baseUnitIndex, AngleConvention.Unit)
         m_target_type = CType(targetUnitIndex, AngleConvention.Unit)
     End Sub
 
+    ''' <summary>
+    ''' Base and target start equal, so conversions return the value unchanged until TargetIndex is
+    ''' set.
+    ''' </summary>
     Public Sub New(ByVal baseUnitType As AngleConvention.Unit)
         Me.New(baseUnitType, baseUnitType)
     End Sub

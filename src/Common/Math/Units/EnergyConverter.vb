@@ -5,14 +5,14 @@ Partial Public Class EnergyConverter
     Private _baseUnit As Energy.unit
     Private _targetUnit As Energy.unit
 
-    ''' <summary>
-    ''' Base and target both receive this one index.
-    ''' </summary>
     Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
         _baseUnit = CType(baseUnitIndex, Energy.unit)
         _targetUnit = CType(targetUnitIndex, Energy.unit)
     End Sub
 
+    ''' <summary>
+    ''' Base and target both receive this one index.
+    ''' </summary>
     Public Sub New(ByVal baseUnitIndex As Integer)
         Me.New(baseUnitIndex, baseUnitIndex)
     End Sub

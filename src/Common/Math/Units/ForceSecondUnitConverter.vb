@@ -4,15 +4,15 @@ Namespace Common.Math.Units
 Partial Public Class ForceSecondUnitConverter
     Inherits UnitConverter
 
-    ''' <summary>
-    ''' Base and target start equal, so conversions return the value unchanged until TargetIndex
-    ''' changes.
-    ''' </summary>
     Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
         m_base_type = CType(baseUnitIndex, ForceSecond.unit)
         m_target_type = CType(targetUnitIndex, ForceSecond.unit)
     End Sub
 
+    ''' <summary>
+    ''' Base and target start equal, so conversions return the value unchanged until TargetIndex
+    ''' changes.
+    ''' </summary>
     Public Sub New(ByVal baseUnitIndex As Integer)
         Me.New(baseUnitIndex, baseUnitIndex)
     End Sub

@@ -8,15 +8,15 @@ Namespace Common.Math.Units
         Private baseUnit As LinearMassDensity.unit
         Private targetUnit As LinearMassDensity.unit
 
-        ''' <summary>
-        ''' Passes the one index as both base and target, so the two begin equal until TargetIndex
-        ''' is set.
-        ''' </summary>
         Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
             baseUnit = CType(baseUnitIndex, LinearMassDensity.unit)
             targetUnit = CType(targetUnitIndex, LinearMassDensity.unit)
         End Sub
 
+        ''' <summary>
+        ''' Passes the one index as both base and target, so the two begin equal until TargetIndex
+        ''' is set.
+        ''' </summary>
         Public Sub New(ByVal baseUnitIndex As Integer)
             Me.New(baseUnitIndex, baseUnitIndex)
         End Sub

@@ -8,14 +8,14 @@ Namespace Common.Math.Units
         Private baseUnit As Percent.Unit
         Private targetUnit As Percent.Unit
 
-        ''' <summary>
-        ''' Takes the enum directly and uses it for both base and target, so they start out equal.
-        ''' </summary>
         Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
             baseUnit = CType(baseUnitIndex, Percent.Unit)
             targetUnit = CType(targetUnitIndex, Percent.Unit)
         End Sub
 
+        ''' <summary>
+        ''' Takes the enum directly and uses it for both base and target, so they start out equal.
+        ''' </summary>
         Public Sub New(ByVal baseUnitType As Percent.Unit)
             Me.New(baseUnitType, baseUnitType)
         End Sub

@@ -4,14 +4,14 @@ Namespace Common.Math.Units
 
         Inherits UnitConverter
 
-        '''<summary>
-        '''初始化WeightConverter类的新实例
-        '''</summary>
         Public Sub New(ByVal baseUnitIndex As Integer, ByVal targetUnitIndex As Integer)
             base_unit = CType(baseUnitIndex, Weight.unit)
             target_unit = CType(targetUnitIndex, Weight.unit)
         End Sub
 
+        '''<summary>
+        '''初始化WeightConverter类的新实例
+        '''</summary>
         Public Sub New()
             ' The default pair converts kilograms to pounds.
             Me.New(Weight.unit.kilogram, Weight.unit.pound)
