@@ -141,9 +141,9 @@ Partial Public Class DetonatorDelay
     End Sub
 
     ''' <summary>
-    ''' Reads the DetonatorDelay from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' Reads the DetonatorDelay from the stream as Read does.
     ''' </summary>
-    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+    Public Sub New(ByVal inputStream As IO.Stream)
         Me.New()
         Read(inputStream)
     End Sub

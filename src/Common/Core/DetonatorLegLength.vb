@@ -187,9 +187,9 @@ Partial Public Class DetonatorLegLength
     End Sub
 
     ''' <summary>
-    ''' Reads the DetonatorLegLength from the stream as Read does. isClone is True for the copy made by Clone.
+    ''' Reads the DetonatorLegLength from the stream as Read does.
     ''' </summary>
-    Public Sub New(ByVal inputStream As IO.Stream, Optional ByVal isClone As Boolean = False)
+    Public Sub New(ByVal inputStream As IO.Stream)
         Me.New()
         Read(inputStream)
     End Sub

@@ -4,13 +4,5 @@ Namespace Common.Core
 ''' </summary>
 Public Class EmptyBlastException
     Inherits Exception
-
-    Public Sub New()
-        MyBase.New()
-    End Sub
-
-    Public Sub New(ByVal message As String)
-        MyBase.New(message)
-    End Sub
 End Class
 End Namespace

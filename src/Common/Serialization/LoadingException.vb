@@ -4,17 +4,5 @@ Namespace Common.Serialization
 ''' </summary>
 Public Class LoadingException(Of T)
     Inherits Exception
-
-    Public Sub New()
-        MyBase.New()
-    End Sub
-
-    Public Sub New(ByVal message As String)
-        MyBase.New(message)
-    End Sub
-
-    Public Sub New(ByVal message As String, ByVal inner As Exception)
-        MyBase.New(message, inner)
-    End Sub
 End Class
 End Namespace
