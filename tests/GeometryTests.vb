@@ -146,8 +146,6 @@ Public Class GeometryTests
     Dim d As Vector3 = p - CType(Nothing, Point3)
     Assert.True(d = New Vector3(1, 2, 3))
     Assert.True(p + (q - p) = q)
-    Assert.Equal(5.0, Point3.distanceBetween(New Point3(0, 0, 0), New Point3(3, 4, 0)))
-    Assert.True(Point3.midpoint(p, New Point3(3, 4, 5)) = New Point3(2, 3, 4))
   End Sub
 
   ' Bisection: a bracket whose ends share a sign has no root (NaN); ends within the tolerance

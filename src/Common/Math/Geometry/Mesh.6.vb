@@ -47,37 +47,37 @@ Partial Public Class Mesh
     ''' </summary>
     Public ReadOnly Property XMin As Double
         Get
-            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.x))
+            Return BoundingBox.Item1.x
         End Get
     End Property
 
     Public ReadOnly Property XMax As Double
         Get
-            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.x))
+            Return BoundingBox.Item2.x
         End Get
     End Property
 
     Public ReadOnly Property YMin As Double
         Get
-            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.y))
+            Return BoundingBox.Item1.y
         End Get
     End Property
 
     Public ReadOnly Property YMax As Double
         Get
-            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.y))
+            Return BoundingBox.Item2.y
         End Get
     End Property
 
     Public ReadOnly Property ZMin As Double
         Get
-            Return _points.Aggregate(Double.PositiveInfinity, Function(m, p) System.Math.Min(m, p.z))
+            Return BoundingBox.Item1.z
         End Get
     End Property
 
     Public ReadOnly Property ZMax As Double
         Get
-            Return _points.Aggregate(Double.NegativeInfinity, Function(m, p) System.Math.Max(m, p.z))
+            Return BoundingBox.Item2.z
         End Get
     End Property
 

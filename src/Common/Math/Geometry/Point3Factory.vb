@@ -53,12 +53,9 @@ Namespace Common.Math.Geometry
         ''' last column as the translation; a 3x3 matrix only rotates and scales.
         ''' </summary>
         Public Function CreateTransformedPoint(point As Point3, transformation As Double(,)) As Point3
-            Dim t(2) As Double
-            For r As Integer = 0 To 2
-                t(r) = transformation(r, 0) * point.x + transformation(r, 1) * point.y + transformation(r, 2) * point.z
-                If transformation.GetLength(1) > 3 Then t(r) += transformation(r, 3)
-            Next
-            Return New Point3(t)
+            Dim p As Point3 = CType(Vector3.transform(point, transformation), Point3)
+            If transformation.GetLength(1) > 3 Then p += New Vector3(transformation(0, 3), transformation(1, 3), transformation(2, 3))
+            Return p
         End Function
 
         Public Function JSONClone(p As Point3) As Point3
