@@ -24,12 +24,7 @@ Public Class GeometryTests
   End Function
 
   Private Shared Function Area(p As PolygonF) As Double
-    Dim sum As Double = 0
-    For i As Integer = 0 To p.Points.Count - 1
-      Dim a As PointF = p.Points(i), b As PointF = p.Points((i + 1) Mod p.Points.Count)
-      sum += CDbl(a.X) * b.Y - CDbl(b.X) * a.Y
-    Next
-    Return System.Math.Abs(sum / 2)
+    Return New ZaltaLor.Common.PathF(p.Points).Area
   End Function
 
   ' J16: a straight line fitted to points on y = 2x + 1, and the root of x^2 - 2 by bisection.
