@@ -51,7 +51,6 @@ Public Class Drift
 
     Private _driftRounds As DriftRoundCollection
     Public Const PI_DRIFT_ROUNDS As String = "DriftRounds"
-    Public Const PI_MODEL2 As String = PI_DRIFT_ROUNDS
     
     Public ReadOnly Property DriftRounds As DriftRoundCollection
         Get

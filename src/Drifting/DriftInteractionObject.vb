@@ -207,7 +207,7 @@ Namespace Drifting
 			RaiseEvent ActiveScenarioPropertyChanged(sender, e)
 
 			' Only a change to the scenario's model property refreshes the drift list.
-			If e.PropertyName <> ActiveDriftScenario.PI_Model Then Return
+			If e.PropertyName <> ActiveDriftScenario.PI_DRIFTS Then Return
 			OnPropertyChanged(PI_DRIFT_COLLECTION)
 		End Sub
 
@@ -215,7 +215,7 @@ Namespace Drifting
 			RaiseEvent ActiveDriftPropertyChanged(sender, e)
 
 			' Only this drift property refreshes the round list.
-			If e.PropertyName <> Drift.PI_MODEL2 Then Return
+			If e.PropertyName <> Drift.PI_DRIFT_ROUNDS Then Return
 
 			OnPropertyChanged(PI_DRIFT_ROUND_COLLECTION)
 		End Sub

@@ -76,7 +76,6 @@ Namespace Drifting
     ''' Holding the drifts for the scenario
     ''' </summary>
     Public Const PI_DRIFTS As String = "Drifts"
-    Public Const PI_Model As String = PI_DRIFTS
     Private _drifts As DriftCollection
     Public ReadOnly Property Drifts As DriftCollection
       Get
