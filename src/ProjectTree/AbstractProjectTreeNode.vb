@@ -50,12 +50,6 @@ Namespace ProjectTree
             End Get
         End Property
 
-        Public ReadOnly Property Nodes() As IReadOnlyList(Of AbstractProjectTreeNode)
-            Get
-                Return _Nodes
-            End Get
-        End Property
-
         Public ReadOnly Property ChildCount() As Integer
             Get
                 Return _Nodes.Count
