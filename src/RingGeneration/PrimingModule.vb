@@ -210,23 +210,8 @@ Namespace RingGeneration
     ''' </summary>
     Public Class PrimingModule
 
-        Private Shared mut As Mutex
-        Private ReadOnly logger As ILogger
-
-        Shared Sub New()
-            mut = New Mutex()
-        End Sub
-
-        ''' <summary>
-        ''' Logs through Serilog's shared logger, which writes nowhere until the host configures it.
-        ''' </summary>
-        Public Sub New()
-            Me.New(Log.Logger)
-        End Sub
-
-        Public Sub New(logger As ILogger)
-            Me.logger = logger
-        End Sub
+        Private Shared mut As New Mutex()
+        Private ReadOnly logger As ILogger = Log.Logger
 
         Public Sub primeHoles(holes As IEnumerable(Of Hole), parameters As PrimingParameters)
             Dim id = Thread.CurrentThread.ManagedThreadId
