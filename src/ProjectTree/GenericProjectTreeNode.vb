@@ -88,7 +88,7 @@ Namespace ProjectTree
                     Me._BlastObject = value
                     ' The root project is told about every replacement, including a change to
                     ' Nothing, before the new handler is attached.
-                    If Not _RootProject Is Nothing Then Me._RootProject.checkForProperty(Me)
+                    If Not _RootProject Is Nothing Then Me._RootProject._TreeNodeContentsChangedEvent(Me)
                     If Me._BlastObject Is Nothing Then Return
                     If Not Me._BlastObject Is Nothing Then AddHandler CType(Me._BlastObject, System.ComponentModel.INotifyPropertyChanged).PropertyChanged, AddressOf blastObjectPropertyHandler
                     Me.Update()
@@ -99,7 +99,7 @@ Namespace ProjectTree
         Sub blastObjectPropertyHandler(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
             ' Only ID changes are forwarded, because Text is built from the ID.
             If e.PropertyName = "Id" And Not Me._RootProject Is Nothing Then
-                Me._RootProject.checkForProperty(Me)
+                Me._RootProject._TreeNodeContentsChangedEvent(Me)
             End If
         End Sub
 

@@ -28,12 +28,6 @@ Namespace ProjectTree
             RaiseEvent TreeNodeContentsChanged(sender)
 
         End Sub
-        ''' <summary>
-        ''' Called when a property a node shows has changed on the object behind it.
-        ''' </summary>
-        Friend Sub checkForProperty(ByVal node As AbstractProjectTreeNode)
-            _TreeNodeContentsChangedEvent(node)
-        End Sub
         Public Overrides ReadOnly Property Text() As String
             Get
                 Return m_text
