@@ -114,19 +114,11 @@ Public Class BreakTests
     Assert.Equal(custom.ReflectionLine, copy)
   End Sub
 
-  Private Shared Function Box(a As Double, b As Double) As Mesh
-    Dim points As New List(Of Point3) From {
-      New Point3(a, a, a), New Point3(b, a, a), New Point3(b, b, a), New Point3(a, b, a),
-      New Point3(a, a, b), New Point3(b, a, b), New Point3(b, b, b), New Point3(a, b, b)}
-    Dim faces As Integer() = {0, 2, 1, 0, 3, 2, 4, 5, 6, 4, 6, 7, 0, 1, 5, 0, 5, 4, 3, 7, 6, 3, 6, 2, 0, 4, 7, 0, 7, 3, 1, 2, 6, 1, 6, 5}
-    Return New Mesh(points, Enumerable.Range(0, 12).Select(Function(i) New TrianglePointIndexSet(faces(3 * i), faces(3 * i + 1), faces(3 * i + 2))))
-  End Function
-
   Private Shared ReadOnly Identity As Double(,) = {{1, 0, 0, 0}, {0, 1, 0, 0}, {0, 0, 1, 0}, {0, 0, 0, 1}}
 
   ' Ore cube 0.3..3.7 around a void cube 1.1..2.9, in 1 m voxels; a 4 m ANFO charge hangs at x 0.5, y 0.8.
   Private Shared Function OreAroundVoid() As VoxelRockDefinition
-    Dim vrd As New VoxelRockDefinition({Box(1.1, 2.9)}, {Box(0.3, 3.7)}, 1.0, Identity, Identity, False)
+    Dim vrd As New VoxelRockDefinition({Box(1.1, 2.9, 1.1, 2.9, 1.1, 2.9)}, {Box(0.3, 3.7, 0.3, 3.7, 0.3, 3.7)}, 1.0, Identity, Identity, False)
     vrd.compute()
     Return vrd
   End Function
@@ -170,7 +162,7 @@ Public Class BreakTests
     Assert.Throws(Of LiuFieldBuilder2.LiuFieldBuilderVODException)(Function() liu.Compute(Threading.CancellationToken.None))
     Dim cancelled As New Threading.CancellationToken(True)
     Assert.ThrowsAny(Of OperationCanceledException)(Function() New KleinFieldBuilder(vrd, charges).Compute(cancelled))
-    Dim idle As New VoxelRockDefinition({Box(1.1, 2.9)}, {Box(0.3, 3.7)}, 1.0, Identity, Identity, True)
+    Dim idle As New VoxelRockDefinition({Box(1.1, 2.9, 1.1, 2.9, 1.1, 2.9)}, {Box(0.3, 3.7, 0.3, 3.7, 0.3, 3.7)}, 1.0, Identity, Identity, True)
     Assert.ThrowsAny(Of OperationCanceledException)(Sub() idle.compute(cancelled))
     Assert.False(idle.Computed)
     Assert.Equal(5, idle.YRes)

@@ -6,19 +6,6 @@ Imports ZaltaLor.Common.Math.NumericalMethods
 <Collection("Licensed")>
 Public Class GeometryTests
 
-  Private Shared Function Box(a As Double, b As Double, low As Double, high As Double) As Mesh
-    Dim points As New List(Of Point3) From {
-      New Point3(a, a, low), New Point3(b, a, low), New Point3(b, b, low), New Point3(a, b, low),
-      New Point3(a, a, high), New Point3(b, a, high), New Point3(b, b, high), New Point3(a, b, high)}
-    Dim faces As Integer(,) = {{0, 2, 1}, {0, 3, 2}, {4, 5, 6}, {4, 6, 7}, {0, 1, 5}, {0, 5, 4},
-                               {3, 7, 6}, {3, 6, 2}, {0, 4, 7}, {0, 7, 3}, {1, 2, 6}, {1, 6, 5}}
-    Dim triangles As New List(Of TrianglePointIndexSet)
-    For i As Integer = 0 To 11
-      triangles.Add(New TrianglePointIndexSet(faces(i, 0), faces(i, 1), faces(i, 2)))
-    Next
-    Return New Mesh(points, triangles)
-  End Function
-
   Private Shared Function Square(x As Single, y As Single, side As Single) As PolygonF
     Return New PolygonF(New List(Of PointF) From {New PointF(x, y), New PointF(x + side, y), New PointF(x + side, y + side), New PointF(x, y + side)})
   End Function
@@ -72,7 +59,7 @@ Public Class GeometryTests
   ' mesh around them has 6 faces of 4 quads.
   <Fact>
   Public Sub VoxelisesCubeAndMeshesIt()
-    Dim grid As BooleanGrid = BooleanGrid.CreateGrid(New Point3(-1, -1, -1), Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Dim grid As BooleanGrid = BooleanGrid.CreateGrid(New Point3(-1, -1, -1), Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.2, 1.8, 0.1, 1.9))
     Assert.Equal(8L, grid.SolidCount)
     Assert.False(grid.PotentialErrors)
     Dim surface As Mesh = grid.MeshAroundSolid(CancellationToken.None)
@@ -191,14 +178,14 @@ Public Class GeometryTests
   <Fact>
   Public Sub GridBooleanRules()
     Dim o As New Point3(-1, -1, -1)
-    Dim cells As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Dim cells As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, Box(0.2, 1.8, 0.2, 1.8, 0.1, 1.9))
     Dim solid As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 4, True)
     Assert.Same(cells, cells.Intersection(solid))
     Assert.Equal(56L, cells.Compliment().SolidCount)
     Assert.Equal(56L, solid.Minus(cells).SolidCount)
     Assert.Equal(64L, cells.Union(cells.Compliment()).SolidCount)
     Assert.True(cells.Intersection(cells.Compliment()).IsEmpty())
-    Dim wide As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 8, 4, 4, Box(0.2, 1.8, 0.1, 1.9))
+    Dim wide As BooleanGrid = BooleanGrid.CreateGrid(o, Vector3.East, Vector3.North, Vector3.Up, 8, 4, 4, Box(0.2, 1.8, 0.2, 1.8, 0.1, 1.9))
     Assert.Equal(8L, wide.SolidCount)
     Assert.Equal(120L, wide.Compliment().SolidCount)
     Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
@@ -224,10 +211,10 @@ Public Class GeometryTests
     Dim welded As Mesh = apart.withDuplicatePointsRemoved()
     Assert.Equal(4, welded.points.Length)
     Assert.Single(welded.surfaces())
-    Assert.Equal(8, Box(0, 2, 0, 2).getSegments(New Plane3(New Point3(0, 0, 1), Vector3.Up)).Count)
+    Assert.Equal(8, Box(0, 2, 0, 2, 0, 2).getSegments(New Plane3(New Point3(0, 0, 1), Vector3.Up)).Count)
     Dim floor As New Plane3(New Point3(0, 0, 0), Vector3.Up)
-    Assert.Equal(4, Box(0, 2, 0, 2).getSegments(floor).Count)
-    Assert.Empty(Box(0, 2, 0, 2).intersect(floor, True))
+    Assert.Equal(4, Box(0, 2, 0, 2, 0, 2).getSegments(floor).Count)
+    Assert.Empty(Box(0, 2, 0, 2, 0, 2).intersect(floor, True))
   End Sub
 
 End Class
