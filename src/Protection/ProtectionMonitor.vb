@@ -12,33 +12,28 @@ Namespace Global.Protection
 
     ''' <summary>
     ''' Takes a section through the engine's follow-up after a run, as AppLicense does after
-    ''' DeserializeLicense: Register notes the section, Validate processes the licence state
+    ''' DeserializeLicense. LicenseGate calls Register, Validate and Complete in that order under
+    ''' the engine lock, so Register has nothing to note: Validate processes the licence state
     ''' (LicenseReaded once, then InvalidLicense), and Complete reports a changed licence after a
     ''' key string was applied.
     ''' </summary>
     Friend Class ProtectionMonitor
 
         Private Shared ReadOnly instance As New ProtectionMonitor()
-        Private ReadOnly registered As New HashSet(Of ProtectionSection)
 
         Friend Shared Function GetInstance() As ProtectionMonitor
             Return instance
         End Function
 
         Friend Sub Register(ByVal section As ProtectionSection)
-            SyncLock registered
-                registered.Add(section)
-            End SyncLock
         End Sub
 
         Friend Sub Validate(ByVal section As ProtectionSection)
-            If registered.Contains(section) Then AppLicense.ProcessLicense()
+            AppLicense.ProcessLicense()
         End Sub
 
         Friend Sub Complete(ByVal section As ProtectionSection)
-            SyncLock registered
-                If registered.Remove(section) AndAlso section = ProtectionSection.KeyString Then AppLicense.RaiseLicenseChanged()
-            End SyncLock
+            If section = ProtectionSection.KeyString Then AppLicense.RaiseLicenseChanged()
         End Sub
 
     End Class

@@ -14,8 +14,8 @@ Partial Friend Class gg
         gdz = New Object()
         gfa = New Object()
         gen = ""
-        ' The record key is cut from the hidden seed gbx(5008) and the IV from the key.
-        gel = q.fz.gbu(Text.Encoding.Unicode.GetBytes(q.fz.gbx(5008)))
+        ' The record key is LicenseCrypto's key (cut from the hidden seed) and the IV is cut from the key.
+        gel = Protection.LicenseCrypto.GetKey()
         gem = q.fz.gbu(gel)
     End Sub
 

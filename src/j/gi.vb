@@ -18,7 +18,8 @@ Namespace Global.j
         Friend Sub glj(ByVal content As String, ByVal key As Byte(), ByVal iv As Byte())
             Dim algorithm As SymmetricAlgorithm = q.fz.gbt()
             algorithm.Mode = CipherMode.CBC
-            Dim plain As Byte() = algorithm.CreateDecryptor(key, iv).TransformFinalBlock(Convert.FromBase64String(content), 0, Convert.FromBase64String(content).Length)
+            Dim cipher As Byte() = Convert.FromBase64String(content)
+            Dim plain As Byte() = algorithm.CreateDecryptor(key, iv).TransformFinalBlock(cipher, 0, cipher.Length)
             Using reader As New BinaryReader(New MemoryStream(plain))
                 glc = reader.ReadInt64()
                 glg = reader.ReadString()
