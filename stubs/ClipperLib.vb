@@ -31,22 +31,14 @@ Namespace Global.ClipperLib
     Public Enum PolyFillType
         pftEvenOdd
         pftNonZero
-        pftPositive
-        pftNegative
     End Enum
 
     Public Enum JoinType
-        jtSquare
         jtRound
-        jtMiter
     End Enum
 
     Public Enum EndType
         etClosedPolygon
-        etClosedLine
-        etOpenButt
-        etOpenSquare
-        etOpenRound
     End Enum
 
     ''' <summary>
@@ -151,15 +143,14 @@ Namespace Global.ClipperLib
 
     ''' <summary>
     ''' Like Clipper 6, all paths added are offset together, so a hole among them is told by its
-    ''' orientation (Clipper2 would judge the paths of each AddPath call on their own).
+    ''' orientation (Clipper2 would judge the paths of each AddPath call on their own). Round joins
+    ''' of closed polygons are the only kind the project asks for.
     ''' </summary>
     Public Class ClipperOffset
         Private ReadOnly miterLimit, arcTolerance As Double
-        Private ReadOnly groups As New List(Of Tuple(Of JoinType, EndType, Clipper2Lib.Paths64))
-        Private Shared ReadOnly joinTypes As Clipper2Lib.JoinType() = {Clipper2Lib.JoinType.Square, Clipper2Lib.JoinType.Round, Clipper2Lib.JoinType.Miter}
-        Private Shared ReadOnly endTypes As Clipper2Lib.EndType() = {Clipper2Lib.EndType.Polygon, Clipper2Lib.EndType.Joined, Clipper2Lib.EndType.Butt, Clipper2Lib.EndType.Square, Clipper2Lib.EndType.Round}
+        Private ReadOnly paths As New Clipper2Lib.Paths64()
 
-        Public Sub New(Optional miterLimit As Double = 2, Optional arcTolerance As Double = 0.25)
+        Public Sub New(miterLimit As Double, arcTolerance As Double)
             Me.miterLimit = miterLimit
             Me.arcTolerance = arcTolerance
         End Sub
@@ -169,19 +160,12 @@ Namespace Global.ClipperLib
         End Sub
 
         Public Sub AddPaths(paths As List(Of List(Of IntPoint)), joinType As JoinType, endType As EndType)
-            Dim group As Tuple(Of JoinType, EndType, Clipper2Lib.Paths64) = groups.FirstOrDefault(Function(g) g.Item1 = joinType AndAlso g.Item2 = endType)
-            If group Is Nothing Then
-                group = Tuple.Create(joinType, endType, New Clipper2Lib.Paths64())
-                groups.Add(group)
-            End If
-            group.Item3.AddRange(ToPaths64(paths))
+            Me.paths.AddRange(ToPaths64(paths))
         End Sub
 
         Private Function Engine() As Clipper2Lib.ClipperOffset
             Dim result As New Clipper2Lib.ClipperOffset(miterLimit, arcTolerance)
-            For Each g As Tuple(Of JoinType, EndType, Clipper2Lib.Paths64) In groups
-                result.AddPaths(g.Item3, joinTypes(g.Item1), endTypes(g.Item2))
-            Next
+            result.AddPaths(paths, Clipper2Lib.JoinType.Round, Clipper2Lib.EndType.Polygon)
             Return result
         End Function
 

@@ -11,7 +11,7 @@ Namespace Global.Outlook
         Public Shared ReadOnly SentItems As New List(Of MailItem)
 
         Public Function GetNamespace(ByVal type As String) As [NameSpace]
-            Return New [NameSpace](type)
+            Return New [NameSpace]()
         End Function
 
         Public Function CreateItem(ByVal itemType As Integer) As MailItem
@@ -22,15 +22,7 @@ Namespace Global.Outlook
 
     Public Class [NameSpace]
 
-        Public ReadOnly Property Type As String
-        Public Property LoggedOn As Boolean
-
-        Public Sub New(ByVal type As String)
-            Me.Type = type
-        End Sub
-
         Public Sub Logon()
-            LoggedOn = True
         End Sub
 
     End Class

@@ -34,8 +34,7 @@ Namespace Global.iRing.Utilities.Extensions.SystemGraphics
         ''' </summary>
         <Extension()>
         Public Function IsValid(p As PointF, limit As Double) As Boolean
-            If Single.IsNaN(p.X) OrElse Single.IsNaN(p.Y) OrElse Single.IsInfinity(p.X) OrElse Single.IsInfinity(p.Y) Then Return False
-            Return System.Math.Abs(p.X) <= limit AndAlso System.Math.Abs(p.Y) <= limit
+            Return Global.ZaltaLor.Extensions.DrawingExtensions.isValid(p) AndAlso System.Math.Abs(p.X) <= limit AndAlso System.Math.Abs(p.Y) <= limit
         End Function
     End Module
 

@@ -1,5 +1,5 @@
 ' Stands in for the maker's iRing.Utilities.Helpers (outside code that cannot be had): sparse
-' dictionary look-up, culture separators and the text look-up of its language manager.
+' dictionary look-up, the culture's decimal separator and the text look-up of its language manager.
 Imports System.Globalization
 
 Namespace Global.iRing.Utilities.Helpers
@@ -33,10 +33,6 @@ Namespace Global.iRing.Utilities.Helpers
 
         Public Shared Function GetNumberDecimalSeparator() As String
             Return Global.ZaltaLor.Common.CultureHelper.NumberDecimalSeparator
-        End Function
-
-        Public Shared Function GetNumberGroupSeparator() As String
-            Return Global.ZaltaLor.Common.CultureHelper.NumberGroupSeparator
         End Function
     End Class
 
