@@ -378,24 +378,6 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  查詢類似 {0}{1}{2} 的當地語系化字串。
-        '''</summary>
-        Friend ReadOnly Property LicenseFileDescr00() As String
-            Get
-                Return ResourceManager.GetString("LicenseFileDescr00", resourceCulture)
-            End Get
-        End Property
-        
-        '''<summary>
-        '''  查詢類似 Filter ID: 的當地語系化字串。
-        '''</summary>
-        Friend ReadOnly Property LicFilterId() As String
-            Get
-                Return ResourceManager.GetString("LicFilterId", resourceCulture)
-            End Get
-        End Property
-        
-        '''<summary>
         '''  查詢類似 The maximum must be greater than the minimum. 的當地語系化字串。
         '''</summary>
         Friend ReadOnly Property maximum_must_be_greater() As String
@@ -437,15 +419,6 @@ Namespace My.Resources
         Friend ReadOnly Property MsgInvalidRingStreamVersion() As String
             Get
                 Return ResourceManager.GetString("MsgInvalidRingStreamVersion", resourceCulture)
-            End Get
-        End Property
-        
-        '''<summary>
-        '''  查詢類似 Only a full check is supported. 的當地語系化字串。
-        '''</summary>
-        Friend ReadOnly Property OnlyFullCheckSuported() As String
-            Get
-                Return ResourceManager.GetString("OnlyFullCheckSuported", resourceCulture)
             End Get
         End Property
         
