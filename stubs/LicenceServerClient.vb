@@ -4,10 +4,7 @@ Namespace Global.j
 
     Friend Class gk
 
-        Private ReadOnly server As String
-
         Public Sub New(ByVal server As String)
-            Me.server = server
         End Sub
 
         ''' <summary>
