@@ -38,7 +38,7 @@ Namespace Global.aa
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("iRing.Aegis.Language.Strings", GetType(Strings).Assembly)
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("calmeZo.Aegis.Language.Strings", GetType(Strings).Assembly)
                     resourceMan = temp
                 End If
                 Return resourceMan
