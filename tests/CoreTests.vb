@@ -261,6 +261,28 @@ Public Class CoreTests
     Assert.Equal(2, ring.GetChargeCount())
   End Sub
 
+  ' J30: a ring backup brings back the ring's name, its holes and the state of their charges.
+  <Fact>
+  Public Sub RingBackupRestoresHolesAndCharges()
+    Dim ring As New Ring("R1")
+    Dim h1 = MakeHole("H1", 10)
+    Dim h2 = MakeHole("H2", 12)
+    ring.Holes.Add(h1)
+    ring.Holes.Add(h2)
+    h1.Ring = ring
+    Dim c = AddCharge(h1, 2, 6)
+    Dim backup As New RingBackup(ring)
+    ring.ID = "R1 edited"
+    ring.Holes.Remove(h2)
+    c.Radius = 0.1
+    backup.Restore()
+    Assert.Equal("R1", ring.ID)
+    Assert.Equal({h1, h2}, ring.Holes.ToArray())
+    Assert.Same(ring, h1.Ring)
+    Assert.Equal(0.05, c.Radius, 6)
+    Assert.Same(c, h1.Charges.Single())
+  End Sub
+
   ' The cached charge figures are recomputed after a change of radius or explosive.
   <Fact>
   Public Sub ChargeFiguresFollowRadiusAndExplosive()

@@ -215,6 +215,12 @@ Namespace Common.Core
     Public Class PrimingPointBackup
         Public ReadOnly Property PrimingPoint As PrimingPoint
         Public ReadOnly Property PrimingPointCopy As PrimingPoint
+
+        Public Sub New(primingPoint As PrimingPoint)
+            Me.PrimingPoint = primingPoint
+            PrimingPointCopy = primingPoint.Clone(primingPoint.Charge)
+        End Sub
+
         Public Sub Restore()
             If Me.PrimingPoint Is Nothing Then Throw New Exception("Prímer nelze obnovit.")
             Me.PrimingPoint.Restore(Me)
@@ -226,6 +232,17 @@ Namespace Common.Core
         Public ReadOnly Property Hole As Hole
         Public ReadOnly Property DeepCopy As Hole
         Public ReadOnly Property ChargesBackup As List(Of ChargeBackup)
+
+        ''' <summary>
+        ''' The copy keeps the hole's ring, which Restore puts back.
+        ''' </summary>
+        Public Sub New(hole As Hole)
+            Me.Hole = hole
+            DeepCopy = hole.Clone()
+            DeepCopy.Ring = hole.Ring
+            ChargesBackup = hole.Charges.Select(Function(c) New ChargeBackup(c)).ToList()
+        End Sub
+
         Public Sub Restore()
             If Me.Hole Is Nothing Then Throw New Exception("Vrt nelze obnovit.")
             Me.Hole.Restore(Me)
@@ -246,6 +263,13 @@ Namespace Common.Core
         Public ReadOnly Property HolesBackup As List(Of HoleBackup)
 
         Public ReadOnly Property SlotBackup As SlotBackup
+
+        Public Sub New(ring As Ring)
+            Me.Ring = ring
+            DeepCopy = ring.Clone()
+            HolesBackup = ring.Holes.Select(Function(h) New HoleBackup(h)).ToList()
+            If ring.Slot IsNot Nothing Then SlotBackup = New SlotBackup(ring.Slot)
+        End Sub
 
         Public Sub Restore()
             If Me.Ring Is Nothing Then Throw New Exception("Prstenec nelze obnovit.")

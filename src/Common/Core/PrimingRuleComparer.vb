@@ -12,6 +12,17 @@ Public Class SlotBackup
 
     Public ReadOnly Property SlotDecksBackup As List(Of SlotDeckBackup)
 
+    ''' <summary>
+    ''' The copy keeps the slot's ring, which Restore puts back.
+    ''' </summary>
+    Public Sub New(slot As Slot)
+        Me.Slot = slot
+        DeepCopy = slot.Clone()
+        DeepCopy.Ring = slot.Ring
+        HolesBackup = slot.Holes.Select(Function(h) New HoleBackup(h)).ToList()
+        SlotDecksBackup = slot.Decks.Select(Function(d) New SlotDeckBackup(d)).ToList()
+    End Sub
+
     Public Sub Restore()
         If Slot Is Nothing Then Throw New Exception("Missing slot pattern")
         Slot.Restore(Me)
@@ -30,6 +41,15 @@ Public Class SlotDeckBackup
     Public ReadOnly Property SlotDeck As SlotDeck
 
     Public ReadOnly Property DeepCopy As SlotDeck
+
+    ''' <summary>
+    ''' The copy holds the deck's parameters, slot and the same charges.
+    ''' </summary>
+    Public Sub New(slotDeck As SlotDeck)
+        Me.SlotDeck = slotDeck
+        DeepCopy = New SlotDeck(slotDeck.CollarParameter, slotDeck.ToeParameter, slotDeck.Slot)
+        DeepCopy.Charges.AddRange(slotDeck.Charges)
+    End Sub
 
     Public Sub Restore()
         If SlotDeck Is Nothing Then Throw New Exception("Missing slot deck pattern")
