@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 
 Namespace ProjectTree
     ''' <summary>
@@ -6,7 +5,6 @@ Namespace ProjectTree
     ''' and the links to parent and children. Changes are reported through the ProjectTreeRoot above
     ''' the node, which raises TreeNodeContentsChanged.
     ''' </summary>
-    <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
     Public MustInherit Class AbstractProjectTreeNode
 
         Public Enum StatusTypes
@@ -23,10 +21,6 @@ Namespace ProjectTree
         Private _Parent As AbstractProjectTreeNode
 
         Private ReadOnly _Nodes As New List(Of AbstractProjectTreeNode)
-
-        Shared Sub New()
-            LicenseManager.Validate(GetType(AbstractProjectTreeNode))
-        End Sub
 
         Public MustOverride ReadOnly Property Text() As String
 

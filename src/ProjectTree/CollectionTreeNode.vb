@@ -1,18 +1,12 @@
-Imports System.ComponentModel
 
 Namespace ProjectTree
     ''' <summary>
     ''' Node that groups other nodes under the collection's name.
     ''' </summary>
-    <LicenseProvider(GetType(ZaltaLorLicenseProvider))>
     Public MustInherit Class CollectionTreeNode
         Inherits AbstractProjectTreeNode
 
         Private ReadOnly _Name As String
-
-        Shared Sub New()
-            LicenseManager.Validate(GetType(CollectionTreeNode))
-        End Sub
 
         Protected Sub New()
         End Sub

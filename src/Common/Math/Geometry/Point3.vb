@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports iRing.Utilities
 
 Namespace Common.Math.Geometry
@@ -6,7 +5,6 @@ Namespace Common.Math.Geometry
     ''' <summary>
     ''' Represents an immutable 3D point
     ''' </summary>
-    <LicenseProvider(GetType(LicProvider))>
     Public Class Point3
 
         ''' <summary>
@@ -16,14 +14,6 @@ Namespace Common.Math.Geometry
 
         Private ReadOnly _x, _y, _z As Double
         Private Shared _origin As Point3
-
-        ''' <summary>
-        ''' Runs once before the first use of Point3. If the licence check throws, the type stays
-        ''' unusable and later accesses fail with TypeInitializationException.
-        ''' </summary>
-        Shared Sub New()
-            LicenseManager.Validate(GetType(Point3))
-        End Sub
 
         Public Sub New(x As Double, y As Double, z As Double)
             _x = x
