@@ -8,6 +8,7 @@ Imports ZaltaLor.ProjectTree
 Imports ZaltaLor.Rendering
 Imports ZaltaLor.Common.Math.Geometry
 
+<Collection("Licensed")>
 Public Class TreeTests
 
 #Region "J30 commands"
