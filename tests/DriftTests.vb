@@ -72,4 +72,50 @@ Public Class DriftTests
     Assert.Equal("Hole is outside of drift boundary.", round.isHoleValid(outside).MessageString)
   End Sub
 
+  <Fact>
+  Public Sub DriftRoundsAndHolesSaveLoadAndClone()
+    Dim scenario As New DriftScenario() With {.ID = "L1"}
+    For Each names In {New String() {"A1", "A2"}, New String() {"B1"}}
+      Dim drift As New Drift() With {.Name = names(0)}
+      scenario.Drifts.Add(drift)
+      For Each name In names
+        drift.DriftRounds.Add(New DriftRound() With {.Name = name, .Location = New Point3(1, 2, 3), .Length = 3.5F, .DriftShape = ArchedTemplate().Shape})
+      Next
+    Next
+    Dim holes = scenario.Drifts(0).DriftRounds(1).Holes
+    For i = 0 To 2
+      Dim hole = NewHole(i * 0.5, 0.25)
+      hole.Name = "H" & i
+      holes.Add(hole)
+    Next
+
+    Dim stream As New MemoryStream()
+    scenario.Write(stream, iRing.Aegis.Base.Version.Current)
+    stream.Position = 0
+    Dim loaded As New DriftScenario(stream)
+    Assert.Equal(stream.Length, stream.Position)
+    For d = 0 To 1
+      Dim was = scenario.Drifts(d), now = loaded.Drifts(d)
+      Assert.Equal(was.Name, now.Name)
+      Assert.Equal(was.DriftRounds.Count, now.DriftRounds.Count)
+      For r = 0 To was.DriftRounds.Count - 1
+        Dim a = was.DriftRounds(r), b = now.DriftRounds(r)
+        Assert.Same(now, b.Drift)
+        Assert.Equal(a.Name, b.Name)
+        Assert.Equal(a.Location, b.Location)
+        Assert.Equal(a.Direction, b.Direction)
+        Assert.Equal(a.Length, b.Length)
+        Assert.Equal(a.DriftShape, b.DriftShape)
+        Assert.Equal(a.Holes.Count, b.Holes.Count)
+        For h = 0 To a.Holes.Count - 1
+          Assert.Same(b, b.Holes(h).DriftRound)
+          Assert.Equal(a.Holes(h).Name, b.Holes(h).Name)
+          Assert.Equal(a.Holes(h).Diameter, b.Holes(h).Diameter)
+          Assert.True(Polyline.Equals(a.Holes(h).Polyline, b.Holes(h).Polyline))
+        Next
+      Next
+    Next
+    Assert.Equal(3, scenario.Drifts(0).Clone().DriftRounds(1).Holes.Count)
+  End Sub
+
 End Class

@@ -89,7 +89,7 @@ Public Class Drift
     End Property
 
 
-    Private Const VERSION As Integer = 1
+    Private Const VERSION As Integer = 2
     Public Sub Read(inputStream As IO.Stream) Implements Common.Core.Interfaces.IStreamable.Read
         Dim reader = New Common.Serialization.ExtendedBinaryReader(inputStream)
         Dim fileVersion = reader.ReadInt32()
@@ -101,12 +101,10 @@ Public Class Drift
             If fileVersion >= 1 Then
                 ' Fields are assigned directly, so reading raises no PropertyChanged.
                 _name = .ReadString()
-                ' The count is read even though no rounds are rebuilt here, so that the metadata
-                ' flag after it lines up with what Write puts out.
+                ' Version 1 wrote the count but no rounds, so only version 2 rebuilds them.
                 Dim clen = .ReadInt32()
                 For i As Integer = 0 To clen - 1
-
-
+                    If fileVersion >= 2 Then DriftRounds.Add(New DriftRound(inputStream))
                 Next
 
 
@@ -132,6 +130,7 @@ Public Class Drift
             .Write(DriftRounds.Count)
 
             For Each round As DriftRound In DriftRounds
+                round.Write(outputStream, saveAsReleaseVersion)
             Next
 
             .Write(_details IsNot Nothing)

@@ -9,6 +9,7 @@ Namespace Drifting
   Public Class DriftHole
 
     Implements INotifyPropertyChanged
+    Implements Common.Core.Interfaces.IStreamable
 
     ''' <summary>
     ''' Runs once, before the first use of DriftHole. LicenseManager.Validate throws if no valid
@@ -171,6 +172,30 @@ Namespace Drifting
     End Property
 
 #End Region
+
+    Private Const VERSION As Integer = 1
+    Public Sub Read(inputStream As IO.Stream) Implements Common.Core.Interfaces.IStreamable.Read
+      Dim reader As New Common.Serialization.ExtendedBinaryReader(inputStream)
+      Dim fileVersion As Integer = reader.ReadInt32()
+      Common.Serialization.ExtendedBinaryReader.CheckVersion(VERSION, fileVersion, Me.GetType().Name)
+      ' Fields are set directly, so reading raises no PropertyChanged. The order must match Write.
+      m_name = reader.ReadString()
+      m_diameter = reader.ReadSingle()
+      If reader.ReadBoolean() Then m_polyline = PolylineBinarySerialization.Read(inputStream)
+      If reader.ReadBoolean() Then Details.Read(inputStream)
+    End Sub
+
+    Public Sub Write(outputStream As IO.Stream, saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements Common.Core.Interfaces.IStreamable.Write
+      Dim writer As New Common.Serialization.ExtendedBinaryWriter(outputStream)
+      writer.Write(VERSION)
+      ' Charges refer to blasts and explosives held elsewhere, so they are not written.
+      writer.Write(If(m_name Is Nothing, String.Empty, m_name))
+      writer.Write(m_diameter)
+      writer.Write(m_polyline IsNot Nothing)
+      If m_polyline IsNot Nothing Then PolylineBinarySerialization.Write(m_polyline, outputStream, saveAsReleaseVersion)
+      writer.Write(m_details IsNot Nothing)
+      If m_details IsNot Nothing Then m_details.Write(outputStream, saveAsReleaseVersion)
+    End Sub
 
   End Class
 

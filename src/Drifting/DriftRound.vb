@@ -213,7 +213,7 @@ Namespace Drifting
             End Set
         End Property
 
-        Private Const Version As Int32 = 1
+        Private Const Version As Int32 = 2
         Public Sub Read(ByVal inputStream As IO.Stream) Implements Common.Core.Interfaces.IStreamable.Read
             Dim reader As ExtendedBinaryReader
             Dim streamVersion As Int32
@@ -227,14 +227,18 @@ Namespace Drifting
             If streamVersion < 1 Then Return
 
             Me.Name = reader.ReadString
-            ' The order must mirror Write: name, location, direction, length, count, then shape.
+            ' The order must mirror Write: name, location, direction, length, count, holes, then shape.
             Me.Location = reader.ReadPoint3()
             Me.Direction = reader.ReadVector3()
             Me.Length = reader.ReadSingle
 
-            ' This count is read only to keep the stream aligned with Write, which always writes 0
-            ' here.
+            ' Version 1 always wrote 0 holes here.
             Dim elementCount As Int32 = reader.ReadInt32()
+            For i As Integer = 0 To elementCount - 1
+                Dim hole As New DriftHole()
+                hole.Read(inputStream)
+                Me.Holes.Add(hole)
+            Next
             Me.DriftShape = New DriftShape(inputStream)
 
         End Sub
@@ -253,8 +257,11 @@ Namespace Drifting
                 .Write(Me.Direction)
                 .Write(Me.Length)
 
-                .Write(0)
-                ' DriftShape must be set, and holes are not written to the stream.
+                .Write(Me.Holes.Count)
+                For Each hole As DriftHole In Me.Holes
+                    hole.Write(outputStream, saveAsReleaseVersion)
+                Next
+                ' DriftShape must be set.
                 Me.DriftShape.Write(outputStream, saveAsReleaseVersion)
             End With
 
