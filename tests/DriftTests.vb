@@ -118,4 +118,12 @@ Public Class DriftTests
     Assert.Equal(3, scenario.Drifts(0).Clone().DriftRounds(1).Holes.Count)
   End Sub
 
+  <Fact>
+  Public Sub SingleArcWidthIsCappedAtTwiceRadius1()
+    Dim shape As New DriftShape() With {.Radius2 = Double.NaN, .Radius1 = 2.5, .Width = 4.5}
+    Assert.Equal(4.5, shape.Width)
+    shape.Width = 6
+    Assert.Equal(5.0, shape.Width)
+  End Sub
+
 End Class

@@ -32,7 +32,7 @@ Partial Public Class DriftShape
 			If value <= 0 Then Return
 			' A NaN Radius2 marks the single-arc roof. Two radii mark a roof with two corner arcs.
 			If Double.IsNaN(_Radius2) Then
-				_Width = If(Me.Radius1 < value, Me.Radius1, value)
+				_Width = If(Me.Radius1 * 2 < value, Me.Radius1 * 2, value)
 			Else
 				_Width = If(Me.Radius1 + Me.Radius2 > value, Me.Radius1 + Me.Radius2, value)
 			End If
