@@ -126,4 +126,28 @@ Public Class DriftTests
     Assert.Equal(5.0, shape.Width)
   End Sub
 
+  <Fact>
+  Public Sub InteractionObjectForwardsActiveRoundAndHoleChangesAndDropsARemovedDrift()
+    Dim scenario As New DriftScenario()
+    Dim drift As New Drift()
+    scenario.Drifts.Add(drift)
+    Dim round As New DriftRound()
+    drift.DriftRounds.Add(round)
+    Dim hole = NewHole(0, 0)
+    round.Holes.Add(hole)
+    Dim io As New DriftInteractionObject() With {.ActiveHole = hole}
+    Dim seen As New List(Of String)
+    AddHandler io.ActiveDriftRoundChanged, Sub(s, e) seen.Add("round selected")
+    AddHandler io.ActiveDriftRoundPropertyChanged, Sub(s, e) seen.Add("round " & e.PropertyName)
+    AddHandler io.ActiveHolePropertyChanged, Sub(s, e) seen.Add("hole " & e.PropertyName)
+
+    round.Name = "R"
+    hole.Name = "H"
+    Assert.DoesNotContain("round selected", seen)
+    Assert.Contains("round Name", seen)
+    Assert.Contains("hole Name", seen)
+    scenario.Drifts.Remove(drift)
+    Assert.Null(io.ActiveDrift)
+  End Sub
+
 End Class

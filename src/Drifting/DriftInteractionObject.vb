@@ -178,9 +178,17 @@ Namespace Drifting
 			Set(ByVal Value As DriftHole)
 				If Value Is _ActiveHole Then Return
 
+				If Not _ActiveHole Is Nothing Then
+					RemoveHandler _ActiveHole.PropertyChanged, AddressOf _ActiveHole_Changed
+				End If
+
 				' The field is assigned before the round is set, so the round setter sees this
 				' hole's DriftRound matching and keeps the hole.
 				_ActiveHole = Value
+
+				If Not _ActiveHole Is Nothing Then
+					AddHandler _ActiveHole.PropertyChanged, AddressOf _ActiveHole_Changed
+				End If
 
 				Me.ActiveDriftRound = If(_ActiveHole Is Nothing, Nothing, _ActiveHole.DriftRound)
 
@@ -200,6 +208,7 @@ Namespace Drifting
 
 		Private Sub _Drifts_CollectionChanged(ByVal sender As Object, ByVal e As System.Collections.Specialized.NotifyCollectionChangedEventArgs)
 			If Not Me.ActiveDriftScenario.Drifts.Contains(Me.ActiveDrift) Then
+				Me.ActiveDrift = Nothing
 			End If
 		End Sub
 
@@ -221,12 +230,16 @@ Namespace Drifting
 		End Sub
 
 		Private Sub _ActiveDriftRound_Changed(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
-			RaiseEvent ActiveDriftRoundChanged(sender, e)
+			RaiseEvent ActiveDriftRoundPropertyChanged(sender, e)
 
 			' Only a change to the round's name refreshes the hole list.
 			If e.PropertyName <> DriftRound.PI_NAME Then Return
 
 			OnPropertyChanged(PI_HOLE_COLLECTION)
+		End Sub
+
+		Private Sub _ActiveHole_Changed(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
+			RaiseEvent ActiveHolePropertyChanged(sender, e)
 		End Sub
 
 		#End Region
