@@ -68,6 +68,20 @@ Public Class GeometryTests
     Assert.Equal(2.0, surface.ZMax, 9)
   End Sub
 
+  ' Issue 17: a 10^3 block of 0.1 m cells in the far corner of a 20^3 grid. Every face of both
+  ' meshes faces away from the solid, so they enclose the block's 1 m3 and, inside out, the
+  ' empty cells' 7 m3.
+  <Fact>
+  Public Sub GridMeshBoundaryFacesWindLikeInnerOnes()
+    Dim grid As BooleanGrid = BooleanGrid.CreateGrid(New Point3(-1, -1, -1), 0.1 * Vector3.East, 0.1 * Vector3.North, 0.1 * Vector3.Up, 20, 20, 20, Box(0.01, 0.99, 0.03, 0.99, 0.01, 0.99))
+    Dim volume = Function(m As Mesh) m.triangleIndices.Sum(Function(t)
+                                                             Dim a = m.points(t.P1), b = m.points(t.P2), c = m.points(t.P3)
+                                                             Return a.x * (b.y * c.z - b.z * c.y) + a.y * (b.z * c.x - b.x * c.z) + a.z * (b.x * c.y - b.y * c.x)
+                                                           End Function) / 6
+    Assert.Equal(1.0, volume(grid.MeshAroundSolid(CancellationToken.None)), 6)
+    Assert.Equal(-7.0, volume(grid.MeshAroundEmpty(CancellationToken.None)), 6)
+  End Sub
+
   ' Marching over distances from the centre of an 11^3 lattice gives a closed sphere whose
   ' vertices lie on the isolevel radius, up to the chord of a cell.
   <Fact>

@@ -195,12 +195,12 @@ Namespace Common.Math.Geometry
 								If col = 0 Then
 									MakeQuad(col, row, z, col, row + 1, z, col, row + 1, z + 1, col, row, z + 1)
 								ElseIf col = _i - 1 Then
-									MakeQuad(col + 1, row, z, col + 1, row + 1, z, col + 1, row + 1, z + 1, col + 1, row, z + 1)
+									MakeQuad(col + 1, row, z, col + 1, row, z + 1, col + 1, row + 1, z + 1, col + 1, row + 1, z)
 								End If
 								If row = 0 Then
 									MakeQuad(col, row, z, col, row, z + 1, col + 1, row, z + 1, col + 1, row, z)
 								ElseIf row = _j - 1 Then
-									MakeQuad(col, row + 1, z, col, row + 1, z + 1, col + 1, row + 1, z + 1, col + 1, row + 1, z)
+									MakeQuad(col, row + 1, z, col + 1, row + 1, z, col + 1, row + 1, z + 1, col, row + 1, z + 1)
 								End If
 								If z = 0 Then
 									MakeQuad(col, row, z, col + 1, row, z, col + 1, row + 1, z, col, row + 1, z)
@@ -225,19 +225,19 @@ Namespace Common.Math.Geometry
 							If meshingMethod = BoundaryMeshingMethod.OutsideIsSolid Then
 
 								If col = 0 Then
-									MakeQuad(col, row, z, col, row + 1, z, col, row + 1, z + 1, col, row, z + 1)
+									MakeQuad(col, row, z, col, row, z + 1, col, row + 1, z + 1, col, row + 1, z)
 								ElseIf col = _i - 1 Then
 									MakeQuad(col + 1, row, z, col + 1, row + 1, z, col + 1, row + 1, z + 1, col + 1, row, z + 1)
 								End If
 								If row = 0 Then
-									MakeQuad(col, row, z, col, row, z + 1, col + 1, row, z + 1, col + 1, row, z)
+									MakeQuad(col, row, z, col + 1, row, z, col + 1, row, z + 1, col, row, z + 1)
 								ElseIf row = _j - 1 Then
 									MakeQuad(col, row + 1, z, col, row + 1, z + 1, col + 1, row + 1, z + 1, col + 1, row + 1, z)
 								End If
 								If z = 0 Then
-									MakeQuad(col, row, z, col + 1, row, z, col + 1, row + 1, z, col, row + 1, z)
+									MakeQuad(col, row, z, col, row + 1, z, col + 1, row + 1, z, col + 1, row, z)
 								ElseIf z = _k - 1 Then
-									MakeQuad(col, row, z + 1, col, row + 1, z + 1, col + 1, row + 1, z + 1, col + 1, row, z + 1)
+									MakeQuad(col, row, z + 1, col + 1, row, z + 1, col + 1, row + 1, z + 1, col, row + 1, z + 1)
 								End If
 
 							End If
