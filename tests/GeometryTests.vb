@@ -120,6 +120,15 @@ Public Class GeometryTests
     Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
   End Sub
 
+  ' Issue 17: a frame turned a quarter round Up about (1,0,0) maps (3,2,0) to (2,-2,0), and the
+  ' frame overload of LocalCoordinates maps it back.
+  <Fact>
+  Public Sub FrameMapsAboutItsBasisAndReference()
+    Dim f As New Frame(New BasisVectors(Vector3.North, Vector3.West, Vector3.Up), New Point3(1, 0, 0))
+    Assert.True(f.ToCoordinateSystem(New Point3(3, 2, 0)) = New Point3(2, -2, 0))
+    Assert.True(ZaltaLor.Rendering.LocalCoordinates.To_World(f, New Point3(2, -2, 0)) = New Point3(3, 2, 0))
+  End Sub
+
   ' A polyline keeps its points through the binary and JSON clones, and the section from 2 to 10
   ' starts inside its first segment and ends inside its second.
   <Fact>

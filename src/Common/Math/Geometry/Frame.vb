@@ -9,6 +9,17 @@ Public Class Frame
     Dim iMatrix As Matrix4
     Dim iInverseMatrix As Matrix4
 
+    ''' <summary>
+    ''' The identity frame: world axes about the origin.
+    ''' </summary>
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal basis As BasisVectors, ByVal reference As Point3)
+        iBasis = basis
+        iReference = reference
+    End Sub
+
     Public ReadOnly Property Basis As BasisVectors
         Get
             If iBasis Is Nothing Then iBasis = New BasisVectors
