@@ -171,6 +171,14 @@ Public Class CoreTests
     Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
   End Sub
 
+  ' Issue 17: AES-256 runs on the helper's own salt and iterations; a wrong key does not decrypt.
+  <Fact>
+  Public Sub Aes256RoundTripsOnDefaultSalt()
+    Dim secret = EncryptionHelper.EncryptAES256(New Byte() {1, 2, 3}, "key")
+    Assert.Equal(New Byte() {1, 2, 3}, EncryptionHelper.DecryptAES256(secret, "key"))
+    Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() EncryptionHelper.DecryptAES256(secret, "other"))
+  End Sub
+
   Private Shared Function DataSet(value As Double) As AnnotatedDataSet
     Return New AnnotatedDataSet(New List(Of Double) From {value})
   End Function

@@ -5,9 +5,9 @@ Imports System.Security.Cryptography
 Namespace Encryption
     <LicenseProviderAttribute(GetType(j.gg))>
     Public Class SymetricEncryptionHelper
-        Public Property Salt As Byte()
+        Public Property Salt As Byte() = {&H5A, &H4C, &H9E, &H21, &H7B, &HC3, &H36, &HD8, &H0F, &H84, &H6A, &HE5, &H12, &HB7, &H4D, &H93}
 
-        Public Property Iterations As Integer
+        Public Property Iterations As Integer = 10000
 
         Shared Sub New()
             LicenseManager.Validate(GetType(SymetricEncryptionHelper))
