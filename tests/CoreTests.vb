@@ -179,6 +179,14 @@ Public Class CoreTests
     Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() EncryptionHelper.DecryptAES256(secret, "other"))
   End Sub
 
+  ' Issue 17: a file name made from a full path keeps it and gives its extension.
+  <Fact>
+  Public Sub DataFileNameTakesAFullPath()
+    Dim name As New DataFileName("C:\blasts\stope 4.csv")
+    Assert.Equal("C:\blasts\stope 4.csv", name.FullPath)
+    Assert.Equal("csv", name.FileExtension)
+  End Sub
+
   Private Shared Function DataSet(value As Double) As AnnotatedDataSet
     Return New AnnotatedDataSet(New List(Of Double) From {value})
   End Function

@@ -19,6 +19,14 @@ Public Class DataFileName
     Public Sub New()
     End Sub
 
+    ''' <summary>
+    ''' Constructs a datafile name object for the given full path
+    ''' </summary>
+    Public Sub New(ByVal fullPath As String)
+        _ExDirectoryFileName = fullPath
+        _ShortDirectoryFileName = fullPath
+    End Sub
+
     Public ReadOnly Property FileName() As String
         Get
             ' With no backslash, LastIndexOf gives -1, so the whole string is returned; only
