@@ -171,6 +171,22 @@ Public Class CoreTests
     Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
   End Sub
 
+  ' Issue 17: AES-256 runs on the helper's own salt and iterations; a wrong key does not decrypt.
+  <Fact>
+  Public Sub Aes256RoundTripsOnDefaultSalt()
+    Dim secret = EncryptionHelper.EncryptAES256(New Byte() {1, 2, 3}, "key")
+    Assert.Equal(New Byte() {1, 2, 3}, EncryptionHelper.DecryptAES256(secret, "key"))
+    Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() EncryptionHelper.DecryptAES256(secret, "other"))
+  End Sub
+
+  ' Issue 17: a file name made from a full path keeps it and gives its extension.
+  <Fact>
+  Public Sub DataFileNameTakesAFullPath()
+    Dim name As New DataFileName("C:\blasts\stope 4.csv")
+    Assert.Equal("C:\blasts\stope 4.csv", name.FullPath)
+    Assert.Equal("csv", name.FileExtension)
+  End Sub
+
   Private Shared Function DataSet(value As Double) As AnnotatedDataSet
     Return New AnnotatedDataSet(New List(Of Double) From {value})
   End Function
