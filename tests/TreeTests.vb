@@ -277,10 +277,10 @@ Public Class ProjectTreeTests
 
   <Fact>
   Public Sub TreeShowsRingsAndMeshesWithTextStatusAndState()
-    Dim root As New ProjectTreeRoot
+    Dim root As New ProjectTreeRoot("Project")
     Dim scenario As New ScenarioTreeNode With {.Id = "Stope 1"}
     Dim rings As New RingCollectionTreeNode
-    Dim meshes As New MeshCollectionTreeNode
+    Dim meshes As New MeshCollectionTreeNode("Meshes", MeshCollectionTreeNode.MeshCollectionType.UserCreated)
     root.AddNode(scenario)
     scenario.AddNode(rings)
     scenario.AddNode(meshes)
@@ -312,7 +312,7 @@ Public Class ProjectTreeTests
 
   <Fact>
   Public Sub NodeWithoutObjectWarnsAndReplacedObjectIsNoLongerFollowed()
-    Dim root As New ProjectTreeRoot
+    Dim root As New ProjectTreeRoot("Project")
     Dim node As New GenericProjectTreeNode(Of Common.Core.Ring)("Ring", Nothing, False)
     root.AddNode(node)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.WarningStatus, node.Status)
@@ -333,12 +333,24 @@ Public Class ProjectTreeTests
     Assert.Equal("R2", New GenericProjectTreeNode(Of Common.Core.Ring)(" ", second, True).Text)
   End Sub
 
+  ' Issue 18: the root, comparison and mesh-collection nodes show the text they are made with.
+  <Fact>
+  Public Sub RootComparisonAndMeshNodesShowTheirText()
+    Dim root As New ProjectTreeRoot("Stope A")
+    Dim comparisons As New ComparisonProjectTreeNode("Comparisons")
+    Dim voids As New MeshCollectionTreeNode("Voids", MeshCollectionTreeNode.MeshCollectionType.Void)
+    root.AddNode(comparisons)
+    root.AddNode(voids)
+    Assert.Equal({"Stope A", "Comparisons", "Voids"}, {root.Text, comparisons.Text, voids.Text})
+    Assert.Equal(MeshCollectionTreeNode.MeshCollectionType.Void, voids.Type)
+  End Sub
+
   <Fact>
   Public Sub StateFollowsTheParentAndUnchangedStateIsNotReported()
     Dim rings As New RingCollectionTreeNode
     Assert.False(rings.Enabled)
     Assert.Equal("0 Rings", rings.Text)
-    Dim root As New ProjectTreeRoot
+    Dim root As New ProjectTreeRoot("Project")
     Dim scenario As New ScenarioTreeNode
     root.AddNode(scenario)
     Dim changed As Integer

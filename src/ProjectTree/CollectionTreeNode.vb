@@ -8,9 +8,6 @@ Namespace ProjectTree
 
         Private ReadOnly _Name As String
 
-        Protected Sub New()
-        End Sub
-
         Public Sub New(ByVal name As String)
             _Name = name
         End Sub

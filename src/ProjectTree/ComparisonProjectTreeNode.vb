@@ -11,6 +11,10 @@ Namespace ProjectTree
 
         Private _Text As String
 
+        Public Sub New(ByVal text As String)
+            _Text = text
+        End Sub
+
         Public Overrides ReadOnly Property Status() As AbstractProjectTreeNode.StatusTypes
             Get
                 Return StatusTypes.NoStatus

@@ -20,6 +20,14 @@ Namespace ProjectTree
         Private _Type As MeshCollectionType
 
         ''' <summary>
+        ''' The name is passed straight to CollectionTreeNode.
+        ''' </summary>
+        Public Sub New(ByVal name As String, ByVal type As MeshCollectionType)
+            MyBase.New(name)
+            _Type = type
+        End Sub
+
+        ''' <summary>
         ''' Always selectable with no status. Text is the base collection's text unchanged.
         ''' </summary>
         Public Overrides ReadOnly Property AllowSelect As Boolean

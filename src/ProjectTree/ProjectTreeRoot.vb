@@ -11,6 +11,10 @@ Namespace ProjectTree
         Public Event TreeNodeContentsChanged(ByVal sender As AbstractProjectTreeNode)
         Private m_text As String
 
+        Public Sub New(ByVal text As String)
+            m_text = text
+        End Sub
+
         Shared Sub New()
 
             LicenseManager.Validate(GetType(ProjectTreeRoot))
