@@ -333,6 +333,19 @@ Public Class ProjectTreeTests
     Assert.Equal("R2", New GenericProjectTreeNode(Of Common.Core.Ring)(" ", second, True).Text)
   End Sub
 
+  ' Issue 18: a rig's ID is its Name, and renaming it is reported to the tree.
+  <Fact>
+  Public Sub RenamedRigIsReportedToTheTree()
+    Dim root As New ProjectTreeRoot("Project")
+    Dim rig As New Common.Core.DrillRig With {.Name = "Simba"}
+    Dim node As New DrillRigTreeNode("Rig", rig)
+    root.AddNode(node)
+    Dim changed As New List(Of AbstractProjectTreeNode)
+    AddHandler root.TreeNodeContentsChanged, Sub(n) changed.Add(n)
+    rig.ID = "Boomer"
+    Assert.Equal({node}, changed)
+  End Sub
+
   ' Issue 18: the root, comparison and mesh-collection nodes show the text they are made with.
   <Fact>
   Public Sub RootComparisonAndMeshNodesShowTheirText()

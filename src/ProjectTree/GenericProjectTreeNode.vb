@@ -97,8 +97,9 @@ Namespace ProjectTree
         End Property
 
         Sub blastObjectPropertyHandler(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-            ' Only ID changes are forwarded, because Text is built from the ID.
-            If e.PropertyName = "Id" And Not Me._RootProject Is Nothing Then
+            ' Only ID changes are forwarded, because Text is built from the ID. Objects whose ID is
+            ' their Name raise "Name" for it.
+            If (e.PropertyName = "Id" Or e.PropertyName = "Name") And Not Me._RootProject Is Nothing Then
                 Me._RootProject._TreeNodeContentsChangedEvent(Me)
             End If
         End Sub
