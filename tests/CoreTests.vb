@@ -376,6 +376,14 @@ Public Class CoreTests
     Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
   End Sub
 
+  ' Issue 18: the colour wheel hands out distinct colours, and colour data is read as hex.
+  <Fact>
+  Public Sub ColourWheelTurnsAndColourDataIsHex()
+    Dim wheel As New Common.Colors.ColorWheel()
+    Assert.NotEqual(wheel.GetNextNonStaticColor(), wheel.GetNextNonStaticColor())
+    Assert.Equal(Color.FromArgb(255, 128, 255, 0), Common.Colors.ColorHelper.ColourFromData("#FF80FF00").Value)
+  End Sub
+
   Private Shared Function MakeSupplier(name As String) As Supplier
     Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
   End Function

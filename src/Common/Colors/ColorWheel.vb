@@ -3,6 +3,13 @@ Namespace Common.Colors
         Private _palette As Color()
         Private _nonStaticCounter As Integer
 
+        ''' <summary>
+        ''' A short fixed palette of distinct colours.
+        ''' </summary>
+        Public Sub New()
+            Me._palette = New Color() {Color.Red, Color.Blue, Color.Green, Color.Orange, Color.Purple, Color.Cyan, Color.Magenta, Color.Yellow}
+        End Sub
+
         Public Function GetColor(ByVal index As Integer) As Color
             ' Indexes wrap around the palette. A negative index gives a negative remainder.
             Return Me._palette(index Mod Me._palette.Length)
