@@ -376,6 +376,13 @@ Public Class CoreTests
     Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
   End Sub
 
+  ' Issue 18: a polygon-style package saved under its own type name loads again.
+  <Fact>
+  Public Sub PolygonStylePackageLoadsUnderItsOwnName()
+    Dim dp = JSONHelper.Deserialize(Of Object)("{""$type"":""PolygonStyleDP, ZaltaLor""}", SerializationBinder.SerializationSettings())
+    Assert.IsType(Of PolygonStyleDP)(dp)
+  End Sub
+
   ' Issue 18: the colour wheel hands out distinct colours, and colour data is read as hex.
   <Fact>
   Public Sub ColourWheelTurnsAndColourDataIsHex()

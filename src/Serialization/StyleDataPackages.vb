@@ -143,7 +143,7 @@ Namespace Serialization
         End Function
 
         Public Shared Function GetAcceptableTypeNames() As String()
-            Return {"PointStyle2DP"}
+            Return {"PolygonStyleDP"}
         End Function
 
 #Region "License"
