@@ -111,6 +111,16 @@ Public Class RingTests
     Assert.Equal(4.0, Point3.distanceBetween(ends.Item1, ends.Item2), 2)
   End Sub
 
+  ' Issue 17: minimum offsets above the rig's own 0.5 keep the pivot line 1.0 and 0.8 inside the walls.
+  <Fact>
+  Public Sub SetupDrillKeepsMinimumWallOffsets()
+    Dim plane As New Plane3(New Point3(0, 0, 0), Vector3.North)
+    Dim region As PivotingRegion2 = New DrillPlacementModule(NewRig(), {Drift()}).SetupDrill(plane, 1.0, 0.8, New Point3(0, 0, 2), 0, False)
+    Dim ends As Tuple(Of Point3, Point3) = region.FindExtremePoints(Vector3.Up)
+    Assert.Equal(-1.5, ends.Item1.x, 2)
+    Assert.Equal(1.7, ends.Item2.x, 2)
+  End Sub
+
   ' A rig wider than the drift's reach, or taller than the drift, cannot be set up.
   <Fact>
   Public Sub RejectsDriftTooSmallForRig()

@@ -188,7 +188,7 @@ Public Class DrillPlacementModule
                                azimuth As Double, forceDrillOriginAlignedRefPoint As Boolean) As PivotingRegion2
         ' The forced alignment is honoured only for drills that use fixed pivots.
         Dim drillPivotSetup = Pivot(plane, minimumLeftOffset, minimumRightOffset, refPoint, azimuth, If(Drill.UseFixedPivots, forceDrillOriginAlignedRefPoint, False))
-        Return Drill.ConstructPivotRegion(drillPivotSetup)
+        Return Drill.ConstructPivotRegion(drillPivotSetup, minimumLeftOffset, minimumRightOffset)
     End Function
 
     ''' <summary>
@@ -216,7 +216,7 @@ Public Class DrillPlacementModule
             Return Nothing
         End If
         Dim drillPivotSetup = Pivot(plane, minimumLeftOffset, minimumRightOffset, refPoint, azimuth, If(alternate_drill.UseFixedPivots, forceDrillOriginAlignedRefPoint, False))
-        Return alternate_drill.ConstructPivotRegion(drillPivotSetup)
+        Return alternate_drill.ConstructPivotRegion(drillPivotSetup, minimumLeftOffset, minimumRightOffset)
     End Function
 
 #End Region

@@ -1129,9 +1129,11 @@ Namespace Common.Core
 
         ''' <summary>
         ''' Returns Nothing for a Nothing boundary. The function name acts as the result variable,
-        ''' so the assignments below set up the returned region.
+        ''' so the assignments below set up the returned region. The wall offsets are the larger of
+        ''' the rig's own and the given minimums.
         ''' </summary>
-        Public Function ConstructPivotRegion(drift_placement_boundary As DrillRigPlacementBoundary) As ZaltaLor.RingGeneration.PivotingRegion2
+        Public Function ConstructPivotRegion(drift_placement_boundary As DrillRigPlacementBoundary, Optional minimumLeftOffset As Double = Double.NegativeInfinity,
+                                             Optional minimumRightOffset As Double = Double.NegativeInfinity) As ZaltaLor.RingGeneration.PivotingRegion2
 
             If drift_placement_boundary Is Nothing Then
                 ConstructPivotRegion = Nothing
@@ -1140,8 +1142,8 @@ Namespace Common.Core
 
             'CONTEXT: Create the Pivot region
             ConstructPivotRegion = New ZaltaLor.RingGeneration.PivotingRegion2(drift_placement_boundary,
-                                                                                           Me.LeftWallOffset,
-                                                                                           Me.RightWallOffset,
+                                                                                           System.Math.Max(Me.LeftWallOffset, minimumLeftOffset),
+                                                                                           System.Math.Max(Me.RightWallOffset, minimumRightOffset),
                                                                                            Me.ConstructMastOutline,
                                                                                            Me.Width,
                                                                                            Me.Height)
