@@ -261,6 +261,15 @@ Public Class CoreTests
     Assert.Equal(2, ring.GetChargeCount())
   End Sub
 
+  ' Issue 17: each explosive and diameter entry of the ring info ends its own line.
+  <Fact>
+  Public Sub RingInfoEndsEachEntryWithANewLine()
+    Dim ring As New Ring("R1")
+    ring.Holes.Add(MakeHole("H1", 10))
+    AddCharge(ring.Holes(0), 2, 6)
+    Assert.EndsWith("kg" & vbTab & Environment.NewLine, ring.GetRingInfo())
+  End Sub
+
   ' J30: a ring backup brings back the ring's name, its holes and the state of their charges.
   <Fact>
   Public Sub RingBackupRestoresHolesAndCharges()

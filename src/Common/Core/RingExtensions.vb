@@ -359,7 +359,7 @@ Public Module RingExtensions
                 Dim values As Tuple(Of Integer, Double) = radiusTotals(radiu)
                 ' radius * 2000 turns a radius in metres into a diameter in millimetres. For
                 ' example, 0.0255 gives 51.
-                Output += String.Format("Fogall. {0}mm ""{1}"", {2} u.; {3}kg{4}", (radiu * 2000).ToString(), vbTab, values.Item1.ToString(), values.Item2.ToString("0.00"), vbTab, Environment.NewLine)
+                Output += String.Format("Fogall. {0}mm ""{1}"", {2} u.; {3}kg{4}{5}", (radiu * 2000).ToString(), vbTab, values.Item1.ToString(), values.Item2.ToString("0.00"), vbTab, Environment.NewLine)
             Next
         Next
 
