@@ -270,6 +270,16 @@ Public Class CoreTests
     Assert.EndsWith("kg" & vbTab & Environment.NewLine, ring.GetRingInfo())
   End Sub
 
+  ' Issue 17: hole names sort naturally, ascending and descending.
+  <Fact>
+  Public Sub HolesSortByNaturalName()
+    Dim holes = {"H10", "H2", "H2A", "H1"}.Select(Function(n) MakeHole(n, 10)).ToList()
+    holes.Sort(New ZaltaLor.Common.Sorting.HoleNameNaturalSortComparer(True, ZaltaLor.Common.Sorting.TableSortOptions.HoleSortOrderOptions.Hole))
+    Assert.Equal({"H1", "H2", "H2A", "H10"}, holes.Select(Function(h) h.Id))
+    holes.Sort(New ZaltaLor.Common.Sorting.HoleNameNaturalSortComparer(False, ZaltaLor.Common.Sorting.TableSortOptions.HoleSortOrderOptions.Hole))
+    Assert.Equal({"H10", "H2A", "H2", "H1"}, holes.Select(Function(h) h.Id))
+  End Sub
+
   ' J30: a ring backup brings back the ring's name, its holes and the state of their charges.
   <Fact>
   Public Sub RingBackupRestoresHolesAndCharges()

@@ -15,6 +15,11 @@ Namespace Common.Sorting
         Private _HoleSortOrder As TableSortOptions.HoleSortOrderOptions
         Private _holeNameCache As Dictionary(Of String, String())
 
+        Public Sub New(ByVal sortOrderAscending As Boolean, ByVal holeSortOrder As TableSortOptions.HoleSortOrderOptions)
+            _SortOrderAscending = sortOrderAscending
+            _HoleSortOrder = holeSortOrder
+            _holeNameCache = New Dictionary(Of String, String())
+        End Sub
 
         ''' <summary>
         ''' Sorts by Id in natural order for Hole, by length for Length and by Radius for Diameter.
