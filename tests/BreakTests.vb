@@ -114,6 +114,18 @@ Public Class BreakTests
     Assert.Equal(custom.ReflectionLine, copy)
   End Sub
 
+  ' Issue 17: a custom 3 GPa wall stress moves the tensile intersect and the hyperbolic break with it.
+  <Fact>
+  Public Sub CustomWallStressMovesIntersectsAndBreak()
+    Dim custom = AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), True, 1.6, True, 3.0)
+    ' The direct curve meets the tensile strength at a scaled distance (3 / 3.44761) ^ (1 / 1.6) times
+    ' the default model's, which lies 0.434159 from the free face.
+    Dim ff = custom.ReflectionLine.DefaultCurve.FreeFace
+    Dim fromFace = ff - (ff - 0.434159) * (3 / 3.44761) ^ (1 / 1.6)
+    Assert.Equal(fromFace, custom.ReflectionLine.DTSIntersectFromFreeFace, 5)
+    Assert.Equal(fromFace * Math.Sqrt(14.45272), custom.ConstructHyperbolicBreakModel().ReflectionDistance, 4)
+  End Sub
+
   Private Shared ReadOnly Identity As Double(,) = {{1, 0, 0, 0}, {0, 1, 0, 0}, {0, 0, 1, 0}, {0, 0, 0, 1}}
 
   ' Ore cube 0.3..3.7 around a void cube 1.1..2.9, in 1 m voxels; a 4 m ANFO charge hangs at x 0.5, y 0.8.

@@ -38,9 +38,10 @@ Public Class AttenuationReflectionFactory
         Dim attenModel As AttenuationReflectionModel2 = New AttenuationReflectionModel2(pattern, explosive, rock, isWeightScaled, attenuation_slope)
 
         ' This runs after construction, so the custom intercept overwrites whatever intercept the
-        ' constructor left on the default curve.
+        ' constructor left on the default curve, and the intersects are set again from it.
         If useCustomStress Then
             attenModel.ReflectionLine.DefaultCurve.BoreholeWallIntercept = customBoreholeWallStress
+            attenModel.SetIntersects()
         End If
         attenModel.AttenuationSlope = attenuation_slope
 

@@ -91,11 +91,18 @@ Namespace Common.Core.Break
             End If
             If CurrentRock IsNot Nothing Then
                 Me.ReflectionLine.DefaultCurve.BValue = Me.AttenuationSlope
-                Me.ReflectionLine.SetIntersect(CurrentRock.StaticTensileStrength, Constants.CPA_StaticTensileStrength)
-                Me.ReflectionLine.SetIntersect(CurrentRock.StaticCompressiveStrength, Constants.CPA_StaticCompressiveStrength)
-                Me.ReflectionLine.SetIntersect(CurrentRock.DynamicTensileStrength, Constants.CPA_DynamicTensileStrength)
-                Me.ReflectionLine.SetIntersect(CurrentRock.DynamicCompressiveStrength, Constants.CPA_DynamicCompressiveStrength)
+                SetIntersects()
             End If
+        End Sub
+
+        ''' <summary>
+        ''' Sets the four strength intersects of the rock on the reflection line as it stands.
+        ''' </summary>
+        Friend Sub SetIntersects()
+            Me.ReflectionLine.SetIntersect(CurrentRock.StaticTensileStrength, Constants.CPA_StaticTensileStrength)
+            Me.ReflectionLine.SetIntersect(CurrentRock.StaticCompressiveStrength, Constants.CPA_StaticCompressiveStrength)
+            Me.ReflectionLine.SetIntersect(CurrentRock.DynamicTensileStrength, Constants.CPA_DynamicTensileStrength)
+            Me.ReflectionLine.SetIntersect(CurrentRock.DynamicCompressiveStrength, Constants.CPA_DynamicCompressiveStrength)
         End Sub
 
         ''' <summary>
