@@ -308,6 +308,22 @@ Public Class RingTests
     Assert.Equal(Tuple.Create(0.025, 0.01), Tuple.Create(timing.InterrowDelay, timing.StartDelay))
   End Sub
 
+  ' Issue 17: the duration read on an empty blast follows the charges added once ChangesMade is
+  ' called, and a blast written to a stream reads back with its timing.
+  <Fact>
+  Public Sub BlastDurationFollowsChangesAndReadsBack()
+    Dim blast As New Blast With {.ID = "B1", .TimingParameters = New TimingParameters With {.InterrowDelay = 0.025, .StartDelay = 0.01}}
+    Assert.Equal(0.0, blast.Duration)
+    blast.Charges.Add(PrimedCharge(0, 0))
+    blast.ChangesMade()
+    Assert.Equal(9.5 / 5000, blast.Duration, 9)
+    Dim stream As New System.IO.MemoryStream()
+    blast.WriteToStream(stream, iRing.Aegis.Base.Version.Current)
+    stream.Seek(0, System.IO.SeekOrigin.Begin)
+    Dim loaded As New Blast(stream)
+    Assert.Equal(Tuple.Create("B1", 0.025, 0.01), Tuple.Create(loaded.ID, loaded.TimingParameters.InterrowDelay, loaded.TimingParameters.StartDelay))
+  End Sub
+
   ' Timing saved for the extended release leaves out the start delay, which came later; older
   ' releases cannot be written at all.
   <Fact>

@@ -94,6 +94,7 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
 
     Public Overridable Sub ChangesMade()
 		Me._ringsInvolved = Nothing
+		Me._duration = Double.NaN
 	End Sub
 
     ''' <summary>
@@ -543,6 +544,11 @@ Public Class Blast : Implements INotifyPropertyChanged, ICoreEntity
     Public Sub New()
         Me._charges = New List(Of Charge)
         Me._duration = Double.NaN
+    End Sub
+
+    Public Sub New(ByVal inputStream As System.IO.Stream)
+        Me.New()
+        Me.ReadFromStream(inputStream)
     End Sub
 
 End Class
