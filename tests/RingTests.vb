@@ -111,6 +111,16 @@ Public Class RingTests
     Assert.Equal(4.0, Point3.distanceBetween(ends.Item1, ends.Item2), 2)
   End Sub
 
+  ' Issue 17: minimum offsets above the rig's own 0.5 keep the pivot line 1.0 and 0.8 inside the walls.
+  <Fact>
+  Public Sub SetupDrillKeepsMinimumWallOffsets()
+    Dim plane As New Plane3(New Point3(0, 0, 0), Vector3.North)
+    Dim region As PivotingRegion2 = New DrillPlacementModule(NewRig(), {Drift()}).SetupDrill(plane, 1.0, 0.8, New Point3(0, 0, 2), 0, False)
+    Dim ends As Tuple(Of Point3, Point3) = region.FindExtremePoints(Vector3.Up)
+    Assert.Equal(-1.5, ends.Item1.x, 2)
+    Assert.Equal(1.7, ends.Item2.x, 2)
+  End Sub
+
   ' A rig wider than the drift's reach, or taller than the drift, cannot be set up.
   <Fact>
   Public Sub RejectsDriftTooSmallForRig()
@@ -296,6 +306,22 @@ Public Class RingTests
     Assert.Equal(2 * System.Math.PI * 0.04 ^ 2 * 10 * 1200, blast.MassOfExplosives, 6)
     Dim timing As TimingParameters = blast.TimingParameters.Clone()
     Assert.Equal(Tuple.Create(0.025, 0.01), Tuple.Create(timing.InterrowDelay, timing.StartDelay))
+  End Sub
+
+  ' Issue 17: the duration read on an empty blast follows the charges added once ChangesMade is
+  ' called, and a blast written to a stream reads back with its timing.
+  <Fact>
+  Public Sub BlastDurationFollowsChangesAndReadsBack()
+    Dim blast As New Blast With {.ID = "B1", .TimingParameters = New TimingParameters With {.InterrowDelay = 0.025, .StartDelay = 0.01}}
+    Assert.Equal(0.0, blast.Duration)
+    blast.Charges.Add(PrimedCharge(0, 0))
+    blast.ChangesMade()
+    Assert.Equal(9.5 / 5000, blast.Duration, 9)
+    Dim stream As New System.IO.MemoryStream()
+    blast.WriteToStream(stream, iRing.Aegis.Base.Version.Current)
+    stream.Seek(0, System.IO.SeekOrigin.Begin)
+    Dim loaded As New Blast(stream)
+    Assert.Equal(Tuple.Create("B1", 0.025, 0.01), Tuple.Create(loaded.ID, loaded.TimingParameters.InterrowDelay, loaded.TimingParameters.StartDelay))
   End Sub
 
   ' Timing saved for the extended release leaves out the start delay, which came later; older
