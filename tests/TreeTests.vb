@@ -294,9 +294,9 @@ Public Class ProjectTreeTests
     Assert.Equal("Ring - R1", ringNode.Text)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, ringNode.Status)
     Assert.Equal(AbstractProjectTreeNode.StatusTypes.NoStatus, meshes.Status)
-    Dim rig As New DrillRigTreeNode("Rig", New Common.Core.DrillRig With {.Name = "Simba"})
+    Dim rig As New DrillRigTreeNode("Rig", New Common.Core.DrillRig With {.Name = "Rig A"})
     scenario.AddNode(rig)
-    Assert.Equal("Rig - Simba", rig.Text)
+    Assert.Equal("Rig - Rig A", rig.Text)
     Assert.False(rings.Enabled)
     Assert.False(rig.AllowSelect)
     scenario.SetEnabled(True)
@@ -337,12 +337,12 @@ Public Class ProjectTreeTests
   <Fact>
   Public Sub RenamedRigIsReportedToTheTree()
     Dim root As New ProjectTreeRoot("Project")
-    Dim rig As New Common.Core.DrillRig With {.Name = "Simba"}
+    Dim rig As New Common.Core.DrillRig With {.Name = "Rig A"}
     Dim node As New DrillRigTreeNode("Rig", rig)
     root.AddNode(node)
     Dim changed As New List(Of AbstractProjectTreeNode)
     AddHandler root.TreeNodeContentsChanged, Sub(n) changed.Add(n)
-    rig.ID = "Boomer"
+    rig.ID = "Rig B"
     Assert.Equal({node}, changed)
   End Sub
 
