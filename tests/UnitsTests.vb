@@ -145,6 +145,16 @@ Public Class UnitsTests
   End Sub
 
   <Fact>
+  Public Sub UnitBoxStoresTypedNumberInBaseUnits()
+    Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .ValidatingEventHandler = New DoubleValidatingEventHandler(), .RoundingProvider = New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01)}
+      box.Text = "10"
+      Assert.False(Validate(box))
+      Assert.Equal(3.048, box.Value, 10)
+      Assert.Equal(10, Double.Parse(box.Text))
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub NumberComboShowsItemsInTargetUnitsAndKeepsRange()
     Using combo As New NumericComboBox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .RoundToNearest = 0.01, .MaximumValue = 10}
       combo.Items.add(1)

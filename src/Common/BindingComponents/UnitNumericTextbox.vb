@@ -96,6 +96,26 @@ Namespace Common.BindingComponents
             Return temp_value
         End Function
 
+        Protected Overrides Sub ValidatingHandler(sender As Object, e As CancelEventArgs)
+            Dim typed_value As Double
+            Dim is_number = Double.TryParse(Text, typed_value)
+            ' Cancelling keeps focus in the box after its text is reset.
+            If ValidatingEventHandler.CancelValidatingEvent(Text) OrElse Double.IsInfinity(typed_value) OrElse Double.IsNaN(typed_value) Then
+                ResetTextBox()
+                e.Cancel = True
+                Return
+            End If
+            If Not is_number Then Return
+
+            ' The typed number is in display units, so it is converted to base units before the
+            ' range compare and storage.
+            Dim value_base = ConvertToBase(typed_value)
+            If Not IsNothing(MinMaxCompare) Then value_base = MinMaxCompare.Compare(value_base)
+            Dim previous_value = last_value
+            Value = value_base
+            If last_value <> previous_value Then RaiseEvent RoundedValueChanged(Me, EventArgs.Empty)
+        End Sub
+
         Public Event RoundedValueChanged(sender As Object, e As EventArgs)
 
         Private last_value As Double
