@@ -33,6 +33,7 @@ Public Class UnitsTests
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private _name As String
     Private _child As Model
+    Private _burden As Double
     Public Property Name As String
       Get
         Return _name
@@ -40,6 +41,15 @@ Public Class UnitsTests
       Set(value As String)
         _name = value
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
+      End Set
+    End Property
+    Public Property Burden As Double
+      Get
+        Return _burden
+      End Get
+      Set(value As Double)
+        _burden = value
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Burden"))
       End Set
     End Property
     Public Property Child As Model
@@ -280,6 +290,21 @@ Public Class UnitsTests
       controller.BoundObject = Nothing
       Assert.False(nameBox.Enabled)
       Assert.Throws(Of ArgumentException)(Sub() controller.add(nameBox, "Text", "Missing"))
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub ControllerShortcutsBindNumberBoxesByValue()
+    Dim root As New Model With {.Burden = 2}
+    Using box As New NumericTextBox With {.ValidatingEventHandler = New DoubleValidatingEventHandler()}, display As New UnitNumericDisplayTextbox, combo As New UnitNumericComboBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      controller.add(box, "Burden")
+      controller.add(display, "Burden")
+      controller.add(combo, "Burden")
+      Assert.Equal({2.0, 2.0, 2.0}, {box.Value, display.Value, combo.Value})
+      box.Text = "3.5"
+      Validate(box)
+      GetType(Control).GetMethod("OnValidated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {EventArgs.Empty})
+      Assert.Equal(3.5, root.Burden)
     End Using
   End Sub
 

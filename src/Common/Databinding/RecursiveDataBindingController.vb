@@ -127,19 +127,19 @@ Namespace Common.Databinding
         ''' These typed overloads fix the control property and always turn on enable toggling.
         ''' </summary>
         Public Overridable Sub add(ByVal textBox As UnitNumericDisplayTextbox, ByVal propertyName As String)
-            Me.add(textBox, "Text", propertyName, True)
+            Me.add(textBox, "Value", propertyName, True)
         End Sub
         Public Overridable Sub add(ByVal textBox As UnitNumericDisplayDelimitedTextbox, ByVal propertyName As String)
             Me.add(textBox, "Text", propertyName, True)
         End Sub
         Public Overridable Sub add(ByVal textBox As NumericTextBox, ByVal propertyName As String)
-            Me.add(textBox, "Text", propertyName, True)
+            Me.add(textBox, "Value", propertyName, True)
         End Sub
         Public Overridable Sub add(ByVal textBox As StromaTextbox, ByVal propertyName As String)
             Me.add(textBox, "Text", propertyName, True)
         End Sub
         Public Overridable Sub add(ByVal comboBox As UnitNumericComboBox, ByVal propertyName As String)
-            Me.add(comboBox, "Text", propertyName, True)
+            Me.add(comboBox, "Value", propertyName, True)
         End Sub
         Public Overridable Sub add(ByVal checkedGroupBox As CheckedGroupBox, ByVal propertyName As String)
             Me.add(checkedGroupBox, "Checked", propertyName, True)
