@@ -63,6 +63,13 @@ Public Class UnitsTests
     End Property
   End Class
 
+  Private Class GridAxes
+    <TypeConverter(GetType(ZaltaLor.Converter.AxisTypeConverter))>
+    Public Property Precision As Integer = 2
+    <TypeConverter(GetType(ZaltaLor.Converter.AngleTypeConverter))>
+    Public Property Dip As Double = 30.004
+  End Class
+
   Private Enum Plain
     First
     Second
@@ -435,6 +442,14 @@ Public Class UnitsTests
     Assert.Equal(0, scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "automatic"))
     Assert.True(Single.IsNaN(scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "2:50")))
     Assert.Equal("Automatic", scale.ConvertTo(Nothing, CultureInfo.InvariantCulture, 0.0F, GetType(String)))
+  End Sub
+
+  <Fact>
+  Public Sub GridGetsAxisAndAngleTextsFromTheirConverters()
+    Dim item As New GridAxes
+    Dim properties = TypeDescriptor.GetProperties(item)
+    Assert.Equal("Coarse", properties("Precision").Converter.ConvertToString(item.Precision))
+    Assert.Equal("30°", properties("Dip").Converter.ConvertToString(item.Dip))
   End Sub
 
   <Fact>

@@ -40,6 +40,14 @@ Public Class AxisTypeConverter
 
         Return result
     End Function
+
+    ' A PropertyGrid asks for a value's text through ConvertTo, so the mapping above serves it.
+    Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
+        If (destinationType Is GetType(System.String)) AndAlso TypeOf (value) Is Integer Then
+            Return ConvertFrom(context, culture, value)
+        End If
+        Return MyBase.ConvertTo(context, culture, value, destinationType)
+    End Function
 End Class
 ''' <summary>
 ''' The scale is stored as the denominator of a 1:n ratio. 0 means automatic and NaN means
@@ -206,6 +214,14 @@ Public Class AngleTypeConverter
         End If
 
         Return result
+    End Function
+
+    ' A PropertyGrid asks for a value's text through ConvertTo, so the mapping above serves it.
+    Public Overrides Function ConvertTo(ByVal context As System.ComponentModel.ITypeDescriptorContext, ByVal culture As System.Globalization.CultureInfo, ByVal value As Object, ByVal destinationType As System.Type) As Object
+        If (destinationType Is GetType(System.String)) AndAlso TypeOf (value) Is Double Then
+            Return ConvertFrom(context, culture, value)
+        End If
+        Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
 End Class
 End Namespace
