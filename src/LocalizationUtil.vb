@@ -269,6 +269,10 @@ End Class
     Inherits DisplayNameAttribute
     Private _name As String
 
+    Public Sub New(name As String)
+        _name = name
+    End Sub
+
     Protected Overridable ReadOnly Property ResourceManager As ResourceManager
         Get
             Return SR.ResourceManager

@@ -63,11 +63,13 @@ Public Class UnitsTests
     End Property
   End Class
 
-  Private Class GridAxes
+  Private Class GridItem
     <TypeConverter(GetType(ZaltaLor.Converter.AxisTypeConverter))>
     Public Property Precision As Integer = 2
     <TypeConverter(GetType(ZaltaLor.Converter.AngleTypeConverter))>
     Public Property Dip As Double = 30.004
+    <ZaltaLor.LocalizableDisplayName("Charge_Collar")>
+    Public Property Locked As Boolean = True
   End Class
 
   Private Enum Plain
@@ -446,10 +448,41 @@ Public Class UnitsTests
 
   <Fact>
   Public Sub GridGetsAxisAndAngleTextsFromTheirConverters()
-    Dim item As New GridAxes
+    Dim item As New GridItem
     Dim properties = TypeDescriptor.GetProperties(item)
     Assert.Equal("Coarse", properties("Precision").Converter.ConvertToString(item.Precision))
     Assert.Equal("30°", properties("Dip").Converter.ConvertToString(item.Dip))
+  End Sub
+
+  <Fact>
+  Public Sub NegateBindingShowsAndStoresTheInverse()
+    Dim item As New GridItem With {.Locked = False}
+    Using box As New CheckBox With {.BindingContext = New BindingContext()}
+      box.DataBindings.Add(New NegateBinding("Checked", item, "Locked"))
+      box.CreateControl()
+      Assert.True(box.Checked)
+      box.Checked = False
+      Assert.True(item.Locked)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub LocalizableDisplayNameShowsItsResourceText()
+    Assert.Equal("Charge Collar", TypeDescriptor.GetProperties(GetType(GridItem))("Locked").DisplayName)
+  End Sub
+
+  <Fact>
+  Public Sub LocalCurrencyFormatsWithAndWithoutTheCulturesSymbol()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+    Try
+      Dim formatter As New ZaltaLor.Common.String.LocalCurrencyFormatter
+      Assert.Equal("£", formatter.CurrencySymbol)
+      Assert.Equal("£1,234.50", formatter.Format(1234.5))
+      Assert.Equal("1,234.50", formatter.FormatWithoutSymbol(1234.5))
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
   End Sub
 
   <Fact>

@@ -7,6 +7,15 @@ Namespace Common.Databinding
         Private _data_member As String
 
         ''' <summary>
+        ''' Takes what a Binding takes: the control property, the data source and its boolean member.
+        ''' </summary>
+        Public Sub New(path As String, data_source As Object, data_member As String)
+            _path = path
+            _data_souirce = data_source
+            _data_member = data_member
+        End Sub
+
+        ''' <summary>
         ''' Builds a binding that shows and stores the inverse of a boolean member.
         ''' </summary>
         Public Shared Widening Operator CType(eb As NegateBinding) As Binding

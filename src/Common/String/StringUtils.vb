@@ -5,6 +5,15 @@ Public Class LocalCurrencyFormatter
     Private m_symbol_formatter As NumberFormatInfo
 	Private m_nosymbol_formatter As NumberFormatInfo
 
+	''' <summary>
+	''' Formats in the current culture's currency format, or in a copy of it with no symbol.
+	''' </summary>
+	Public Sub New()
+		m_symbol_formatter = CultureInfo.CurrentCulture.NumberFormat
+		m_nosymbol_formatter = CType(m_symbol_formatter.Clone(), NumberFormatInfo)
+		m_nosymbol_formatter.CurrencySymbol = String.Empty
+	End Sub
+
 	Public ReadOnly Property CurrencySymbol As String
 		Get
 	       	Return m_symbol_formatter.CurrencySymbol
