@@ -33,6 +33,7 @@ Public Class UnitsTests
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private _name As String
     Private _child As Model
+    Private _burden As Double
     Public Property Name As String
       Get
         Return _name
@@ -40,6 +41,15 @@ Public Class UnitsTests
       Set(value As String)
         _name = value
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Name"))
+      End Set
+    End Property
+    Public Property Burden As Double
+      Get
+        Return _burden
+      End Get
+      Set(value As Double)
+        _burden = value
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Burden"))
       End Set
     End Property
     Public Property Child As Model
@@ -51,6 +61,15 @@ Public Class UnitsTests
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Child"))
       End Set
     End Property
+  End Class
+
+  Private Class GridItem
+    <TypeConverter(GetType(ZaltaLor.Converter.AxisTypeConverter))>
+    Public Property Precision As Integer = 2
+    <TypeConverter(GetType(ZaltaLor.Converter.AngleTypeConverter))>
+    Public Property Dip As Double = 30.004
+    <ZaltaLor.LocalizableDisplayName("Charge_Collar")>
+    Public Property Locked As Boolean = True
   End Class
 
   Private Enum Plain
@@ -141,6 +160,16 @@ Public Class UnitsTests
       Assert.Equal("2", box.Text)
       box.Value = Double.NaN
       Assert.Equal(String.Empty, box.Text)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub UnitBoxStoresTypedNumberInBaseUnits()
+    Using box As New UnitNumericTextbox With {.Units = New LengthConverter(Length.Unit.Meters, Length.Unit.Feet), .ValidatingEventHandler = New DoubleValidatingEventHandler(), .RoundingProvider = New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01)}
+      box.Text = "10"
+      Assert.False(Validate(box))
+      Assert.Equal(3.048, box.Value, 10)
+      Assert.Equal(10, Double.Parse(box.Text))
     End Using
   End Sub
 
@@ -274,6 +303,21 @@ Public Class UnitsTests
   End Sub
 
   <Fact>
+  Public Sub ControllerShortcutsBindNumberBoxesByValue()
+    Dim root As New Model With {.Burden = 2}
+    Using box As New NumericTextBox With {.ValidatingEventHandler = New DoubleValidatingEventHandler()}, display As New UnitNumericDisplayTextbox, combo As New UnitNumericComboBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      controller.add(box, "Burden")
+      controller.add(display, "Burden")
+      controller.add(combo, "Burden")
+      Assert.Equal({2.0, 2.0, 2.0}, {box.Value, display.Value, combo.Value})
+      box.Text = "3.5"
+      Validate(box)
+      GetType(Control).GetMethod("OnValidated", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(box, {EventArgs.Empty})
+      Assert.Equal(3.5, root.Burden)
+    End Using
+  End Sub
+
+  <Fact>
   Public Sub NestedObserverHearsGrandchildChanges()
     Dim root As New Model With {.Child = New Model}
     Dim heard As New List(Of String)
@@ -400,6 +444,45 @@ Public Class UnitsTests
     Assert.Equal(0, scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "automatic"))
     Assert.True(Single.IsNaN(scale.ConvertFrom(Nothing, CultureInfo.InvariantCulture, "2:50")))
     Assert.Equal("Automatic", scale.ConvertTo(Nothing, CultureInfo.InvariantCulture, 0.0F, GetType(String)))
+  End Sub
+
+  <Fact>
+  Public Sub GridGetsAxisAndAngleTextsFromTheirConverters()
+    Dim item As New GridItem
+    Dim properties = TypeDescriptor.GetProperties(item)
+    Assert.Equal("Coarse", properties("Precision").Converter.ConvertToString(item.Precision))
+    Assert.Equal("30°", properties("Dip").Converter.ConvertToString(item.Dip))
+  End Sub
+
+  <Fact>
+  Public Sub NegateBindingShowsAndStoresTheInverse()
+    Dim item As New GridItem With {.Locked = False}
+    Using box As New CheckBox With {.BindingContext = New BindingContext()}
+      box.DataBindings.Add(New NegateBinding("Checked", item, "Locked"))
+      box.CreateControl()
+      Assert.True(box.Checked)
+      box.Checked = False
+      Assert.True(item.Locked)
+    End Using
+  End Sub
+
+  <Fact>
+  Public Sub LocalizableDisplayNameShowsItsResourceText()
+    Assert.Equal("Charge Collar", TypeDescriptor.GetProperties(GetType(GridItem))("Locked").DisplayName)
+  End Sub
+
+  <Fact>
+  Public Sub LocalCurrencyFormatsWithAndWithoutTheCulturesSymbol()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+    Try
+      Dim formatter As New ZaltaLor.Common.String.LocalCurrencyFormatter
+      Assert.Equal("£", formatter.CurrencySymbol)
+      Assert.Equal("£1,234.50", formatter.Format(1234.5))
+      Assert.Equal("1,234.50", formatter.FormatWithoutSymbol(1234.5))
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
   End Sub
 
   <Fact>
