@@ -179,6 +179,12 @@ Public Class CoreTests
     Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() EncryptionHelper.DecryptAES256(secret, "other"))
   End Sub
 
+  ' Issue 21: the text overloads carry the cipher as Base64, so a text comes back whole.
+  <Fact>
+  Public Sub Aes256TextRoundTrips()
+    Assert.Equal("Ring R1: 12 holes", EncryptionHelper.DecryptAES256(EncryptionHelper.EncryptAES256("Ring R1: 12 holes", "key-1"), "key-1"))
+  End Sub
+
   ' Issue 17: a file name made from a full path keeps it and gives its extension.
   <Fact>
   Public Sub DataFileNameTakesAFullPath()
@@ -424,6 +430,13 @@ Public Class CoreTests
     Dim wheel As New Common.Colors.ColorWheel()
     Assert.NotEqual(wheel.GetNextNonStaticColor(), wheel.GetNextNonStaticColor())
     Assert.Equal(Color.FromArgb(255, 128, 255, 0), Common.Colors.ColorHelper.ColourFromData("#FF80FF00").Value)
+  End Sub
+
+  ' Issue 21: six digits are an opaque colour; eight still lead with alpha.
+  <Fact>
+  Public Sub SixDigitColourDataIsOpaque()
+    Assert.Equal(&HFF112233, Common.Colors.ColorHelper.ColourFromData("#112233").Value.ToArgb())
+    Assert.Equal(&H80FF0000, Common.Colors.ColorHelper.ColourFromData("#80FF0000").Value.ToArgb())
   End Sub
 
   Private Shared Function MakeSupplier(name As String) As Supplier

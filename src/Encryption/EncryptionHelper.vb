@@ -39,12 +39,12 @@ Namespace Encryption
         Public Shared Function DecryptAES256(cipher_text As String, key As String) As String
             '	Checks that the parameters are valid.
             If String.IsNullOrEmpty(cipher_text) Then Throw New ArgumentNullException("cipher_text")
-            ' Both checks reject empty strings, while the byte overloads accept empty arrays. This
-            ' overload shares the Convert.StringToBytes and BytesToString pair with
-            ' EncryptAES256(String), so its input should come from that overload.
+            ' Both checks reject empty strings, while the byte overloads accept empty arrays. The
+            ' cipher text is the Base64 that EncryptAES256(String) gives, so its input should come
+            ' from that overload.
             If String.IsNullOrEmpty(key) Then Throw New ArgumentNullException("key")
-            '	Converts the strings into bytes.
-            Dim buffer = Convert.StringToBytes(cipher_text)
+            '	Converts the Base64 cipher text into bytes.
+            Dim buffer = System.Convert.FromBase64String(cipher_text)
             '	Decrypts the data.
             Dim decrypted = DecryptAES256(buffer, key)
             '	Converts the decrypted content back into a string.
@@ -73,8 +73,8 @@ Namespace Encryption
             Dim buffer = Convert.StringToBytes(plain_text)
             '	Encrypts the data.
             Dim encrypted = EncryptAES256(buffer, key)
-            '	Converts the encrypted content back into a string.
-            Return Convert.BytesToString(encrypted)
+            '	Converts the encrypted content into Base64, which keeps every byte.
+            Return System.Convert.ToBase64String(encrypted)
         End Function
 #End Region
     End Class

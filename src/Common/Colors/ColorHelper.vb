@@ -124,10 +124,12 @@ Namespace Common.Colors
                         regex = New Regex("([0-9A-F]{2})([0-9A-F]{2})([0-9A-F]{2})([0-9A-F]{2})?", RegexOptions.IgnoreCase)
                         Dim m As Match = regex.Match(colorString)
                         If m.Success Then
-                            Dim a As Integer = Convert.ToInt32(m.Groups(1).Value, 16)
-                            Dim r As Integer = Convert.ToInt32(m.Groups(2).Value, 16)
-                            Dim g As Integer = Convert.ToInt32(m.Groups(3).Value, 16)
-                            Dim b As Integer = Convert.ToInt32(m.Groups(4).Value, 16)
+                            ' Eight digits lead with alpha; six are the red, green and blue of an opaque colour.
+                            Dim offset As Integer = If(m.Groups(4).Success, 1, 0)
+                            Dim a As Integer = If(m.Groups(4).Success, Convert.ToInt32(m.Groups(1).Value, 16), 255)
+                            Dim r As Integer = Convert.ToInt32(m.Groups(1 + offset).Value, 16)
+                            Dim g As Integer = Convert.ToInt32(m.Groups(2 + offset).Value, 16)
+                            Dim b As Integer = Convert.ToInt32(m.Groups(3 + offset).Value, 16)
                             ' FromArgb throws for any component above 255.
                             If a <= 255 AndAlso r <= 255 AndAlso g <= 255 AndAlso b <= 255 Then
                                 Return Color.FromArgb(a, r, g, b)
