@@ -99,7 +99,7 @@ Public MustInherit Class AbstractOkApplyCancelViewModel
 
     Protected Overridable Function GetProgressBarTextWhenExecuting() As String
 
-        Return "Undoing last executed command..."
+        Return "Executing command..."
 
     End Function
 
@@ -345,6 +345,7 @@ Public MustInherit Class AbstractOkApplyCancelViewModel
             ElseIf (Me._state = FormStatus.Cancelling) Then
 
                 Await Me.UndoPreviousCommand(Me._previousCommand)
+                Me.UpdateState(FormStatus.Idle)
 
                 Dim result As New CommandResult
                 result.Cancelled = True
