@@ -201,15 +201,17 @@ Partial Public MustInherit Class AbstractUndoableCommand
                 ' before that point has changed nothing yet.
                 Dim wasExecuting As Boolean = _status = CommandStatus.Executing
                 ' Undo the incomplete execution.
-                If wasExecuting Then InternalUndo()
-                RestorePreviousStatus()
+                If wasExecuting Then
+                    InternalUndo()
+                    RestorePreviousStatus()
+                End If
             Catch ex2 As Exception
                 ' This shouldn't usually happen.                    
                 Throw New CommandException(ErrorCodes.UnknownErrorOccurredAfterOperationCancelled, ex2)
             End Try
-            ' The cancellation is rethrown only when this token is the one cancelled. Otherwise
-            ' the method returns normally after the rollback.
-            token.ThrowIfCancellationRequested()
+            ' The cancellation is always rethrown after the rollback, whichever token was
+            ' cancelled.
+            Throw
         Catch exCommand As CommandException
             ' A CommandException is rethrown as is, with no undo and no status restore. The
             ' precondition failure above is thrown before the status changes, so there is nothing
@@ -293,13 +295,15 @@ Partial Public MustInherit Class AbstractUndoableCommand
             Try
                 Dim wasExecuting As Boolean = _status = CommandStatus.Executing
                 ' Undo the incomplete execution.
-                If wasExecuting Then InternalUndo()
-                RestorePreviousStatus()
+                If wasExecuting Then
+                    InternalUndo()
+                    RestorePreviousStatus()
+                End If
             Catch ex2 As Exception
                 ' This shouldn't usually happen.                    
                 Throw New CommandException(ErrorCodes.UnknownErrorOccurredAfterOperationCancelled, ex2)
             End Try
-            token.ThrowIfCancellationRequested()
+            Throw
         Catch exCommand As CommandException
             Throw
         Catch ex As Exception
@@ -359,13 +363,15 @@ Partial Public MustInherit Class AbstractUndoableCommand
             Try
                 Dim wasUndoing As Boolean = _status = CommandStatus.Undoing
                 ' Redo the incomplete undo.
-                If wasUndoing Then InternalExecute()
-                RestorePreviousStatus()
+                If wasUndoing Then
+                    InternalExecute()
+                    RestorePreviousStatus()
+                End If
             Catch ex2 As Exception
                 ' This shouldn't usually happen.                    
                 Throw New CommandException(ErrorCodes.UnknownErrorOccurredAfterOperationCancelled, ex2)
             End Try
-            token.ThrowIfCancellationRequested()
+            Throw
         Catch exCommand As CommandException
             Throw
         Catch ex As Exception
@@ -383,6 +389,12 @@ Partial Public MustInherit Class AbstractUndoableCommand
 
     Public Function CanUndo() As Boolean
         Return GetUndoErrorCodes().Any = False
+    End Function
+
+    Private Function GetUndoErrorCode(ex As Exception) As ErrorCodes
+        Dim commandError = TryCast(ex, CommandException)
+        If commandError IsNot Nothing AndAlso commandError.Errors IsNot Nothing AndAlso commandError.Errors.Any Then Return commandError.Errors.First
+        Return GetUndoErrorCodes().FirstOrDefault()
     End Function
 
     Public Function GetUndoErrorCodes() As List(Of ErrorCodes)
@@ -561,7 +573,7 @@ Partial Public MustInherit Class AbstractUndoableCommand
 
                 Dim errorMessage As String =
                     If(errorMessageFormatter IsNot Nothing AndAlso Command() IsNot Nothing,
-                                                        errorMessageFormatter.GetErrorString(GetErrorCode()),
+                                                        errorMessageFormatter.GetErrorString(GetUndoErrorCode(ex)),
                                                         ex.Message)
 
                 Dim result As New CommandResult
