@@ -21,7 +21,7 @@ Public Class AngleDisplayTextboxDesigner
             Dim cst As AngleDisplayTextbox = DirectCast(Control, AngleDisplayTextbox)
             If cst IsNot Nothing AndAlso cst.StromaTextbox IsNot Nothing Then
                 lines.Add(New SnapLine(SnapLineType.Left, cst.StromaTextbox.Left, SnapLinePriority.Medium))
-                lines.Add(New SnapLine(SnapLineType.Left, cst.StromaTextbox.Right, SnapLinePriority.Medium))
+                lines.Add(New SnapLine(SnapLineType.Right, cst.StromaTextbox.Right, SnapLinePriority.Medium))
                 lines.Add(New SnapLine(SnapLineType.Top, cst.StromaTextbox.Top, SnapLinePriority.Medium))
                 lines.Add(New SnapLine(SnapLineType.Baseline, cst.StromaTextbox.Bottom - 5, SnapLinePriority.Medium))
             End If
