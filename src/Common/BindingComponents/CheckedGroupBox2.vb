@@ -117,6 +117,7 @@ Namespace Common.BindingComponents
          ' Clipping out the check box's bounds keeps the border line from being drawn through the
          ' title.
          e.Graphics.ExcludeClip(checkBoxRegion)
+         checkBoxRegion.Dispose()
 
          If Not Me.DrawCurvedCorners Then
             ControlPaint.DrawBorder(e.Graphics, rect, m_BorderColor, ButtonBorderStyle.Solid)
@@ -132,7 +133,9 @@ Namespace Common.BindingComponents
                rect.Inflate(-1, -1)
                ' 12 is the width and height of each corner arc's bounding square, so each corner
                ' has a radius of 6.
-               e.Graphics.DrawPath(borderPen, Me.DrawRoundedRectangle(rect, 12))
+               Using borderPath As Drawing2D.GraphicsPath = Me.DrawRoundedRectangle(rect, 12)
+                  e.Graphics.DrawPath(borderPen, borderPath)
+               End Using
             Finally
                If borderPen IsNot Nothing Then
                   borderPen.Dispose()
