@@ -117,10 +117,10 @@ Public Class DoubleDelimitedMinMaxComparerConverter
                 Throw New ArgumentException("Invalid format. Must be in double,double.")
             End If
             Dim m_min As Double, m_max As Double
-            If Not Double.TryParse(m_values(0), m_min) Then
+            If Not Double.TryParse(m_values(0), System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, m_min) Then
                 Throw New ArgumentException("Malformed minimum value.")
             End If
-            If Not Double.TryParse(m_values(1), m_max) Then
+            If Not Double.TryParse(m_values(1), System.Globalization.NumberStyles.Float Or System.Globalization.NumberStyles.AllowThousands, System.Globalization.CultureInfo.InvariantCulture, m_max) Then
                 Throw New ArgumentException("Malformed maximum value.")
             End If
             ' A reversed pair is accepted and swapped, so "10,2" gives minimum 2 and maximum 10.
@@ -138,7 +138,7 @@ Public Class DoubleDelimitedMinMaxComparerConverter
         If value IsNot Nothing AndAlso destinationType Is GetType(String) Then
             Dim m_comparer As DoubleDelimitedMinMaxComparer = CType(value, DoubleDelimitedMinMaxComparer)
             ' This is the same "min,max" form that ConvertFrom reads back.
-            Return String.Format("{0},{1}", m_comparer.MinimumValue.ToString(), m_comparer.MaximumValue.ToString())
+            Return String.Format("{0},{1}", m_comparer.MinimumValue.ToString(System.Globalization.CultureInfo.InvariantCulture), m_comparer.MaximumValue.ToString(System.Globalization.CultureInfo.InvariantCulture))
         End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
