@@ -65,17 +65,17 @@ Namespace Common.BindingComponents
         Public Overrides Function ConvertFrom(context As ITypeDescriptorContext, culture As CultureInfo, value As Object) As Object
             If TypeOf value Is String Then
                 ' Exactly one comma is expected, as in "1,5". The culture argument is not used:
-                ' both parts parse with the current culture, so a number written with a comma
-                ' splits into too many parts and is rejected.
+                ' both parts parse with the invariant culture, the same one ConvertTo writes with,
+                ' so neither number carries a comma of its own.
                 Dim minmax As String() = CStr(value).Split(CChar(","))
                 ' Empty text splits into one part and throws here as well.
                 If minmax.Count <> 2 Then Throw New ArgumentException(My.Resources.you_did_not_provide_two_values)
 
                 Dim min As Double
-                If Not Double.TryParse(minmax(0), min) Then Throw New ArgumentException(My.Resources.min_not_double)
+                If Not Double.TryParse(minmax(0), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, min) Then Throw New ArgumentException(My.Resources.min_not_double)
 
                 Dim max As Double
-                Dim is_not_max As Boolean = Not Double.TryParse(minmax(1), max)
+                Dim is_not_max As Boolean = Not Double.TryParse(minmax(1), NumberStyles.Float Or NumberStyles.AllowThousands, CultureInfo.InvariantCulture, max)
                 ' A bad maximum reports the same message as a wrong count, unlike a bad minimum.
                 If is_not_max Then Throw New ArgumentException(My.Resources.you_did_not_provide_two_values)
 
@@ -111,9 +111,9 @@ Namespace Common.BindingComponents
                 ' A non-Nothing value that is not a DoubleMinMaxComparer throws
                 ' InvalidCastException here.
                 Dim dmmc = CType(value, DoubleMinMaxComparer)
-                ' Both values format with the current culture; ConvertFrom reads the result back
+                ' Both values format with the invariant culture; ConvertFrom reads the result back
                 ' only if it holds exactly one comma.
-                Return String.Format(My.Resources.dmmc_to_string, dmmc.MinimumValue.ToString, dmmc.MaximumValue.ToString)
+                Return String.Format(My.Resources.dmmc_to_string, dmmc.MinimumValue.ToString(CultureInfo.InvariantCulture), dmmc.MaximumValue.ToString(CultureInfo.InvariantCulture))
             End If
 
             Return MyBase.ConvertTo(context, culture, value, destinationType)
