@@ -71,12 +71,12 @@ Namespace Common.BindingComponents
             Else
                 Me.Text = MakeTextString(FromBase(Value))
             End If
-            ' Handlers that read Value during this event still get the previous value, because
-            ' m_Value is assigned after the event.
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Value"))
+            ' Handlers that read Value during this event get the new value, because
+            ' m_Value is assigned before the event.
             'Note m_value is set in the select index changed event if the user enters the data in that way
             'or it is set on the validateing event if the user enters the data in that way.
             m_Value = Value
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Value"))
             Exit Property
         End Set
     End Property
@@ -148,10 +148,11 @@ Namespace Common.BindingComponents
 #Region " Event Handlers "
 
     Protected Overrides Sub OnSelectedIndexChanged(ByVal e As System.EventArgs)
-        MyBase.OnSelectedIndexChanged(e)
         ' Items holds base-unit values in the same order as the shown strings, so SelectedIndex
-        ' addresses both.
-        Me.Value = Me.Items(Me.SelectedIndex)
+        ' addresses both. Value is stored first, so SelectedIndexChanged and SelectedValueChanged
+        ' handlers read the new value.
+        If Me.SelectedIndex >= 0 Then Me.Value = Me.Items(Me.SelectedIndex)
+        MyBase.OnSelectedIndexChanged(e)
     End Sub
 
     Private Function FromBase(ByVal number As Double) As Double
@@ -387,8 +388,10 @@ Namespace Common.BindingComponents
         End Function
 
         Public Overloads Sub Remove(ByVal value As Double)
-            p_ComboBox.DoubleItems.Remove(p_ComboBox.MakeTextString(p_ComboBox.FromBase(value)))
-            MyBase.Remove(value)
+            Dim index As Integer = MyBase.IndexOf(value)
+            If index < 0 Then Exit Sub
+            p_ComboBox.DoubleItems.RemoveAt(index)
+            MyBase.RemoveAt(index)
         End Sub
 
         Public Overloads Sub RemoveAt(ByVal index As Integer)
@@ -406,9 +409,9 @@ Namespace Common.BindingComponents
                 Return MyBase.Item(index)
             End Get
             Set(ByVal value As Double)
-                ' Only the stored base value changes. The shown string stays as it was until the
-                ' list is rebuilt.
+                ' The stored base value changes and the shown string at the same position follows it.
                 MyBase.Item(index) = value
+                p_ComboBox.DoubleItems(index) = p_ComboBox.MakeTextString(p_ComboBox.FromBase(value))
             End Set
         End Property
     End Class
