@@ -144,9 +144,10 @@ Partial Public Class UnitNumericComboBox
     End Sub
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Private Sub Unit_ComboChanged(sender As Object, e As EventArgs) Handles NumericCombo.ValueMemberChanged, NumericCombo.SelectedValueChanged
-        ' Both events report the name NumericCombo, not Value.
-        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(NumericCombo)))
+    Private Sub Unit_ComboChanged(sender As Object, e As EventArgs) Handles NumericCombo.ValueMemberChanged, NumericCombo.SelectedIndexChanged
+        ' Both events report the name Value. SelectedIndexChanged comes after NumericCombo has stored the
+        ' selected value, so listeners read the new one.
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(NameOf(Value)))
     End Sub
 
     Protected Overrides Sub OnSizeChanged(e As EventArgs)
@@ -159,6 +160,7 @@ Partial Public Class UnitNumericComboBox
         Dim graphics = CreateGraphics()
         ' At 144 DPI the factor is 1.5, so a LabelWidth of 40 reserves 60 pixels.
         Dim dpiAdjust = graphics.DpiX / 96.0F
+        graphics.Dispose()
         Dim scaledLabelWidth = CInt(LabelWidth * dpiAdjust)
 
         Me.NumericCombo.Width = Width - scaledLabelWidth
@@ -196,18 +198,27 @@ Public Class SortableBindingList(Of T)
         Dim saveRaiseListChangedEvents As Boolean = Me.RaiseListChangedEvents
         Me.RaiseListChangedEvents = False
         Try
-            ' The cast holds only when the wrapped list is a List(Of T). The parameterless
-            ' constructor creates one, while the IList constructor wraps the caller's list as is,
+            ' The wrapped list is a List(Of T) when the parameterless constructor created it,
+            ' while the IList constructor wraps the caller's list as is,
             ' so sorting reorders that list too.
-            Dim items As List(Of T) = DirectCast(Me.Items, List(Of T))
+            Dim items As List(Of T) = TryCast(Me.Items, List(Of T))
             ' A Nothing comparison leaves the order unchanged.
             If p_Comparison IsNot Nothing Then
-                items.Sort(p_Comparison)
+                If items IsNot Nothing Then
+                    items.Sort(p_Comparison)
+                Else
+                    Dim sorted As New List(Of T)(Me.Items)
+                    sorted.Sort(p_Comparison)
+                    For i As Integer = 0 To sorted.Count - 1
+                        Me.Items(i) = sorted(i)
+                    Next
+                End If
             End If
         Finally
             ' Restores the caller's setting even if the comparison throws.
             Me.RaiseListChangedEvents = saveRaiseListChangedEvents
         End Try
+        Me.ResetBindings()
     End Sub
 End Class
 End Namespace
