@@ -117,8 +117,8 @@ Namespace Common.BindingComponents
             Dim values_base = FromDelimitedString(new_text)
             Dim values = ConvertValuesToBase(values_base)
 
-            Dim converted_values = New List(Of Double)
-            ' _values changes only when MinMaxCompare is set and returns at least one value;
+            Dim converted_values = values
+            ' _values changes only when at least one value remains (after MinMaxCompare, if set);
             ' otherwise the previously stored base values are kept.
             If Not IsNothing(MinMaxCompare) Then converted_values = MinMaxCompare.Compare(values)
             If Not IsNothing(converted_values) AndAlso converted_values.Count > 0 Then
