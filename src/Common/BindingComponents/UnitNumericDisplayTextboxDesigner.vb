@@ -20,7 +20,7 @@ Namespace Common.BindingComponents
                 If (Not (tb Is Nothing)) Then
                     If Not tb.NumericTextBox Is Nothing Then
                         snap_lines.Add(New SnapLine(SnapLineType.Left, tb.NumericTextBox.Left, SnapLinePriority.Medium))
-                        snap_lines.Add(New SnapLine(SnapLineType.Left, tb.NumericTextBox.Right, SnapLinePriority.Medium))
+                        snap_lines.Add(New SnapLine(SnapLineType.Right, tb.NumericTextBox.Right, SnapLinePriority.Medium))
 
                         snap_lines.Add(New SnapLine(SnapLineType.Top, tb.NumericTextBox.Top, SnapLinePriority.Medium))
 
