@@ -768,6 +768,7 @@ Partial Public Class AngularConverter
             angle = 0.0
             ' This reduces whole turns, for example 9π/4 becomes π/4.
             radians = radians Mod (2 * System.Math.PI)
+            If radians < 0 Then radians += 2 * System.Math.PI
 
             '2. Check if number is on the boundaries => no postfix,no half-scale
             If radians >= 0 AndAlso radians < System.Math.PI / 2 Then
@@ -895,6 +896,7 @@ Partial Public Class AngularConverter
         angle = 0.0
         ' This reduces whole turns before choosing the quadrant.
         radians = radians Mod (2 * System.Math.PI)
+        If radians < 0 Then radians += 2 * System.Math.PI
 
         If radians >= 0 AndAlso radians < System.Math.PI / 2 Then
             If radians = 0.0 Then
