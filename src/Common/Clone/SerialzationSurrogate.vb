@@ -16,34 +16,34 @@ Public NotInheritable Class SerialzationSurrogate
     Private nextSelector As ISurrogateSelector
 
     Sub GetObjectData(ByVal obj As Object, ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext) Implements System.Runtime.Serialization.ISerializationSurrogate.GetObjectData
-        ' GetFields does not return private fields declared on base classes, so those are not
+        ' Private fields declared on base classes are collected as well, so those are also
         ' copied.
-        Dim fields As FieldInfo() = obj.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim fields As List(Of FieldInfo) = Me.GetAllFields(obj.GetType())
         For Each FieldInfo As FieldInfo In fields
-            ' Strings, primitives, serializable types and other classes are written;
-            ' interface-typed fields and non-serializable structs are skipped.
+            ' Strings, primitives, serializable types, other classes, interface-typed fields
+            ' and structs are written.
             If Me.ValidType(FieldInfo.FieldType) Then
-                info.AddValue(FieldInfo.Name, FieldInfo.GetValue(obj))
-            ElseIf FieldInfo.FieldType.IsClass Then
-                info.AddValue(FieldInfo.Name, FieldInfo.GetValue(obj))
+                info.AddValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.GetValue(obj))
+            ElseIf FieldInfo.FieldType.IsClass OrElse FieldInfo.FieldType.IsInterface OrElse FieldInfo.FieldType.IsValueType Then
+                info.AddValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.GetValue(obj))
             End If
         Next
     End Sub
 
     Function SetObjectData(ByVal obj As Object, ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext, ByVal selector As System.Runtime.Serialization.ISurrogateSelector) As Object Implements System.Runtime.Serialization.ISerializationSurrogate.SetObjectData
-        Dim fields As FieldInfo() = obj.GetType().GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        Dim fields As List(Of FieldInfo) = Me.GetAllFields(obj.GetType())
         For Each FieldInfo As FieldInfo In fields
             ' Must test fields exactly as GetObjectData does, or GetValue fails for a name that
             ' was never written.
             If Me.ValidType(FieldInfo.FieldType) Then
                 If Me.IsGenericList(FieldInfo.FieldType) Then
                     Dim argT As System.Type = FieldInfo.FieldType.GetGenericArguments()(0)
-                    FieldInfo.SetValue(obj, info.GetValue(FieldInfo.Name, argT))
+                    FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
                 Else
-                    FieldInfo.SetValue(obj, info.GetValue(FieldInfo.Name, FieldInfo.FieldType))
+                    FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
                 End If
-            ElseIf FieldInfo.FieldType.IsClass Then
-                FieldInfo.SetValue(obj, info.GetValue(FieldInfo.Name, FieldInfo.FieldType))
+            ElseIf FieldInfo.FieldType.IsClass OrElse FieldInfo.FieldType.IsInterface OrElse FieldInfo.FieldType.IsValueType Then
+                FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
             End If
         Next
         ' The passed-in instance is filled in place and returned.
@@ -67,6 +67,25 @@ Public NotInheritable Class SerialzationSurrogate
     Private Function IsGenericList(ByVal type As Type) As Boolean
         ' Matches only List(Of T) itself, not derived classes or other collections.
         Return type.IsGenericType AndAlso type.GetGenericTypeDefinition() Is GetType(List(Of ))
+    End Function
+
+    Private Function GetAllFields(ByVal type As Type) As List(Of FieldInfo)
+        Dim result As New List(Of FieldInfo)(type.GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public))
+        Dim baseType As Type = type.BaseType
+        While baseType IsNot Nothing
+            For Each f As FieldInfo In baseType.GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly)
+                If f.IsPrivate Then result.Add(f)
+            Next
+            baseType = baseType.BaseType
+        End While
+        Return result
+    End Function
+
+    Private Function FieldKey(ByVal type As Type, ByVal field As FieldInfo) As String
+        If field.IsPrivate AndAlso field.DeclaringType IsNot type Then
+            Return field.DeclaringType.FullName & "+" & field.Name
+        End If
+        Return field.Name
     End Function
 
     Sub ChainSelector(ByVal selector As System.Runtime.Serialization.ISurrogateSelector) Implements System.Runtime.Serialization.ISurrogateSelector.ChainSelector
