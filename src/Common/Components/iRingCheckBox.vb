@@ -123,7 +123,9 @@ Partial Public NotInheritable Class iRingCheckBox
 
                 g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
-                g.DrawLines(New Pen(ForeColor, _thickness), _checkmarkCoordinates)
+                Using checkPen As New Pen(ForeColor, _thickness)
+                    g.DrawLines(checkPen, _checkmarkCoordinates)
+                End Using
         End Select
     End Sub
 
