@@ -373,7 +373,7 @@ Partial Public Class AttenuationLine
             ' free-face SD.
             .KValue = AttenuationCalculations.getK(.BValue, Pressure.Convert(FreeFaceStress, Pressure.unit.megaPascal, Pressure.unit.Pascal), FreeFace)
 
-            .BoreholeWallIntercept = .getStressAt(SDBoreholeWall)
+            .BoreholeWallIntercept = Pressure.Convert(.getStressAt(SDBoreholeWall), Pressure.unit.megaPascal, Pressure.unit.gigaPascal)
             .SDBoreholeWall = SDBoreholeWall
             .FreeFace = FreeFace
 
