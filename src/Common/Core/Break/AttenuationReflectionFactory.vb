@@ -28,6 +28,7 @@ Public Class AttenuationReflectionFactory
         If explosive Is Nothing Then Return Nothing
         If rock Is Nothing Then Return Nothing
         If explosive.LoadedDiameter < explosive.SourceExplosive.CriticalDiameter Then Return Nothing
+        If attenuation_slope.isNanOrZero Then Return Nothing
         ' AndAlso binds tighter than OrElse, so the custom stress has to be positive only when
         ' useCustomStress is set.
         If pattern.HoleDiameter.isNanOrLessThanOrEqualToZero OrElse
