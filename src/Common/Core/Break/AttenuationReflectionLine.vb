@@ -68,10 +68,11 @@ Namespace Common.Core.Break
 			End Get
 			Set(value As AttenuationLine)
 				' The value must not be Nothing, because Equals is called on it. Replacing the
-				' curve rewires the WithEvents handler but does not rebuild ReflectionCurve. That
-				' happens only on later B, K or FreeFace changes.
+				' curve rewires the WithEvents handler and rebuilds ReflectionCurve, which is
+				' also rebuilt on later B, K or FreeFace changes.
 				If value.Equals(_DefaultCurve) Then Return
 				_DefaultCurve = value
+				UpdateReflectionCurve()
 				OnPropertyChanged(PI_DEFAULT_CURVE)
 			End Set
 		End Property
@@ -327,11 +328,9 @@ Namespace Common.Core.Break
 				Case AttenuationReflectionLine.PI_SCS_INTERSECT
 					If DefaultCurve.KValue <= 0 OrElse DefaultCurve.BValue <= 0 OrElse strength = 0 Then
 						SCSIntersect = 0
-					End If
-
 					' Without a usable free face or reflection curve, only the direct curve is
 					' used. Otherwise the smaller of the two SD values at this strength is taken.
-					If DefaultCurve.FreeFace <= 0 OrElse _
+					ElseIf DefaultCurve.FreeFace <= 0 OrElse _
 						ReflectionCurve.KValue <= 0 Then
 						SCSIntersect = DefaultCurve.getSDAt(strength)
 					Else
@@ -355,8 +354,7 @@ Namespace Common.Core.Break
 				Case AttenuationReflectionLine.PI_DCS_INTERSECT
 					If DefaultCurve.KValue <= 0 OrElse DefaultCurve.BValue <= 0 OrElse strength = 0 Then
 						DCSIntersect = 0
-					End If
-					If DefaultCurve.FreeFace <= 0 OrElse _
+					ElseIf DefaultCurve.FreeFace <= 0 OrElse _
 						ReflectionCurve.KValue <= 0 Then
 						DCSIntersect = DefaultCurve.getSDAt(strength)
 					Else
@@ -376,9 +374,7 @@ Namespace Common.Core.Break
 				Case AttenuationReflectionLine.PI_STS_INTERSECT
 					If DefaultCurve.KValue <= 0 OrElse DefaultCurve.BValue <= 0 OrElse strength = 0 Then
 						STSIntersect = 0
-					End If
-
-					If DefaultCurve.FreeFace <= 0 OrElse _
+					ElseIf DefaultCurve.FreeFace <= 0 OrElse _
 						ReflectionCurve.KValue <= 0 Then
 						STSIntersect = DefaultCurve.getSDAt(strength)
 					Else
@@ -400,8 +396,7 @@ Namespace Common.Core.Break
 				Case AttenuationReflectionLine.PI_DTS_INTERSECT
 					If DefaultCurve.KValue <= 0 OrElse DefaultCurve.BValue <= 0 OrElse strength = 0 Then
 						DTSIntersect = 0
-					End If
-					If DefaultCurve.FreeFace <= 0 OrElse _
+					ElseIf DefaultCurve.FreeFace <= 0 OrElse _
 						ReflectionCurve.KValue <= 0 Then
 						DTSIntersect = DefaultCurve.getSDAt(strength)
 					Else
@@ -528,7 +523,7 @@ Namespace Common.Core.Break
 				'DefaultCurve
 				DefaultCurve = New AttenuationLine(inputStream)
 				' ReflectionCurve is rebuilt from the loaded curve, not read from the stream.
-				_ReflectionCurve = DefaultCurve.Reflect()
+				_ReflectionCurve = If(DefaultCurve.Reflect(), New AttenuationLine())
 				NameTag = reader.ReadString()
 				' Intersects are restored through their fields, so no change events fire and the
 				' FromFreeFace distances are not recomputed.
