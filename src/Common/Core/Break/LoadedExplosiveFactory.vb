@@ -32,9 +32,9 @@ Public Class LoadedExplosiveFactory
 
         Dim builder As Explosive = explosive.JSONClone()
         Dim e As New LoadedExplosive(builder, charge_diameter)
-        ' Mid-range bulk energy is taken at the VOD for the charge diameter. The two custom
-        ' mid-range arguments are not read.
-        e.BulkInternalEnergyMidRange = builder.CalculateBulkInternalEnergy(builder.GetVOD(charge_diameter))
+        ' Mid-range bulk energy is taken at the VOD for the custom mid-range diameter when the
+        ' flag is set, otherwise at the VOD for the charge diameter.
+        e.BulkInternalEnergyMidRange = builder.CalculateBulkInternalEnergy(builder.GetVOD(If(useCustomMidRangeDiameter, customMidrangeDiameter, charge_diameter)))
         Return e
 
     End Function
@@ -53,7 +53,7 @@ Public Class LoadedExplosiveFactory
         ' Unlike the other overloads, this one can replace the pressures with a custom value.
         Dim builder As Explosive = explosive.JSONClone
         Dim e As New LoadedExplosive(builder, charge_diameter)
-        e.BulkInternalEnergyMidRange = builder.CalculateBulkInternalEnergy(builder.GetVOD(charge_diameter))
+        e.BulkInternalEnergyMidRange = builder.CalculateBulkInternalEnergy(builder.GetVOD(If(useCustomMidRangeDiameter, customMidrangeDiameter, charge_diameter)))
 
         ' Without the flag, DetonationPressure and ThermoChemicalPressure keep whatever the
         ' constructor set, and customDetonationPressure is ignored.
