@@ -221,8 +221,8 @@ Public NotInheritable Class BreakCalculations
             EInternal < 0 OrElse EInternalMidRange < 0 OrElse BreakRate < 0 Then
             Return Double.NaN
         End If
-        'If DynamicTensileStrength Is Zero, Or EInternalMidRange, DecayFactorDynamicPoissonsRatioIndex Or DecayFactor Is Zero, return NaN
-        If DynamicTensileStrength = 0.0 OrElse EInternalMidRange = 0.0 OrElse DecayFactorDynamicPoissonsRatioIndex = 0.0 OrElse
+        'If DynamicTensileStrength Or StaticTensileStrength Is Zero, Or EInternalMidRange, DecayFactorDynamicPoissonsRatioIndex Or DecayFactor Is Zero, return NaN
+        If DynamicTensileStrength = 0.0 OrElse StaticTensileStrength = 0.0 OrElse EInternalMidRange = 0.0 OrElse DecayFactorDynamicPoissonsRatioIndex = 0.0 OrElse
             DecayFactor = 0.0 Then
             Return Double.NaN
         End If
@@ -308,9 +308,9 @@ Public NotInheritable Class BreakCalculations
     Public Shared Function CalculatePatternSpacing(ByVal patternBreakRadius As Double,
                                                    ByVal SBRatio As Double) As Double
 
-        ' This is the same expression as CalculateEquivalentPatternBurden. Example: R = 1 and
-        ' SBRatio 1.25 give ≈ 1.585.
-        Return System.Math.Sqrt(System.Math.PI * patternBreakRadius ^ 2 / SBRatio)
+        ' With SBRatio = S/B, a pattern S × B = S²/SBRatio covering πR² needs S = √(πR²·SBRatio).
+        ' Example: R = 1 and SBRatio 1.25 give ≈ 1.982.
+        Return System.Math.Sqrt(System.Math.PI * patternBreakRadius ^ 2 * SBRatio)
     End Function
 
     Public Shared Function CalculatePatternBurden(ByVal PatternSpacing As Double,
