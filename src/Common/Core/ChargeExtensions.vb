@@ -63,7 +63,7 @@ Public Module ChargeExtensions
     Else
       max_toe = other_charges_below.Min(Function(other) other.From) - min_distance_between_charges
     End If
-    If max_toe - min_toe < minimum_charge_length Then Return Nothing
+    If max_toe < min_toe Then Return Nothing
     Return New Tuple(Of Double, Double)(min_toe, max_toe)
   End Function
 
@@ -78,7 +78,7 @@ Public Module ChargeExtensions
     Else
       min_toe = other_charges_above.Max(Function(other) other.To) + min_distance_between_charges
     End If
-    If max_toe - min_toe < minimum_charge_length Then Return Nothing
+    If max_toe < min_toe Then Return Nothing
     Return New Tuple(Of Double, Double)(min_toe, max_toe)
   End Function
 
