@@ -130,7 +130,7 @@ Partial Public Class DetonatorDelay
 
         Dim tempDelayNumber As Double = Me.DelayNumber
         ' Combines the same three fields that Equals compares, so equal instances hash alike.
-        returnValue = tempDelayNumber.GetHashCode Xor Me.DelayTime.GetHashCode Xor Me.Comment.GetHashCode
+        returnValue = tempDelayNumber.GetHashCode Xor Me.DelayTime.GetHashCode Xor If(Me.Comment Is Nothing, 0, StringComparer.CurrentCulture.GetHashCode(Me.Comment))
 
         Return returnValue
     End Function
@@ -174,9 +174,8 @@ Partial Public Class DetonatorDelay
         With writer
             .Write(Me.deliInternalDelayNumber)
             .Write(Me.iInternalDelayTime)
-            ' BinaryWriter.Write(String) throws on Nothing, so Comment must be set before writing,
-            ' cloning or Reset.
-            .Write(Me.sInternalComment)
+            ' A Nothing comment is written as an empty one, so it reads back as "".
+            .Write(If(Me.sInternalComment, String.Empty))
         End With
     End Sub
 
