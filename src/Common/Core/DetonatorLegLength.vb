@@ -174,8 +174,8 @@ Partial Public Class DetonatorLegLength
 
         length = Me.LegLength
         result = length.GetHashCode Xor _
-                    Me.Comment.GetHashCode Xor _
-                    Me.Color.GetHashCode
+                    StringComparer.CurrentCulture.GetHashCode(If(Me.Comment, String.Empty)) Xor _
+                    Me.Color.ToArgb.GetHashCode
         Return result
     End Function
 
@@ -228,8 +228,8 @@ Partial Public Class DetonatorLegLength
         With writer
             .Write(Me._legLength)
             .Write(0.0#) 'Dummy
-            ' BinaryWriter rejects a Nothing string, so Comment must be set before Write or Clone.
-            .Write(Me._comment)
+            ' A Nothing comment is written as an empty one, so it reads back as "".
+            .Write(If(Me._comment, String.Empty))
             .Write(Me._color)
         End With
     End Sub
