@@ -647,6 +647,8 @@ Namespace Common.Core
                 End If
 
                 Dim isEqual As Boolean = Me.PivotPointHeight = other.PivotPointHeight _
+                                AndAlso Me.PivotPlaneDistance = other.PivotPlaneDistance _
+                                AndAlso Me.PivotRegionType = other.PivotRegionType _
                                 AndAlso Me.MastLength = other.MastLength _
                                 AndAlso Me.MastWidth = other.MastWidth _
                                 AndAlso Me.MastRockDrillLength = other.MastRockDrillLength _
@@ -686,9 +688,8 @@ Namespace Common.Core
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Dim result As Integer = Me.DrillRigID.GetHashCode() _
-            Xor Me.Name.GetHashCode() _
-            Xor Me.Manufacturer.GetHashCode() _
+            Dim result As Integer = System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Name, String.Empty)) _
+            Xor System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Manufacturer, String.Empty)) _
             Xor Me.Width.GetHashCode() _
             Xor Me.Height.GetHashCode() _
             Xor Me.Length.GetHashCode() _
@@ -707,15 +708,12 @@ Namespace Common.Core
             Xor Me.MaximumHoleLength.GetHashCode() _
             Xor Me.RodLength.GetHashCode() _
             Xor Me.RodCarouselCapacity.GetHashCode() _
-            Xor Me.Comments.GetHashCode() _
+            Xor System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Comments, String.Empty)) _
             Xor Me.IREDESTransformation.GetHashCode()
 
-            If Me.RotationAngularConvention IsNot Nothing Then _
-            result = result Xor Me.RotationAngularConvention.GetHashCode()
-            If Me.DumpAngularConvention IsNot Nothing Then _
-            result = result Xor Me.DumpAngularConvention.GetHashCode()
+            ' The converters are left out: a rig without one equals a rig with any.
             If Me.AvailableHoleDiameters IsNot Nothing Then _
-            result = result Xor Me.AvailableHoleDiameters.GetHashCode()
+            result = result Xor Me.AvailableHoleDiameters.Count.GetHashCode()
 
             Return result
         End Function
@@ -878,7 +876,8 @@ Namespace Common.Core
                     Me._useFixedPivots = .ReadBoolean()
                     Dim lengths As Integer = .ReadInt32()
                     ' Each entry is a point followed by a hole count, the same pairs Write emits.
-                    ' A count of 0 assigns nothing to _fixedPivots.
+                    ' A count of 0 leaves _fixedPivots as Nothing.
+                    Me._fixedPivots = Nothing
                     If lengths > 0 Then
                         Me._fixedPivots = New Generic.List(Of Pivot)
                         For index = 1 To lengths
