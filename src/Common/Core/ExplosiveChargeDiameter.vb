@@ -95,6 +95,9 @@ Partial Public Class ExplosiveChargeDiameter
             ' assigning an equal copy counts as a change.
             Dim Equal As Boolean = (_velocitiesDataset Is value)
             If Not Equal
+                If _velocitiesDataset IsNot Nothing
+                    RemoveHandler _velocitiesDataset.PropertyChanged, AddressOf HandleDetonationVelocityPropertyChanged
+                End If
                 _velocitiesDataset = value
                 If _velocitiesDataset IsNot Nothing
                     AddHandler _velocitiesDataset.PropertyChanged, AddressOf HandleDetonationVelocityPropertyChanged
@@ -260,7 +263,7 @@ Partial Public Class ExplosiveChargeDiameter
 
         ' GUID is not compared, and the data set is compared only through its representative
         ' value. Changes to either of these alone do not make the object dirty.
-        result = (ExplosiveChargeDiameterID = other.ExplosiveChargeDiameterID) AndAlso (ChargeDiameter = other.ChargeDiameter) AndAlso (DetonationVelocity = other.DetonationVelocity) AndAlso (ReactionExtent = other.ReactionExtent) AndAlso (DetonationPressure = other.DetonationPressure) AndAlso (PackageCaseWeight = other.PackageCaseWeight) AndAlso
+        result = (ExplosiveChargeDiameterID = other.ExplosiveChargeDiameterID) AndAlso (ChargeDiameter = other.ChargeDiameter) AndAlso (DetonationVelocity.Equals(other.DetonationVelocity)) AndAlso (ReactionExtent = other.ReactionExtent) AndAlso (DetonationPressure = other.DetonationPressure) AndAlso (PackageCaseWeight = other.PackageCaseWeight) AndAlso
             ((PackageUnitsPerCase = other.PackageUnitsPerCase) AndAlso (PackageUnitLength = other.PackageUnitLength) AndAlso (PackageUnitWeight = other.PackageUnitWeight)) AndAlso
             (String.Compare(PackageType, other.PackageType) = 0) AndAlso (BulkContainerWeight = other.BulkContainerWeight) AndAlso
             (String.Compare(DataSource, other.DataSource) = 0)
@@ -346,7 +349,8 @@ Partial Public Class ExplosiveChargeDiameter
             If fileVersion >= 4 Then
                 ' Present only from version 4: a flag, then the data set itself. When the flag is
                 ' set, this data set replaces the one built from the single velocity above.
-                If r.ReadBoolean Then _velocitiesDataset = New AnnotatedDataSet(inputStream)
+                ' When it is not set, the object has no data set.
+                If r.ReadBoolean Then DetonationVelocityDataSet = New AnnotatedDataSet(inputStream) Else DetonationVelocityDataSet = Nothing
             End If
         End With
     End Sub
