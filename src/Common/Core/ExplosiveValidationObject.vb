@@ -43,7 +43,7 @@ Public Class ExplosiveValidationObject
     If containsInvalidFields Then Return getErrorMessage(explosive)
 
     'Empty fields
-    If ContainsEmptyValues(explosive) Then Return getEmptyValuesMessage(explosive)
+    If showWarnings AndAlso ContainsEmptyValues(explosive) Then Return getEmptyValuesMessage(explosive)
 
     Return String.Empty
 
