@@ -518,7 +518,7 @@ Namespace Common.Core
                 ' the hole is planned to be longer and surveyed to be shorter
                 Dim chargesToRemove As New List(Of Charge)
                 For Each ch As Charge In _backupCharges
-                    If ch.From > surveyedLine.Length Then
+                    If ch.From >= surveyedLine.Length Then
                         'remove this charge
                         chargesToRemove.Add(ch)
                     ElseIf (ch.From < surveyedLine.Length) AndAlso (ch.To > surveyedLine.Length) Then
