@@ -62,6 +62,7 @@ Public Class HoleDiameter
 
     Public Function Clone() As HoleDiameter
         Dim newHoleDiameter As HoleDiameter = CType(Me.MemberwiseClone(), HoleDiameter)
+        newHoleDiameter.PropertyChangedEvent = Nothing
 
         Return newHoleDiameter
     End Function
