@@ -397,7 +397,7 @@ Public Module HoleExtensions
         '-- Check if the times can be converted.
         If sec_list Is Nothing OrElse sec_list.Count = 0 Then Return New List(Of Double)
         ' Values are converted from seconds to milliseconds, for example 0.025 to 25.
-        Return sec_list.Select(Function(d) to_ms_converter.ConvertFromBase(d)).ToList
+        Return sec_list.Select(Function(d) System.Math.Round(to_ms_converter.ConvertFromBase(d), digits)).ToList
     End Function
     ''' <summary>
     ''' Returns a list of all priming points in a hole.
