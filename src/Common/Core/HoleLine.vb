@@ -187,7 +187,7 @@ Namespace Common.Core
             Return System.Math.Abs(hole1.Length - hole2.Length)
         End Function
 
-        Public Shared Shadows Function Equals(obj1 As Object, obj2 As Object) As Boolean
+        Public Shared Overloads Function Equals(obj1 As Object, obj2 As Object) As Boolean
             If obj1 Is Nothing OrElse obj2 Is Nothing Then Return False
             Dim typedObj1 = TryCast(obj1, HoleLine)
             If typedObj1 Is Nothing Then Return False
@@ -203,7 +203,7 @@ Namespace Common.Core
             If (typedObj1.Comments Is Nothing) <> (typedObj2.Comments Is Nothing) AndAlso
                 Not (String.IsNullOrEmpty(typedObj1.Comments) AndAlso String.IsNullOrEmpty(typedObj2.Comments)) Then
                 Return False
-            ElseIf typedObj1.Comments?.Equals(typedObj2.Comments) = False Then
+            ElseIf String.Equals(If(typedObj1.Comments, String.Empty), If(typedObj2.Comments, String.Empty)) = False Then
                 Return False
             End If
             ' Radii within 0.00001 of each other count as equal.
@@ -222,7 +222,7 @@ Namespace Common.Core
             End If
             Return True
         End Function
-        Public Shadows Function Equals(other As Object) As Boolean
+        Public Overloads Overrides Function Equals(other As Object) As Boolean
             Dim otherCast = TryCast(other, HoleLine)
             If otherCast Is Nothing Then Return False
             Return Equals(Me, other)
