@@ -111,7 +111,7 @@ Namespace Common.Core
             'Pivot point was introduced in serialization version 1.
             If version >= 1 Then
                 If reader.ReadBoolean() Then
-                    Dim pivot = reader.ReadPoint3()
+                    h.PivotPoint = reader.ReadPoint3()
                 End If
 
                 Dim numberOfCharges = reader.ReadInt32()
