@@ -179,7 +179,10 @@ Namespace Common.Core
                 ' merges the limits on both sides of it into their midpoint. For example, breaks
                 ' 2, 4, 6 with position 1 removed become 3, 6.
                 Dim idx As Integer = _entries.IndexOf(entry)
-                If idx = 0 Then
+                If idx = 0 AndAlso breaks.Count = 0 Then
+                    'only entry, it stays
+                    Continue For
+                ElseIf idx = 0 Then
                     'first
                     breaks.RemoveAt(0)
                 ElseIf idx > 0 AndAlso idx < breaks.Count Then
@@ -190,9 +193,8 @@ Namespace Common.Core
                     'last
                     breaks.RemoveAt(idx - 1)
                 ElseIf idx = -1 Then
-                    ' This ends the whole method at once. Earlier removals stay done and the
-                    ' renumbering below is skipped.
-                    Return
+                    ' This entry is skipped and the loop goes on with the next one.
+                    Continue For
                 End If
                 _entries.RemoveAt(idx)
             Next
@@ -310,8 +312,8 @@ Namespace Common.Core
             writer.Write(1)
 
 
-            writer.Write(Me._id)
-            writer.Write(Me._description)
+            writer.Write(If(Me._id, String.Empty))
+            writer.Write(If(Me._description, String.Empty))
             writer.Write(Me._preview)
             writer.Write(Me._thumbnail)
             'Eintrage
@@ -325,7 +327,7 @@ Namespace Common.Core
             ' Each record must keep the order Read uses: description, line colour, fill colour,
             ' width, and dash style as an Int32.
             For Each entry In _entries
-                writer.Write(entry.Description)
+                writer.Write(If(entry.Description, String.Empty))
                 writer.Write(entry.LineColor)
                 writer.Write(entry.FillColor)
                 writer.Write(entry.LineWidth)
