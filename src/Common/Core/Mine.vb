@@ -340,16 +340,21 @@ Namespace Common.Core
         Public Overrides Function GetHashCode() As Integer
             Dim val As Integer = 0
 
-            If Contacts IsNot Nothing Then val = val Xor Contacts.GetHashCode
-            If Locations IsNot Nothing Then val = val Xor Locations.GetHashCode
+            If Contacts IsNot Nothing Then val = val Xor Contacts.Count
+            If Locations IsNot Nothing Then val = val Xor (Locations.Count << 8)
 
-            Return val Xor MineID.GetHashCode Xor _
-                Name.GetHashCode Xor _
-                Address.GetHashCode Xor _
-                City.GetHashCode Xor _
-                Province.GetHashCode Xor _
-                Country.GetHashCode Xor _
-                PostalCode.GetHashCode
+            Return val Xor _
+                TextHash(Name) Xor _
+                TextHash(Address) Xor _
+                TextHash(City) Xor _
+                TextHash(Province) Xor _
+                TextHash(Country) Xor _
+                TextHash(PostalCode)
+        End Function
+
+        Private Shared Function TextHash(ByVal text As String) As Integer
+            If text Is Nothing Then Return 0
+            Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(text)
         End Function
 
         Public Function CloneImplementation() As Object Implements System.ICloneable.Clone
