@@ -317,7 +317,12 @@ Namespace Common.Core
         ''' Override of Object.GetHashCode; combines the hash codes of the contact's values.
         ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Return MineContactID.GetHashCode() Xor Name.GetHashCode() Xor Title.GetHashCode() Xor Phone.GetHashCode() Xor Mobile.GetHashCode() Xor Fax.GetHashCode() Xor Email.GetHashCode()
+            Return HashOf(Name) Xor HashOf(Title) Xor HashOf(Phone) Xor HashOf(Mobile) Xor HashOf(Fax) Xor HashOf(Email)
+        End Function
+
+        Private Shared Function HashOf(ByVal value As String) As Integer
+            If value Is Nothing Then Return 0
+            Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
         End Function
 
 #End Region
