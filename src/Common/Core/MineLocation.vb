@@ -167,7 +167,8 @@ Partial Public Class MineLocation
     Public Function IsDirty() As Boolean Implements Interfaces.IDirty.IsDirty
         ' Before the first Reset, cleaned_ is Nothing and Equals returns False, so IsDirty reports
         ' True.
-        Return Me.Equals(cleaned_) = False
+        Return Me.Equals(cleaned_) = False OrElse _
+               String.Compare(Me.Division, cleaned_.Division, StringComparison.CurrentCultureIgnoreCase) <> 0
     End Function
 
     Public Sub Reset() Implements Interfaces.IDirty.Reset
@@ -257,8 +258,8 @@ Partial Public Class MineLocation
 
         Dim cmp = StringComparison.CurrentCultureIgnoreCase
         ' This compares only the six text fields, ignoring case under the current culture.
-        ' MineLocationID, Division, GUID and MineID are left out, so changing only those keeps
-        ' IsDirty False.
+        ' MineLocationID, Division, GUID and MineID are left out; IsDirty checks Division
+        ' separately, so changing only the others keeps IsDirty False.
         Return (String.Compare(Me.Name, other.Name, cmp) = 0 AndAlso _
                 String.Compare(Me.MineLevel, other.MineLevel, cmp) = 0 AndAlso _
                 String.Compare(Me.OreBody, other.OreBody, cmp) = 0 AndAlso _
@@ -275,13 +276,17 @@ Partial Public Class MineLocation
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return Me.MineLocationID.GetHashCode Xor _
-               Me.Name.GetHashCode Xor _
-               Me.MineLevel.GetHashCode Xor _
-               Me.OreBody.GetHashCode Xor _
-               Me.Workplace.GetHashCode Xor _
-               Me.Stope.GetHashCode Xor _
-               Me.Comment.GetHashCode
+        Return HashText(Me.Name) Xor _
+               HashText(Me.MineLevel) Xor _
+               HashText(Me.OreBody) Xor _
+               HashText(Me.Workplace) Xor _
+               HashText(Me.Stope) Xor _
+               HashText(Me.Comment)
+    End Function
+
+    Private Shared Function HashText(ByVal value As String) As Integer
+        If value Is Nothing Then Return 0
+        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
     End Function
 
 #End Region
@@ -324,16 +329,16 @@ Partial Public Class MineLocation
         ' block in Read.
         w.Write(version_)   ' Version
         With w
-            ' BinaryWriter.Write(String) throws on Nothing, so every string field must be set
-            ' before Write, Clone or Reset is called. MineID and cleaned_ are not written.
+            ' A string field that is Nothing is written as "", so it reads back as "". MineID and
+            ' cleaned_ are not written.
             .Write(Me.MineLocationID_)
-            .Write(Me.Name_)
-            .Write(Me.MineLevel_)
-            .Write(Me.OreBody_)
-            .Write(Me.Workplace_)
-            .Write(Me.Stope_)
-            .Write(Me.Comment_)
-            .Write(Me.Division_)
+            .Write(If(Me.Name_, String.Empty))
+            .Write(If(Me.MineLevel_, String.Empty))
+            .Write(If(Me.OreBody_, String.Empty))
+            .Write(If(Me.Workplace_, String.Empty))
+            .Write(If(Me.Stope_, String.Empty))
+            .Write(If(Me.Comment_, String.Empty))
+            .Write(If(Me.Division_, String.Empty))
             .Write(Me.GUID_)
         End With
     End Sub
