@@ -432,7 +432,7 @@ Partial Public Class Primer
         Return Not Me.Equals(mStartObject)
     End Function
     ''' <summary>
-    ''' Takes a snapshot through Clone, so Write's preconditions apply here too.
+    ''' Takes a snapshot through Clone, so a text that is Nothing is held as "" in the snapshot.
     ''' </summary>
     Public Sub Reset() Implements Interfaces.IDirty.Reset
         mStartObject = Me.Clone
@@ -508,26 +508,24 @@ Partial Public Class Primer
         Dim result As Integer
 
         result = _
-            PrimerID.GetHashCode Xor _
-            ID.GetHashCode Xor _
-            PrimerType.GetHashCode Xor _
-            MiningMethod.GetHashCode Xor _
-            Datasource.GetHashCode Xor _
-            Comments.GetHashCode Xor _
-            Diameter.GetHashCode Xor _
-            Length.GetHashCode Xor _
+            HashOf(ID) Xor _
+            HashOf(PrimerType) Xor _
+            HashOf(MiningMethod) Xor _
+            HashOf(Datasource) Xor _
+            HashOf(Comments) Xor _
             PrimacordTunnels.GetHashCode Xor _
             Capwells.GetHashCode Xor _
-            FumeClass.GetHashCode Xor _
-            DetonatorSensitivity.GetHashCode Xor _
-            PrimacordSensitivity.GetHashCode Xor _
-            Density.GetHashCode Xor _
-            DetonationVelocity.GetHashCode Xor _
-            DetonationPressure.GetHashCode Xor _
-            UnitWeight.GetHashCode
+            HashOf(FumeClass) Xor _
+            HashOf(ManufacturerName) Xor _
+            Color.ToArgb.GetHashCode
 
         Return result
 
+    End Function
+
+    Private Shared Function HashOf(ByVal value As String) As Integer
+        If value Is Nothing Then Return 0
+        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
     End Function
 
 #End Region
@@ -608,9 +606,8 @@ Partial Public Class Primer
     End Sub
 
     ''' <summary>
-    ''' Always writes CURRENT_VERSION and its full field layout. The string fields go to
-    ''' BinaryWriter.Write(String), which throws ArgumentNullException on Nothing, so they must be
-    ''' set before saving or cloning.
+    ''' Always writes CURRENT_VERSION and its full field layout. A string field that is Nothing is
+    ''' written as an empty string, so it reads back as "".
     ''' </summary>
     Public Sub Write(ByVal outputStream As System.IO.Stream, ByVal saveAsReleaseVersion As iRing.Aegis.Base.Version) Implements IStreamable.Write
         Dim bw As System.IO.BinaryWriter
@@ -622,16 +619,16 @@ Partial Public Class Primer
                 ' Flag read by Read to decide whether a Supplier follows. False means none is
                 ' written.
                 .Write(CBool(False))
-                .Write(mName)
+                .Write(If(mName, String.Empty))
                 .Write(mPrimerID)
-                .Write(mPrimerType)
-                .Write(Datasource)
-                .Write(Comments)
+                .Write(If(mPrimerType, String.Empty))
+                .Write(If(Datasource, String.Empty))
+                .Write(If(Comments, String.Empty))
                 .Write(Diameter)
                 .Write(Length)
                 .Write(PrimacordTunnels)
                 .Write(Capwells)
-                .Write(FumeClass)
+                .Write(If(FumeClass, String.Empty))
                 .Write(DetonatorSensitivity)
                 .Write(PrimacordSensitivity)
                 .Write(Density)
@@ -641,17 +638,17 @@ Partial Public Class Primer
                 ' Placeholder for the double that Read discards, keeping the layout the same for
                 ' every version.
                 .Write(CType(0, Double))
-                .Write(mGUID)
+                .Write(If(mGUID, String.Empty))
                 .Write(Color)
 
                 ' With CURRENT_VERSION at 5 both guards hold. If the constant changes, the fields
                 ' written here must still match what Read expects for that version.
                 If CURRENT_VERSION > 3 Then
-                    .Write(ManufacturerName)
+                    .Write(If(ManufacturerName, String.Empty))
                 End If
 
                 If CURRENT_VERSION > 4 Then
-                    .Write(MiningMethod)
+                    .Write(If(MiningMethod, String.Empty))
                 End If
             End With
         End With
@@ -676,7 +673,7 @@ Partial Public Class Primer
             other = TryCast(obj, Primer)
             If other Is Nothing Then
                 ' Nothing, or any non-Primer, sorts before this instance.
-                CompareTo = -1
+                CompareTo = 1
                 Exit Do
             End If
 
