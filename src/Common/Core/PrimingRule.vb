@@ -155,11 +155,11 @@ Namespace Common.Core
 
                 ' Fractional values are capped at the whole charge. A Ratio of 1.4 is stored as 1,
                 ' and a Percent of 150 is stored as 100.
-                If Me.Unit.GetType() Is GetType(Percent.Unit) AndAlso DirectCast(Me.Unit, Percent.Unit) = Percent.Unit.Ratio AndAlso value > 1 Then
+                If TypeOf Me.Unit Is Percent.Unit AndAlso DirectCast(Me.Unit, Percent.Unit) = Percent.Unit.Ratio AndAlso value > 1 Then
                     value = 1
                 End If
 
-                If Me.Unit.GetType() Is GetType(Percent.Unit) AndAlso DirectCast(Me.Unit, Percent.Unit) = Percent.Unit.Percent AndAlso value > 100 Then
+                If TypeOf Me.Unit Is Percent.Unit AndAlso DirectCast(Me.Unit, Percent.Unit) = Percent.Unit.Percent AndAlso value > 100 Then
                     value = 100
                 End If
 
@@ -357,7 +357,8 @@ Namespace Common.Core
 
             ' Units are compared by enum type and then by numeric value. A Percent.Unit and a
             ' Length.Unit that share a number are still different.
-            If Unit.GetType IsNot pr.Unit.GetType OrElse Convert.ToInt32(Unit) <> Convert.ToInt32(pr.Unit) Then Return False
+            If (Unit Is Nothing) <> (pr.Unit Is Nothing) Then Return False
+            If Unit IsNot Nothing AndAlso (Unit.GetType IsNot pr.Unit.GetType OrElse Convert.ToInt32(Unit) <> Convert.ToInt32(pr.Unit)) Then Return False
 
             If Me.Enabled <> pr.Enabled OrElse
                Me.ReferencePoint <> pr.ReferencePoint Then Return False
