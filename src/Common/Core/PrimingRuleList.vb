@@ -35,10 +35,12 @@ Public Class PrimingRuleList
             Dim other = DirectCast(obj, PrimingRuleList)
 
             ' A count mismatch ends the check before any per-position comparison.
-            If Not Me.Rules.Count = other.Rules.Count Then
+            Dim myCount As Integer = If(Me.Rules Is Nothing, 0, Me.Rules.Count)
+            Dim otherCount As Integer = If(other.Rules Is Nothing, 0, other.Rules.Count)
+            If Not myCount = otherCount Then
                 Return False
             Else
-                For rulePosition As Integer = 0 To Me.Rules.Count - 1 Step 1
+                For rulePosition As Integer = 0 To myCount - 1 Step 1
                     If Not Me.Rules(rulePosition).Equals(other.Rules(rulePosition)) Then
                         Return False
                     End If
