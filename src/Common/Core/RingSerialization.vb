@@ -29,7 +29,7 @@ Public Module RingSerialization
 
         ' A version that matches neither branch returns Nothing.
         If version <= 8 Then
-            ring = ReadFromStreamV8OrEarlier(inputStream, 8)
+            ring = ReadFromStreamV8OrEarlier(inputStream, version)
         ElseIf version = 9 OrElse version = 10 OrElse version = 11 OrElse version = CURRENT_VERSION Then
             ring = ReadV9toV12(inputStream, version)
         End If
