@@ -101,6 +101,9 @@ Partial Public Class Rock
     Public Const PI_DENSITY As String = "Density"
 
     Private WithEvents _DensityDataSet As AnnotatedDataSet
+    Private ReadOnly _DensityHandler As PropertyChangedEventHandler = AddressOf _DensityDataSet_PropertyChanged
+    Private ReadOnly _PWaveVelocityHandler As PropertyChangedEventHandler = AddressOf _PWaveVelocityDataSet_PropertyChanged
+    Private ReadOnly _SWaveVelocityHandler As PropertyChangedEventHandler = AddressOf _SWaveVelocityDataSet_PropertyChanged
 
     Public Const PI_DENSITYDATASET As String = "DensityDataSet"
     Public Const PI_SPECIFICDENSITY As String = "SpecificDensity"
@@ -465,11 +468,12 @@ Partial Public Class Rock
         End Get
         Set(value As AnnotatedDataSet)
             If _DensityDataSet Is value Then Exit Property
+            If _DensityDataSet IsNot Nothing Then RemoveHandler _DensityDataSet.PropertyChanged, _DensityHandler
             _DensityDataSet = value
             ' The handler lets edits inside the new data set raise notifications on this rock.
             ' Setting Nothing makes Density NaN.
             If _DensityDataSet IsNot Nothing Then
-                AddHandler _DensityDataSet.PropertyChanged, AddressOf _DensityDataSet_PropertyChanged
+                AddHandler _DensityDataSet.PropertyChanged, _DensityHandler
             End If
             ' Density and SpecificDensity are read through the data set, so both are announced
             ' along with it.
@@ -597,9 +601,10 @@ Partial Public Class Rock
         End Get
         Set(value As AnnotatedDataSet)
             If _PWaveVelocityDataSet Is value Then Exit Property
+            If _PWaveVelocityDataSet IsNot Nothing Then RemoveHandler _PWaveVelocityDataSet.PropertyChanged, _PWaveVelocityHandler
             _PWaveVelocityDataSet = value
             If _PWaveVelocityDataSet IsNot Nothing Then
-                AddHandler _PWaveVelocityDataSet.PropertyChanged, AddressOf _PWaveVelocityDataSet_PropertyChanged
+                AddHandler _PWaveVelocityDataSet.PropertyChanged, _PWaveVelocityHandler
             End If
             OnPropertyChanged(PI_PWAVEVELOCITYDATASET)
             OnPropertyChanged(PI_PWAVEVELOCITY)
@@ -627,9 +632,10 @@ Partial Public Class Rock
         Set(value As AnnotatedDataSet)
             If _SWaveVelocityDataSet Is value Then Exit Property
 
+            If _SWaveVelocityDataSet IsNot Nothing Then RemoveHandler _SWaveVelocityDataSet.PropertyChanged, _SWaveVelocityHandler
             _SWaveVelocityDataSet = value
             If _SWaveVelocityDataSet IsNot Nothing Then
-                AddHandler _SWaveVelocityDataSet.PropertyChanged, AddressOf _SWaveVelocityDataSet_PropertyChanged
+                AddHandler _SWaveVelocityDataSet.PropertyChanged, _SWaveVelocityHandler
             End If
             OnPropertyChanged(PI_SWAVEVELOCITYDATASET)
             OnPropertyChanged(PI_SWAVEVELOCITY)
@@ -1071,7 +1077,7 @@ Partial Public Class Rock
                 ' MineLocation and the data sets read from inputStream directly while br wraps the
                 ' same stream. Each nested record must therefore sit exactly between its flag and
                 ' the next field.
-                If br.ReadBoolean() Then _MineLocationID = New MineLocation(inputStream)
+                If br.ReadBoolean() Then _MineLocationID = New MineLocation(inputStream) Else _MineLocationID = Nothing
 
                 _OreID = .ReadInt32()
                 _Name = .ReadString()
@@ -1137,19 +1143,25 @@ Partial Public Class Rock
             End If
 
             ' Version 8 added full data sets. When a flag is True, the set read here replaces the
-            ' one-element set built above. When it is False, the one-element set stays.
+            ' one-element set built above. When it is False, the data set is cleared.
             If streamVersion >= 8 Then
                 If br.ReadBoolean() Then
                     DensityDataSet = New AnnotatedDataSet(inputStream)
+                Else
+                    DensityDataSet = Nothing
                 End If
 
                 If br.ReadBoolean() Then
                     PWaveVelocityDataSet = New AnnotatedDataSet(inputStream)
+                Else
+                    PWaveVelocityDataSet = Nothing
                 End If
 
                 Dim hasSWaveDataSet = br.ReadBoolean()
                 If hasSWaveDataSet Then
                     SWaveVelocityDataSet = New AnnotatedDataSet(inputStream)
+                Else
+                    SWaveVelocityDataSet = Nothing
                 End If
             End If
 
@@ -1241,10 +1253,10 @@ Partial Public Class Rock
             .Write(_MineLocationID IsNot Nothing)
             If _MineLocationID IsNot Nothing Then _MineLocationID.Write(outputStream, saveAsReleaseVersion)
             .Write(_OreID)
-            .Write(_Name)
-            .Write(_RockType)
-            .Write(_DataSource)
-            .Write(_Comments)
+            .Write(If(_Name, String.Empty))
+            .Write(If(_RockType, String.Empty))
+            .Write(If(_DataSource, String.Empty))
+            .Write(If(_Comments, String.Empty))
             .Write(_RMStopeWidth)
             .Write(_RMStopeHeight)
             .Write(_RMSubLevelHeight)
@@ -1271,13 +1283,13 @@ Partial Public Class Rock
             .Write(_RQD)
             .Write(_JRC)
             .Write(_InsituBlockSizeVariance)
-            .Write(_MineLocation)
-            .Write(_OreBody)
-            .Write(_Level)
-            .Write(_GUID)
+            .Write(If(_MineLocation, String.Empty))
+            .Write(If(_OreBody, String.Empty))
+            .Write(If(_Level, String.Empty))
+            .Write(If(_GUID, String.Empty))
             .Write(_AttenuationYIntercept)
             .Write(_AttenuationSlope)
-            .Write(_RockAlias)
+            .Write(If(_RockAlias, String.Empty))
             .Write(_AttenuationIsPointBlastType)
 
             .Write(_DensityDataSet IsNot Nothing)
