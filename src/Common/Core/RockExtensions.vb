@@ -13,10 +13,10 @@ Public Module RockExtensions
 #Region "RMR"
     <Extension>
     Public Function isRMRValid(rock As Rock) As Boolean
-        ' A missing rock counts as invalid here, while the other validity checks in this module
-        ' treat it as valid.
+        ' A missing rock counts as valid here, as it does in the other validity checks in this
+        ' module.
         If rock Is Nothing Then
-            Return False
+            Return True
         End If
 
         ' Values at or below 0.001 are rejected, so 0.0005 fails and 0.002 passes. The upper bound
