@@ -609,7 +609,7 @@ Namespace Common.Core
                 errorMessage = GR.Message.Output.STS_invalid_input_has_to_be_equal_or_larger_than_zero
                 rval = New Common.String.Message(errorMessage, Common.String.Message.MessageType.Err)
             ElseIf value.isNanOrZero Then
-                errorMessage = GR.Message.Output.Density_invalid_input
+                errorMessage = GR.Message.Output.STS_invalid_input_has_to_be_equal_or_larger_than_zero
                 rval = New Common.String.Message(errorMessage, Common.String.Message.MessageType.Err)
             Else
                 rval = New Common.String.Message(errorMessage, Common.String.Message.MessageType.None)
