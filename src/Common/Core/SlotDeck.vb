@@ -179,7 +179,7 @@ Namespace Common.Core
             ' -1 is accepted so that every charge can be set to the same value BlastId returns for
             ' "mixed".
             If id < -1 Then
-                Throw New ArgumentOutOfRangeException("Blast ID cannot be less than -1")
+                Throw New ArgumentOutOfRangeException(NameOf(id), id, "Blast ID cannot be less than -1")
             End If
             For Each charge In Me.Charges
                 charge.BlastId = id
