@@ -615,7 +615,7 @@ Namespace Common.Core
           If _boundary Is Nothing AndAlso other._boundary IsNot Nothing Then
             flag = False
           Else
-            If _holes Is Nothing AndAlso other._holes IsNot Nothing Then
+            If (_holes Is Nothing) <> (other._holes Is Nothing) Then
               flag = False
             Else
               If _name <> other._name Then
