@@ -206,7 +206,7 @@ Partial Public Class SlotPatternHole
         If drilledHole Is Nothing Then Return Double.NaN
         ' With no radii or a single radius the drilled length passes through unchanged. Otherwise
         ' it scales by the radius count, e.g. 3 radii and length 2.5 give 7.5.
-        If Me._Radii Is Nothing OrElse Me._Radii.Count = 1 Then
+        If Me._Radii Is Nothing OrElse Me._Radii.Count <= 1 Then
             Return drilledHole.length
         End If
         Return Me._Radii.Count * drilledHole.length
@@ -216,7 +216,7 @@ Partial Public Class SlotPatternHole
         Implements IComparer(Of SlotPatternHole)
 
         Public Function Compare(ByVal x As SlotPatternHole, ByVal y As SlotPatternHole) As Integer Implements IComparer(Of SlotPatternHole).Compare
-            If x Is Nothing Then Return -1
+            If x Is Nothing Then Return If(y Is Nothing, 0, -1)
             If y Is Nothing Then Return 1
             If x Is y Then Return 0
             ' Holes order by distance from the origin: (3,4) gives 5 and sorts before (6,8), which
