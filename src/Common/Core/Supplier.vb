@@ -213,9 +213,13 @@ Partial Public Class Supplier
         Return Equals(CType(obj, Supplier))
     End Function
     Public Overrides Function GetHashCode() As Integer
-        Dim lHash As Integer = SupplierID.GetHashCode() Xor Name.GetHashCode() Xor Address.GetHashCode() Xor City.GetHashCode() Xor Province.GetHashCode() Xor Country.GetHashCode() Xor PostalCode.GetHashCode()
-        If Contacts IsNot Nothing Then lHash = lHash Xor Contacts.GetHashCode()
+        Dim lHash As Integer = TextHash(Name) Xor TextHash(Address) Xor TextHash(City) Xor TextHash(Province) Xor TextHash(Country) Xor TextHash(PostalCode)
+        ' Contacts are left out: Equals compares them item by item, while the list's own hash is by reference.
         Return lHash
+    End Function
+    Private Shared Function TextHash(ByVal value As String) As Integer
+        If value Is Nothing Then Return 0
+        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
     End Function
 #End Region
 #Region "ICloneable"
