@@ -236,15 +236,14 @@ Partial Public Class SupplierContact : Implements Interfaces.IDirty, INotifyProp
 
     Public Overrides Function GetHashCode() As Integer
         Dim hc As Integer
-        hc = SupplierContactID.GetHashCode Xor _
-            Name.GetHashCode Xor _
-            Title.GetHashCode Xor _
-            Phone.GetHashCode Xor _
-            Mobile.GetHashCode Xor _
-            Fax.GetHashCode Xor _
-            Email.GetHashCode
-        ' The Supplier is part of the hash only when one is set.
-        If SupplierID IsNot Nothing Then hc = hc Xor SupplierID.GetHashCode()
+        Dim cmp As StringComparer = StringComparer.CurrentCultureIgnoreCase
+        hc = cmp.GetHashCode(If(Name, String.Empty)) Xor _
+            cmp.GetHashCode(If(Title, String.Empty)) Xor _
+            cmp.GetHashCode(If(Phone, String.Empty)) Xor _
+            cmp.GetHashCode(If(Mobile, String.Empty)) Xor _
+            cmp.GetHashCode(If(Fax, String.Empty)) Xor _
+            cmp.GetHashCode(If(Email, String.Empty))
+        ' Like Equals, the hash uses only the six text fields, ignoring case.
         Return hc
     End Function
 
