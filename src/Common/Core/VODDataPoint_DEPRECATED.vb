@@ -104,7 +104,7 @@ Public Class VODDataPoint_DEPRECATED
             '---------------------- 1
             .Write(_VelocityOfDetonation)
             ' Field order must match Read: diameter, velocity of detonation, then comment.
-            .Write(_Comment)
+            .Write(If(_Comment, String.Empty))
         End With
     End Sub
 
