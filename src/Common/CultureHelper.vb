@@ -112,7 +112,7 @@ Namespace Common
                 .AppendLine("")
                 .AppendLine("    Other national digits:")
 
-                .AppendFormat("    Other: {0}", ni.NativeDigits).AppendLine()
+                .AppendFormat("    Other: {0}", String.Join(" ", ni.NativeDigits)).AppendLine()
 
                 .AppendFormat("	NegativeSign    : {0}", _
                     ni.NegativeSign).AppendLine()
