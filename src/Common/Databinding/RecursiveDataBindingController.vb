@@ -220,7 +220,7 @@ Namespace Common.Databinding
             '(generally, by that property or an ancestor being set to a new value)
             childController._parentPropertyChangedHandler = _
                 Sub(s As Object, e As PropertyChangedEventArgs)
-                    ' Dispose does not detach this handler from the parent's bound object, so the
+                    ' Dispose detaches this handler only when disposing is True, so otherwise the
                     ' flag stops events that arrive after disposal.
                     If Me.disposed Then Return
                     ' The handler is attached to the parent's whole object and sees every property
@@ -253,6 +253,9 @@ Namespace Common.Databinding
                     Next
 
                     For Each childRecursiveBindingController As RecursiveDataBindingController In Me._childRecursiveBindingControllers.Values
+                        If Not Me._boundObject Is Nothing Then
+                            RemoveHandler Me._boundObject.PropertyChanged, childRecursiveBindingController._parentPropertyChangedHandler
+                        End If
                         childRecursiveBindingController.Dispose()
                     Next
                 End If
@@ -378,7 +381,7 @@ Namespace Common.Databinding
                 ' notifications from the control are ignored.
                 stuffByGUIHasChanged = (e.PropertyName = Me._driveControlProperty)
 
-                If stuffByGUIHasChanged Then
+                If stuffByGUIHasChanged AndAlso Me._sourceProperty.CanWrite Then
                     'Then we're changing the value of the datasource
                     newProp = Me._controlProperty.GetValue(Me._controlComponent, Nothing)
                     Me._sourceProperty.SetValue(Me._dataSource, newProp, Nothing)
