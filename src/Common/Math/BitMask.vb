@@ -10,7 +10,7 @@ Namespace Common.Math
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function FlipBitMask(flags As Byte, mask As Byte) As Byte
-      ' Xor inverts every mask bit. The On and Off methods call it only after checking the mask's
+      ' Xor inverts every mask bit. Some On and Off overloads call it only after checking the mask's
       ' current state.
       Return flags Xor mask
     End Function
@@ -41,10 +41,10 @@ Namespace Common.Math
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function TurnBitMaskOn(flags As Byte, mask As Byte) As Byte
-      ' Flips only when the mask is not fully set. When all its bits are already on, flags come
+      ' Sets every mask bit when the mask is not fully set. When all its bits are already on, flags come
       ' back unchanged.
       If Not ContainsBitMask(flags, mask) Then
-        Return FlipBitMask(flags, mask)
+        Return flags Or mask
       End If
       Return flags
     End Function
@@ -53,7 +53,7 @@ Namespace Common.Math
     Public Shared Function TurnBitMaskOn(flags As Byte, mask As Integer) As Byte
       Dim byte_mask = Convert.ToByte(mask)
       If Not ContainsBitMask(flags, byte_mask) Then
-        Return FlipBitMask(flags, byte_mask)
+        Return flags Or byte_mask
       End If
       Return flags
     End Function
@@ -68,10 +68,10 @@ Namespace Common.Math
 
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function TurnBitMaskOff(flags As Byte, mask As Byte) As Byte
-      ' Flips only when every mask bit is on, which clears exactly those bits. Otherwise flags
+      ' Clears every mask bit when any of them is on. Otherwise flags
       ' come back unchanged.
-      If ContainsBitMask(flags, mask) Then
-        Return FlipBitMask(flags, mask)
+      If (flags And mask) <> 0 Then
+        Return flags And Not mask
       End If
       Return flags
     End Function
@@ -79,8 +79,8 @@ Namespace Common.Math
     <MethodImpl(MethodImplOptions.AggressiveInlining)>
     Public Shared Function TurnBitMaskOff(flags As Byte, mask As Integer) As Byte
       Dim byte_mask = Convert.ToByte(mask)
-      If ContainsBitMask(flags, byte_mask) Then
-        Return FlipBitMask(flags, byte_mask)
+      If (flags And byte_mask) <> 0 Then
+        Return flags And Not byte_mask
       End If
       Return flags
     End Function
