@@ -169,7 +169,7 @@ Namespace Common.Math
             If match.Success Then
                 Double.TryParse(match.Value, d)
             End If
-            cu = New CostUnitValue() With {.Value = d, .Unit = theCost}
+            cu = New CostUnitValue() With {.Unit = theCost, .Value = d}
 
             Return cu
         End Operator
@@ -184,7 +184,7 @@ Namespace Common.Math
         End Function
 
         Public Function ToByte(provider As IFormatProvider) As Byte Implements IConvertible.ToByte
-            Return Convert.ToByte(Me.ToString())
+            Return Convert.ToByte(Me.Value)
         End Function
 
         Public Function ToChar(provider As IFormatProvider) As Char Implements IConvertible.ToChar
@@ -218,7 +218,7 @@ Namespace Common.Math
         End Function
 
         Public Function ToSByte(provider As IFormatProvider) As SByte Implements IConvertible.ToSByte
-            Return Convert.ToSByte(Me.ToString())
+            Return Convert.ToSByte(Me.Value)
         End Function
 
         Public Function ToSingle(provider As IFormatProvider) As Single Implements IConvertible.ToSingle
@@ -230,7 +230,10 @@ Namespace Common.Math
         End Function
 
         Public Function ToType(conversionType As Type, provider As IFormatProvider) As Object Implements IConvertible.ToType
-            Return Convert.ChangeType(Me.ToString(), conversionType)
+            If conversionType Is GetType(String) Then
+                Return Me.ToString()
+            End If
+            Return Convert.ChangeType(Me.Value, conversionType)
         End Function
 
         Public Function ToUInt16(provider As IFormatProvider) As UInt16 Implements IConvertible.ToUInt16
