@@ -67,15 +67,15 @@ Public Class BasisVectors
     Public Function isOrthonormal() As Boolean
         ' A pair counts as perpendicular when the absolute dot product is below 0.01, e.g.
         ' (1,0,0)·(0.005,1,0) = 0.005.
-        If (System.Math.Abs(_v1.dotProduct(_v2)) >= 0.01) Then
+        If (System.Math.Abs(V1.dotProduct(V2)) >= 0.01) Then
             Return False
         End If
 
-        If (System.Math.Abs(_v1.dotProduct(_v3)) >= 0.01) Then
+        If (System.Math.Abs(V1.dotProduct(V3)) >= 0.01) Then
             Return False
         End If
 
-        Return (System.Math.Abs(_v2.dotProduct(_v3)) < 0.01)
+        Return (System.Math.Abs(V2.dotProduct(V3)) < 0.01)
     End Function
 
     Public Overrides Function Equals(obj As Object) As Boolean
