@@ -496,16 +496,21 @@ Partial Module BooleanGeometry
 
     Private Function ToComplexList(tree As PolyTree) As List(Of ComplexPolygonExt)
         Dim complexPolyExtList As New List(Of ComplexPolygonExt)
-        ' Only the top two levels are read: outer borders and their direct holes. An island inside
-        ' a hole is a deeper node and is left out of the result.
-        For Each node As PolyNode In tree.Childs
+        ' Outer borders are read with their direct holes. An island inside a hole is a deeper
+        ' node and is queued as an outer border of its own.
+        Dim pendingNodes As New Queue(Of PolyNode)(tree.Childs)
+        While pendingNodes.Count > 0
+            Dim node As PolyNode = pendingNodes.Dequeue()
             Dim outerPoints As List(Of IntPoint) = node.Contour
             Dim holes As New List(Of List(Of IntPoint))
             For Each holeNode As PolyNode In node.Childs
                 holes.Add(holeNode.Contour)
+                For Each islandNode As PolyNode In holeNode.Childs
+                    pendingNodes.Enqueue(islandNode)
+                Next
             Next
             complexPolyExtList.Add(New ComplexPolygonExt(outerPoints, holes))
-        Next
+        End While
         Return complexPolyExtList
     End Function
 
