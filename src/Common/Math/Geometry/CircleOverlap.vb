@@ -57,6 +57,9 @@ Public Class CircleOverlap
 
         If noScrapMode Then
             overlapArea = 0.0
+        ElseIf d <= System.Math.Abs(R1 - R2) Then
+            ' One circle lies wholly inside the other, so the overlap is the smaller circle.
+            overlapArea = AreaCircle(System.Math.Min(R1, R2))
         Else
             cordLen = CordLength(R1, R2, d)
 
@@ -65,6 +68,12 @@ Public Class CircleOverlap
             s2 = (cordLen + 2 * R2) / 2
 
             overlapArea = CordArea(R1, cordLen, s1) + CordArea(R2, cordLen, s2)
+            ' When the chord passes beyond a circle's center, that circle's part exceeds half a circle.
+            If d ^ 2 + R1 ^ 2 < R2 ^ 2 Then
+                overlapArea += AreaCircle(R1) - 2 * CordArea(R1, cordLen, s1)
+            ElseIf d ^ 2 + R2 ^ 2 < R1 ^ 2 Then
+                overlapArea += AreaCircle(R2) - 2 * CordArea(R2, cordLen, s2)
+            End If
         End If
 
         Return overlapArea
@@ -98,7 +107,7 @@ Public Class CircleOverlap
         If noScrapMode Then
             retval = 0.0
         ElseIf zeroSpacing Then
-            retval = 1.0
+            retval = (System.Math.Min(radius1, radius2) / System.Math.Max(radius1, radius2)) ^ 2
         Else
             'Calculate the circle overlap
             circleArea1 = AreaCircle(radius1)
