@@ -44,16 +44,16 @@ Namespace Common.Math.Geometry
             ' In order to turn direction into a line we can write it as y = a * x + b.
             ' Solving for b we get b = y - a * x.  Use the closest point to solve for b
             ' and the point on the line with the x coordinate of 'point' to solve for y.
-            slope = v.Y / v.X ' Slope
+            slope = -v.X / v.Y ' Slope of the line, taken from its normal
             ' Single division by zero yields Infinity or NaN rather than throwing. The
             ' IsNaN/IsInfinity check below relies on that.
             yIntercept = line.Point.Y - line.Point.X * slope ' y-intercept
 
-            ' Deal with horizontal lines
+            ' Deal with vertical lines
             If Double.IsNaN(slope) OrElse Double.IsInfinity(slope) Then
-                ' When v.X is zero, the distance is just the vertical gap. For example, point
-                ' (2,5) with line.Point.Y = 1 gives 4.
-                closest = New PointF(point.X, line.Point.Y)
+                ' When v.Y is zero, the distance is just the horizontal gap. For example, point
+                ' (5,2) with line.Point.X = 1 gives 4.
+                closest = New PointF(line.Point.X, point.Y)
                 distance = DistanceBetween(closest, point)
                 Return distance
             End If
@@ -61,7 +61,7 @@ Namespace Common.Math.Geometry
             ' Use the formula from wikipedia:
             ' distance = Math.Abs(A * x1 + B * y1 + C) / Math.Sqrt(A * A + B * B);
 
-            distance = System.Math.Abs(point.Y + slope * point.X + yIntercept) / System.Math.Sqrt(System.Math.Pow(slope, 2) + 1)
+            distance = System.Math.Abs(slope * point.X - point.Y + yIntercept) / System.Math.Sqrt(System.Math.Pow(slope, 2) + 1)
 
             Return distance
         End Function
