@@ -62,13 +62,13 @@ Namespace Common.Math.Geometry
 				poly = New Polyline(New List(Of Point3) From {currentLine.Point, currentLine.SecondPoint})
 				lastPoint = poly.Points.Last()
 				While lineSegments.Count > 0
-					Dim closestMatches = lineSegments.Where(Function(s) Point3.distanceBetween(s.Point, lastPoint) < 0.00000001 _
+					Dim closestMatches = lineSegments.Where(Function(s) Point3.distanceBetween(s.Point, lastPoint) < 0.0001 _
 															  OrElse Point3.distanceBetween(s.SecondPoint, lastPoint) < 0.0001)
 					If closestMatches.Count > 0 Then
 						Dim nextPoint As Point3
 						' Segments may run either way, so whichever end is not the current end
 						' becomes the next point.
-						If closestMatches(0).Point = lastPoint Then
+						If Point3.distanceBetween(closestMatches(0).Point, lastPoint) <= Point3.distanceBetween(closestMatches(0).SecondPoint, lastPoint) Then
 							nextPoint = closestMatches(0).SecondPoint
 						Else
 							nextPoint = closestMatches(0).Point
