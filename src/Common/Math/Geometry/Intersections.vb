@@ -209,7 +209,7 @@ Public Module Intersections
         For Each seg1 As LineSegmentF In pl1.Segments
             For Each seg2 As LineSegmentF In pl2.Segments
                 Dim p As PointF = GetLineSegFLineSegFContinousIntersection(seg1, seg2)
-                If Not p.IsEmpty Then
+                If Not (Single.IsNaN(p.X) OrElse Single.IsInfinity(p.X) OrElse Single.IsNaN(p.Y) OrElse Single.IsInfinity(p.Y)) Then
                     retVal.Add(p)
                 End If
             Next
