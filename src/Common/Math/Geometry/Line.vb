@@ -250,7 +250,7 @@ Namespace Common.Math.Geometry
         ''' Returns a ordered collection of all components of skewComponents of line and segments which are > 0 and not exeeding Epsilon and as values the anlge between line and LineSegment 
         ''' </summary>
         Public Shared Function getPositiveComponentsWithAngles(ByVal line As Line, ByVal segments As IEnumerable(Of LineSegment)) As Dictionary(Of Double, Double)
-            Dim positiveComponents As New Dictionary(Of Double, Double)
+            Dim positiveComponents As New SortedDictionary(Of Double, Double)
             For Each segment As LineSegment In segments
                 Dim component As Double = segment.skewComponent(line)
                 If component > 0 Then
@@ -271,7 +271,7 @@ Namespace Common.Math.Geometry
                     End If
                 End If
             Next
-            Return positiveComponents
+            Return New Dictionary(Of Double, Double)(positiveComponents)
         End Function
 
         Public Shared Function angleBetween(ByVal line As Line, ByVal lineSegment As LineSegment) As Double
@@ -297,7 +297,7 @@ Namespace Common.Math.Geometry
                     Continue For
                 End If
                 Dim is_new As Boolean = True
-                For Each element As ComponentSegment In components
+                For Each element As ComponentSegment In components.OrderBy(Function(c) c.Component)
                     If element.Component > component + Epsilon Then
                         Exit For
                     ElseIf System.Math.Abs(element.Component - component) < Epsilon Then
