@@ -101,6 +101,10 @@ Namespace Common.Math.Geometry
             Dim v1 As VectorF
             Dim v1Norm As VectorF
             Dim maxDist, minDist As Single
+            If IsDegenerate() Then
+                v1 = VectorF.FromDifferenceOf(p, P1)
+                Return v1.Length()
+            End If
             v1 = VectorF.FromDifferenceOf(P2, P1)
             v1Norm = CType(v1.Norm(), VectorF)
 
