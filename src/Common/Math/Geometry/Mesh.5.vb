@@ -217,9 +217,10 @@ nextjLoop:
     Dim pointsarray As PointF() = polyline.Points.ToArray
     ' Scales about the 2D origin of the plane coordinates, and only the back outline is scaled.
     ' Scale 1 gives a straight prism; scale 0.5 moves (4, 2) to (2, 1).
-    Dim m As New System.Drawing.Drawing2D.Matrix(scale, 0, 0, scale, 0, 0)
-    ' TransformPoints rewrites the array in place.
-    m.TransformPoints(pointsarray)
+    Using m As New System.Drawing.Drawing2D.Matrix(scale, 0, 0, scale, 0, 0)
+      ' TransformPoints rewrites the array in place.
+      m.TransformPoints(pointsarray)
+    End Using
     For Each pt As PointF In pointsarray
       backside_points.Add(back_plane.getPointAt(pt.X, pt.Y))
     Next
