@@ -191,13 +191,14 @@ Partial Public Class Mesh
             Next
 
             ' If the split throws IntersectionIntervalNotFoundException, AddRange is skipped.
-            ' Neither this triangle nor any piece of it then appears in the new mesh, and the loop
+            ' The whole triangle, unsplit, then goes into the new mesh, and the loop
             ' goes on with the next triangle.
             Try
                 CellSplitWithTrianglesInSameCells(triangleInx, highLevelCellNode, cellBoundaryPoints)
 
                 newTriPtIndexSets.AddRange(tempNewPtIndexSets)
             Catch ex As IntersectionIntervalNotFoundException
+                newTriPtIndexSets.Add(triangleInx)
             End Try
         Next
 
