@@ -195,7 +195,7 @@ Namespace Common.Math.Geometry
             _vertlist(edgeIndex) = _verts.Count
             ' This is the fraction of the way from a to b where the shifted value reaches zero.
             ' For example, valA = -1 and valB = 3 gives 0.25.
-            Dim frac As Double = valA / (valA - valB)
+            Dim frac As Double = If(valA = valB, 0.0, valA / (valA - valB))
 
             _verts.Add(New Point3(
                 (1 - frac) * a.x + frac * b.x,
