@@ -452,7 +452,7 @@ Partial Public Class PiecewiseLinearPath3
                     points_aux.Add(ZaltaLor.Serialization.Point3DP.LoadFromDataPackage(p))
                 Next
             End If
-            Return New PiecewiseLinearPath3(points_aux)
+            Return New PiecewiseLinearPath3(points_aux) With {.ImportedColor = data.ImportedColor}
         End Function
 
     End Class
