@@ -101,7 +101,7 @@ Namespace Common.Math.Geometry
             If p1 Is Nothing AndAlso p2 Is Nothing Then
                 Throw New ArgumentNullException
             End If
-            If p1 Is Nothing Then Return New Vector2(p2.x, p2.y)
+            If p1 Is Nothing Then Return New Vector2(-p2.x, -p2.y)
             If p2 Is Nothing Then Return New Vector2(p1.x, p1.y)
             ' For example, (5,3) - (2,1) gives the vector (3,2).
             Return New Vector2(p1._x - p2._x, p1._y - p2._y)
