@@ -33,10 +33,9 @@ Public Module Point3Extensions
 
         If p1 Is Nothing AndAlso p2 Is Nothing Then Throw New ArgumentNullException("Both points cannot be null")
 
-        ' When only one point is null, the result takes the other point's coordinates as they are,
-        ' not negated.
+        ' When only one point is null, that point is treated as the origin.
         If p1 Is Nothing Then
-            Return New Vector3(p2.x, p2.y, p2.z)
+            Return New Vector3(-p2.x, -p2.y, -p2.z)
         ElseIf p2 Is Nothing Then
             Return New Vector3(p1.x, p1.y, p1.z)
         Else
