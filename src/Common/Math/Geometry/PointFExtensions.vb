@@ -19,8 +19,8 @@ Public Module PointFExtensions
 
         Dim x As Double = 0
         Dim y As Double = 0
-        ' The loop stops below 2π, so the start point is never added again at the end.
-        While angle < 2 * System.Math.PI
+        ' The loop stops after the requested number of points, so the start point is never added again at the end.
+        While outputPoints.Count < numOutlinePoints
 
             ' Calculate unit circle position...
             x = System.Math.Cos(angle) * radius + centerPoint.X
