@@ -18,10 +18,10 @@ Public Class Polyline
         If points Is Nothing Then
             Throw New ArgumentException("At least one point is required.", "points")
         End If
-        ' The caller's list is kept, not copied, so later changes to it skip calculateProperties
-        ' and leave Length, Segments and Direction stale. A one-point list gets that same Point3
+        ' The caller's list is copied, so later changes to it do not reach this polyline's
+        ' Length, Segments or Direction. A one-point copy gets that same Point3
         ' instance added a second time, and an empty list stays empty.
-        _Points = points
+        _Points = New List(Of Point3)(points)
         'an open line segment needs at least two points.
         If _Points.Count = 1 Then _Points.Add(_Points(0))
         ' This must run after the list is final, because the helpers read the points back through
@@ -160,7 +160,7 @@ Public Class Polyline
     ''' Returns true if the objects are the same instance or have all their public properties equal
     ''' </summary>
     ''' <param name="obj1"></param>
-    Public Overloads Function Equals(obj1 As Object) As Boolean
+    Public Overloads Overrides Function Equals(obj1 As Object) As Boolean
         Return Equals(Me, obj1)
     End Function
 
