@@ -23,7 +23,7 @@ Namespace Common.Math.Geometry
                 Next
                 ' Closing edge from the last point back to the first, so n points give n segments.
                 ' With two points it retraces the first segment in reverse.
-                result.Add(New LineSegmentF((_points.First), (_points.Last)))
+                result.Add(New LineSegmentF((_points.Last), (_points.First)))
                 Return result
             End Get
         End Property
