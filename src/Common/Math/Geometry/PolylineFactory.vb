@@ -29,12 +29,12 @@ Namespace Common.Math.Geometry
             ' lies inside a segment.
             points.Add(GetPointOnPolyline(source, start))
 
-            Dim SummLength As Single = 0.0
+            Dim SummLength As Double = 0.0
             Dim EndingLessThenStartPoint As Boolean = False
 
             For Each ls As LineSegment In source.Segments
 
-                SummLength += CSng(ls.Length)
+                SummLength += ls.Length
 
                 ' Segments before the one containing start are skipped, and each later segment's
                 ' end vertex is added. Example: segments 10, 10, 10 with start 5 and ending 25
