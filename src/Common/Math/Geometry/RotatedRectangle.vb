@@ -176,7 +176,7 @@ Public Class RotatedRectangle
                                                point3 As Point3,
                                                point4 As Point3) As Boolean
 
-      Dim complete_points = GetCornerPoints()
+      Dim complete_points = New List(Of Point3)(GetCornerPoints())
       Dim points As Point3() = {point1, point2, point3, point4}
 
       'Check if each point is in the list of corner points
@@ -191,6 +191,7 @@ Public Class RotatedRectangle
                complete_point.z.EffectivelyEquals(point.z, 0.00001) Then
 
                conforming_points += 1
+               complete_points.Remove(complete_point)
                Exit For
             End If
          Next
