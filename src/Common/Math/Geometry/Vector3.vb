@@ -86,9 +86,9 @@ Partial Public Class Vector3
 
         If v1 Is v2 Then Return True
 
-        If System.Math.Abs(v1.x - v2.x) > Epsilon Then Return False
-        If System.Math.Abs(v1.y - v2.y) > Epsilon Then Return False
-        If System.Math.Abs(v1.z - v2.z) > Epsilon Then Return False
+        If Not (System.Math.Abs(v1.x - v2.x) <= Epsilon) Then Return False
+        If Not (System.Math.Abs(v1.y - v2.y) <= Epsilon) Then Return False
+        If Not (System.Math.Abs(v1.z - v2.z) <= Epsilon) Then Return False
 
         Return True
     End Operator
@@ -103,10 +103,10 @@ Partial Public Class Vector3
 
         If v1 Is Nothing OrElse v2 Is Nothing Then Return True
 
-        Dim _ne As Boolean = System.Math.Abs(v1.x - v2.x) > Epsilon
+        Dim _ne As Boolean = Not (System.Math.Abs(v1.x - v2.x) <= Epsilon)
         If _ne Then Return True
-        If System.Math.Abs(v1.y - v2.y) > Epsilon Then Return True
-        If System.Math.Abs(v1.z - v2.z) > Epsilon Then Return True
+        If Not (System.Math.Abs(v1.y - v2.y) <= Epsilon) Then Return True
+        If Not (System.Math.Abs(v1.z - v2.z) <= Epsilon) Then Return True
         Return False
     End Operator
 
