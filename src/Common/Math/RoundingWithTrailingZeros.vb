@@ -41,7 +41,7 @@ Namespace Common.Math
 #End Region
 
     Public Overrides Function RoundToString(ByVal value As Double) As String
-      Return value.FormatDecimal(Digits, ShowTrailingZeros)
+      Return Me.Round(value).FormatDecimal(Digits, ShowTrailingZeros)
     End Function
 
   End Class
