@@ -123,6 +123,7 @@ Namespace Common.Math.UnitNumbers
         Public Overloads Function Equals(other As Number) As Boolean Implements IEquatable(Of Number).Equals
             ' A reference match returns before other.Units is read.
             If other Is Me Then Return True
+            If other Is Nothing Then Return False
 
             ' Values are compared as stored, without converting either operand to base units.
             Return If(Units.isEquivalentUnit(other.Units), (Not (Value <> other.Value)), False)
