@@ -58,7 +58,7 @@ Public Class DisplayNumbers
             Return Me._MetricDisplayUnit
         End Get
         Set(value As Unit)
-            If value.Equals(Me._MetricDisplayUnit) Then Return
+            If Object.Equals(value, Me._MetricDisplayUnit) Then Return
             Me._MetricDisplayUnit = value
 
             OnPropertyChanged("MetricDisplayUnit")
@@ -72,7 +72,7 @@ Public Class DisplayNumbers
             Return Me._ImperialDisplayUnit
         End Get
         Set(value As Unit)
-            If value.Equals(Me._ImperialDisplayUnit) Then Return
+            If Object.Equals(value, Me._ImperialDisplayUnit) Then Return
             Me._ImperialDisplayUnit = value
 
             OnPropertyChanged("ImperialDisplayUnit")
@@ -98,6 +98,7 @@ Public Class DisplayNumbers
             End If
 
         Case DisplayNumbers.PI_IMPERIAL_DISPLAY_UNIT
+            If Me.ImperialDisplayUnit Is Nothing Then Exit Select
             ' A base value of 0 counts as unset. A unit change then rebuilds the base from the
             ' display number already held, so a number typed before its unit was picked is kept.
             If Me.BaseNumber IsNot Nothing AndAlso Me.BaseNumber.Units.Units.Count > 0 AndAlso Me.BaseNumber.Value <> 0 Then
@@ -110,6 +111,7 @@ Public Class DisplayNumbers
             End If
 
         Case DisplayNumbers.PI_METRIC_DISPLAY_UNIT
+            If Me.MetricDisplayUnit Is Nothing Then Exit Select
             If Me.BaseNumber IsNot Nothing AndAlso Me.BaseNumber.Units.Units.Count > 0 AndAlso Me.BaseNumber.Value <> 0 Then
                 toDisplayMetric()
             ElseIf Me.MetricDisplayNumber <> 0.0 Then
