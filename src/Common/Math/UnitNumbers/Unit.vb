@@ -303,7 +303,7 @@ Partial Public Class Unit
             b1.Append("/")
             If CompoundUnitExponent < 0 Then
                 ' output the compound before the others
-                b1.Append(String.Format("/{0}^{1}{2}", CompoundUnitString, System.Math.Abs(CompoundUnitExponent), If(DivUnits.Count > 0, SEPARATOR, "")))
+                b1.Append(String.Format("{0}^{1}{2}", CompoundUnitString, System.Math.Abs(CompoundUnitExponent), If(DivUnits.Count > 0, SEPARATOR, "")))
             End If
             For Each au As AbstractBaseUnit In DivUnits
                 b1.Append(au.GetAbsUnitString)
