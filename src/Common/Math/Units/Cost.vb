@@ -85,7 +85,7 @@ Namespace Common.Math.Units
             Return unit.costPerHole
         End If
 
-        If text.IndexOf("per Ring", StringComparison.InvariantCultureIgnoreCase) >= 0 Then
+        If text.IndexOf("per Ring", StringComparison.InvariantCultureIgnoreCase) >= 0 AndAlso text.IndexOf("per Ringset", StringComparison.InvariantCultureIgnoreCase) < 0 Then
             Return unit.costPerRing
         End If
 
