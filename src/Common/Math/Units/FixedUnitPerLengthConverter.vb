@@ -41,7 +41,7 @@ Public Class FixedUnitPerLengthConverter
             Return errorMsg
         End If
 
-        errorMsg = String.Format("/", _unitName, Length.getName(CType(unitIndex, Length.Unit)))
+        errorMsg = String.Format("{0}/{1}", _unitName, Length.getName(CType(unitIndex, Length.Unit)))
 
         Return errorMsg
     End Function
