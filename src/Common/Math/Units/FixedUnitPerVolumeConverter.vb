@@ -41,7 +41,7 @@ Public Class FixedUnitPerVolumeConverter
             Return errorMsg
         End If
 
-        errorMsg = String.Format("/", _unitName, Volume.getName(CType(unitIndex, Volume.Unit)))
+        errorMsg = String.Format("{0}/{1}", _unitName, Volume.getName(CType(unitIndex, Volume.Unit)))
 
         Return errorMsg
     End Function
