@@ -41,7 +41,7 @@ Public Class FixedUnitPerWeightUnitConverter
             Return errorMsg
         End If
 
-        errorMsg = String.Format("/", _unitName, Weight.getName(CType(unitIndex, Weight.unit)))
+        errorMsg = String.Format("{0}/{1}", _unitName, Weight.getName(CType(unitIndex, Weight.unit)))
 
         Return errorMsg
     End Function
