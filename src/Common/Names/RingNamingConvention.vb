@@ -158,7 +158,7 @@ Public Class RingNamingConvention
 
                                               Else
 
-                                                  returnValue = input
+                                                  returnValue = m.Value
 
                                               End If
 
