@@ -311,8 +311,8 @@ Partial Public Class SequentialNamingConvention
         currentWriter = binaryWriter
 
         ' The field order must stay in step with the version blocks in Read.
-        currentWriter.Write(_Prefix)
-        currentWriter.Write(_Suffix)
+        currentWriter.Write(If(_Prefix, String.Empty))
+        currentWriter.Write(If(_Suffix, String.Empty))
         currentWriter.Write(_IsNumeric)
         currentWriter.Write(_StartIndex)
         currentWriter.Write(_Increment)
