@@ -36,6 +36,10 @@ Public Class ArrowLineStyle
                 Return
             End If
 
+            If Not m_lineStyle Is Nothing Then
+                RemoveHandler m_lineStyle.PropertyChanged, AddressOf Me.OnLineStylePropertyChanged
+            End If
+
             m_lineStyle = value
             If Not m_lineStyle Is Nothing Then
                 ' Changes inside the nested line style are forwarded to listeners as a "LineStyle"
