@@ -187,9 +187,9 @@ Namespace Common.ObjectStyles
             ' Loads into this object's own TextStyle instead of sharing the source's instance, so
             ' the subscription stays on our style.
             Me.TextStyle.Load(i.TextStyle)
-            ' String.Copy throws on Nothing. A source with no XmlData fails here after Color,
-            ' Scale and TextStyle have already been copied.
-            Me.XmlData = String.Copy(i.XmlData)
+            ' Strings are immutable, so the source's value is assigned directly. A source with
+            ' no XmlData leaves this object with none.
+            Me.XmlData = i.XmlData
         End Sub
 
     End Class
