@@ -76,19 +76,20 @@ Namespace Common.ObjectStyles
 				Return _outline
 			End Get
 			Set(ByVal value As LineStyle2)
-				' The event is raised before the identity check, and only once an outline exists.
-				If _outline IsNot Nothing Then
-					RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(PI_OUTLINE))
-				End If
+				' The event is raised after the new outline is stored, and only if an outline existed.
 				If _outline Is value Then
 					Exit Property
 				End If
-				If _outline IsNot Nothing Then
+				Dim hadOutline As Boolean = _outline IsNot Nothing
+				If hadOutline Then
 					RemoveHandler _outline.PropertyChanged, AddressOf OutlineChangedHandler
 				End If
 				_outline = value
 				If _outline IsNot Nothing Then
 					AddHandler _outline.PropertyChanged, AddressOf OutlineChangedHandler
+				End If
+				If hadOutline Then
+					RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(PI_OUTLINE))
 				End If
 			End Set
 		End Property
@@ -139,18 +140,19 @@ Namespace Common.ObjectStyles
 				Return _fill
 			End Get
 			Set(ByVal value As FillStyle)
-				If _fill IsNot Nothing Then
-					RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(PI_FILL_STYLE))
-				End If
 				If _fill Is value Then
 					Exit Property
 				End If
-				If _fill IsNot Nothing Then
+				Dim hadFill As Boolean = _fill IsNot Nothing
+				If hadFill Then
 					RemoveHandler _fill.PropertyChanged, AddressOf FillChangedHandler
 				End If
 				_fill = value
 				If _fill IsNot Nothing Then
 					AddHandler _fill.PropertyChanged, AddressOf FillChangedHandler
+				End If
+				If hadFill Then
+					RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(PI_FILL_STYLE))
 				End If
 			End Set
 		End Property
@@ -248,7 +250,9 @@ Namespace Common.ObjectStyles
 							Dim readHatchStyle As HatchStyle = .ReadInt32()
 							Hatch = FillStyle.BitmapFromHatchStyle(readHatchStyle)
 						ElseIf readVersion = 2 Then
-							Hatch = New Bitmap(.ReadImage())
+							Using readImage As Image = .ReadImage()
+								Hatch = New Bitmap(readImage)
+							End Using
 						End If
 					End If
 				ElseIf readVersion >= 3 Then
