@@ -92,7 +92,7 @@ Namespace Common.ObjectStyles
 
                 ' The current style is reduced to what the new family supports, so a family
                 ' without bold drops the Bold flag instead of failing.
-                Dim style As FontStyle = GetValidStyle(value, FontStyle)
+                Dim style As FontStyle = GetValidStyle(value, TextFont.Style)
 
                 TextFont = New Drawing.Font(value, TextFont.Size, style)
             End Set
@@ -108,7 +108,7 @@ Namespace Common.ObjectStyles
                 If System.Math.Abs(TextFont.Size - value) < 0.01 Then
                     Exit Property
                 End If
-                TextFont = New Drawing.Font(TextFont.FontFamily, value, FontStyle)
+                TextFont = New Drawing.Font(TextFont.FontFamily, value, TextFont.Style)
             End Set
         End Property
 
@@ -123,12 +123,12 @@ Namespace Common.ObjectStyles
                     Exit Property
                 End If
 
-                ' The field is set before the font is rebuilt, so the stored style and the font's
-                ' style agree.
+                ' The requested style is stored; the font is rebuilt with the part of it that
+                ' the family supports.
                 _fontStyle = value
                 Dim style As FontStyle = GetValidStyle(TextFont.FontFamily, value)
 
-                TextFont = New Drawing.Font(TextFont.FontFamily, TextFont.Size, value)
+                TextFont = New Drawing.Font(TextFont.FontFamily, TextFont.Size, style)
             End Set
         End Property
 
