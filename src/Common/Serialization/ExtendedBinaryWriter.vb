@@ -73,6 +73,9 @@ Public Class ExtendedBinaryWriter
     <DllImport("gdi32", EntryPoint:="GetEnhMetaFileBits")> Public Shared Function GetEnhMetaFileBits(ByVal hemf As Integer, ByVal cbBuffer As Integer, ByVal lpbBuffer As Byte()) As Integer
     End Function
 
+    <DllImport("gdi32", EntryPoint:="DeleteEnhMetaFile")> Private Shared Function DeleteEnhMetaFile(ByVal hemf As IntPtr) As Boolean
+    End Function
+
     Public Overloads Sub Write(ByVal image As Image)
         Write(image IsNot Nothing)
         If image Is Nothing Then Return
@@ -81,7 +84,8 @@ Public Class ExtendedBinaryWriter
 
         Dim isMetaFile = TypeOf image Is Metafile
         If isMetaFile Then
-            Dim hEnhMetaFile = DirectCast(image.Clone, Metafile).GetHenhmetafile
+            Dim metaClone = DirectCast(image.Clone, Metafile)
+            Dim hEnhMetaFile = metaClone.GetHenhmetafile
             Dim hEnhMetaFileInt = hEnhMetaFile.ToInt32
             ' The first call, with a zero-size buffer, returns the byte count. The second call
             ' fills a buffer of that size.
@@ -92,12 +96,14 @@ Public Class ExtendedBinaryWriter
                 imageData = New Byte(nBytes - 1) {}
                 GetEnhMetaFileBits(hEnhMetaFileInt, nBytes, imageData)
             End If
+            DeleteEnhMetaFile(hEnhMetaFile)
+            metaClone.Dispose()
         Else
             Using memStream = New MemoryStream
                 ' Images that are not metafiles are stored as PNG.
                 image.Save(memStream, Imaging.ImageFormat.Png)
                 memStream.Flush()
-                imageData = memStream.GetBuffer
+                imageData = memStream.ToArray
             End Using
         End If
 
