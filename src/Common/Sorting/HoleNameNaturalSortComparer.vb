@@ -57,14 +57,14 @@ Namespace Common.Sorting
                 isNotInCache = Not _holeNameCache.TryGetValue(left_val, leftArr)
 
                 If isNotInCache Then
-                    ' String.Replace removes the first resource text literally. The rest is then
+                    ' Regex.Replace strips whatever matches the first resource pattern. The rest is then
                     ' split on the number pattern, and the pieces are compared pair by pair below.
-                    leftArr = Regex.Split(left_val.Replace(My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
+                    leftArr = Regex.Split(Regex.Replace(left_val, My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
                     _holeNameCache.Add(left_val, leftArr)
                 End If
 
                 If Not _holeNameCache.TryGetValue(right_val, rightArr) Then
-                    rightArr = Regex.Split(right_val.Replace(My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
+                    rightArr = Regex.Split(Regex.Replace(right_val, My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
                     _holeNameCache.Add(right_val, rightArr)
                 End If
 
