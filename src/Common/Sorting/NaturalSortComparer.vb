@@ -35,12 +35,12 @@ Namespace Common.Sorting
             Dim rightArr As String() = Nothing
 
             If Not (_valueCache.TryGetValue(left_val, leftArr)) Then
-                leftArr = Regex.Split(left_val.Replace(My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
+                leftArr = Regex.Split(Regex.Replace(left_val, My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
                 _valueCache.Add(left_val, leftArr)
             End If
 
             If Not (_valueCache.TryGetValue(right_val, rightArr)) Then
-                rightArr = Regex.Split(right_val.Replace(My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
+                rightArr = Regex.Split(Regex.Replace(right_val, My.Resources.String_Regex__Replace_NonUnicodeLetters, ""), My.Resources.String_Regex_NumberPattern)
                 _valueCache.Add(right_val, rightArr)
             End If
 
