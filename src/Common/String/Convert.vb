@@ -112,7 +112,9 @@ Namespace Common.String
                 '//read in the next 8 characters
                 While Index < data.Length And z < 8
                     Tmp <<= 5
-                    Tmp = Tmp Or My.Resources.STR_RFC4648_Base32Map.IndexOf(data.Chars(Index))
+                    Dim CharIndex As Integer = My.Resources.STR_RFC4648_Base32Map.IndexOf(data.Chars(Index))
+                    If CharIndex < 0 Then Throw New System.FormatException("Invalid Base32 character.")
+                    Tmp = Tmp Or CharIndex
                     Index += 1
                     z += 1
                 End While
