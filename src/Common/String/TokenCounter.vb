@@ -7,7 +7,7 @@ Namespace Common.String
         ''' <summary>
         ''' A dictionary that notes the amount of occurances of a particular string 
         ''' </summary>
-        Public Property counter() As Dictionary(Of String, Integer)
+        Public Property counter() As Dictionary(Of String, Integer) = New Dictionary(Of String, Integer)
 
         Shared Sub New()
             LicenseManager.Validate(GetType(TokenCounter))
