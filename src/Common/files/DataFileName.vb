@@ -39,7 +39,7 @@ Public Class DataFileName
         Get
             Dim currentFileName As String = Me.FileName()
             ' The extension is returned without its dot, e.g. "report.csv" gives "csv".
-            Return currentFileName.Substring(currentFileName.IndexOf(System.IO.Path.GetExtension(currentFileName)) + 1)
+            Return System.IO.Path.GetExtension(currentFileName).TrimStart("."c)
         End Get
     End Property
 
@@ -51,7 +51,7 @@ Public Class DataFileName
         Get
             Dim currentFileName As String = Me.FileName()
             ' Cuts at the extension's start, e.g. "report.csv" gives "report".
-            Return currentFileName.Substring(0, currentFileName.IndexOf(System.IO.Path.GetExtension(currentFileName)))
+            Return currentFileName.Substring(0, currentFileName.Length - System.IO.Path.GetExtension(currentFileName).Length)
         End Get
     End Property
 
