@@ -74,7 +74,7 @@ Public NotInheritable Class Paths
     ' A folder path without a trailing separator yields its parent, e.g. "C:\a\b" gives "C:\a". So
     ' pass a file path or a folder path ending in a separator.
     Dim dir As String = Path.GetDirectoryName(filePath)
-    Dim dirNotExist = Not Directory.Exists(dir)
+    Dim dirNotExist = Not String.IsNullOrEmpty(dir) AndAlso Not Directory.Exists(dir)
     If dirNotExist Then
       Directory.CreateDirectory(dir)
     End If
@@ -191,17 +191,19 @@ Public NotInheritable Class Paths
   Public Shared Sub OpenFilePathInExplorer(path As String)
     If String.IsNullOrEmpty(path) Then Return
     If File.Exists(path) Then
-      Dim p As New Process()
-      p.StartInfo.FileName = "explorer.exe"
-      ' "/select," opens the parent folder with the file highlighted, while a folder is simply
-      ' opened.
-      p.StartInfo.Arguments = "/select," & path
-      p.Start()
+      Using p As New Process()
+        p.StartInfo.FileName = "explorer.exe"
+        ' "/select," opens the parent folder with the file highlighted, while a folder is simply
+        ' opened.
+        p.StartInfo.Arguments = "/select," & path
+        p.Start()
+      End Using
     ElseIf Directory.Exists(path) Then
-      Dim p As New Process()
-      p.StartInfo.FileName = "explorer.exe"
-      p.StartInfo.Arguments = path
-      p.Start()
+      Using p As New Process()
+        p.StartInfo.FileName = "explorer.exe"
+        p.StartInfo.Arguments = path
+        p.Start()
+      End Using
     End If
   End Sub
 
