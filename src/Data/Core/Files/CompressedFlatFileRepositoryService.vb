@@ -147,29 +147,29 @@ Public Class CompressedFlatFileRepositoryService
                     _Rocks = New CoreFileRepository(Of Rock)(FileReader)
                     OnProgressChanged(Me, New RepositoryProgressChangedEventArgs(100, "Rocks Repository successfully loaded."))
 
-                    ' IF AN OLDER FILE LACKS THIS SECTION, A PRIMERS REPOSITORY KEPT FROM AN
-                    ' EARLIER LOAD STAYS AS IT IS. AN EMPTY ONE IS MADE ONLY WHEN NONE EXISTS YET.
+                    ' IF AN OLDER FILE LACKS THIS SECTION, AN EMPTY PRIMERS REPOSITORY REPLACES
+                    ' ANY ONE FROM AN EARLIER LOAD.
                     ' DETONATORS AND DRILLRIGS FOLLOW THE SAME RULE.
                     If (LoadedRepositoryVersion >= 2) Then
                         _Primers = New CoreFileRepository(Of Primer)(FileReader)
                         ' PROGRESS ALREADY HIT 100 AT ROCKS, SO EACH LATER SECTION REPORTS 100
                         ' RATHER THAN MOVING ON. SAVE DOES THE SAME.
                         OnProgressChanged(Me, New RepositoryProgressChangedEventArgs(100, "Primers Repository successfully loaded."))
-                    ElseIf _Primers Is Nothing Then
+                    Else
                         _Primers = New CoreFileRepository(Of Primer)
                     End If
 
                     If (LoadedRepositoryVersion >= 3) Then
                         _Detonators = New CoreFileRepository(Of Detonator)(FileReader)
                         OnProgressChanged(Me, New RepositoryProgressChangedEventArgs(100, "Detonators Repository successfully loaded."))
-                    ElseIf _Detonators Is Nothing Then
+                    Else
                         _Detonators = New CoreFileRepository(Of Detonator)
                     End If
 
                     If (LoadedRepositoryVersion >= 4) Then
                         _DrillRigs = New CoreFileRepository(Of DrillRig)(FileReader)
                         OnProgressChanged(Me, New RepositoryProgressChangedEventArgs(100, "DrillRigs Repository successfully loaded."))
-                    ElseIf _DrillRigs Is Nothing Then
+                    Else
                         _DrillRigs = New CoreFileRepository(Of DrillRig)
                     End If
 
@@ -222,7 +222,7 @@ Public Class CompressedFlatFileRepositoryService
         Dim DirectoryPath As String = Path.GetDirectoryName(RepositoryPath)
 
         ' CREATE DIRECTORY IF IT DOESN'T EXIST
-        Directory.CreateDirectory(DirectoryPath)
+        If Not String.IsNullOrEmpty(DirectoryPath) Then Directory.CreateDirectory(DirectoryPath)
 
         ' GENERATE TEMPORARY FILENAME FOR SAVE
         Dim Filename = String.Format("{0}.tmp", Path.GetFileNameWithoutExtension(RepositoryPath))
@@ -325,8 +325,8 @@ Public Class CompressedFlatFileRepositoryService
 #Region "Private Methods"
 
     ''' <summary>
-    ''' THESE HANDLERS ARE ADDED ON EVERY LOAD AND NEVER REMOVED. A REPOSITORY KEPT ACROSS LOADS,
-    ''' LIKE PRIMERS AFTER AN OLDER FILE, GETS THEM TWICE. BOTH COPIES ONLY SET THE SAME FLAG.
+    ''' THESE HANDLERS ARE ADDED ON EVERY LOAD AND NEVER REMOVED. A REPOSITORY KEPT ACROSS LOADS
+    ''' WOULD GET THEM TWICE. BOTH COPIES ONLY SET THE SAME FLAG.
     ''' </summary>
     Private Sub WireUpEvents()
         AddHandler _Mines.ItemAdded, AddressOf Repository_ItemAdded
