@@ -102,11 +102,10 @@ Namespace FragmentationCalculation
                                                                 Dim rp2 = System.Math.Max(charge.rf, Math.Sqrt(Math.Abs(x * x + y * y + z * z - xp * xp)))
 
                                                                 ' This seeds the first trapezoid node at xps = 0
-                                                                ' using the true squared distance to the collar.
-                                                                ' That is r^(-exp/nf) written as (r²)^(-exp/(2*nf)).
-                                                                ' It differs from the later nodes only where rp2 was
-                                                                ' clamped to rf.
-                                                                Dim specificEnergyFar = rf2 ^ (-charge.exp / 2 / charge.nf)
+                                                                ' using the clamped axis distance rp2, as the later
+                                                                ' nodes do. That is r^(-exp/nf) written as
+                                                                ' (r²)^(-exp/(2*nf)).
+                                                                Dim specificEnergyFar = (rp2 ^ 2 + xp ^ 2) ^ (-charge.exp / 2 / charge.nf)
                                                                 Dim specificEnergy2 = 0.0
                                                                 Dim specificEnergy = 0.0
 
@@ -197,7 +196,7 @@ Namespace FragmentationCalculation
                                                                 Dim rf2 = x * x + y * y + z * z
                                                                 Dim rp2 = System.Math.Max(charge.rf, Math.Sqrt(Math.Abs(x * x + y * y + z * z - xp * xp)))
 
-                                                                Dim specificEnergyFar = rf2 ^ (-charge.exp / 2 / charge.nf)
+                                                                Dim specificEnergyFar = (rp2 ^ 2 + xp ^ 2) ^ (-charge.exp / 2 / charge.nf)
                                                                 Dim specificEnergy2 = 0.0
                                                                 Dim specificEnergy = 0.0
 
