@@ -227,12 +227,12 @@ Public Class VoxelRockDefinition
         _zRes = CInt(Math.Max(1, Math.Ceiling((rockZMax - rockZMin) / _delta)))
         ' round the sizes to whole voxels
         rockXMin -= (_delta * _xRes - (rockXMax - rockXMin)) / 2
-        rockXMax += (_delta * _xRes - (rockXMax - rockXMin)) / 2
+        rockXMax = rockXMin + _delta * _xRes
         ' Y takes the whole excess at the top, so rockYMin stays where the margin left it and the
         ' height becomes exactly _yRes * _delta.
         rockYMax += (_delta * _yRes - (rockYMax - rockYMin))
         rockZMin -= (_delta * _zRes - (rockZMax - rockZMin)) / 2
-        rockZMax += (_delta * _zRes - (rockZMax - rockZMin)) / 2
+        rockZMax = rockZMin + _delta * _zRes
         ' The origins are voxel centres, half a voxel inside the box.
         _x0 = rockXMin + _delta / 2
         _y0 = rockYMin + _delta / 2
@@ -430,8 +430,8 @@ Public Class VoxelRockDefinition
         RemoveHandler cbw.RunWorkerCompleted, AddressOf cbw_RunWorkerCompleted
         RemoveHandler cbw.ProgressChanged, AddressOf cbw_ProgressChanged
         cbw = Nothing
-        ' A cancelled run leaves Computed false, and the meshes are released either way.
-        If Not e.Cancelled Then _computed = True
+        ' A cancelled or failed run leaves Computed false, and the meshes are released either way.
+        If Not e.Cancelled AndAlso e.Error Is Nothing Then _computed = True
         meshes = Nothing
         originalMeshes = Nothing
     End Sub
@@ -523,8 +523,8 @@ Public Class VoxelRockDefinition
         For i As Integer = 0 To Me._xRes - 1
             For k As Integer = 0 To Me._zRes - 1
                 ' Rows are flipped so that k = 0, the lowest z, is at the bottom of the image. The
-                ' voxel type is used as the palette index.
-                dump(i + ((Me._zRes - k - 1) * width)) = CByte(voxels(i, k))
+                ' voxel type is used as the palette index; Err, which does not fit a byte, takes 255.
+                dump(i + ((Me._zRes - k - 1) * width)) = If(voxels(i, k) = CShort(VoxelType.[Err]), Byte.MaxValue, CByte(voxels(i, k)))
             Next
         Next
         ' lock it with the required format
