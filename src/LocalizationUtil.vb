@@ -147,15 +147,14 @@ End Class ' end of class CollectionEditor
        Optional ByVal indexDescription As Integer = 0) As String
 
         ' A value with no named member has no matching field. For example, an undefined value
-        ' 5 gives ToString "5" and GetField("5") is Nothing, so an empty string is returned
-        ' rather than the number.
+        ' 5 gives ToString "5" and GetField("5") is Nothing, so the ToString text is returned.
         Dim fieldInfo As FieldInfo = EnumConstant.[GetType]().GetField(EnumConstant.ToString())
 
         Dim DescriptionAttributes As LocalizableDescriptionAttribute()
 
         If fieldInfo Is Nothing Then
 
-            Return String.Empty
+            Return EnumConstant.ToString()
         Else
             DescriptionAttributes = DirectCast(fieldInfo.GetCustomAttributes(GetType(LocalizableDescriptionAttribute), False), LocalizableDescriptionAttribute())
 
@@ -200,6 +199,11 @@ End Class ' end of class CollectionEditor
                 Return enumObject
             End If
         Next
+        Try
+            Return DirectCast(System.[Enum].Parse(enumtype, description), System.Enum)
+        Catch ex As ArgumentException
+        Catch ex As OverflowException
+        End Try
         ' No match gives Nothing rather than an exception, so ConvertFrom and ConvertTo can
         ' return Nothing for unknown text.
         Return Nothing
