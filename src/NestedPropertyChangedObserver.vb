@@ -2,6 +2,8 @@ Imports System
 Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Collections
+Imports System.Collections.Generic
+Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' Attaches or detaches one handler across an object graph found by reflection over public
@@ -69,7 +71,14 @@ Public Class NestedPropertyChangedObserver
     ''' <param name="removeHandlers">True to remove the handler; false to add it.</param>
     Private Shared Sub AddNestedPropertyChangedHandlersInner(ByVal obj As Object, _
                                                 ByVal handler As PropertyChangedEventHandler, ByVal removeHandlers As Boolean)
+        AddNestedPropertyChangedHandlersInner(obj, handler, removeHandlers, New HashSet(Of Object)(New ReferenceComparer()))
+    End Sub
+
+    Private Shared Sub AddNestedPropertyChangedHandlersInner(ByVal obj As Object, _
+                                                ByVal handler As PropertyChangedEventHandler, ByVal removeHandlers As Boolean, _
+                                                ByVal visited As HashSet(Of Object))
         If obj Is Nothing Then Return
+        If Not visited.Add(obj) Then Return
         Dim t As Type = obj.[GetType]()
         If IsNotifiableType(obj) Then
 
@@ -102,7 +111,7 @@ Public Class NestedPropertyChangedObserver
             If Not TypeOf value Is String AndAlso TypeOf value Is IEnumerable Then
                 Dim items As IEnumerable = TryCast(value, IEnumerable)
                 For Each item As Object In items
-                    AddNestedPropertyChangedHandlersInner(item, handler, removeHandlers)
+                    AddNestedPropertyChangedHandlersInner(item, handler, removeHandlers, visited)
                 Next
             End If
             ' Decided by the declared property type, so a property typed Object holding a
@@ -111,10 +120,22 @@ Public Class NestedPropertyChangedObserver
             If GetType(INotifyPropertyChanged).IsAssignableFrom(pInfo.PropertyType) Then
                 Dim piChild As PropertyInfo = obj.[GetType]().GetProperty(pInfo.Name)
                 Dim valueChild As Object = piChild.GetValue(obj, BindingFlags.[GetProperty], Nothing, Nothing, Nothing)
-                AddNestedPropertyChangedHandlersInner(valueChild, handler, removeHandlers)
+                AddNestedPropertyChangedHandlersInner(valueChild, handler, removeHandlers, visited)
             End If
         Next
     End Sub
+
+    Private Class ReferenceComparer
+        Implements IEqualityComparer(Of Object)
+
+        Public Function SameRef(ByVal x As Object, ByVal y As Object) As Boolean Implements IEqualityComparer(Of Object).Equals
+            Return Object.ReferenceEquals(x, y)
+        End Function
+
+        Public Function RefHash(ByVal obj As Object) As Integer Implements IEqualityComparer(Of Object).GetHashCode
+            Return RuntimeHelpers.GetHashCode(obj)
+        End Function
+    End Class
 #End Region
 
 
