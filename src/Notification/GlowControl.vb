@@ -139,23 +139,26 @@ Public Class GlowControl
                     ' nothing until it is set.
                     colormx.Matrix33 = Opacity
 
-                    Dim imgatrbs As New ImageAttributes
-                    imgatrbs.SetColorMatrix(colormx)
+                    Using imgatrbs As New ImageAttributes,
+                          strfrmt As New StringFormat,
+                          fontbrush As New SolidBrush(FontColor)
+                        imgatrbs.SetColorMatrix(colormx)
 
-                    ' ################ Apply Message
-                    Dim strfrmt As New StringFormat
-                    strfrmt.Alignment = StringAlignment.Center
-                    strfrmt.LineAlignment = StringAlignment.Center
+                        ' ################ Apply Message
+                        strfrmt.Alignment = StringAlignment.Center
+                        strfrmt.LineAlignment = StringAlignment.Center
 
-                    grap.DrawString(Message, Font, New SolidBrush(FontColor),
-                                    New Rectangle(9, 9, Width - 21, Height - 21), strfrmt)
+                        grap.DrawString(Message, Font, fontbrush,
+                                        New Rectangle(9, 9, Width - 21, Height - 21), strfrmt)
 
-                    pe.Graphics.DrawImage(bmp, New Rectangle(0, 0, Width, Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel, imgatrbs)
+                        pe.Graphics.DrawImage(bmp, New Rectangle(0, 0, Width, Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel, imgatrbs)
+                    End Using
 
                 End Using
             End Using
         Finally
             If grap IsNot Nothing Then grap.Dispose()
+            bmp.Dispose()
         End Try
     End Sub
 #End Region
