@@ -118,6 +118,7 @@ Public Class DrillPlacementModule
 
             ' Stays at negative infinity only if every height lacked a left or right wall.
             If Double.IsNegativeInfinity(maxPivotWidth) Then
+                If attempt > 0 Then Exit For
                 If noLeftWall Then Throw New DrillingException(ErrorMessages.str_Could_not_find_left_wall_above_drift)
                 If noRightWall Then Throw New DrillingException(ErrorMessages.str_Could_not_find_right_wall_above_drift)
             End If
@@ -215,7 +216,7 @@ Public Class DrillPlacementModule
         If alternate_drill Is Nothing Then
             Return Nothing
         End If
-        Dim drillPivotSetup = Pivot(plane, minimumLeftOffset, minimumRightOffset, refPoint, azimuth, If(alternate_drill.UseFixedPivots, forceDrillOriginAlignedRefPoint, False))
+        Dim drillPivotSetup = New DrillPlacementModule(alternate_drill, _voidMeshes).Pivot(plane, minimumLeftOffset, minimumRightOffset, refPoint, azimuth, If(alternate_drill.UseFixedPivots, forceDrillOriginAlignedRefPoint, False))
         Return alternate_drill.ConstructPivotRegion(drillPivotSetup, minimumLeftOffset, minimumRightOffset)
     End Function
 
