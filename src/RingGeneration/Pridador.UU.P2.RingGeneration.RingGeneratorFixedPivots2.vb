@@ -240,7 +240,7 @@ Public Class RingGeneratorFixedPivots2
                 Dim holes As New List(Of PivotHole)()
                 For Each parallelPivot As Pivot In parallelPivots
                     Dim collar As Point3 = parallelPivot.ToWorld
-                    Dim parallelHole As Hole = Me.GenerateHole(New Line(collar, drillDirection), parameters.HoleRadius, parameters.MaxHoleLength, parameters.IgnoreContacts, parameters.ExtendToBreakthrough, parameters.OffsetToContact, parameters.UseTrueOffset)
+                    Dim parallelHole As Hole = Me.GenerateHole(New Line(collar, drillDirection), parameters.HoleRadius, Math.Min(parameters.MaxHoleLength, Me._maxLength), parameters.IgnoreContacts, parameters.ExtendToBreakthrough, parameters.OffsetToContact, parameters.UseTrueOffset)
                     If Me.IsValidHole(parallelHole, parallelPivot) Then
                         holes.Add(New PivotHole(parallelPivot, parallelHole))
                     End If
