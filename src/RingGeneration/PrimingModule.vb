@@ -279,9 +279,9 @@ Namespace RingGeneration
                 End If
 
                 Dim adaptedChargeLength As Double = charge.length - usedMinimumDistanceToEndOfCharge
-                ' Example: a 10 m charge with a 0.5 m offset and 3 m spacing gives ceiling(9.5 /
-                ' 3) = 4 primers, and never fewer than 1.
-                Dim numberOfPrimersToAdd As Integer = Math.Max(1, CInt(Math.Ceiling(adaptedChargeLength / targetParameters.MaxPrimerSpacing)))
+                ' Example: a 10 m charge with a 0.5 m offset and 3 m spacing gives floor((9.5 -
+                ' 0.5) / 3) + 1 = 4 primers, and never fewer than 1.
+                Dim numberOfPrimersToAdd As Integer = Math.Max(1, CInt(Math.Floor((availableChargeForPriming - usedMinimumDistanceToEndOfCharge) / targetParameters.MaxPrimerSpacing)) + 1)
 
                 'General: Always add at least ONE Priming point.
 
