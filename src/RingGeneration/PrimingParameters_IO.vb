@@ -92,12 +92,12 @@ Partial Public Class PrimingParameters
             'read as going forward
             If reader.ReadBoolean() Then
                 _fractionalDistances = New List(Of PrimerFractionalSpacing)
-            End If
 
-            Dim count As Integer = reader.ReadInt32()
-            For counter As Integer = 1 To count
-                _fractionalDistances.Add(New PrimerFractionalSpacing(inputStream))
-            Next
+                Dim count As Integer = reader.ReadInt32()
+                For counter As Integer = 1 To count
+                    _fractionalDistances.Add(New PrimerFractionalSpacing(inputStream))
+                Next
+            End If
         End If
     End Sub
 
