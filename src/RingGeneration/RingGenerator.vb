@@ -212,6 +212,7 @@ Public MustInherit Class RingGenerator
 
 		' This sentinel guarantees that voids(1) exists. With a single crossing the limit becomes
 		' infinite until the stope limit or maxLength bounds it.
+		If voids.Count = 0 Then voids.Add(collar)
 		voids.Add(Double.PositiveInfinity)
 
 		' Crossings within 1 of the collar are dropped so a short stem near the collar does not
