@@ -159,6 +159,7 @@ Public Class RingGeneratorConstantElevation
 
         While sliceCount >= 0
             Dim currentDistance As Double = minPosition - sliceCount * _drillingAxisIncrement
+            Dim pivotCount As Integer = _pivotPoints.Count
             ' The lambda captures sliceCount itself, not its value, so sliceCount must not change
             ' before edgeTask.Result is read. The inner holes are drilled on this thread while the
             ' edge fan runs.
@@ -202,6 +203,7 @@ Public Class RingGeneratorConstantElevation
                 Exit While
             End If
 
+            _pivotPoints.RemoveRange(pivotCount, _pivotPoints.Count - pivotCount)
             sliceCount -= 1
         End While
 
@@ -212,6 +214,7 @@ Public Class RingGeneratorConstantElevation
 
         While sliceCount >= 0
             Dim currentDistance As Double = maxPosition
+            Dim pivotCount As Integer = _pivotPoints.Count
             Dim edgeTask As Task(Of Tuple(Of List(Of Hole), List(Of Point3), Boolean)) = Task(Of Tuple(Of List(Of Hole), List(Of Point3), Boolean)).Factory.StartNew(Function() GenerateHoles(axisLine.getPointAt(maxPosition + sliceCount * _drillingAxisIncrement), 0, _parameters.MaxAngle), _cancellationToken)
             Dim innerHoles As New List(Of Hole)
 
@@ -249,6 +252,7 @@ Public Class RingGeneratorConstantElevation
                 Return
             End If
 
+            _pivotPoints.RemoveRange(pivotCount, _pivotPoints.Count - pivotCount)
             sliceCount -= 1
         End While
     End Sub
