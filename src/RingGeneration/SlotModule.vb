@@ -186,7 +186,7 @@ Public Class SlotModule
 
         ' A fixed-length request is handled entirely by DrillSlotHolesToLength.
         If parameters.UseMaximumLength Then
-            Return DrillSlotHolesToLength(slot, parameters.MaximumLength, parameters, azimuth, manualPivotingRegion, useManualPivotRegionAsDrift, False)
+            Return DrillSlotHolesToLength(slot, parameters.MaximumLength, parameters, azimuth, manualPivotingRegion, useManualPivotRegionAsDrift, ignore_drill_region_for_slot_placement)
         End If
 
         Dim holes As New List(Of Hole)
@@ -195,7 +195,10 @@ Public Class SlotModule
 
         For Each slotRow In slotRows
             Dim slotRowPlane As Plane3 = New Plane3(slot.Coordinates.origin + slotRow.Y * slot.Coordinates.vVector, -1 * slot.Coordinates.vVector)
-            Dim firstHolePivot As Point3 = fwh.intersectionPoint(slotRowPlane)
+            Dim firstHolePivot As Point3 = Nothing
+            If fwh IsNot Nothing Then
+                firstHolePivot = fwh.intersectionPoint(slotRowPlane)
+            End If
             Dim driftBoundaryPlacementBoundary As IEnumerable(Of LineSegment) = Nothing
             Dim pivotingRegion As PivotingRegion2 = Nothing
             If manualPivotingRegion IsNot Nothing Then
@@ -297,7 +300,10 @@ Public Class SlotModule
 
         For Each slotRow In slotRows
             Dim slotRowPlane As Plane3 = New Plane3(slot.Coordinates.origin + slotRow.Y * slot.Coordinates.vVector, -1 * slot.Coordinates.vVector)
-            Dim firstHolePivot As Point3 = fwh.intersectionPoint(slotRowPlane)
+            Dim firstHolePivot As Point3 = Nothing
+            If fwh IsNot Nothing Then
+                firstHolePivot = fwh.intersectionPoint(slotRowPlane)
+            End If
             Dim driftBoundaryPlacementBoundary As IEnumerable(Of LineSegment) = Nothing
             Dim pivotingRegion As PivotingRegion2 = Nothing
             If manualPivotingRegion IsNot Nothing Then
