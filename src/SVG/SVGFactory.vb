@@ -17,7 +17,7 @@ Public Module SVGFactory
 
 	<System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining)> _
 	Public Function LoadSVGsFromZIP(ByVal file As String) As List(Of SVGStamp)
-		Dim fsz As FileStream = New FileStream(file, FileMode.Open)
+		Dim fsz As FileStream = New FileStream(file, FileMode.Open, FileAccess.Read)
 		' The cast selects the Stream overload. FileMode.Open throws if the file does not exist.
 		Return LoadSVGsFromZIP(CType(fsz, Stream))
 	End Function
