@@ -49,7 +49,9 @@ Namespace Serialization
 			If dataPackage.HatchPattern IsNot Nothing Then
 				' The decoded image is copied into a new Bitmap, so HatchPattern holds a Bitmap
 				' whatever image type StringToImage returns.
-				fs.HatchPattern = New Bitmap(JSONHelper.StringToImage(dataPackage.HatchPattern))
+				Using decodedImage As Image = JSONHelper.StringToImage(dataPackage.HatchPattern)
+					fs.HatchPattern = New Bitmap(decodedImage)
+				End Using
 			End If
 			Return fs
 		End Function
