@@ -43,9 +43,9 @@ Namespace Serialization
                 .Scale = dataPackage.Scale
             End With
             answer.TextStyle = TextStyleDP.LoadFromDataPackage(dataPackage.TextStyle)
-            ' SvgImage must not be Nothing, because String.Copy throws on Nothing. The copy gives
-            ' the style its own string instance, not the package's.
-            answer.XmlData = String.Copy(dataPackage.SvgImage)
+            ' SvgImage may be Nothing, and String.Copy throws on Nothing, so it is copied only when
+            ' present. The copy gives the style its own string instance, not the package's.
+            If dataPackage.SvgImage IsNot Nothing Then answer.XmlData = String.Copy(dataPackage.SvgImage)
 
             Return answer
         End Function
