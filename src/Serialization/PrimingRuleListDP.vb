@@ -22,6 +22,7 @@ Namespace Serialization
 
 			' A null or empty rule list adds nothing to the package.
 			If p.Rules IsNot Nothing AndAlso p.Rules.Count > 0 Then
+				dp.Rules = New List(Of PrimingRuleDP)
 				For Each rule As PrimingRule In p.Rules
 					dp.Rules.Add(PrimingRuleDP.GetDataPackage(rule))
 				Next
