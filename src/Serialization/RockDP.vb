@@ -63,6 +63,9 @@ Namespace Serialization
                 .JRC = item.JRC
                 .InsituBlockSizeVariance = item.InsituBlockSizeVariance
                 .RockAlias = item.RockAlias
+                .AttenuationYIntercept = item.AttenuationYIntercept
+                .AttenuationSlope = item.AttenuationSlope
+                .AttenuationIsPointBlastType = item.AttenuationIsPointBlastType
             End With
             Return dp
 
@@ -104,6 +107,9 @@ Namespace Serialization
                     .JRC = dp.JRC
                     .InsituBlockSizeVariance = dp.InsituBlockSizeVariance
                     .RockAlias = dp.RockAlias
+                    .AttenuationYIntercept = dp.AttenuationYIntercept
+                    .AttenuationSlope = dp.AttenuationSlope
+                    .AttenuationIsPointBlastType = dp.AttenuationIsPointBlastType
                 End With
 
                 ' Runs only after every input property is assigned, so the derived values are
