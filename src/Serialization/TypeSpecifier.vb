@@ -47,7 +47,7 @@ Namespace Serialization
         Public Overloads Function GetHashCode(obj As TypeSpecifier) As Integer Implements IEqualityComparer(Of TypeSpecifier).GetHashCode
             ' The hash uses the lower-cased parts, so specifiers that are equal under Equals also
             ' hash alike.
-            Return $"{obj.Assembly.ToLower}-{obj.Name.ToLower}".GetHashCode
+            Return $"{obj.Assembly?.ToLower()}-{obj.Name?.ToLower()}".GetHashCode
         End Function
 
     End Class
