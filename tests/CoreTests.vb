@@ -191,6 +191,8 @@ Public Class CoreTests
     Dim name As New DataFileName("C:\blasts\stope 4.csv")
     Assert.Equal("C:\blasts\stope 4.csv", name.FullPath)
     Assert.Equal("csv", name.FileExtension)
+    Dim bare As New DataFileName("C:\blasts\stope 4")
+    Assert.Equal({"", "stope 4"}, {bare.FileExtension, bare.ExtensionlessFileName})
   End Sub
 
   Private Shared Function DataSet(value As Double) As AnnotatedDataSet
