@@ -130,6 +130,7 @@ Public Class UnitsTests
     Dim wall As New ZaltaLor.Common.Math.UnitNumbers.Number(1000, feet)
     Assert.True(road > wall)
     Assert.Equal(609600, (road * wall).Value, 6)
+    Assert.False(road.Equals(CType(Nothing, ZaltaLor.Common.Math.UnitNumbers.Number)))
   End Sub
 
   ' J2
@@ -271,6 +272,7 @@ Public Class UnitsTests
     Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
     Assert.Equal(1.0, r.RoundTo)
     Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
+    Assert.Equal("2", New RoundingWithTrailingZeros(Rounding.RoundingOptions.RoundUpTo, 1, False).RoundToString(1.2))
   End Sub
 
   <Fact>
@@ -283,6 +285,7 @@ Public Class UnitsTests
     cost.Unit = Cost.unit.costPerLbs
     Assert.Equal(4.5359237, cost.Value, 6)
     Assert.Equal(-12.5, CType((-12.5).ToString(), CostUnitValue).Value)
+    Assert.Equal(12.5, CType((12.5).ToString() & " " & ZaltaLor.Common.Math.Units.Cost.getName(ZaltaLor.Common.Math.Units.Cost.unit.costPerLbs), CostUnitValue).Value)
   End Sub
 
   ' J5
@@ -383,6 +386,13 @@ Public Class UnitsTests
     Dim viewport As New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}
     Assert.True(viewport.Equals(New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}))
     Assert.False(viewport.Equals(New ViewportStyle With {.TopColor = Color.White}))
+    Dim seen As LineStyle2 = Nothing
+    AddHandler polygon.PropertyChanged, Sub(s, e) seen = polygon.Outline
+    polygon.Outline = New LineStyle2(Color.Red, 1, Drawing2D.DashStyle.Solid)
+    Assert.Same(polygon.Outline, seen)
+    Dim text As New TextStyle(New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold))
+    text.FontSize = 14
+    Assert.True(text.TextFont.Bold)
   End Sub
 
   ' J35
@@ -396,6 +406,7 @@ Public Class UnitsTests
     Assert.Equal({"AA", "Z"}, {down.GetNextName(), down.GetNextName()})
     Assert.Equal("BA", SequentialNamingConvention.GetAlphaName(53))
     Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
+    Assert.Equal(String.Empty, New SequentialNamingConvention().Clone().Prefix)
   End Sub
 
   <Fact>
