@@ -240,4 +240,117 @@ Public Class GeometryTests
     Assert.Empty(Box(0, 2, 0, 2, 0, 2).intersect(floor, True))
   End Sub
 
+  ' Issue 24: two circles whose chord passes beyond the small one's centre overlap by the exact
+  ' lens area; a circle inside another overlaps by its own area, and concentric circles by the
+  ' ratio of their areas.
+  <Fact>
+  Public Sub CircleOverlapCoversDeepAndContainedCircles()
+    Assert.Equal(2.9255026, CircleOverlap.AreaOverlap(1, 2, 1.2), 6)
+    Assert.Equal(System.Math.PI, CircleOverlap.AreaOverlap(1, 3, 1), 9)
+    Assert.Equal(0.25, CircleOverlap.CalculateOverlapRatio(1, 2, 0), 9)
+  End Sub
+
+  ' Issue 24: (0,5) lies 11/sqrt(5) from the line through (1,0) and (3,1), and (5,2) lies 4 from
+  ' the vertical line x = 1.
+  <Fact>
+  Public Sub PointLineDistanceUsesTheLinesSlope()
+    Assert.Equal(11 / System.Math.Sqrt(5), New PointF(0, 5).DistanceBetween(New LineF(New PointF(1, 0), New PointF(3, 1))), 5)
+    Assert.Equal(4.0, New PointF(5, 2).DistanceBetween(New LineF(New PointF(1, 0), New PointF(1, 3))), 5)
+  End Sub
+
+  ' Issue 24: a 2x2 island inside the 6x6 hole of a 10x10 square survives the union as a
+  ' polygon of its own.
+  <Fact>
+  Public Sub UnionKeepsIslandInsideHole()
+    Dim holed As New ComplexPolygonF(Square(0, 0, 10), New List(Of PolygonF) From {Square(2, 2, 6)})
+    Dim union As List(Of ComplexPolygonF) = New List(Of ComplexPolygonF) From {holed, New ComplexPolygonF(Square(4, 4, 2), New List(Of PolygonF))}.UnionPolygon()
+    Assert.Equal(2, union.Count)
+    Assert.Equal(4.0, union.Select(Function(c) Area(c.OutsidePolygon)).Min(), 4)
+  End Sub
+
+  ' Issue 24: a unit square cut from a plane whose second segment starts 1e-6 off the first's
+  ' end still closes into one polygon.
+  <Fact>
+  Public Sub CutSegmentsChainWithinTolerance()
+    Dim segments As New List(Of LineSegment) From {New LineSegment(New Point3(0, 0, 0), New Point3(1, 0, 0)), New LineSegment(New Point3(1.000001, 0, 0), New Point3(1, 1, 0)),
+                                                   New LineSegment(New Point3(1, 1, 0), New Point3(0, 1, 0)), New LineSegment(New Point3(0, 1, 0), New Point3(0, 0, 0))}
+    Assert.Single(Plane3Extensions.CalculatePolygons(New Plane3(New Point3(0, 0, 0), Vector3.Up), segments))
+  End Sub
+
+  ' Issue 24: polylines crossing at the origin meet there, and parallel ones add no point.
+  <Fact>
+  Public Sub ContinuousIntersectionKeepsOriginAndDropsParallels()
+    Dim a As New PolylineF(New List(Of PointF) From {New PointF(-1, -1), New PointF(1, 1)}, Nothing)
+    Dim b As New PolylineF(New List(Of PointF) From {New PointF(-1, 1), New PointF(1, -1)}, Nothing)
+    Dim c As New PolylineF(New List(Of PointF) From {New PointF(0, 1), New PointF(2, 3)}, Nothing)
+    Assert.Equal({New PointF(0, 0)}, Intersections.GetPolylineFContinuousIntersection(a, b).ToArray())
+    Assert.Empty(Intersections.GetPolylineFContinuousIntersection(a, c))
+  End Sub
+
+  ' Issue 24: a segment of zero length at (1,1) lies 5 from (4,5).
+  <Fact>
+  Public Sub DegenerateSegmentMeasuresToItsPoint()
+    Assert.Equal(5.0F, New LineSegmentF(New PointF(1, 1), New PointF(1, 1)).distanceTo(New PointF(4, 5)), 5)
+  End Sub
+
+  ' Issue 24: a path's colour survives its save object.
+  <Fact>
+  Public Sub PathKeepsColourThroughSaveObject()
+    Dim path As New PiecewiseLinearPath3(New Point3() {New Point3(0, 0, 0), New Point3(1, 0, 0)}) With {.ImportedColor = Color.Red}
+    Assert.Equal(Color.Red, PiecewiseLinearPath3.LoadFromSaveObject(path.GetDataSaveObject()).ImportedColor)
+  End Sub
+
+  ' Issue 24: the perimeter centre of a closed 4x2 rectangle is its middle (2,1).
+  <Fact>
+  Public Sub LoopCenterOfRectangleIsItsMiddle()
+    Dim loop4 As New Polyline(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(4, 0, 0), New Point3(4, 2, 0), New Point3(0, 2, 0), New Point3(0, 0, 0)})
+    Assert.True(loop4.CalculateLoopCenter() = New Vector3(2, 1, 0), loop4.CalculateLoopCenter().ToString())
+  End Sub
+
+  ' Issue 24: a lattice lying wholly on the isolevel gives no NaN vertex.
+  <Fact>
+  Public Sub MesherPlacesVerticesOnFlatLattice()
+    Dim flat As Mesh = New Mesher(New Point3(0, 0, 0), Vector3.East, Vector3.North, Vector3.Up, 2, 2, 2, New Single(7) {}).Mesh(0.0F, CancellationToken.None)
+    Assert.NotEmpty(flat.points)
+    Assert.All(flat.points, Sub(p) Assert.False(Double.IsNaN(p.x + p.y + p.z)))
+  End Sub
+
+  ' Issue 24: a vector with a NaN component equals no vector.
+  <Fact>
+  Public Sub NaNVectorEqualsNoVector()
+    Dim bad As New Vector3(Double.NaN, 0, 0)
+    Assert.False(bad = Vector3.East)
+    Assert.True(bad <> Vector3.East)
+  End Sub
+
+  ' Issue 24: the default basis is the world axes, which are orthonormal.
+  <Fact>
+  Public Sub DefaultBasisIsOrthonormal()
+    Assert.True(New BasisVectors().isOrthonormal())
+  End Sub
+
+  ' Issue 24: a polyline keeps its own copy of the points, and equals another with the same
+  ' points also through Object.Equals.
+  <Fact>
+  Public Sub PolylineCopiesPointsAndComparesByValue()
+    Dim points As New List(Of Point3) From {New Point3(0, 0, 0), New Point3(3, 4, 0)}
+    Dim line As New Polyline(points)
+    points.Add(New Point3(3, 4, 12))
+    Assert.Equal(2, line.Points.Count)
+    Assert.True(Object.Equals(line, New Polyline(line.Points.ToList())))
+  End Sub
+
+  ' Issue 24: a Nothing point counts as the origin, so Nothing - p is -p.
+  <Fact>
+  Public Sub NothingMinusPointIsItsNegation()
+    Assert.True(CType(Nothing, Point2) - New Point2(1, 2) = New Vector2(-1, -2))
+    Assert.True(CType(Nothing, Point3) - New Point3(1, 2, 3) = New Vector3(-1, -2, -3))
+  End Sub
+
+  ' Issue 24: a circle outline has exactly the points asked for.
+  <Fact>
+  Public Sub CircleOutlineHasRequestedPointCount()
+    Assert.Equal(100, PointFExtensions.GetCircleOutline(New PointF(0, 0), 1).Points.Count)
+  End Sub
+
 End Class
