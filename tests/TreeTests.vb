@@ -18,6 +18,7 @@ Public Class TreeTests
     Private ReadOnly _items As List(Of String)
     Private ReadOnly _value As String
     Public FailWith As Exception
+    Public Hold As ManualResetEventSlim
 
     Public Sub New(items As List(Of String), value As String)
       _items = items
@@ -36,6 +37,10 @@ Public Class TreeTests
     Protected Overrides Sub InternalExecute(Optional token As CancellationToken = Nothing)
       _items.Add(_value)
       If FailWith IsNot Nothing Then Throw FailWith
+      If Hold IsNot Nothing Then
+        Hold.Wait()
+        token.ThrowIfCancellationRequested()
+      End If
     End Sub
 
     Protected Overrides Sub InternalUndo(Optional token As CancellationToken = Nothing)
@@ -55,6 +60,7 @@ Public Class TreeTests
     Inherits AbstractOkApplyCancelViewModel
     Public ReadOnly Items As New List(Of String)
     Public Input As String
+    Public Hold As ManualResetEventSlim
     Private _applied As String
 
     Protected Overrides Function GetUndoErrorMessageFormatter() As Commands.IErrorCodeMessageFormatter
@@ -64,7 +70,7 @@ Public Class TreeTests
       Return Nothing
     End Function
     Public Overrides Function CreateCommand() As AbstractUndoableCommand
-      Return New AppendCommand(Items, Input)
+      Return New AppendCommand(Items, Input) With {.Hold = Hold}
     End Function
     Protected Overrides Function IsCurrentCommandValid() As Boolean
       Return Input <> ""
@@ -120,6 +126,45 @@ Public Class TreeTests
     Assert.False(result.Success)
     Assert.Equal("Append a", result.CommandName)
     Assert.Empty(items)
+  End Function
+
+  ' A cancellation raised inside the command is rolled back and passed on, never reported as success.
+  <Fact>
+  Public Async Function CancellationInsideTheCommandIsPassedOn() As Task
+    Dim items As New List(Of String)
+    Dim command As New AppendCommand(items, "a") With {.FailWith = New OperationCanceledException()}
+    Assert.Throws(Of OperationCanceledException)(Sub() command.Execute())
+    Assert.Empty(items)
+    Dim result = Await command.ExecuteAsync(Nothing, CancellationToken.None, True)
+    Assert.False(result.Success)
+    Assert.True(result.Cancelled)
+  End Function
+
+  ' An undo cancelled before it starts leaves the command executed, not busy.
+  <Fact>
+  Public Sub UndoCancelledBeforeItStartsKeepsTheStatus()
+    Dim command As New AppendCommand(New List(Of String), "a")
+    command.Execute()
+    Assert.Throws(Of OperationCanceledException)(Sub() command.Undo(New CancellationToken(True)))
+    Assert.Equal(AbstractUndoableCommand.CommandStatus.Executed, command.Status)
+  End Sub
+
+  ' Cancel pressed while the first command runs rolls it back and gives the inputs back.
+  <Fact>
+  Public Async Function CancelWhileExecutingGivesTheInputsBack() As Task
+    Dim gate As New ManualResetEventSlim()
+    Dim model As New AppendViewModel With {.Input = "a", .Hold = gate}
+    Dim running = model.ApplyAction()
+    For i = 1 To 500
+      If model.IsStopButtonEnabled Then Exit For
+      Await Task.Delay(10)
+    Next
+    Await model.CancelAction()
+    gate.Set()
+    Dim result = Await running
+    Assert.True(result.Cancelled)
+    Assert.True(model.AreInputsEnabled)
+    Assert.Empty(model.Items)
   End Function
 
   <Fact>
