@@ -51,6 +51,37 @@ Public Class CoreTests
     Assert.Equal("Rock", copy(0).Name)
   End Sub
 
+  Private Class Crew
+    Private _leader As String
+    Public Sub New(leader As String)
+      _leader = leader
+    End Sub
+    Public Function Leader() As String
+      Return _leader
+    End Function
+  End Class
+
+  Private Class DrillCrew
+    Inherits Crew
+    Public Rigs As New List(Of String)
+    Public Shifts As IList(Of String) = New List(Of String) From {"Day"}
+    Public Sub New(leader As String)
+      MyBase.New(leader)
+    End Sub
+  End Class
+
+  ' A deep clone of a type not marked serializable keeps its base class's private fields, its
+  ' lists and its interface-typed fields.
+  <Fact>
+  Public Sub DeepCloneKeepsBaseFieldsListsAndInterfaces()
+    Dim crew As New DrillCrew("Ann")
+    crew.Rigs.Add("Rig 1")
+    Dim copy = DeepClone.Clone(crew)
+    Assert.Equal("Ann", copy.Leader())
+    Assert.Equal({"Rig 1"}, copy.Rigs.ToArray())
+    Assert.Equal({"Day"}, copy.Shifts.ToArray())
+  End Sub
+
   ' VOD rule: 0 below the critical diameter, the critical velocity at it, the ideal velocity from
   ' the ideal diameter on, and the fitted curve clamped to those two in between.
   <Fact>
