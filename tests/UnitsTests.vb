@@ -61,6 +61,11 @@ Public Class UnitsTests
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Child"))
       End Set
     End Property
+    Public ReadOnly Property HasChild As Boolean
+      Get
+        Return _child IsNot Nothing
+      End Get
+    End Property
   End Class
 
   Private Class GridItem
@@ -190,6 +195,68 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  ' Listeners of a number combo read the value it has just taken.
+  <Fact>
+  Public Sub NumberComboNotifiesWithItsNewValue()
+    Using combo As New NumericComboBox With {.MaximumValue = 10}
+      Dim seen As Double
+      AddHandler combo.PropertyChanged, Sub(s, e) seen = combo.Value
+      combo.Value = 4
+      Assert.Equal(4.0, seen)
+    End Using
+  End Sub
+
+  ' Picking an entry of a bound unit combo stores that entry in the model at once.
+  <Fact>
+  Public Sub BoundUnitComboStoresThePickedEntry()
+    Dim root As New Model With {.Burden = 1}
+    Using combo As New UnitNumericComboBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      combo.Items.AddRange({1.0, 2.0, 3.0})
+      controller.add(combo, "Burden")
+      combo.Controls.OfType(Of NumericComboBox)().Single().SelectedIndex = 2
+      Assert.Equal(3.0, root.Burden)
+      Assert.Equal(3.0, combo.Value)
+    End Using
+  End Sub
+
+  ' A sortable list over an array sorts it and tells its bindings to refresh.
+  <Fact>
+  Public Sub SortableListSortsAWrappedArrayAndResets()
+    Dim list As New SortableBindingList(Of Integer)({3, 1, 2})
+    Dim reset = False
+    AddHandler list.ListChanged, Sub(s, e) reset = e.ListChangedType = ListChangedType.Reset
+    list.Sort(Function(a, b) a.CompareTo(b))
+    Assert.Equal({1, 2, 3}, list.ToArray())
+    Assert.True(reset)
+  End Sub
+
+  ' A range written by its converter reads back under a culture with a decimal comma.
+  <Fact>
+  Public Sub RangeConvertersReadBackTheirOwnText()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+    Try
+      Dim plain = TypeDescriptor.GetConverter(GetType(DoubleMinMaxComparer))
+      Dim range As DoubleMinMaxComparer = plain.ConvertFromString(plain.ConvertToString(New DoubleMinMaxComparer With {.MinimumValue = 0.5, .MaximumValue = 2.5}))
+      Assert.Equal({0.5, 2.5}, {range.MinimumValue, range.MaximumValue})
+      Dim delimited = TypeDescriptor.GetConverter(GetType(DoubleDelimitedMinMaxComparer))
+      Dim list As DoubleDelimitedMinMaxComparer = delimited.ConvertFromString(delimited.ConvertToString(New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0.5, .MaximumValue = 2.5}))
+      Assert.Equal({0.5, 2.5}, {list.MinimumValue, list.MaximumValue})
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
+  End Sub
+
+  ' Without a range, typed entries are stored as they are.
+  <Fact>
+  Public Sub DelimitedUnitBoxStoresEntriesWithoutARange()
+    Using box As New UnitNumericDelimitedTextbox With {.ValidatingEventHandler = New DoubleDelimitedValidatingEventHandler()}
+      box.Text = "1;2"
+      Assert.False(Validate(box))
+      Assert.Equal({1.0, 2.0}, box.ValueList.ToArray())
+    End Using
+  End Sub
+
   <Fact>
   Public Sub DelimitedUnitBoxConvertsClampsAndRejectsEachEntry()
     Using box As New UnitNumericDelimitedTextbox With {
@@ -230,6 +297,15 @@ Public Class UnitsTests
     Assert.Equal(System.Math.PI / 8, signBased.Clone().Parse(signBased.Format(System.Math.PI / 8)), 6)
     Assert.True(Double.IsNaN(signBased.Parse("X45")))
     Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
+  End Sub
+
+  ' A negative angle reads as the same direction one turn up.
+  <Fact>
+  Public Sub NegativeAngleFormatsAsItsPositiveTurn()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Dim turn = 2 * System.Math.PI - System.Math.PI / 4
+    Assert.Equal(signBased.Format(turn), signBased.Format(-System.Math.PI / 4))
+    Assert.Equal(signBased.FormatDecimal(turn, False, 2, True), signBased.FormatDecimal(-System.Math.PI / 4, False, 2, True))
   End Sub
 
   <Fact>
@@ -320,6 +396,18 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  ' A box bound to a read-only property can be toggled without writing to it.
+  <Fact>
+  Public Sub ControllerLeavesReadOnlyPropertiesAlone()
+    Dim root As New Model With {.Child = New Model}
+    Using box As New CheckedGroupBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      controller.add(box, "HasChild")
+      Assert.True(box.Checked)
+      box.Checked = False
+      Assert.True(root.HasChild)
+    End Using
+  End Sub
+
   <Fact>
   Public Sub NestedObserverHearsGrandchildChanges()
     Dim root As New Model With {.Child = New Model}
@@ -330,6 +418,19 @@ Public Class UnitsTests
     NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
     root.Child.Name = "y"
     Assert.Equal({"Name"}, heard.ToArray())
+  End Sub
+
+  ' An object graph that leads back to itself gets the handler once.
+  <Fact>
+  Public Sub NestedObserverAttachesOnceAroundACycle()
+    Dim root As New Model With {.Child = New Model}
+    root.Child.Child = root
+    Dim heard = 0
+    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard += 1
+    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
+    root.Name = "x"
+    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
+    Assert.Equal(1, heard)
   End Sub
 
   <Fact>
@@ -432,6 +533,14 @@ Public Class UnitsTests
     Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
     Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
     Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  ' A value with no member of its own shows its number and reads back from it.
+  <Fact>
+  Public Sub UndefinedEnumValueRoundTripsThroughItsNumber()
+    Dim text = ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(CType(5, Plain))
+    Assert.Equal("5", text)
+    Assert.Equal(CType(5, Plain), ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration(text, GetType(Plain)))
   End Sub
 
   <Fact>
