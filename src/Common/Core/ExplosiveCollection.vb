@@ -85,7 +85,7 @@ Namespace Common.Core
                 Dim expl As Explosive
                 ' A file that cannot be decompressed or read throws out of Load, so no partial
                 ' collection is returned.
-                Using zipStream As New GZipStream(New FileStream(file_info.FullName, FileMode.Open), CompressionMode.Decompress)
+                Using zipStream As New GZipStream(New FileStream(file_info.FullName, FileMode.Open, FileAccess.Read), CompressionMode.Decompress)
                     expl = New Explosive(zipStream)
                 End Using
                 ' Items come back in GetFiles order, which need not match the order they were
