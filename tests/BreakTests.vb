@@ -180,6 +180,17 @@ Public Class BreakTests
     Assert.Equal(5, idle.YRes)
   End Sub
 
+  ' Issue 24: the cell on the collar of a Holmberg charge stays finite, its axis distance held at
+  ' the charge radius as on the rest of the hole.
+  <Fact>
+  Public Sub HolmbergCollarCellStaysFinite()
+    Dim charge = HangingCharge(0.05)
+    Dim map As New Dictionary(Of Tuple(Of String, Double), Tuple(Of Double, Double, Double)) From {{Tuple.Create(charge.Explosive.ID, 0.05), Tuple.Create(700.0, 0.7, 1.5)}}
+    Dim field = New HolmbergFieldBuilder(OreAroundVoid(), {charge}, map).Compute(Threading.CancellationToken.None)
+    ' cell (0.5, 0.8, 3.5) is the collar
+    Assert.False(Single.IsInfinity(field(1 + 6 * 1 + 36 * 4)))
+  End Sub
+
   Private Shared Function Doubles(ParamArray values As Double()) As MemoryStream
     Dim ms As New MemoryStream
     Dim bw As New BinaryWriter(ms)
