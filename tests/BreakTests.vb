@@ -191,6 +191,22 @@ Public Class BreakTests
     Assert.False(Single.IsInfinity(field(1 + 6 * 1 + 36 * 4)))
   End Sub
 
+  ' Issue 24: the rock box spans its voxels whole, and a column that crosses an open sheet draws
+  ' as an error in the slice image.
+  <Fact>
+  Public Sub VoxelBoxIsWholeAndErrorColumnsDraw()
+    Dim vrd = OreAroundVoid()
+    Assert.Equal(vrd.XMin + vrd.XRes * vrd.Delta, vrd.XMax, 9)
+    Assert.Equal(vrd.ZMin + vrd.ZRes * vrd.Delta, vrd.ZMax, 9)
+    Dim sheet As New Mesh(New List(Of Point3) From {New Point3(1, 1, 2), New Point3(3, 1, 2), New Point3(3, 3, 2), New Point3(1, 3, 2)},
+                          New List(Of TrianglePointIndexSet) From {New TrianglePointIndexSet(0, 1, 2), New TrianglePointIndexSet(0, 2, 3)})
+    Dim open As New VoxelRockDefinition({sheet}, {Box(0.3, 3.7, 0.3, 3.7, 0.3, 3.7)}, 1.0, Identity, Identity, False)
+    open.compute()
+    Using bmp = open.unpackSliceAsBitmap(2)
+      Assert.Equal(open.ZRes, bmp.Height)
+    End Using
+  End Sub
+
   Private Shared Function Doubles(ParamArray values As Double()) As MemoryStream
     Dim ms As New MemoryStream
     Dim bw As New BinaryWriter(ms)
