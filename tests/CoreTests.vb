@@ -498,6 +498,15 @@ Public Class CoreTests
     Assert.Empty(again.Rocks.Items())
   End Sub
 
+  ' Issue 24: a library named by a bare file name is made in the working folder.
+  <Fact>
+  Public Sub LibrarySavesUnderBareFileName()
+    Dim name = Guid.NewGuid().ToString() & ".dat"
+    Call New Data.Core.Files.CompressedFlatFileRepositoryService().Load(name)
+    Assert.True(IO.File.Exists(name))
+    IO.File.Delete(name)
+  End Sub
+
   ' An edited item makes the library dirty until it is reverted; a second item of the same name
   ' gets a unique one.
   <Fact>
