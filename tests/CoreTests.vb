@@ -507,6 +507,26 @@ Public Class CoreTests
     IO.File.Delete(name)
   End Sub
 
+  ' Issue 24: an older library file, without drill rigs, does not keep those of the library
+  ' loaded before it.
+  <Fact>
+  Public Sub OlderLibraryDropsEarlierDrillRigs()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Dim older = IO.Path.Combine(dir, "older.dat")
+    Using gz As New IO.Compression.GZipStream(New FileStream(older, FileMode.Create), IO.Compression.CompressionMode.Compress)
+      Call New BinaryWriter(gz).Write(1)
+      Call New Data.Core.Files.CoreFileRepository(Of Mine)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Supplier)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Explosive)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Rock)().Save(gz)
+    End Using
+    Dim library As New Data.Core.Files.CompressedFlatFileRepositoryService()
+    library.Load(IO.Path.Combine(dir, "library.dat"))
+    library.DrillRigs.Add(New DrillRig() With {.Name = "Rig 1", .Manufacturer = "Acme", .Comments = ""})
+    library.Load(older)
+    Assert.Empty(library.DrillRigs.Items())
+  End Sub
+
   ' An edited item makes the library dirty until it is reverted; a second item of the same name
   ' gets a unique one.
   <Fact>
