@@ -288,6 +288,16 @@ Public Class CoreTests
     Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
   End Sub
 
+  ' Issue 24: products load while another reader holds one of their files open.
+  <Fact>
+  Public Sub ExplosiveCollectionLoadsFilesOpenForReading()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Call New ExplosiveCollection(New List(Of Explosive) From {MakeExplosive("Anfo")}).Save(dir, ".exp")
+    Using IO.File.OpenRead(IO.Directory.GetFiles(dir).Single())
+      Assert.Single(ExplosiveCollection.Load(dir, ".exp"))
+    End Using
+  End Sub
+
   Private Shared Function MakeHole(id As String, length As Double) As Hole
     Return HoleFactory.NewStraightHole(id, New Point3(0, 0, 0), New Point3(0, 0, -length), 0.05, False)
   End Function
