@@ -460,6 +460,19 @@ Public Class CoreTests
     Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
   End Sub
 
+  ' Issue 24: a rock's attenuation goes through its data package, and a priming rule list
+  ' package takes its rules.
+  <Fact>
+  Public Sub PackagesKeepAttenuationAndRules()
+    Dim rock = MakeRock(2.7)
+    rock.AttenuationSlope = 1.6
+    rock.AttenuationYIntercept = 700
+    rock.AttenuationIsPointBlastType = True
+    Dim back = RockDP.LoadFromDataPackage(RockDP.GetDataPackage(rock))
+    Assert.Equal(Tuple.Create(1.6, 700.0, True), Tuple.Create(back.AttenuationSlope, back.AttenuationYIntercept, back.AttenuationIsPointBlastType))
+    Assert.Single(PrimingRuleListDP.GetDataPackage(New PrimingRuleList(New List(Of PrimingRule) From {New PrimingRule()})).Rules)
+  End Sub
+
   ' Issue 18: a polygon-style package saved under its own type name loads again.
   <Fact>
   Public Sub PolygonStylePackageLoadsUnderItsOwnName()
