@@ -88,6 +88,20 @@ Public Class RingTests
     Next
   End Sub
 
+  ' Issue 24: parallel holes from three fixed pivots a metre apart keep to the caller's 8 m cap.
+  <Fact>
+  Public Sub CapsParallelHolesFromFixedPivots()
+    Dim rig As DrillRig = NewRig()
+    rig.UseFixedPivots = True
+    rig.FixedPivots = New List(Of Pivot) From {New Pivot(New Point2(-1, 0)), New Pivot(New Point2(0, 0)), New Pivot(New Point2(1, 0))}
+    Dim plane As New Plane3(New Point3(0, 0, 0), Vector3.North)
+    Dim region As PivotingRegion2 = New DrillPlacementModule(rig, {Drift()}).SetupDrill(plane, 0, 0, New Point3(0, 0, 2), 0, False)
+    Dim parameters As DrillingParameters = Fan(1)
+    parameters.ParallelHoles = True
+    Dim ring As Ring = RingGenerator.Create({Drift()}, New Mesh() {}, New Mesh() {}, rig).GenearateRing(parameters, plane, New Point3(0, 0, 1.5), Vector3.Up, region, False, 8, CancellationToken.None, Nothing)
+    Assert.Equal({8.0, 8.0, 8.0}, ring.Holes.Select(Function(h) System.Math.Round(h.length, 6)))
+  End Sub
+
   ' Contact meshes that the ring plane misses leave no ore to drill to unless contacts are ignored.
   <Fact>
   Public Sub RejectsContactsOutsideRingPlane()
