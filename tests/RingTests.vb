@@ -113,6 +113,14 @@ Public Class RingTests
     Assert.Throws(Of DrillingException)(Function() GenerateRing(rig, parameters, {Box(-5, 5, 20, 30, 0, 10)}))
   End Sub
 
+  ' Issue 24: a line that crosses no void is drilled from its origin up to the length limit.
+  <Fact>
+  Public Sub DrillsFromLineOriginWithoutVoid()
+    Dim generator As RingGenerator = RingGenerator.Create(New Mesh() {}, New Mesh() {}, New Mesh() {}, NewRig())
+    Dim hole As Hole = generator.DrillHole(New Line(New Point3(0, 0, 1.5), Vector3.Up), 0.05, New Plane3(New Point3(0, 0, 0), Vector3.North), 10, True, False, 0, False, Nothing)
+    Assert.Equal(10.0, hole.length, 6)
+  End Sub
+
   ' J8: the rig set up across the drift pivots 1.5 above the floor, and its pivot line stays the
   ' mast offsets inside the walls.
   <Fact>
