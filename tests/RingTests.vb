@@ -143,6 +143,15 @@ Public Class RingTests
     Assert.Equal(1.7, ends.Item2.x, 2)
   End Sub
 
+  ' Issue 24: set up in place of the native rig, another rig pivots at its own 1 m height.
+  <Fact>
+  Public Sub SetsUpAlternateRigAtItsOwnPivotHeight()
+    Dim other As DrillRig = NewRig()
+    other.PivotPointHeight = 1
+    Dim region As PivotingRegion2 = New DrillPlacementModule(NewRig(), {Drift()}).SetupDrill(New Plane3(New Point3(0, 0, 0), Vector3.North), 0, 0, New Point3(0, 0, 2), 0, other, False)
+    Assert.Equal(1.0, region.FindExtremePoints(Vector3.Up).Item1.z, 3)
+  End Sub
+
   ' A rig wider than the drift's reach, or taller than the drift, cannot be set up.
   <Fact>
   Public Sub RejectsDriftTooSmallForRig()
