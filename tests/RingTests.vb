@@ -202,6 +202,20 @@ Public Class RingTests
     Assert.Equal(pattern.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)), loaded.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)))
   End Sub
 
+  ' Issue 24: a slot module made without a reference line drills the slot from a manual pivot
+  ' region, to the maximum length or not.
+  <Fact>
+  Public Sub DrillsSlotFromManualRegionWithoutReferenceLine()
+    Dim rig As DrillRig = NewRig()
+    Dim slots As New SlotModule(New DrillPlacementModule(rig, {Drift()}), RingGenerator.Create({Drift()}, New Mesh() {}, New Mesh() {}, rig), Nothing)
+    Dim mast As New List(Of System.Drawing.PointF) From {New System.Drawing.PointF(-0.2F, 1), New System.Drawing.PointF(-0.2F, -2), New System.Drawing.PointF(0.2F, -2), New System.Drawing.PointF(0.2F, 1)}
+    Dim region As New PivotingRegion2(New DrillRigPlacementBoundary(New Point3(0, 0, 1.5), 0, 2.5, 2.5, 1.5, 1.5), 0.5, 0.5, mast, 2, 3)
+    For Each toLength As Boolean In {True, False}
+      Dim parameters As New SlotParameters With {.SlotPattern = SlotPattern.Example(), .MaximumLength = 12, .UseMaximumLength = toLength}
+      Assert.Equal(29, slots.PlaceSlot(New Plane3(New Point3(0, 0, 0), Vector3.North), Vector3.Up, parameters, 0, region, False, False).Holes.Count)
+    Next
+  End Sub
+
   Private Shared Function StraightHole(collar As Point3, toe As Point3) As Hole
     Return HoleFactory.NewStraightHole(String.Empty, collar, toe, 0.05, False, String.Empty, False)
   End Function
