@@ -290,6 +290,18 @@ Public Class RingTests
     Assert.Throws(Of ViolatePrimingException)(Sub() Call New PrimingModule().PrimeCharges(hole.Charges, Priming(PrimingParameters.PrimerPlacementStart.Collar)))
   End Sub
 
+  ' Issue 24: primed from the toe every 5.8 m, the 18 m charge gets no primer past 17.5 m, where
+  ' the half-metre end distance begins.
+  <Fact>
+  Public Sub KeepsLastPrimerWithinEndDistance()
+    Dim hole As Hole = StraightHole(New Point3(0, 0, 0), New Point3(0, 0, 20))
+    hole.addCharge(New Charge(hole.Polyline.CloneSection(2, 20), New Explosive(), 0.04))
+    Dim parameters As PrimingParameters = Priming(PrimingParameters.PrimerPlacementStart.Toe)
+    parameters.MaxPrimerSpacing = 5.8
+    Call New PrimingModule().PrimeCharges(hole.Charges, parameters)
+    Assert.Equal({0.5, 6.3, 12.1}, hole.Charges(0).primingPoints.Select(Function(pp) System.Math.Round(pp.relativePosition, 6)).OrderBy(Function(x) x))
+  End Sub
+
   ' J7: a reference line running north then east sets the start and end azimuths; the layout
   ' survives its binary copy and its save object, and the reference line stays with the save object.
   <Fact>
