@@ -302,6 +302,18 @@ Public Class RingTests
     Assert.Equal({0.5, 6.3, 12.1}, hole.Charges(0).primingPoints.Select(Function(pp) System.Math.Round(pp.relativePosition, 6)).OrderBy(Function(x) x))
   End Sub
 
+  ' Issue 24: priming parameters stored without a fractional list, as only a False flag, load.
+  <Fact>
+  Public Sub LoadsPrimingWithoutFractionalList()
+    Dim stream As New System.IO.MemoryStream()
+    Dim writer As New System.IO.BinaryWriter(stream)
+    writer.Write(5) : writer.Write(5.0) : writer.Write(0.5) : writer.Write(1.0) : writer.Write(0)
+    writer.Write(False) : writer.Write(False) : writer.Write(1) : writer.Write(1) : writer.Write(False)
+    stream.Position = 0
+    Assert.Equal(5.0, New PrimingParameters(stream).MaxPrimerSpacing)
+    Assert.Equal(stream.Length, stream.Position)
+  End Sub
+
   ' J7: a reference line running north then east sets the start and end azimuths; the layout
   ' survives its binary copy and its save object, and the reference line stays with the save object.
   <Fact>
