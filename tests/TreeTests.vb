@@ -313,6 +313,18 @@ Public Class TreeTests
     End Try
   End Sub
 
+  ' Issue 24: the folder scan reads an archive that another reader holds open, which allows no
+  ' writer.
+  <Fact>
+  Public Sub FolderScanReadsArchiveOpenForReading()
+    Dim root = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Dim zip = IO.Path.Combine(root, "c.zip")
+    IO.File.WriteAllBytes(zip, ZipOf("c.svg", RED_CIRCLE))
+    Using IO.File.OpenRead(zip)
+      Assert.Single(SVGFactory.LoadSVGFilesFromFolder(root, False))
+    End Using
+  End Sub
+
 #End Region
 
 End Class
