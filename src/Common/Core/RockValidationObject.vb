@@ -112,7 +112,7 @@ Namespace Common.Core
                 If hasInvalidValues Then
                     message = getErrorMessage(rock)
                 Else
-                    If ContainsEmptyValues(rock) Then
+                    If showWarnings AndAlso ContainsEmptyValues(rock) Then
                         message = getEmptyValuesMessage(rock)
                     Else
                         message = String.Empty
