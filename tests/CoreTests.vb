@@ -379,6 +379,17 @@ Public Class CoreTests
     Assert.True(Double.IsNaN(c.mass))
   End Sub
 
+  ' A charge end may move wherever the charge keeps its minimum length, here 1 m.
+  <Fact>
+  Public Sub ChargeEndsMoveWhileTheMinimumLengthFits()
+    Dim h = MakeHole("H1", 10)
+    Dim top = AddCharge(h, 0.5, 1.5)
+    Dim bottom = AddCharge(h, 8.5, 10)
+    Dim valid As Double
+    Assert.True(top.TryGetValidCollar(0.25, valid, 1))
+    Assert.True(bottom.TryGetValidToe(9.75, valid, 1))
+  End Sub
+
   ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
   <Fact>
   Public Sub SurveyLocksAndUnlocksAHole()
