@@ -176,6 +176,20 @@ Public Class CoreTests
     Assert.Equal(8.0, copy.GetLegLength(5))
   End Sub
 
+  ' Delays and legs without a comment hash like equal ones, and their detonator still clones;
+  ' a cloned leg hashes like the leg it copies.
+  <Fact>
+  Public Sub DetonatorEntriesWithoutCommentHashAndClone()
+    Dim d = MakeDetonator(True)
+    d.PyrotechnicDelays(0).Comment = Nothing
+    d.LegLengths(0).Comment = Nothing
+    Assert.Contains(New DetonatorDelay With {.DelayNumber = 1, .DelayTime = 25}, New HashSet(Of DetonatorDelay)(d.PyrotechnicDelays))
+    Assert.Contains(New DetonatorLegLength With {.LegLength = 6, .Color = Color.Gray}, New HashSet(Of DetonatorLegLength)(d.LegLengths))
+    Dim copy = d.Clone()
+    Assert.Equal(25.0, copy.GetDelayFromDelayNumber(1))
+    Assert.Contains(d.LegLengths(1), New HashSet(Of DetonatorLegLength)(copy.LegLengths))
+  End Sub
+
   ' J37: gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
   <Fact>
   Public Sub CompressHashEncryptAndName()
