@@ -520,6 +520,18 @@ Public Class CoreTests
     Assert.Equal(&H80FF0000, Common.Colors.ColorHelper.ColourFromData("#80FF0000").Value.ToArgb())
   End Sub
 
+  ' An edit of the pivot plane distance makes a rig dirty; a copy under another ID hashes alike.
+  <Fact>
+  Public Sub DrillRigSeesPivotEditsAndHashesLikeItsCopy()
+    Dim rig As New DrillRig With {.Name = "Rig 1", .Manufacturer = "Acme", .Comments = ""}
+    rig.Reset()
+    rig.PivotPlaneDistance = 0.3
+    Assert.True(rig.IsDirty())
+    Dim copy = rig.Clone()
+    copy.DrillRigID = 9
+    Assert.Contains(copy, New HashSet(Of DrillRig) From {rig})
+  End Sub
+
   Private Shared Function MakeSupplier(name As String) As Supplier
     Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
   End Function
