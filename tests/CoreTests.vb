@@ -404,6 +404,15 @@ Public Class CoreTests
     Assert.True(bottom.TryGetValidToe(9.75, valid, 1))
   End Sub
 
+  ' A charge diameter without a velocity data set is clean after Reset, and its copy has none.
+  <Fact>
+  Public Sub ChargeDiameterWithoutVelocitiesStaysClean()
+    Dim d As New ExplosiveChargeDiameter With {.ChargeDiameter = 0.05, .PackageType = "", .DataSource = ""}
+    d.Reset()
+    Assert.False(d.IsDirty())
+    Assert.Null(d.Clone().DetonationVelocityDataSet)
+  End Sub
+
   ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
   <Fact>
   Public Sub SurveyLocksAndUnlocksAHole()
