@@ -451,6 +451,16 @@ Public Class CoreTests
     Assert.Equal({"12-18", "5-10"}, spans(b))
   End Sub
 
+  ' CollarAndLength on a hole shortened from 20 to 18 drops a charge that starts at the new toe.
+  <Fact>
+  Public Sub SurveyDropsAChargeStartingAtTheNewToe()
+    Dim h = MakeHole("A", 20)
+    AddCharge(h, 5, 10)
+    AddCharge(h, 18, 19.5)
+    h.ConvertToSurveyedHoleWithNewLength(18, Hole.SurveyChargeRule.CollarAndLength)
+    Assert.Equal(5.0, h.Charges.Single().From, 6)
+  End Sub
+
   ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
   ' comparison finds an unchanged copy equal and a changed one different.
   <Fact>
