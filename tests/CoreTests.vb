@@ -461,6 +461,15 @@ Public Class CoreTests
     Assert.Equal(5.0, h.Charges.Single().From, 6)
   End Sub
 
+  ' Hole lines with the same values are equal either way round; an empty comment matches none.
+  <Fact>
+  Public Sub HoleLinesWithEqualValuesAreEqual()
+    Dim a As New HoleLine("H1", New Point3(0, 0, 0), New Point3(0, 0, -10), 0.05, False, "")
+    Dim b As New HoleLine("H1", New Point3(0, 0, 0), New Point3(0, 0, -10), 0.05, False, Nothing)
+    Assert.True(Object.Equals(a, b))
+    Assert.True(Object.Equals(b, a))
+  End Sub
+
   ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
   ' comparison finds an unchanged copy equal and a changed one different.
   <Fact>
