@@ -470,6 +470,17 @@ Public Class CoreTests
     Assert.True(Object.Equals(b, a))
   End Sub
 
+  ' A hole in the version 3 layout reads back with its pivot point.
+  <Fact>
+  Public Sub Version3HoleKeepsItsPivotPoint()
+    Dim h = MakeHole("H1", 10)
+    h.PivotPoint = New Point3(1, 2, 3)
+    Dim ms As New MemoryStream()
+    HoleSerialization.Write_v3(h, ms, iRing.Aegis.Base.Version.Latest)
+    ms.Position = 0
+    Assert.Equal(h.PivotPoint, HoleSerialization.Read(ms).PivotPoint)
+  End Sub
+
   ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
   ' comparison finds an unchanged copy equal and a changed one different.
   <Fact>
