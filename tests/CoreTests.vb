@@ -481,6 +481,21 @@ Public Class CoreTests
     Assert.Equal(h.PivotPoint, HoleSerialization.Read(ms).PivotPoint)
   End Sub
 
+  ' Removing the only class keeps it; a class removed along with one of another legend still
+  ' goes and the rest are renumbered; a legend without a name clones.
+  <Fact>
+  Public Sub LegendRemovesClassesAndClones()
+    Dim legend As New Legend()
+    legend.Entries.Add(New Legend.LegendEntry(legend, -1, "", Color.Red, Color.Red, 1, Drawing2D.DashStyle.Solid))
+    legend.remove(legend.Entries.ToList())
+    Assert.Single(legend.Entries)
+    legend.add()
+    legend.add()
+    legend.remove(New List(Of Legend.LegendEntry) From {legend.Entries(0), New Legend.LegendEntry(New Legend(), -1, "", Color.Red, Color.Red, 1, Drawing2D.DashStyle.Solid)})
+    Assert.Equal(2.0, legend.Entries(1).LowerBound)
+    Assert.Equal(2, legend.Clone().Entries.Count)
+  End Sub
+
   ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
   ' comparison finds an unchanged copy equal and a changed one different.
   <Fact>
