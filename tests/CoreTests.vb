@@ -574,6 +574,13 @@ Public Class CoreTests
     Assert.Equal(&H80FF0000, Common.Colors.ColorHelper.ColourFromData("#80FF0000").Value.ToArgb())
   End Sub
 
+  ' A mine or contact with texts left out hashes like an equal one that differs only in case.
+  <Fact>
+  Public Sub MinesAndContactsWithMissingTextsHashAlike()
+    Assert.Contains(New MineContact With {.Name = "ANN"}, New HashSet(Of MineContact) From {New MineContact With {.Name = "Ann"}})
+    Assert.Contains(New Mine With {.Name = "STOPE 4"}, New HashSet(Of Mine) From {New Mine With {.Name = "Stope 4"}})
+  End Sub
+
   ' An edit of the pivot plane distance makes a rig dirty; a copy under another ID hashes alike.
   <Fact>
   Public Sub DrillRigSeesPivotEditsAndHashesLikeItsCopy()
