@@ -667,4 +667,107 @@ Public Class CoreTests
     Assert.Equal(2, library.Suppliers.Items().Select(Function(x) x.Name).Distinct().Count())
   End Sub
 
+  ' Equal mine locations hash alike, unset texts included, and a Division edit counts as unsaved.
+  <Fact>
+  Public Sub MineLocationHashFollowsEqualsAndDivisionIsTracked()
+    Dim a As New MineLocation With {.Name = "Drift 4", .MineLocationID = 1}
+    Dim b As New MineLocation With {.Name = "DRIFT 4", .MineLocationID = 2}
+    Assert.True(a.Equals(b))
+    Assert.Equal(a.GetHashCode(), b.GetHashCode())
+    Dim m As New MineLocation With {.Name = "Drift 4", .MineLevel = "L1", .OreBody = "Main", .Workplace = "W", .Stope = "S", .Comment = "", .Division = "North"}
+    m.Reset()
+    m.Division = "South"
+    Assert.True(m.IsDirty())
+  End Sub
+
+  ' A new primer with its texts unset clones; equal primers hash alike; Nothing sorts first.
+  <Fact>
+  Public Sub NewPrimerClonesHashesAndSortsAfterNothing()
+    Assert.Equal("CAST", New Primer With {.ID = "Cast"}.Clone().ID)
+    Dim a As New Primer With {.ID = "Cast", .Diameter = 0.05}
+    Dim b As New Primer With {.ID = "CAST", .Diameter = 0.050000001, .PrimerID = 9}
+    Assert.True(a.Equals(b))
+    Assert.Equal(a.GetHashCode(), b.GetHashCode())
+    Assert.True(a.CompareTo(Nothing) > 0)
+  End Sub
+
+  ' A rule without a unit takes a distance and compares; a rule list without rules compares too.
+  <Fact>
+  Public Sub PrimingRulesWithoutUnitOrRulesCompare()
+    Dim r As New PrimingRule With {.Distance = 0.5}
+    Assert.Equal(0.5, r.Distance)
+    Assert.True(r.Equals(New PrimingRule With {.Distance = 0.5}))
+    Assert.False(New PrimingRuleList(Nothing).Equals(New PrimingRuleList(New List(Of PrimingRule) From {r})))
+  End Sub
+
+  ' A version 6 ring stream (no primer tables, margin pairs after the flag) reads completely.
+  <Fact>
+  Public Sub Version6RingStreamReads()
+    Dim ms As New MemoryStream
+    Dim bw As New BinaryWriter(ms)
+    bw.Write(6) : bw.Write("R6") : bw.Write(CByte(0)) : bw.Write(CUShort(0))
+    bw.Write(CUShort(1)) : bw.Write(1.0) : bw.Write(2.0) : bw.Write(3.0)
+    bw.Write(0.0) : bw.Write(0.0) : bw.Write(1.0) : bw.Write(5.0)
+    bw.Write(True) : bw.Write(1) : bw.Write(0) : bw.Write(7)
+    ms.Position = 0
+    Dim ring = RingSerialization.Read(ms)
+    Assert.Equal("R6", ring.ID)
+    Assert.Empty(ring.Holes)
+    Assert.Equal(3.0, ring.PivotPoints.Single().Z)
+    Assert.True(ring.AutomaticallySequenced)
+    Assert.Equal(ms.Length, ms.Position)
+  End Sub
+
+  ' A rock without data sets is clean right after Reset; unset texts clone; Revert drops a mine
+  ' location added since; a replaced data set no longer reaches the rock.
+  <Fact>
+  Public Sub RockResetRevertAndReplacedDataSets()
+    Dim r As New Rock With {.Name = "Granite", .RockType = "", .DataSource = "", .Comments = "", .MineLocation = "", .OreBody = "", .Level = "", .RockAlias = ""}
+    r.Reset()
+    Assert.False(r.IsDirty())
+    Assert.Equal("", New Rock().Clone().Name)
+    r.MineLocationID = New MineLocation()
+    r.Revert()
+    Assert.Null(r.MineLocationID)
+    Dim old = DataSet(2.7)
+    r.DensityDataSet = old
+    r.DensityDataSet = DataSet(2.8)
+    Dim raised = 0
+    AddHandler r.PropertyChanged, Sub(sender, e) raised += 1
+    old.Name = "Old"
+    Assert.Equal(0, raised)
+  End Sub
+
+  ' A zero tensile strength is reported against the tensile strength, not the density.
+  <Fact>
+  Public Sub ZeroTensileStrengthNamesTheTensileStrength()
+    Assert.Equal(RockValidationObject.STS_Valid(-1).MessageString, RockValidationObject.STS_Valid(0).MessageString)
+  End Sub
+
+  ' A pattern with holes is unequal to one without; a hole with no radii is drilled once, and two
+  ' missing holes sort as equal.
+  <Fact>
+  Public Sub SlotPatternsWithoutHolesAndHolesWithoutRadii()
+    Assert.False(New SlotPattern().Equals(New SlotPattern(Nothing, Nothing, Nothing, Nothing)))
+    Assert.Equal(10.0, New SlotPatternHole(0, 0, New Double() {}, False).GetDrilledLength(MakeHole("H1", 10)), 9)
+    Assert.Equal(0, New SlotPatternHole.SortSlotPatternHoles().Compare(Nothing, Nothing))
+  End Sub
+
+  ' A supplier and its copy hash alike, and so do contacts that differ only in case or unset texts.
+  <Fact>
+  Public Sub SuppliersAndContactsHashLikeTheyCompare()
+    Dim s = MakeSupplier("Acme")
+    s.Contacts.Add(New SupplierContact With {.Name = "Ann", .Title = "Eng", .Phone = "1", .Mobile = "2", .Fax = "3", .Email = "a@b.c"})
+    Dim copy = s.Clone()
+    Assert.True(s.Equals(copy))
+    Assert.Equal(s.GetHashCode(), copy.GetHashCode())
+    Assert.Equal(New SupplierContact With {.Name = "Ann"}.GetHashCode(), New SupplierContact With {.Name = "ANN"}.GetHashCode())
+  End Sub
+
+  ' A VOD data point without a comment can be cloned.
+  <Fact>
+  Public Sub VodDataPointWithoutCommentClones()
+    Assert.NotNull(New VODDataPoint_DEPRECATED With {.Diameter = 50}.Clone())
+  End Sub
+
 End Class
