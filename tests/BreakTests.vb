@@ -1,6 +1,7 @@
 Imports System.IO
 Imports ZaltaLor.Common.Core
 Imports ZaltaLor.Common.Core.Break
+Imports ZaltaLor.Common.Core.Calculations
 Imports ZaltaLor.Common.DataStructures
 Imports ZaltaLor.Common.Distributions
 Imports ZaltaLor.Common.Math.Geometry
@@ -280,6 +281,48 @@ Public Class BreakTests
   Public Sub CsvLineShortOfTheHeaderIsRejected()
     Assert.Empty(WipFragDataCurves.FromCSVStream(Csv("")))
     Assert.Throws(Of IndexOutOfRangeException)(Function() WipFragDataCurves.FromCSVStream(Csv("year,month,x50" & vbLf & "2024,5" & vbLf)))
+  End Sub
+
+  ' The reflected line's wall intercept is held in GPa like the direct line's.
+  <Fact>
+  Public Sub ReflectedWallInterceptIsInGigapascals()
+    Dim curve = AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), True, 1.6).ReflectionLine.DefaultCurve
+    Dim reflected = curve.Reflect()
+    Assert.Equal(reflected.getStressAt(curve.SDBoreholeWall) / 1000, reflected.BoreholeWallIntercept, 9)
+  End Sub
+
+  ' The custom-stress overload refuses a zero slope like the plain one.
+  <Fact>
+  Public Sub CustomStressModelRefusesAZeroSlope()
+    Assert.Null(AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), False, 0, True, 2.0))
+  End Sub
+
+  ' A copied line with a free face but no slope yet gives intersect 0 and no distance from the face.
+  <Fact>
+  Public Sub LineWithoutSlopeGivesNoIntersect()
+    Dim line As New AttenuationReflectionLine()
+    line.DefaultCurve.FreeFaceCustom = 2
+    Dim copy = line.Clone()
+    copy.SetIntersect(10, AttenuationReflectionLine.PI_DTS_INTERSECT)
+    Assert.Equal(0.0, copy.DTSIntersect)
+    Assert.True(Double.IsNaN(copy.DTSIntersectFromFreeFace))
+  End Sub
+
+  ' A custom mid-range diameter sets the mid-range bulk energy from the velocity at that diameter.
+  <Fact>
+  Public Sub CustomMidRangeDiameterSetsTheMidRangeEnergy()
+    Dim product = AnfoProduct()
+    Dim e = LoadedExplosiveFactory.ConstructLoadedExplosive(product, 102, 50, True)
+    Assert.Equal(product.CalculateBulkInternalEnergy(product.GetVOD(50)), e.BulkInternalEnergyMidRange, 9)
+    Assert.Equal(e.BulkInternalEnergyMidRange, LoadedExplosiveFactory.ConstructLoadedExplosive(product, 102, 50, True, 5, True).BulkInternalEnergyMidRange, 9)
+  End Sub
+
+  ' Spacing times burden covers the break circle at the given ratio; a zero static tensile strength gives NaN.
+  <Fact>
+  Public Sub PatternSpacingAndZeroTensileStrength()
+    Dim spacing = BreakCalculations.CalculatePatternSpacing(1, 1.25)
+    Assert.Equal(Math.PI, spacing * BreakCalculations.CalculatePatternBurden(spacing, 1.25), 9)
+    Assert.True(Double.IsNaN(BreakCalculations.CalculatePatternBreakRadius(0.5, 102, 3, 15, 0, 1, 1, 1, 1, 1)))
   End Sub
 
 End Class
