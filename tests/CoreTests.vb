@@ -51,6 +51,37 @@ Public Class CoreTests
     Assert.Equal("Rock", copy(0).Name)
   End Sub
 
+  Private Class Crew
+    Private _leader As String
+    Public Sub New(leader As String)
+      _leader = leader
+    End Sub
+    Public Function Leader() As String
+      Return _leader
+    End Function
+  End Class
+
+  Private Class DrillCrew
+    Inherits Crew
+    Public Rigs As New List(Of String)
+    Public Shifts As IList(Of String) = New List(Of String) From {"Day"}
+    Public Sub New(leader As String)
+      MyBase.New(leader)
+    End Sub
+  End Class
+
+  ' A deep clone of a type not marked serializable keeps its base class's private fields, its
+  ' lists and its interface-typed fields.
+  <Fact>
+  Public Sub DeepCloneKeepsBaseFieldsListsAndInterfaces()
+    Dim crew As New DrillCrew("Ann")
+    crew.Rigs.Add("Rig 1")
+    Dim copy = DeepClone.Clone(crew)
+    Assert.Equal("Ann", copy.Leader())
+    Assert.Equal({"Rig 1"}, copy.Rigs.ToArray())
+    Assert.Equal({"Day"}, copy.Shifts.ToArray())
+  End Sub
+
   ' VOD rule: 0 below the critical diameter, the critical velocity at it, the ideal velocity from
   ' the ideal diameter on, and the fitted curve clamped to those two in between.
   <Fact>
@@ -145,6 +176,20 @@ Public Class CoreTests
     Assert.Equal(8.0, copy.GetLegLength(5))
   End Sub
 
+  ' Delays and legs without a comment hash like equal ones, and their detonator still clones;
+  ' a cloned leg hashes like the leg it copies.
+  <Fact>
+  Public Sub DetonatorEntriesWithoutCommentHashAndClone()
+    Dim d = MakeDetonator(True)
+    d.PyrotechnicDelays(0).Comment = Nothing
+    d.LegLengths(0).Comment = Nothing
+    Assert.Contains(New DetonatorDelay With {.DelayNumber = 1, .DelayTime = 25}, New HashSet(Of DetonatorDelay)(d.PyrotechnicDelays))
+    Assert.Contains(New DetonatorLegLength With {.LegLength = 6, .Color = Color.Gray}, New HashSet(Of DetonatorLegLength)(d.LegLengths))
+    Dim copy = d.Clone()
+    Assert.Equal(25.0, copy.GetDelayFromDelayNumber(1))
+    Assert.Contains(d.LegLengths(1), New HashSet(Of DetonatorLegLength)(copy.LegLengths))
+  End Sub
+
   ' J37: gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
   <Fact>
   Public Sub CompressHashEncryptAndName()
@@ -191,6 +236,8 @@ Public Class CoreTests
     Dim name As New DataFileName("C:\blasts\stope 4.csv")
     Assert.Equal("C:\blasts\stope 4.csv", name.FullPath)
     Assert.Equal("csv", name.FileExtension)
+    Dim bare As New DataFileName("C:\blasts\stope 4")
+    Assert.Equal({"", "stope 4"}, {bare.FileExtension, bare.ExtensionlessFileName})
   End Sub
 
   Private Shared Function DataSet(value As Double) As AnnotatedDataSet
@@ -253,6 +300,16 @@ Public Class CoreTests
     Assert.Equal("ACME", back.First().ManufacturerName)
     Assert.Equal(products(0).GetVOD(100), back.First().GetVOD(100), 6)
     Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
+  End Sub
+
+  ' Issue 24: products load while another reader holds one of their files open.
+  <Fact>
+  Public Sub ExplosiveCollectionLoadsFilesOpenForReading()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Call New ExplosiveCollection(New List(Of Explosive) From {MakeExplosive("Anfo")}).Save(dir, ".exp")
+    Using IO.File.OpenRead(IO.Directory.GetFiles(dir).Single())
+      Assert.Single(ExplosiveCollection.Load(dir, ".exp"))
+    End Using
   End Sub
 
   Private Shared Function MakeHole(id As String, length As Double) As Hole
@@ -336,6 +393,26 @@ Public Class CoreTests
     Assert.True(Double.IsNaN(c.mass))
   End Sub
 
+  ' A charge end may move wherever the charge keeps its minimum length, here 1 m.
+  <Fact>
+  Public Sub ChargeEndsMoveWhileTheMinimumLengthFits()
+    Dim h = MakeHole("H1", 10)
+    Dim top = AddCharge(h, 0.5, 1.5)
+    Dim bottom = AddCharge(h, 8.5, 10)
+    Dim valid As Double
+    Assert.True(top.TryGetValidCollar(0.25, valid, 1))
+    Assert.True(bottom.TryGetValidToe(9.75, valid, 1))
+  End Sub
+
+  ' A charge diameter without a velocity data set is clean after Reset, and its copy has none.
+  <Fact>
+  Public Sub ChargeDiameterWithoutVelocitiesStaysClean()
+    Dim d As New ExplosiveChargeDiameter With {.ChargeDiameter = 0.05, .PackageType = "", .DataSource = ""}
+    d.Reset()
+    Assert.False(d.IsDirty())
+    Assert.Null(d.Clone().DetonationVelocityDataSet)
+  End Sub
+
   ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
   <Fact>
   Public Sub SurveyLocksAndUnlocksAHole()
@@ -372,6 +449,51 @@ Public Class CoreTests
     AddCharge(b, 19.5, 20)
     b.ConvertToSurveyedHoleWithNewLength(18, Hole.SurveyChargeRule.CollarAndLength)
     Assert.Equal({"12-18", "5-10"}, spans(b))
+  End Sub
+
+  ' CollarAndLength on a hole shortened from 20 to 18 drops a charge that starts at the new toe.
+  <Fact>
+  Public Sub SurveyDropsAChargeStartingAtTheNewToe()
+    Dim h = MakeHole("A", 20)
+    AddCharge(h, 5, 10)
+    AddCharge(h, 18, 19.5)
+    h.ConvertToSurveyedHoleWithNewLength(18, Hole.SurveyChargeRule.CollarAndLength)
+    Assert.Equal(5.0, h.Charges.Single().From, 6)
+  End Sub
+
+  ' Hole lines with the same values are equal either way round; an empty comment matches none.
+  <Fact>
+  Public Sub HoleLinesWithEqualValuesAreEqual()
+    Dim a As New HoleLine("H1", New Point3(0, 0, 0), New Point3(0, 0, -10), 0.05, False, "")
+    Dim b As New HoleLine("H1", New Point3(0, 0, 0), New Point3(0, 0, -10), 0.05, False, Nothing)
+    Assert.True(Object.Equals(a, b))
+    Assert.True(Object.Equals(b, a))
+  End Sub
+
+  ' A hole in the version 3 layout reads back with its pivot point.
+  <Fact>
+  Public Sub Version3HoleKeepsItsPivotPoint()
+    Dim h = MakeHole("H1", 10)
+    h.PivotPoint = New Point3(1, 2, 3)
+    Dim ms As New MemoryStream()
+    HoleSerialization.Write_v3(h, ms, iRing.Aegis.Base.Version.Latest)
+    ms.Position = 0
+    Assert.Equal(h.PivotPoint, HoleSerialization.Read(ms).PivotPoint)
+  End Sub
+
+  ' Removing the only class keeps it; a class removed along with one of another legend still
+  ' goes and the rest are renumbered; a legend without a name clones.
+  <Fact>
+  Public Sub LegendRemovesClassesAndClones()
+    Dim legend As New Legend()
+    legend.Entries.Add(New Legend.LegendEntry(legend, -1, "", Color.Red, Color.Red, 1, Drawing2D.DashStyle.Solid))
+    legend.remove(legend.Entries.ToList())
+    Assert.Single(legend.Entries)
+    legend.add()
+    legend.add()
+    legend.remove(New List(Of Legend.LegendEntry) From {legend.Entries(0), New Legend.LegendEntry(New Legend(), -1, "", Color.Red, Color.Red, 1, Drawing2D.DashStyle.Solid)})
+    Assert.Equal(2.0, legend.Entries(1).LowerBound)
+    Assert.Equal(2, legend.Clone().Entries.Count)
   End Sub
 
   ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
@@ -417,6 +539,19 @@ Public Class CoreTests
     Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
   End Sub
 
+  ' Issue 24: a rock's attenuation goes through its data package, and a priming rule list
+  ' package takes its rules.
+  <Fact>
+  Public Sub PackagesKeepAttenuationAndRules()
+    Dim rock = MakeRock(2.7)
+    rock.AttenuationSlope = 1.6
+    rock.AttenuationYIntercept = 700
+    rock.AttenuationIsPointBlastType = True
+    Dim back = RockDP.LoadFromDataPackage(RockDP.GetDataPackage(rock))
+    Assert.Equal(Tuple.Create(1.6, 700.0, True), Tuple.Create(back.AttenuationSlope, back.AttenuationYIntercept, back.AttenuationIsPointBlastType))
+    Assert.Single(PrimingRuleListDP.GetDataPackage(New PrimingRuleList(New List(Of PrimingRule) From {New PrimingRule()})).Rules)
+  End Sub
+
   ' Issue 18: a polygon-style package saved under its own type name loads again.
   <Fact>
   Public Sub PolygonStylePackageLoadsUnderItsOwnName()
@@ -437,6 +572,25 @@ Public Class CoreTests
   Public Sub SixDigitColourDataIsOpaque()
     Assert.Equal(&HFF112233, Common.Colors.ColorHelper.ColourFromData("#112233").Value.ToArgb())
     Assert.Equal(&H80FF0000, Common.Colors.ColorHelper.ColourFromData("#80FF0000").Value.ToArgb())
+  End Sub
+
+  ' A mine or contact with texts left out hashes like an equal one that differs only in case.
+  <Fact>
+  Public Sub MinesAndContactsWithMissingTextsHashAlike()
+    Assert.Contains(New MineContact With {.Name = "ANN"}, New HashSet(Of MineContact) From {New MineContact With {.Name = "Ann"}})
+    Assert.Contains(New Mine With {.Name = "STOPE 4"}, New HashSet(Of Mine) From {New Mine With {.Name = "Stope 4"}})
+  End Sub
+
+  ' An edit of the pivot plane distance makes a rig dirty; a copy under another ID hashes alike.
+  <Fact>
+  Public Sub DrillRigSeesPivotEditsAndHashesLikeItsCopy()
+    Dim rig As New DrillRig With {.Name = "Rig 1", .Manufacturer = "Acme", .Comments = ""}
+    rig.Reset()
+    rig.PivotPlaneDistance = 0.3
+    Assert.True(rig.IsDirty())
+    Dim copy = rig.Clone()
+    copy.DrillRigID = 9
+    Assert.Contains(copy, New HashSet(Of DrillRig) From {rig})
   End Sub
 
   Private Shared Function MakeSupplier(name As String) As Supplier
@@ -465,6 +619,35 @@ Public Class CoreTests
     Assert.Empty(again.Rocks.Items())
   End Sub
 
+  ' Issue 24: a library named by a bare file name is made in the working folder.
+  <Fact>
+  Public Sub LibrarySavesUnderBareFileName()
+    Dim name = Guid.NewGuid().ToString() & ".dat"
+    Call New Data.Core.Files.CompressedFlatFileRepositoryService().Load(name)
+    Assert.True(IO.File.Exists(name))
+    IO.File.Delete(name)
+  End Sub
+
+  ' Issue 24: an older library file, without drill rigs, does not keep those of the library
+  ' loaded before it.
+  <Fact>
+  Public Sub OlderLibraryDropsEarlierDrillRigs()
+    Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+    Dim older = IO.Path.Combine(dir, "older.dat")
+    Using gz As New IO.Compression.GZipStream(New FileStream(older, FileMode.Create), IO.Compression.CompressionMode.Compress)
+      Call New BinaryWriter(gz).Write(1)
+      Call New Data.Core.Files.CoreFileRepository(Of Mine)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Supplier)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Explosive)().Save(gz)
+      Call New Data.Core.Files.CoreFileRepository(Of Rock)().Save(gz)
+    End Using
+    Dim library As New Data.Core.Files.CompressedFlatFileRepositoryService()
+    library.Load(IO.Path.Combine(dir, "library.dat"))
+    library.DrillRigs.Add(New DrillRig() With {.Name = "Rig 1", .Manufacturer = "Acme", .Comments = ""})
+    library.Load(older)
+    Assert.Empty(library.DrillRigs.Items())
+  End Sub
+
   ' An edited item makes the library dirty until it is reverted; a second item of the same name
   ' gets a unique one.
   <Fact>
@@ -482,6 +665,109 @@ Public Class CoreTests
     Assert.False(library.IsDirty())
     library.Suppliers.AddItemWithUniqueName(MakeSupplier("Acme"))
     Assert.Equal(2, library.Suppliers.Items().Select(Function(x) x.Name).Distinct().Count())
+  End Sub
+
+  ' Equal mine locations hash alike, unset texts included, and a Division edit counts as unsaved.
+  <Fact>
+  Public Sub MineLocationHashFollowsEqualsAndDivisionIsTracked()
+    Dim a As New MineLocation With {.Name = "Drift 4", .MineLocationID = 1}
+    Dim b As New MineLocation With {.Name = "DRIFT 4", .MineLocationID = 2}
+    Assert.True(a.Equals(b))
+    Assert.Equal(a.GetHashCode(), b.GetHashCode())
+    Dim m As New MineLocation With {.Name = "Drift 4", .MineLevel = "L1", .OreBody = "Main", .Workplace = "W", .Stope = "S", .Comment = "", .Division = "North"}
+    m.Reset()
+    m.Division = "South"
+    Assert.True(m.IsDirty())
+  End Sub
+
+  ' A new primer with its texts unset clones; equal primers hash alike; Nothing sorts first.
+  <Fact>
+  Public Sub NewPrimerClonesHashesAndSortsAfterNothing()
+    Assert.Equal("CAST", New Primer With {.ID = "Cast"}.Clone().ID)
+    Dim a As New Primer With {.ID = "Cast", .Diameter = 0.05}
+    Dim b As New Primer With {.ID = "CAST", .Diameter = 0.050000001, .PrimerID = 9}
+    Assert.True(a.Equals(b))
+    Assert.Equal(a.GetHashCode(), b.GetHashCode())
+    Assert.True(a.CompareTo(Nothing) > 0)
+  End Sub
+
+  ' A rule without a unit takes a distance and compares; a rule list without rules compares too.
+  <Fact>
+  Public Sub PrimingRulesWithoutUnitOrRulesCompare()
+    Dim r As New PrimingRule With {.Distance = 0.5}
+    Assert.Equal(0.5, r.Distance)
+    Assert.True(r.Equals(New PrimingRule With {.Distance = 0.5}))
+    Assert.False(New PrimingRuleList(Nothing).Equals(New PrimingRuleList(New List(Of PrimingRule) From {r})))
+  End Sub
+
+  ' A version 6 ring stream (no primer tables, margin pairs after the flag) reads completely.
+  <Fact>
+  Public Sub Version6RingStreamReads()
+    Dim ms As New MemoryStream
+    Dim bw As New BinaryWriter(ms)
+    bw.Write(6) : bw.Write("R6") : bw.Write(CByte(0)) : bw.Write(CUShort(0))
+    bw.Write(CUShort(1)) : bw.Write(1.0) : bw.Write(2.0) : bw.Write(3.0)
+    bw.Write(0.0) : bw.Write(0.0) : bw.Write(1.0) : bw.Write(5.0)
+    bw.Write(True) : bw.Write(1) : bw.Write(0) : bw.Write(7)
+    ms.Position = 0
+    Dim ring = RingSerialization.Read(ms)
+    Assert.Equal("R6", ring.ID)
+    Assert.Empty(ring.Holes)
+    Assert.Equal(3.0, ring.PivotPoints.Single().Z)
+    Assert.True(ring.AutomaticallySequenced)
+    Assert.Equal(ms.Length, ms.Position)
+  End Sub
+
+  ' A rock without data sets is clean right after Reset; unset texts clone; Revert drops a mine
+  ' location added since; a replaced data set no longer reaches the rock.
+  <Fact>
+  Public Sub RockResetRevertAndReplacedDataSets()
+    Dim r As New Rock With {.Name = "Granite", .RockType = "", .DataSource = "", .Comments = "", .MineLocation = "", .OreBody = "", .Level = "", .RockAlias = ""}
+    r.Reset()
+    Assert.False(r.IsDirty())
+    Assert.Equal("", New Rock().Clone().Name)
+    r.MineLocationID = New MineLocation()
+    r.Revert()
+    Assert.Null(r.MineLocationID)
+    Dim old = DataSet(2.7)
+    r.DensityDataSet = old
+    r.DensityDataSet = DataSet(2.8)
+    Dim raised = 0
+    AddHandler r.PropertyChanged, Sub(sender, e) raised += 1
+    old.Name = "Old"
+    Assert.Equal(0, raised)
+  End Sub
+
+  ' A zero tensile strength is reported against the tensile strength, not the density.
+  <Fact>
+  Public Sub ZeroTensileStrengthNamesTheTensileStrength()
+    Assert.Equal(RockValidationObject.STS_Valid(-1).MessageString, RockValidationObject.STS_Valid(0).MessageString)
+  End Sub
+
+  ' A pattern with holes is unequal to one without; a hole with no radii is drilled once, and two
+  ' missing holes sort as equal.
+  <Fact>
+  Public Sub SlotPatternsWithoutHolesAndHolesWithoutRadii()
+    Assert.False(New SlotPattern().Equals(New SlotPattern(Nothing, Nothing, Nothing, Nothing)))
+    Assert.Equal(10.0, New SlotPatternHole(0, 0, New Double() {}, False).GetDrilledLength(MakeHole("H1", 10)), 9)
+    Assert.Equal(0, New SlotPatternHole.SortSlotPatternHoles().Compare(Nothing, Nothing))
+  End Sub
+
+  ' A supplier and its copy hash alike, and so do contacts that differ only in case or unset texts.
+  <Fact>
+  Public Sub SuppliersAndContactsHashLikeTheyCompare()
+    Dim s = MakeSupplier("Acme")
+    s.Contacts.Add(New SupplierContact With {.Name = "Ann", .Title = "Eng", .Phone = "1", .Mobile = "2", .Fax = "3", .Email = "a@b.c"})
+    Dim copy = s.Clone()
+    Assert.True(s.Equals(copy))
+    Assert.Equal(s.GetHashCode(), copy.GetHashCode())
+    Assert.Equal(New SupplierContact With {.Name = "Ann"}.GetHashCode(), New SupplierContact With {.Name = "ANN"}.GetHashCode())
+  End Sub
+
+  ' A VOD data point without a comment can be cloned.
+  <Fact>
+  Public Sub VodDataPointWithoutCommentClones()
+    Assert.NotNull(New VODDataPoint_DEPRECATED With {.Diameter = 50}.Clone())
   End Sub
 
 End Class

@@ -88,6 +88,20 @@ Public Class RingTests
     Next
   End Sub
 
+  ' Issue 24: parallel holes from three fixed pivots a metre apart keep to the caller's 8 m cap.
+  <Fact>
+  Public Sub CapsParallelHolesFromFixedPivots()
+    Dim rig As DrillRig = NewRig()
+    rig.UseFixedPivots = True
+    rig.FixedPivots = New List(Of Pivot) From {New Pivot(New Point2(-1, 0)), New Pivot(New Point2(0, 0)), New Pivot(New Point2(1, 0))}
+    Dim plane As New Plane3(New Point3(0, 0, 0), Vector3.North)
+    Dim region As PivotingRegion2 = New DrillPlacementModule(rig, {Drift()}).SetupDrill(plane, 0, 0, New Point3(0, 0, 2), 0, False)
+    Dim parameters As DrillingParameters = Fan(1)
+    parameters.ParallelHoles = True
+    Dim ring As Ring = RingGenerator.Create({Drift()}, New Mesh() {}, New Mesh() {}, rig).GenearateRing(parameters, plane, New Point3(0, 0, 1.5), Vector3.Up, region, False, 8, CancellationToken.None, Nothing)
+    Assert.Equal({8.0, 8.0, 8.0}, ring.Holes.Select(Function(h) System.Math.Round(h.length, 6)))
+  End Sub
+
   ' Contact meshes that the ring plane misses leave no ore to drill to unless contacts are ignored.
   <Fact>
   Public Sub RejectsContactsOutsideRingPlane()
@@ -97,6 +111,14 @@ Public Class RingTests
     Dim parameters As DrillingParameters = Fan(3)
     parameters.IgnoreContacts = False
     Assert.Throws(Of DrillingException)(Function() GenerateRing(rig, parameters, {Box(-5, 5, 20, 30, 0, 10)}))
+  End Sub
+
+  ' Issue 24: a line that crosses no void is drilled from its origin up to the length limit.
+  <Fact>
+  Public Sub DrillsFromLineOriginWithoutVoid()
+    Dim generator As RingGenerator = RingGenerator.Create(New Mesh() {}, New Mesh() {}, New Mesh() {}, NewRig())
+    Dim hole As Hole = generator.DrillHole(New Line(New Point3(0, 0, 1.5), Vector3.Up), 0.05, New Plane3(New Point3(0, 0, 0), Vector3.North), 10, True, False, 0, False, Nothing)
+    Assert.Equal(10.0, hole.length, 6)
   End Sub
 
   ' J8: the rig set up across the drift pivots 1.5 above the floor, and its pivot line stays the
@@ -119,6 +141,15 @@ Public Class RingTests
     Dim ends As Tuple(Of Point3, Point3) = region.FindExtremePoints(Vector3.Up)
     Assert.Equal(-1.5, ends.Item1.x, 2)
     Assert.Equal(1.7, ends.Item2.x, 2)
+  End Sub
+
+  ' Issue 24: set up in place of the native rig, another rig pivots at its own 1 m height.
+  <Fact>
+  Public Sub SetsUpAlternateRigAtItsOwnPivotHeight()
+    Dim other As DrillRig = NewRig()
+    other.PivotPointHeight = 1
+    Dim region As PivotingRegion2 = New DrillPlacementModule(NewRig(), {Drift()}).SetupDrill(New Plane3(New Point3(0, 0, 0), Vector3.North), 0, 0, New Point3(0, 0, 2), 0, other, False)
+    Assert.Equal(1.0, region.FindExtremePoints(Vector3.Up).Item1.z, 3)
   End Sub
 
   ' A rig wider than the drift's reach, or taller than the drift, cannot be set up.
@@ -169,6 +200,20 @@ Public Class RingTests
     Dim loaded As SlotPattern = SlotSaveObjectFactory.LoadFromFile(file)
     System.IO.File.Delete(file)
     Assert.Equal(pattern.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)), loaded.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)))
+  End Sub
+
+  ' Issue 24: a slot module made without a reference line drills the slot from a manual pivot
+  ' region, to the maximum length or not.
+  <Fact>
+  Public Sub DrillsSlotFromManualRegionWithoutReferenceLine()
+    Dim rig As DrillRig = NewRig()
+    Dim slots As New SlotModule(New DrillPlacementModule(rig, {Drift()}), RingGenerator.Create({Drift()}, New Mesh() {}, New Mesh() {}, rig), Nothing)
+    Dim mast As New List(Of System.Drawing.PointF) From {New System.Drawing.PointF(-0.2F, 1), New System.Drawing.PointF(-0.2F, -2), New System.Drawing.PointF(0.2F, -2), New System.Drawing.PointF(0.2F, 1)}
+    Dim region As New PivotingRegion2(New DrillRigPlacementBoundary(New Point3(0, 0, 1.5), 0, 2.5, 2.5, 1.5, 1.5), 0.5, 0.5, mast, 2, 3)
+    For Each toLength As Boolean In {True, False}
+      Dim parameters As New SlotParameters With {.SlotPattern = SlotPattern.Example(), .MaximumLength = 12, .UseMaximumLength = toLength}
+      Assert.Equal(29, slots.PlaceSlot(New Plane3(New Point3(0, 0, 0), Vector3.North), Vector3.Up, parameters, 0, region, False, False).Holes.Count)
+    Next
   End Sub
 
   Private Shared Function StraightHole(collar As Point3, toe As Point3) As Hole
@@ -243,6 +288,30 @@ Public Class RingTests
     Assert.Empty(hole.Charges(0).primingPoints)
     hole.Charges(0).BlastId = 1
     Assert.Throws(Of ViolatePrimingException)(Sub() Call New PrimingModule().PrimeCharges(hole.Charges, Priming(PrimingParameters.PrimerPlacementStart.Collar)))
+  End Sub
+
+  ' Issue 24: primed from the toe every 5.8 m, the 18 m charge gets no primer past 17.5 m, where
+  ' the half-metre end distance begins.
+  <Fact>
+  Public Sub KeepsLastPrimerWithinEndDistance()
+    Dim hole As Hole = StraightHole(New Point3(0, 0, 0), New Point3(0, 0, 20))
+    hole.addCharge(New Charge(hole.Polyline.CloneSection(2, 20), New Explosive(), 0.04))
+    Dim parameters As PrimingParameters = Priming(PrimingParameters.PrimerPlacementStart.Toe)
+    parameters.MaxPrimerSpacing = 5.8
+    Call New PrimingModule().PrimeCharges(hole.Charges, parameters)
+    Assert.Equal({0.5, 6.3, 12.1}, hole.Charges(0).primingPoints.Select(Function(pp) System.Math.Round(pp.relativePosition, 6)).OrderBy(Function(x) x))
+  End Sub
+
+  ' Issue 24: priming parameters stored without a fractional list, as only a False flag, load.
+  <Fact>
+  Public Sub LoadsPrimingWithoutFractionalList()
+    Dim stream As New System.IO.MemoryStream()
+    Dim writer As New System.IO.BinaryWriter(stream)
+    writer.Write(5) : writer.Write(5.0) : writer.Write(0.5) : writer.Write(1.0) : writer.Write(0)
+    writer.Write(False) : writer.Write(False) : writer.Write(1) : writer.Write(1) : writer.Write(False)
+    stream.Position = 0
+    Assert.Equal(5.0, New PrimingParameters(stream).MaxPrimerSpacing)
+    Assert.Equal(stream.Length, stream.Position)
   End Sub
 
   ' J7: a reference line running north then east sets the start and end azimuths; the layout

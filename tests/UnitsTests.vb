@@ -61,6 +61,11 @@ Public Class UnitsTests
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Child"))
       End Set
     End Property
+    Public ReadOnly Property HasChild As Boolean
+      Get
+        Return _child IsNot Nothing
+      End Get
+    End Property
   End Class
 
   Private Class GridItem
@@ -130,6 +135,7 @@ Public Class UnitsTests
     Dim wall As New ZaltaLor.Common.Math.UnitNumbers.Number(1000, feet)
     Assert.True(road > wall)
     Assert.Equal(609600, (road * wall).Value, 6)
+    Assert.False(road.Equals(CType(Nothing, ZaltaLor.Common.Math.UnitNumbers.Number)))
   End Sub
 
   ' J2
@@ -189,6 +195,68 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  ' Listeners of a number combo read the value it has just taken.
+  <Fact>
+  Public Sub NumberComboNotifiesWithItsNewValue()
+    Using combo As New NumericComboBox With {.MaximumValue = 10}
+      Dim seen As Double
+      AddHandler combo.PropertyChanged, Sub(s, e) seen = combo.Value
+      combo.Value = 4
+      Assert.Equal(4.0, seen)
+    End Using
+  End Sub
+
+  ' Picking an entry of a bound unit combo stores that entry in the model at once.
+  <Fact>
+  Public Sub BoundUnitComboStoresThePickedEntry()
+    Dim root As New Model With {.Burden = 1}
+    Using combo As New UnitNumericComboBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      combo.Items.AddRange({1.0, 2.0, 3.0})
+      controller.add(combo, "Burden")
+      combo.Controls.OfType(Of NumericComboBox)().Single().SelectedIndex = 2
+      Assert.Equal(3.0, root.Burden)
+      Assert.Equal(3.0, combo.Value)
+    End Using
+  End Sub
+
+  ' A sortable list over an array sorts it and tells its bindings to refresh.
+  <Fact>
+  Public Sub SortableListSortsAWrappedArrayAndResets()
+    Dim list As New SortableBindingList(Of Integer)({3, 1, 2})
+    Dim reset = False
+    AddHandler list.ListChanged, Sub(s, e) reset = e.ListChangedType = ListChangedType.Reset
+    list.Sort(Function(a, b) a.CompareTo(b))
+    Assert.Equal({1, 2, 3}, list.ToArray())
+    Assert.True(reset)
+  End Sub
+
+  ' A range written by its converter reads back under a culture with a decimal comma.
+  <Fact>
+  Public Sub RangeConvertersReadBackTheirOwnText()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+    Try
+      Dim plain = TypeDescriptor.GetConverter(GetType(DoubleMinMaxComparer))
+      Dim range As DoubleMinMaxComparer = plain.ConvertFromString(plain.ConvertToString(New DoubleMinMaxComparer With {.MinimumValue = 0.5, .MaximumValue = 2.5}))
+      Assert.Equal({0.5, 2.5}, {range.MinimumValue, range.MaximumValue})
+      Dim delimited = TypeDescriptor.GetConverter(GetType(DoubleDelimitedMinMaxComparer))
+      Dim list As DoubleDelimitedMinMaxComparer = delimited.ConvertFromString(delimited.ConvertToString(New DoubleDelimitedMinMaxComparer With {.MinimumValue = 0.5, .MaximumValue = 2.5}))
+      Assert.Equal({0.5, 2.5}, {list.MinimumValue, list.MaximumValue})
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
+  End Sub
+
+  ' Without a range, typed entries are stored as they are.
+  <Fact>
+  Public Sub DelimitedUnitBoxStoresEntriesWithoutARange()
+    Using box As New UnitNumericDelimitedTextbox With {.ValidatingEventHandler = New DoubleDelimitedValidatingEventHandler()}
+      box.Text = "1;2"
+      Assert.False(Validate(box))
+      Assert.Equal({1.0, 2.0}, box.ValueList.ToArray())
+    End Using
+  End Sub
+
   <Fact>
   Public Sub DelimitedUnitBoxConvertsClampsAndRejectsEachEntry()
     Using box As New UnitNumericDelimitedTextbox With {
@@ -231,6 +299,15 @@ Public Class UnitsTests
     Assert.Equal(System.Math.PI / 2, AngularConverter.GetAzimuthConverter().Parse("90"), 10)
   End Sub
 
+  ' A negative angle reads as the same direction one turn up.
+  <Fact>
+  Public Sub NegativeAngleFormatsAsItsPositiveTurn()
+    Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
+    Dim turn = 2 * System.Math.PI - System.Math.PI / 4
+    Assert.Equal(signBased.Format(turn), signBased.Format(-System.Math.PI / 4))
+    Assert.Equal(signBased.FormatDecimal(turn, False, 2, True), signBased.FormatDecimal(-System.Math.PI / 4, False, 2, True))
+  End Sub
+
   <Fact>
   Public Sub DumpConventionRoundTripsBothSidesOfHorizontal()
     Dim mathematical = AngularConverter.GetDefaultDumpConventions()(0)
@@ -271,6 +348,7 @@ Public Class UnitsTests
     Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
     Assert.Equal(1.0, r.RoundTo)
     Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)
+    Assert.Equal("2", New RoundingWithTrailingZeros(Rounding.RoundingOptions.RoundUpTo, 1, False).RoundToString(1.2))
   End Sub
 
   <Fact>
@@ -283,6 +361,7 @@ Public Class UnitsTests
     cost.Unit = Cost.unit.costPerLbs
     Assert.Equal(4.5359237, cost.Value, 6)
     Assert.Equal(-12.5, CType((-12.5).ToString(), CostUnitValue).Value)
+    Assert.Equal(12.5, CType((12.5).ToString() & " " & ZaltaLor.Common.Math.Units.Cost.getName(ZaltaLor.Common.Math.Units.Cost.unit.costPerLbs), CostUnitValue).Value)
   End Sub
 
   ' J5
@@ -317,6 +396,18 @@ Public Class UnitsTests
     End Using
   End Sub
 
+  ' A box bound to a read-only property can be toggled without writing to it.
+  <Fact>
+  Public Sub ControllerLeavesReadOnlyPropertiesAlone()
+    Dim root As New Model With {.Child = New Model}
+    Using box As New CheckedGroupBox, controller As New RecursiveDataBindingController(GetType(Model), root)
+      controller.add(box, "HasChild")
+      Assert.True(box.Checked)
+      box.Checked = False
+      Assert.True(root.HasChild)
+    End Using
+  End Sub
+
   <Fact>
   Public Sub NestedObserverHearsGrandchildChanges()
     Dim root As New Model With {.Child = New Model}
@@ -327,6 +418,19 @@ Public Class UnitsTests
     NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
     root.Child.Name = "y"
     Assert.Equal({"Name"}, heard.ToArray())
+  End Sub
+
+  ' An object graph that leads back to itself gets the handler once.
+  <Fact>
+  Public Sub NestedObserverAttachesOnceAroundACycle()
+    Dim root As New Model With {.Child = New Model}
+    root.Child.Child = root
+    Dim heard = 0
+    Dim handler As PropertyChangedEventHandler = Sub(s, e) heard += 1
+    NestedPropertyChangedObserver.AddNestedPropertyChangedHandlers(root, handler)
+    root.Name = "x"
+    NestedPropertyChangedObserver.RemoveNestedPropertyChangedHandlers(root, handler)
+    Assert.Equal(1, heard)
   End Sub
 
   <Fact>
@@ -383,6 +487,13 @@ Public Class UnitsTests
     Dim viewport As New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}
     Assert.True(viewport.Equals(New ViewportStyle With {.TopColor = Color.White, .BottomColor = Color.Gray}))
     Assert.False(viewport.Equals(New ViewportStyle With {.TopColor = Color.White}))
+    Dim seen As LineStyle2 = Nothing
+    AddHandler polygon.PropertyChanged, Sub(s, e) seen = polygon.Outline
+    polygon.Outline = New LineStyle2(Color.Red, 1, Drawing2D.DashStyle.Solid)
+    Assert.Same(polygon.Outline, seen)
+    Dim text As New TextStyle(New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold))
+    text.FontSize = 14
+    Assert.True(text.TextFont.Bold)
   End Sub
 
   ' J35
@@ -396,6 +507,7 @@ Public Class UnitsTests
     Assert.Equal({"AA", "Z"}, {down.GetNextName(), down.GetNextName()})
     Assert.Equal("BA", SequentialNamingConvention.GetAlphaName(53))
     Assert.Equal(String.Empty, SequentialNamingConvention.GetAlphaName(0))
+    Assert.Equal(String.Empty, New SequentialNamingConvention().Clone().Prefix)
   End Sub
 
   <Fact>
@@ -421,6 +533,14 @@ Public Class UnitsTests
     Assert.Equal(Plain.Second, ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("Second", GetType(Plain)))
     Assert.Null(ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration("None", GetType(Plain)))
     Assert.Throws(Of ArgumentException)(Sub() ZaltaLor.LocalizableDescriptionAttribute.GetEnumerationList(GetType(String)))
+  End Sub
+
+  ' A value with no member of its own shows its number and reads back from it.
+  <Fact>
+  Public Sub UndefinedEnumValueRoundTripsThroughItsNumber()
+    Dim text = ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(CType(5, Plain))
+    Assert.Equal("5", text)
+    Assert.Equal(CType(5, Plain), ZaltaLor.LocalizableDescriptionAttribute.GetEnumeration(text, GetType(Plain)))
   End Sub
 
   <Fact>
