@@ -1,5 +1,0 @@
-Namespace Common.Math.Geometry
-Partial Module BooleanGeometry
-
-    End Module
-End Namespace
