@@ -30,7 +30,7 @@ Public Class BreakTests
     Return r
   End Function
 
-  ' J14: radii, volumes, tonnage, powder factor and equivalent pattern for a 3.5 m x 2.8 m pattern.
+  ' Radii, volumes, tonnage, powder factor and equivalent pattern for a 3.5 m x 2.8 m pattern.
   <Fact>
   Public Sub BreakModelOfOnePattern()
     Dim ex = Anfo(102)
@@ -78,7 +78,7 @@ Public Class BreakTests
     Assert.Equal(10.0, bm.Rock.StaticTensileStrength, 9)
   End Sub
 
-  ' J15: weight-scaled attenuation with slope 1.6, its reflection at the free face and the hyperbolic break.
+  ' Weight-scaled attenuation with slope 1.6, its reflection at the free face and the hyperbolic break.
   <Fact>
   Public Sub AttenuationReflectionAndHyperbolicBreak()
     Dim model = AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), True, 1.6)
@@ -115,7 +115,7 @@ Public Class BreakTests
     Assert.Equal(custom.ReflectionLine, copy)
   End Sub
 
-  ' Issue 17: a custom 3 GPa wall stress moves the tensile intersect and the hyperbolic break with it.
+  ' A custom 3 GPa wall stress moves the tensile intersect and the hyperbolic break with it.
   <Fact>
   Public Sub CustomWallStressMovesIntersectsAndBreak()
     Dim custom = AttenuationReflectionFactory.ConstructReflectionModel(BasicPatternFactory.CreateBasicPattern(102, 3.5, 2.8), Granite(10), Anfo(102), True, 1.6, True, 3.0)
@@ -140,7 +140,7 @@ Public Class BreakTests
     Return New Charge(New Polyline(New List(Of Point3) From {New Point3(0.5, 0.8, 3.5), New Point3(0.5, 0.8, -0.5)}), AnfoProduct(), radius)
   End Function
 
-  ' J24: a Klein energy field over a voxel rock model, with its progress events.
+  ' A Klein energy field over a voxel rock model, with its progress events.
   <Fact>
   Public Sub KleinFieldOverVoxelRock()
     Dim vrd = OreAroundVoid()
@@ -181,7 +181,7 @@ Public Class BreakTests
     Assert.Equal(5, idle.YRes)
   End Sub
 
-  ' Issue 24: the cell on the collar of a Holmberg charge stays finite, its axis distance held at
+  ' The cell on the collar of a Holmberg charge stays finite, its axis distance held at
   ' the charge radius as on the rest of the hole.
   <Fact>
   Public Sub HolmbergCollarCellStaysFinite()
@@ -192,7 +192,7 @@ Public Class BreakTests
     Assert.False(Single.IsInfinity(field(1 + 6 * 1 + 36 * 4)))
   End Sub
 
-  ' Issue 24: the rock box spans its voxels whole, and a column that crosses an open sheet draws
+  ' The rock box spans its voxels whole, and a column that crosses an open sheet draws
   ' as an error in the slice image.
   <Fact>
   Public Sub VoxelBoxIsWholeAndErrorColumnsDraw()
@@ -218,7 +218,7 @@ Public Class BreakTests
     Return ms
   End Function
 
-  ' J21: distributions loaded from the stream layout their writeToStream writes.
+  ' Distributions loaded from the stream layout their writeToStream writes.
   <Fact>
   Public Sub WeibullCurvesLoadFromStreamAndEvaluate()
     Dim w As New Weibull(Doubles(100, 2))
@@ -260,7 +260,7 @@ Public Class BreakTests
     Return New MemoryStream(System.Text.Encoding.UTF8.GetBytes(text))
   End Function
 
-  ' J21: measured sieve curves read from CSV; percent passing interpolates between sieves.
+  ' Measured sieve curves read from CSV; percent passing interpolates between sieves.
   <Fact>
   Public Sub SieveCurvesFromCsvInterpolateAndRoundTrip()
     Dim curves = WipFragDataCurves.FromCSVStream(Csv("year,month,day,HH,Mi,SS,x50,c10inP,c50inP,c90inP" & vbLf &

@@ -15,7 +15,7 @@ Imports ZaltaLor.Common.Math.Geometry
 <Collection("Licensed")>
 Public Class CoreTests
 
-  ' J38: the helpdesk mail goes through Outlook (the stand-in records it) with the attachment.
+  ' The helpdesk mail goes through Outlook (the stand-in records it) with the attachment.
   <Fact>
   Public Sub EmailToHelpdeskCarriesAttachment()
     Dim path = IO.Path.GetTempFileName()
@@ -41,7 +41,7 @@ Public Class CoreTests
     File.Delete(big)
   End Sub
 
-  ' J29: a deep clone is another object graph with the same values, also for types not marked serializable.
+  ' A deep clone is another object graph with the same values, also for types not marked serializable.
   <Fact>
   Public Sub DeepCloneCopiesTheWholeGraph()
     Dim source As New List(Of TypeSpecifier) From {New TypeSpecifier("ZaltaLor", "Rock")}
@@ -106,7 +106,7 @@ Public Class CoreTests
     Return New Detonator(7, "nonel", "Acme", "UG", "Lab", "", pyrotechnic, delays, 0.1, 0, legs, 2, "Red", Color.Red)
   End Function
 
-  ' J19: delays by number and time, and the shortest leg longer than the hole length plus slack.
+  ' Delays by number and time, and the shortest leg longer than the hole length plus slack.
   <Fact>
   Public Sub DetonatorCatalogueGivesDelaysAndLegs()
     Dim d = MakeDetonator(True)
@@ -142,7 +142,7 @@ Public Class CoreTests
     Assert.False(p.IsDirty())
   End Sub
 
-  ' J28: a supplier with a contact written as a versioned stream reads back equal, GUID included.
+  ' A supplier with a contact written as a versioned stream reads back equal, GUID included.
   <Fact>
   Public Sub SupplierStreamRoundTrip()
     Dim s As New Supplier With {.SupplierID = 3, .Name = "Acme", .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
@@ -167,7 +167,7 @@ Public Class CoreTests
     Next
   End Sub
 
-  ' J28: a detonator clone keeps its delays and legs, and the name comes back upper-cased.
+  ' A detonator clone keeps its delays and legs, and the name comes back upper-cased.
   <Fact>
   Public Sub DetonatorCloneKeepsItsCatalogue()
     Dim copy = MakeDetonator(True).Clone()
@@ -190,7 +190,7 @@ Public Class CoreTests
     Assert.Contains(d.LegLengths(1), New HashSet(Of DetonatorLegLength)(copy.LegLengths))
   End Sub
 
-  ' J37: gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
+  ' Gzip text round trip, the standard CRC-32 check value, AES-256 round trip and a free file name.
   <Fact>
   Public Sub CompressHashEncryptAndName()
     Dim text = "ring R1; hole H1, 12.5 m"
@@ -216,7 +216,7 @@ Public Class CoreTests
     Assert.NotEqual(crc.Calculate(New Byte() {1, 2, 3}), crc.Calculate(New Byte() {1, 2, 4}))
   End Sub
 
-  ' Issue 17: AES-256 runs on the helper's own salt and iterations; a wrong key does not decrypt.
+  ' AES-256 runs on the helper's own salt and iterations; a wrong key does not decrypt.
   <Fact>
   Public Sub Aes256RoundTripsOnDefaultSalt()
     Dim secret = EncryptionHelper.EncryptAES256(New Byte() {1, 2, 3}, "key")
@@ -224,13 +224,13 @@ Public Class CoreTests
     Assert.ThrowsAny(Of Security.Cryptography.CryptographicException)(Function() EncryptionHelper.DecryptAES256(secret, "other"))
   End Sub
 
-  ' Issue 21: the text overloads carry the cipher as Base64, so a text comes back whole.
+  ' The text overloads carry the cipher as Base64, so a text comes back whole.
   <Fact>
   Public Sub Aes256TextRoundTrips()
     Assert.Equal("Ring R1: 12 holes", EncryptionHelper.DecryptAES256(EncryptionHelper.EncryptAES256("Ring R1: 12 holes", "key-1"), "key-1"))
   End Sub
 
-  ' Issue 17: a file name made from a full path keeps it and gives its extension.
+  ' A file name made from a full path keeps it and gives its extension.
   <Fact>
   Public Sub DataFileNameTakesAFullPath()
     Dim name As New DataFileName("C:\blasts\stope 4.csv")
@@ -248,7 +248,7 @@ Public Class CoreTests
     Return New Rock With {.DensityDataSet = DataSet(density), .PWaveVelocityDataSet = DataSet(5196), .SWaveVelocityDataSet = DataSet(3000)}
   End Function
 
-  ' J17: shear and Young's moduli and Poisson's ratio derived from density and wave velocities.
+  ' Shear and Young's moduli and Poisson's ratio derived from density and wave velocities.
   <Fact>
   Public Sub RockDerivesModuliFromWaveVelocities()
     Dim r = MakeRock(2.7)
@@ -277,7 +277,7 @@ Public Class CoreTests
     Return New Explosive("Acme", 1, name, "UG", "Lab", "", "1", True, -10, 40, Double.NaN, 0.8, 1, 0.94, 880, False, 0, 0, 0, True, "", Color.Blue, vod)
   End Function
 
-  ' J18: the VOD curve of a product and the bulk energy at the ideal velocity.
+  ' The VOD curve of a product and the bulk energy at the ideal velocity.
   <Fact>
   Public Sub ExplosiveVodCurveAndEnergy()
     Dim e = MakeExplosive("ANFO")
@@ -302,7 +302,7 @@ Public Class CoreTests
     Assert.Empty(ExplosiveCollection.Load(IO.Path.Combine(dir, "none"), ".exp"))
   End Sub
 
-  ' Issue 24: products load while another reader holds one of their files open.
+  ' Products load while another reader holds one of their files open.
   <Fact>
   Public Sub ExplosiveCollectionLoadsFilesOpenForReading()
     Dim dir = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
@@ -322,7 +322,7 @@ Public Class CoreTests
     Return c
   End Function
 
-  ' J12: charge mass from its volume and loaded density, and the ring totals over its holes.
+  ' Charge mass from its volume and loaded density, and the ring totals over its holes.
   <Fact>
   Public Sub ChargeMassAndRingTotals()
     Dim ring As New Ring("R1")
@@ -340,7 +340,7 @@ Public Class CoreTests
     Assert.Equal(2, ring.GetChargeCount())
   End Sub
 
-  ' Issue 17: each explosive and diameter entry of the ring info ends its own line.
+  ' Each explosive and diameter entry of the ring info ends its own line.
   <Fact>
   Public Sub RingInfoEndsEachEntryWithANewLine()
     Dim ring As New Ring("R1")
@@ -349,7 +349,7 @@ Public Class CoreTests
     Assert.EndsWith("kg" & vbTab & Environment.NewLine, ring.GetRingInfo())
   End Sub
 
-  ' Issue 17: hole names sort naturally, ascending and descending.
+  ' Hole names sort naturally, ascending and descending.
   <Fact>
   Public Sub HolesSortByNaturalName()
     Dim holes = {"H10", "H2", "H2A", "H1"}.Select(Function(n) MakeHole(n, 10)).ToList()
@@ -359,7 +359,7 @@ Public Class CoreTests
     Assert.Equal({"H10", "H2A", "H2", "H1"}, holes.Select(Function(h) h.Id))
   End Sub
 
-  ' J30: a ring backup brings back the ring's name, its holes and the state of their charges.
+  ' A ring backup brings back the ring's name, its holes and the state of their charges.
   <Fact>
   Public Sub RingBackupRestoresHolesAndCharges()
     Dim ring As New Ring("R1")
@@ -413,7 +413,7 @@ Public Class CoreTests
     Assert.Null(d.Clone().DetonationVelocityDataSet)
   End Sub
 
-  ' J13: surveying a hole to a shorter length locks it; removing the survey unlocks it again.
+  ' Surveying a hole to a shorter length locks it; removing the survey unlocks it again.
   <Fact>
   Public Sub SurveyLocksAndUnlocksAHole()
     Dim h = MakeHole("H1", 10)
@@ -496,7 +496,7 @@ Public Class CoreTests
     Assert.Equal(2, legend.Clone().Entries.Count)
   End Sub
 
-  ' J28: a ring written as a versioned stream reads back with its holes and charges; the CRC
+  ' A ring written as a versioned stream reads back with its holes and charges; the CRC
   ' comparison finds an unchanged copy equal and a changed one different.
   <Fact>
   Public Sub RingStreamRoundTrip()
@@ -515,7 +515,7 @@ Public Class CoreTests
     Assert.False(Ring.Equals(ring, copy))
   End Sub
 
-  ' J29: a charge goes to JSON through the type binder and back with its explosive and radius;
+  ' A charge goes to JSON through the type binder and back with its explosive and radius;
   ' an explosive's JSON clone equals it.
   <Fact>
   Public Sub ChargeJsonRoundTrip()
@@ -539,7 +539,7 @@ Public Class CoreTests
     Assert.Equal(GetType(RockDP), binder.BindToType("zaltalor", "rock"))
   End Sub
 
-  ' Issue 24: a rock's attenuation goes through its data package, and a priming rule list
+  ' A rock's attenuation goes through its data package, and a priming rule list
   ' package takes its rules.
   <Fact>
   Public Sub PackagesKeepAttenuationAndRules()
@@ -552,14 +552,14 @@ Public Class CoreTests
     Assert.Single(PrimingRuleListDP.GetDataPackage(New PrimingRuleList(New List(Of PrimingRule) From {New PrimingRule()})).Rules)
   End Sub
 
-  ' Issue 18: a polygon-style package saved under its own type name loads again.
+  ' A polygon-style package saved under its own type name loads again.
   <Fact>
   Public Sub PolygonStylePackageLoadsUnderItsOwnName()
     Dim dp = JSONHelper.Deserialize(Of Object)("{""$type"":""PolygonStyleDP, ZaltaLor""}", SerializationBinder.SerializationSettings())
     Assert.IsType(Of PolygonStyleDP)(dp)
   End Sub
 
-  ' Issue 18: the colour wheel hands out distinct colours, and colour data is read as hex.
+  ' The colour wheel hands out distinct colours, and colour data is read as hex.
   <Fact>
   Public Sub ColourWheelTurnsAndColourDataIsHex()
     Dim wheel As New Common.Colors.ColorWheel()
@@ -567,7 +567,7 @@ Public Class CoreTests
     Assert.Equal(Color.FromArgb(255, 128, 255, 0), Common.Colors.ColorHelper.ColourFromData("#FF80FF00").Value)
   End Sub
 
-  ' Issue 21: six digits are an opaque colour; eight still lead with alpha.
+  ' Six digits are an opaque colour; eight still lead with alpha.
   <Fact>
   Public Sub SixDigitColourDataIsOpaque()
     Assert.Equal(&HFF112233, Common.Colors.ColorHelper.ColourFromData("#112233").Value.ToArgb())
@@ -597,7 +597,7 @@ Public Class CoreTests
     Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
   End Function
 
-  ' J36: the local library is created on first load, saved with a supplier, a product and a
+  ' The local library is created on first load, saved with a supplier, a product and a
   ' drill rig, and loads again with them.
   <Fact>
   Public Sub LibrarySavesAndLoadsAgain()
@@ -619,7 +619,7 @@ Public Class CoreTests
     Assert.Empty(again.Rocks.Items())
   End Sub
 
-  ' Issue 24: a library named by a bare file name is made in the working folder.
+  ' A library named by a bare file name is made in the working folder.
   <Fact>
   Public Sub LibrarySavesUnderBareFileName()
     Dim name = Guid.NewGuid().ToString() & ".dat"
@@ -628,7 +628,7 @@ Public Class CoreTests
     IO.File.Delete(name)
   End Sub
 
-  ' Issue 24: an older library file, without drill rigs, does not keep those of the library
+  ' An older library file, without drill rigs, does not keep those of the library
   ' loaded before it.
   <Fact>
   Public Sub OlderLibraryDropsEarlierDrillRigs()

@@ -14,7 +14,7 @@ Public Class GeometryTests
     Return New ZaltaLor.Common.PathF(p.Points).Area
   End Function
 
-  ' J16: a straight line fitted to points on y = 2x + 1, and the root of x^2 - 2 by bisection.
+  ' A straight line fitted to points on y = 2x + 1, and the root of x^2 - 2 by bisection.
   <Fact>
   Public Sub FitsLineAndFindsRoot()
     Dim data As Point2() = {New Point2(0, 1), New Point2(1, 3), New Point2(2, 5), New Point2(3, 7)}
@@ -26,7 +26,7 @@ Public Class GeometryTests
     Assert.Equal(System.Math.Sqrt(2), RootFinder.bisectionMethod(Function(x) x * x - 2, 0, 2), 6)
   End Sub
 
-  ' J22: a vertical triangle piercing a flat one meets it along (1,1,0)-(1,2,0); cutting the mesh
+  ' A vertical triangle piercing a flat one meets it along (1,1,0)-(1,2,0); cutting the mesh
   ' along that line leaves no crossing.
   <Fact>
   Public Sub FindsAndRemovesSelfIntersection()
@@ -55,7 +55,7 @@ Public Class GeometryTests
     Assert.Empty(cut.findSelfIntersections())
   End Sub
 
-  ' J23: a box over the middle 2x2x2 cells of a 4x4x4 grid fills exactly those cells, and the
+  ' A box over the middle 2x2x2 cells of a 4x4x4 grid fills exactly those cells, and the
   ' mesh around them has 6 faces of 4 quads.
   <Fact>
   Public Sub VoxelisesCubeAndMeshesIt()
@@ -68,7 +68,7 @@ Public Class GeometryTests
     Assert.Equal(2.0, surface.ZMax, 9)
   End Sub
 
-  ' Issue 17: a 10^3 block of 0.1 m cells in the far corner of a 20^3 grid. Every face of both
+  ' A 10^3 block of 0.1 m cells in the far corner of a 20^3 grid. Every face of both
   ' meshes faces away from the solid, so they enclose the block's 1 m3 and, inside out, the
   ' empty cells' 7 m3.
   <Fact>
@@ -96,7 +96,7 @@ Public Class GeometryTests
     Assert.All(sphere.points, Sub(p) Assert.InRange(Point3.distanceBetween(p, New Point3(5, 5, 5)), 3.4, 3.5001))
   End Sub
 
-  ' J25: two unit-offset 2x2 squares overlap in a 1x1 square; the point (0.5, 0.5) lies in the
+  ' Two unit-offset 2x2 squares overlap in a 1x1 square; the point (0.5, 0.5) lies in the
   ' first only.
   <Fact>
   Public Sub IntersectsAndContainsPolygons()
@@ -108,7 +108,7 @@ Public Class GeometryTests
     Assert.False(b.Contains(New PointF(0.5F, 0.5F)))
   End Sub
 
-  ' J26: a point given in a plane's own axes goes to local (2, 5, 0) and back through the inverse
+  ' A point given in a plane's own axes goes to local (2, 5, 0) and back through the inverse
   ' matrix.
   <Fact>
   Public Sub MapsPointIntoPlaneAndBack()
@@ -120,7 +120,7 @@ Public Class GeometryTests
     Assert.True(Matrix4.Inverse(New Matrix4(plane.getXYTransform())) * local = world)
   End Sub
 
-  ' Issue 17: a frame turned a quarter round Up about (1,0,0) maps (3,2,0) to (2,-2,0), and the
+  ' A frame turned a quarter round Up about (1,0,0) maps (3,2,0) to (2,-2,0), and the
   ' frame overload of LocalCoordinates maps it back.
   <Fact>
   Public Sub FrameMapsAboutItsBasisAndReference()
@@ -240,7 +240,7 @@ Public Class GeometryTests
     Assert.Empty(Box(0, 2, 0, 2, 0, 2).intersect(floor, True))
   End Sub
 
-  ' Issue 24: two circles whose chord passes beyond the small one's centre overlap by the exact
+  ' Two circles whose chord passes beyond the small one's centre overlap by the exact
   ' lens area; a circle inside another overlaps by its own area, and concentric circles by the
   ' ratio of their areas.
   <Fact>
@@ -250,7 +250,7 @@ Public Class GeometryTests
     Assert.Equal(0.25, CircleOverlap.CalculateOverlapRatio(1, 2, 0), 9)
   End Sub
 
-  ' Issue 24: (0,5) lies 11/sqrt(5) from the line through (1,0) and (3,1), and (5,2) lies 4 from
+  ' (0,5) lies 11/sqrt(5) from the line through (1,0) and (3,1), and (5,2) lies 4 from
   ' the vertical line x = 1.
   <Fact>
   Public Sub PointLineDistanceUsesTheLinesSlope()
@@ -258,7 +258,7 @@ Public Class GeometryTests
     Assert.Equal(4.0, New PointF(5, 2).DistanceBetween(New LineF(New PointF(1, 0), New PointF(1, 3))), 5)
   End Sub
 
-  ' Issue 24: a 2x2 island inside the 6x6 hole of a 10x10 square survives the union as a
+  ' A 2x2 island inside the 6x6 hole of a 10x10 square survives the union as a
   ' polygon of its own.
   <Fact>
   Public Sub UnionKeepsIslandInsideHole()
@@ -268,7 +268,7 @@ Public Class GeometryTests
     Assert.Equal(4.0, union.Select(Function(c) Area(c.OutsidePolygon)).Min(), 4)
   End Sub
 
-  ' Issue 24: a unit square cut from a plane whose second segment starts 1e-6 off the first's
+  ' A unit square cut from a plane whose second segment starts 1e-6 off the first's
   ' end still closes into one polygon.
   <Fact>
   Public Sub CutSegmentsChainWithinTolerance()
@@ -277,7 +277,7 @@ Public Class GeometryTests
     Assert.Single(Plane3Extensions.CalculatePolygons(New Plane3(New Point3(0, 0, 0), Vector3.Up), segments))
   End Sub
 
-  ' Issue 24: polylines crossing at the origin meet there, and parallel ones add no point.
+  ' Polylines crossing at the origin meet there, and parallel ones add no point.
   <Fact>
   Public Sub ContinuousIntersectionKeepsOriginAndDropsParallels()
     Dim a As New PolylineF(New List(Of PointF) From {New PointF(-1, -1), New PointF(1, 1)}, Nothing)
@@ -287,27 +287,27 @@ Public Class GeometryTests
     Assert.Empty(Intersections.GetPolylineFContinuousIntersection(a, c))
   End Sub
 
-  ' Issue 24: a segment of zero length at (1,1) lies 5 from (4,5).
+  ' A segment of zero length at (1,1) lies 5 from (4,5).
   <Fact>
   Public Sub DegenerateSegmentMeasuresToItsPoint()
     Assert.Equal(5.0F, New LineSegmentF(New PointF(1, 1), New PointF(1, 1)).distanceTo(New PointF(4, 5)), 5)
   End Sub
 
-  ' Issue 24: a path's colour survives its save object.
+  ' A path's colour survives its save object.
   <Fact>
   Public Sub PathKeepsColourThroughSaveObject()
     Dim path As New PiecewiseLinearPath3(New Point3() {New Point3(0, 0, 0), New Point3(1, 0, 0)}) With {.ImportedColor = Color.Red}
     Assert.Equal(Color.Red, PiecewiseLinearPath3.LoadFromSaveObject(path.GetDataSaveObject()).ImportedColor)
   End Sub
 
-  ' Issue 24: the perimeter centre of a closed 4x2 rectangle is its middle (2,1).
+  ' The perimeter centre of a closed 4x2 rectangle is its middle (2,1).
   <Fact>
   Public Sub LoopCenterOfRectangleIsItsMiddle()
     Dim loop4 As New Polyline(New List(Of Point3) From {New Point3(0, 0, 0), New Point3(4, 0, 0), New Point3(4, 2, 0), New Point3(0, 2, 0), New Point3(0, 0, 0)})
     Assert.True(loop4.CalculateLoopCenter() = New Vector3(2, 1, 0), loop4.CalculateLoopCenter().ToString())
   End Sub
 
-  ' Issue 24: a lattice lying wholly on the isolevel gives no NaN vertex.
+  ' A lattice lying wholly on the isolevel gives no NaN vertex.
   <Fact>
   Public Sub MesherPlacesVerticesOnFlatLattice()
     Dim flat As Mesh = New Mesher(New Point3(0, 0, 0), Vector3.East, Vector3.North, Vector3.Up, 2, 2, 2, New Single(7) {}).Mesh(0.0F, CancellationToken.None)
@@ -315,7 +315,7 @@ Public Class GeometryTests
     Assert.All(flat.points, Sub(p) Assert.False(Double.IsNaN(p.x + p.y + p.z)))
   End Sub
 
-  ' Issue 24: a vector with a NaN component equals no vector.
+  ' A vector with a NaN component equals no vector.
   <Fact>
   Public Sub NaNVectorEqualsNoVector()
     Dim bad As New Vector3(Double.NaN, 0, 0)
@@ -323,13 +323,13 @@ Public Class GeometryTests
     Assert.True(bad <> Vector3.East)
   End Sub
 
-  ' Issue 24: the default basis is the world axes, which are orthonormal.
+  ' The default basis is the world axes, which are orthonormal.
   <Fact>
   Public Sub DefaultBasisIsOrthonormal()
     Assert.True(New BasisVectors().isOrthonormal())
   End Sub
 
-  ' Issue 24: a polyline keeps its own copy of the points, and equals another with the same
+  ' A polyline keeps its own copy of the points, and equals another with the same
   ' points also through Object.Equals.
   <Fact>
   Public Sub PolylineCopiesPointsAndComparesByValue()
@@ -340,14 +340,14 @@ Public Class GeometryTests
     Assert.True(Object.Equals(line, New Polyline(line.Points.ToList())))
   End Sub
 
-  ' Issue 24: a Nothing point counts as the origin, so Nothing - p is -p.
+  ' A Nothing point counts as the origin, so Nothing - p is -p.
   <Fact>
   Public Sub NothingMinusPointIsItsNegation()
     Assert.True(CType(Nothing, Point2) - New Point2(1, 2) = New Vector2(-1, -2))
     Assert.True(CType(Nothing, Point3) - New Point3(1, 2, 3) = New Vector3(-1, -2, -3))
   End Sub
 
-  ' Issue 24: a circle outline has exactly the points asked for.
+  ' A circle outline has exactly the points asked for.
   <Fact>
   Public Sub CircleOutlineHasRequestedPointCount()
     Assert.Equal(100, PointFExtensions.GetCircleOutline(New PointF(0, 0), 1).Points.Count)

@@ -45,7 +45,7 @@ Public Class RingTests
     Next
   End Sub
 
-  ' J6: constant elevation; the middle hole stands straight up from the pivot line's centre.
+  ' Constant elevation; the middle hole stands straight up from the pivot line's centre.
   <Fact>
   Public Sub GeneratesConstantElevationRing()
     Dim ring As Ring = GenerateRing(NewRig(), Fan(3), New Mesh() {})
@@ -53,7 +53,7 @@ Public Class RingTests
     Assert.True(New Point3(0, 0, 19.5) = ring.Holes(6).Toe, ring.Holes(6).Toe.ToString())
   End Sub
 
-  ' J6: one fixed pivot half a metre right of the rig's centre; every hole passes through it.
+  ' One fixed pivot half a metre right of the rig's centre; every hole passes through it.
   <Fact>
   Public Sub GeneratesFixedPivotRing()
     Dim rig As DrillRig = NewRig()
@@ -88,7 +88,7 @@ Public Class RingTests
     Next
   End Sub
 
-  ' Issue 24: parallel holes from three fixed pivots a metre apart keep to the caller's 8 m cap.
+  ' Parallel holes from three fixed pivots a metre apart keep to the caller's 8 m cap.
   <Fact>
   Public Sub CapsParallelHolesFromFixedPivots()
     Dim rig As DrillRig = NewRig()
@@ -113,7 +113,7 @@ Public Class RingTests
     Assert.Throws(Of DrillingException)(Function() GenerateRing(rig, parameters, {Box(-5, 5, 20, 30, 0, 10)}))
   End Sub
 
-  ' Issue 24: a line that crosses no void is drilled from its origin up to the length limit.
+  ' A line that crosses no void is drilled from its origin up to the length limit.
   <Fact>
   Public Sub DrillsFromLineOriginWithoutVoid()
     Dim generator As RingGenerator = RingGenerator.Create(New Mesh() {}, New Mesh() {}, New Mesh() {}, NewRig())
@@ -121,7 +121,7 @@ Public Class RingTests
     Assert.Equal(10.0, hole.length, 6)
   End Sub
 
-  ' J8: the rig set up across the drift pivots 1.5 above the floor, and its pivot line stays the
+  ' The rig set up across the drift pivots 1.5 above the floor, and its pivot line stays the
   ' mast offsets inside the walls.
   <Fact>
   Public Sub PlacesDrillRigInDrift()
@@ -133,7 +133,7 @@ Public Class RingTests
     Assert.Equal(4.0, Point3.distanceBetween(ends.Item1, ends.Item2), 2)
   End Sub
 
-  ' Issue 17: minimum offsets above the rig's own 0.5 keep the pivot line 1.0 and 0.8 inside the walls.
+  ' Minimum offsets above the rig's own 0.5 keep the pivot line 1.0 and 0.8 inside the walls.
   <Fact>
   Public Sub SetupDrillKeepsMinimumWallOffsets()
     Dim plane As New Plane3(New Point3(0, 0, 0), Vector3.North)
@@ -143,7 +143,7 @@ Public Class RingTests
     Assert.Equal(1.7, ends.Item2.x, 2)
   End Sub
 
-  ' Issue 24: set up in place of the native rig, another rig pivots at its own 1 m height.
+  ' Set up in place of the native rig, another rig pivots at its own 1 m height.
   <Fact>
   Public Sub SetsUpAlternateRigAtItsOwnPivotHeight()
     Dim other As DrillRig = NewRig()
@@ -164,7 +164,7 @@ Public Class RingTests
     Assert.Throws(Of DrillingException)(Function() New DrillPlacementModule(tall, {Drift()}).SetupDrill(plane, 0, 0, New Point3(0, 0, 2), 0, False))
   End Sub
 
-  ' J8: the example slot pattern needs 200 mm and 300 mm holes; a rig with only 200 mm bits lacks 300.
+  ' The example slot pattern needs 200 mm and 300 mm holes; a rig with only 200 mm bits lacks 300.
   <Fact>
   Public Sub ChecksSlotDrillability()
     Dim rig As DrillRig = NewRig()
@@ -176,7 +176,7 @@ Public Class RingTests
     Assert.True(rig.IsSlotPatternDrillable(pattern))
   End Sub
 
-  ' J11: the example slot placed across the drift at y = 0 and drilled 12 m up from the rig's pivot
+  ' The example slot placed across the drift at y = 0 and drilled 12 m up from the rig's pivot
   ' line at each pattern hole; then the pattern goes to a file and back.
   <Fact>
   Public Sub PlacesDrillsAndSavesSlot()
@@ -202,7 +202,7 @@ Public Class RingTests
     Assert.Equal(pattern.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)), loaded.Holes.Select(Function(p) Tuple.Create(p.X, p.Y, p.Radius, p.Loaded)))
   End Sub
 
-  ' Issue 24: a slot module made without a reference line drills the slot from a manual pivot
+  ' A slot module made without a reference line drills the slot from a manual pivot
   ' region, to the maximum length or not.
   <Fact>
   Public Sub DrillsSlotFromManualRegionWithoutReferenceLine()
@@ -220,7 +220,7 @@ Public Class RingTests
     Return HoleFactory.NewStraightHole(String.Empty, collar, toe, 0.05, False, String.Empty, False)
   End Function
 
-  ' J9: a vertical hole between two that lean out from collars half a metre away. The middle one is
+  ' A vertical hole between two that lean out from collars half a metre away. The middle one is
   ' loaded first from the collar length; each outer one starts where it is LoadingDelta (1.5) from
   ' the middle one: 0.5 + 4 t / L = 1.5 gives t = L / 4.
   <Fact>
@@ -270,7 +270,7 @@ Public Class RingTests
                                        .MinimumDistanceToVoid = 1, .NumberOfPrimers = 1, .NumberOfDetonators = 1, .StartPosition = start}
   End Function
 
-  ' J10: an 18 m charge primed from the toe end every 5 m, starting half a metre in.
+  ' An 18 m charge primed from the toe end every 5 m, starting half a metre in.
   <Fact>
   Public Sub PrimesChargeFromToe()
     Dim hole As Hole = StraightHole(New Point3(0, 0, 0), New Point3(0, 0, 20))
@@ -290,7 +290,7 @@ Public Class RingTests
     Assert.Throws(Of ViolatePrimingException)(Sub() Call New PrimingModule().PrimeCharges(hole.Charges, Priming(PrimingParameters.PrimerPlacementStart.Collar)))
   End Sub
 
-  ' Issue 24: primed from the toe every 5.8 m, the 18 m charge gets no primer past 17.5 m, where
+  ' Primed from the toe every 5.8 m, the 18 m charge gets no primer past 17.5 m, where
   ' the half-metre end distance begins.
   <Fact>
   Public Sub KeepsLastPrimerWithinEndDistance()
@@ -302,7 +302,7 @@ Public Class RingTests
     Assert.Equal({0.5, 6.3, 12.1}, hole.Charges(0).primingPoints.Select(Function(pp) System.Math.Round(pp.relativePosition, 6)).OrderBy(Function(x) x))
   End Sub
 
-  ' Issue 24: priming parameters stored without a fractional list, as only a False flag, load.
+  ' Priming parameters stored without a fractional list, as only a False flag, load.
   <Fact>
   Public Sub LoadsPrimingWithoutFractionalList()
     Dim stream As New System.IO.MemoryStream()
@@ -314,7 +314,7 @@ Public Class RingTests
     Assert.Equal(stream.Length, stream.Position)
   End Sub
 
-  ' J7: a reference line running north then east sets the start and end azimuths; the layout
+  ' A reference line running north then east sets the start and end azimuths; the layout
   ' survives its binary copy and its save object, and the reference line stays with the save object.
   <Fact>
   Public Sub KeepsStopeLayout()
@@ -363,7 +363,7 @@ Public Class RingTests
     Return c
   End Function
 
-  ' J20: two rings fired 25 ms apart; the blast lasts from the first primer to the end of the last
+  ' Two rings fired 25 ms apart; the blast lasts from the first primer to the end of the last
   ' charge's detonation (9.5 m at 5000 m/s), and holds two 10 m charges of 0.04 m radius at 1.2.
   <Fact>
   Public Sub GroupsRingsIntoBlast()
@@ -377,7 +377,7 @@ Public Class RingTests
     Assert.Equal(Tuple.Create(0.025, 0.01), Tuple.Create(timing.InterrowDelay, timing.StartDelay))
   End Sub
 
-  ' Issue 17: the duration read on an empty blast follows the charges added once ChangesMade is
+  ' The duration read on an empty blast follows the charges added once ChangesMade is
   ' called, and a blast written to a stream reads back with its timing.
   <Fact>
   Public Sub BlastDurationFollowsChangesAndReadsBack()

@@ -11,7 +11,7 @@ Imports ZaltaLor.Common.Math.Geometry
 <Collection("Licensed")>
 Public Class TreeTests
 
-#Region "J30 commands"
+#Region "Commands"
 
   Private Class AppendCommand
     Inherits AbstractUndoableCommand
@@ -199,7 +199,7 @@ Public Class TreeTests
 
 #End Region
 
-#Region "J32 notifications"
+#Region "Notifications"
 
   Private Shared Sub PumpUntil(done As Func(Of Boolean))
     Dim watch = Stopwatch.StartNew()
@@ -235,7 +235,7 @@ Public Class TreeTests
 
 #End Region
 
-#Region "J34 SVG stamps"
+#Region "SVG stamps"
 
   Private Const RED_CIRCLE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" width=""10"" height=""10"" viewBox=""0 0 10 10""><circle cx=""5"" cy=""5"" r=""5"" fill=""#FF0000"" stroke=""none""/></svg>"
   Private Const OUTLINE As String = "<svg xmlns=""http://www.w3.org/2000/svg"" viewBox=""0 0 10 10""><rect x=""1"" y=""1"" width=""8"" height=""8"" fill=""none"" stroke=""#00FF00""/></svg>"
@@ -313,7 +313,7 @@ Public Class TreeTests
     End Try
   End Sub
 
-  ' Issue 24: the folder scan reads an archive that another reader holds open, which allows no
+  ' The folder scan reads an archive that another reader holds open, which allows no
   ' writer.
   <Fact>
   Public Sub FolderScanReadsArchiveOpenForReading()
@@ -390,7 +390,7 @@ Public Class ProjectTreeTests
     Assert.Equal("R2", New GenericProjectTreeNode(Of Common.Core.Ring)(" ", second, True).Text)
   End Sub
 
-  ' Issue 18: a rig's ID is its Name, and renaming it is reported to the tree.
+  ' A rig's ID is its Name, and renaming it is reported to the tree.
   <Fact>
   Public Sub RenamedRigIsReportedToTheTree()
     Dim root As New ProjectTreeRoot("Project")
@@ -403,7 +403,7 @@ Public Class ProjectTreeTests
     Assert.Equal({node}, changed)
   End Sub
 
-  ' Issue 18: the root, comparison and mesh-collection nodes show the text they are made with.
+  ' The root, comparison and mesh-collection nodes show the text they are made with.
   <Fact>
   Public Sub RootComparisonAndMeshNodesShowTheirText()
     Dim root As New ProjectTreeRoot("Stope A")

@@ -82,7 +82,6 @@ Public Class UnitsTests
     Second
   End Enum
 
-  ' J1
   <Fact>
   Public Sub LengthConverterConvertsBothWaysAndSurvivesClone()
     Dim c As New LengthConverter(Length.Unit.Meters, Length.Unit.Feet)
@@ -138,7 +137,6 @@ Public Class UnitsTests
     Assert.False(road.Equals(CType(Nothing, ZaltaLor.Common.Math.UnitNumbers.Number)))
   End Sub
 
-  ' J2
   <Fact>
   Public Sub NumberBoxRejectsLettersOnKeyPasteAndValidation()
     Using box As New NumericTextBox With {
@@ -288,7 +286,6 @@ Public Class UnitsTests
     End Using
   End Sub
 
-  ' J3
   <Fact>
   Public Sub AngleConventionFormatsAndParsesRotation()
     Dim signBased = AngularConverter.GetDefaultRotationConventions()(1)
@@ -338,7 +335,6 @@ Public Class UnitsTests
     End Using
   End Sub
 
-  ' J4
   <Fact>
   Public Sub RoundingFollowsItsOption()
     Assert.Equal(1.5, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.5).Round(1.2), 10)
@@ -357,14 +353,13 @@ Public Class UnitsTests
     Assert.Equal("MZXW6YTBOI======", text)
     Assert.Equal("foobar", System.Text.Encoding.ASCII.GetString(ZaltaLor.Common.String.Convert.FromBase32StringToByte(text)))
     Assert.Equal("1,234.50", New Rounding(Rounding.RoundingOptions.RoundNearest, 0.01).RoundToString(1234.5, True, CultureInfo.InvariantCulture))
-    Dim cost As New CostUnitValue With {.Value = 10, .Unit = Cost.unit.costPerKg}
-    cost.Unit = Cost.unit.costPerLbs
-    Assert.Equal(4.5359237, cost.Value, 6)
+    Dim price As New CostUnitValue With {.Value = 10, .Unit = Cost.unit.costPerKg}
+    price.Unit = Cost.unit.costPerLbs
+    Assert.Equal(4.5359237, price.Value, 6)
     Assert.Equal(-12.5, CType((-12.5).ToString(), CostUnitValue).Value)
     Assert.Equal(12.5, CType((12.5).ToString() & " " & ZaltaLor.Common.Math.Units.Cost.getName(ZaltaLor.Common.Math.Units.Cost.unit.costPerLbs), CostUnitValue).Value)
   End Sub
 
-  ' J5
   <Fact>
   Public Sub ControllerBindsNestedPropertiesAndFollowsReassignment()
     Dim root As New Model With {.Name = "a", .Child = New Model With {.Name = "b"}}
@@ -451,7 +446,6 @@ Public Class UnitsTests
     End Try
   End Sub
 
-  ' J33
   <Fact>
   Public Sub LineStyleSurvivesCloneAndInvisibleIsHidden()
     Dim style As New LineStyle2(Color.Red, 2.5F, Drawing2D.DashStyle.Dash)
@@ -496,7 +490,6 @@ Public Class UnitsTests
     Assert.True(text.TextFont.Bold)
   End Sub
 
-  ' J35
   <Fact>
   Public Sub SequentialNamesCountAndSpellLetters()
     Dim names As New SequentialNamingConvention("R", "-A", True, 1, 2, False, SequentialNamingConvention.RingNamingOriginPosition.Collar, 0)
@@ -526,7 +519,6 @@ Public Class UnitsTests
     Assert.Equal({"R10", "R2A", "R2", "R1"}, names.OrderBy(Function(n) n, New ZaltaLor.Common.Sorting.NaturalSortComparer(False)).ToArray())
   End Sub
 
-  ' J42
   <Fact>
   Public Sub EnumDescriptionsFallBackToNames()
     Assert.Equal("Second", ZaltaLor.LocalizableDescriptionAttribute.GetEnumDescription(Plain.Second))
