@@ -93,7 +93,6 @@ Namespace FragmentationCalculation
                                                                 Dim z = CDbl(w) * Me._orthogonalBasisOrthonormalScalingFactor - charge.zCollar
 
                                                                 Dim xp = x * charge.xProjectionDelta + y * charge.yProjectionDelta + z * charge.zProjectionDelta
-                                                                Dim rf2 = x * x + y * y + z * z
                                                                 ' The perpendicular distance to the hole axis is
                                                                 ' clamped to at least the charge radius rf. This
                                                                 ' keeps cells on or near the axis from producing an
@@ -193,7 +192,6 @@ Namespace FragmentationCalculation
                                                                 Dim z = CDbl(point.z) - charge.zCollar
 
                                                                 Dim xp = x * charge.xProjectionDelta + y * charge.yProjectionDelta + z * charge.zProjectionDelta
-                                                                Dim rf2 = x * x + y * y + z * z
                                                                 Dim rp2 = System.Math.Max(charge.rf, Math.Sqrt(Math.Abs(x * x + y * y + z * z - xp * xp)))
 
                                                                 Dim specificEnergyFar = (rp2 ^ 2 + xp ^ 2) ^ (-charge.exp / 2 / charge.nf)

@@ -37,7 +37,6 @@ Public NotInheritable Class SerialzationSurrogate
             ' was never written.
             If Me.ValidType(FieldInfo.FieldType) Then
                 If Me.IsGenericList(FieldInfo.FieldType) Then
-                    Dim argT As System.Type = FieldInfo.FieldType.GetGenericArguments()(0)
                     FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
                 Else
                     FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
