@@ -112,8 +112,8 @@ Namespace Common.Math.Geometry
             Dim prevDistance As Double = polyline.Points(polyline.Points.Count - 2).distanceTo(polyline.Points.Last)
 
             ' Each dequeued vertex is weighted by the length of its outgoing segment plus the
-            ' previous segment's length. The first vertex takes the closing segment as its previous segment. The repeated
-            ' closing point is never dequeued as pt1, so it adds no weight.
+            ' previous segment's length. The first vertex takes the closing segment as its previous
+            ' segment. The repeated closing point is never dequeued as pt1, so it adds no weight.
             Dim pointsQ As New Queue(Of Point3)(polyline.Points)
             While pointsQ.Count > 1
 
