@@ -3,7 +3,6 @@ Imports System.ComponentModel
 Imports System.Reflection
 Imports System.Collections
 Imports System.Collections.Generic
-Imports System.Runtime.CompilerServices
 
 ''' <summary>
 ''' Attaches or detaches one handler across an object graph found by reflection over public
@@ -71,7 +70,7 @@ Public Class NestedPropertyChangedObserver
     ''' <param name="removeHandlers">True to remove the handler; false to add it.</param>
     Private Shared Sub AddNestedPropertyChangedHandlersInner(ByVal obj As Object, _
                                                 ByVal handler As PropertyChangedEventHandler, ByVal removeHandlers As Boolean)
-        AddNestedPropertyChangedHandlersInner(obj, handler, removeHandlers, New HashSet(Of Object)(New ReferenceComparer()))
+        AddNestedPropertyChangedHandlersInner(obj, handler, removeHandlers, New HashSet(Of Object)(New Common.EqualityComparers.ObjectReferenceComparer()))
     End Sub
 
     Private Shared Sub AddNestedPropertyChangedHandlersInner(ByVal obj As Object, _
@@ -124,18 +123,6 @@ Public Class NestedPropertyChangedObserver
             End If
         Next
     End Sub
-
-    Private Class ReferenceComparer
-        Implements IEqualityComparer(Of Object)
-
-        Public Function SameRef(ByVal x As Object, ByVal y As Object) As Boolean Implements IEqualityComparer(Of Object).Equals
-            Return Object.ReferenceEquals(x, y)
-        End Function
-
-        Public Function RefHash(ByVal obj As Object) As Integer Implements IEqualityComparer(Of Object).GetHashCode
-            Return RuntimeHelpers.GetHashCode(obj)
-        End Function
-    End Class
 #End Region
 
 

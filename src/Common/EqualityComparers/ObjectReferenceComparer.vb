@@ -1,5 +1,3 @@
-Imports iRing.Utilities
-
 Namespace Common.EqualityComparers
     Public Class ObjectReferenceComparer
         Implements IEqualityComparer(Of Object)
@@ -18,8 +16,12 @@ Namespace Common.EqualityComparers
             Return x Is y
         End Function
 
+        ''' <summary>
+        ''' The identity hash, so a hashed set of objects spreads them without calling their own
+        ''' GetHashCode.
+        ''' </summary>
         Public Overloads Function GetHashCode(ByVal obj As Object) As Integer Implements IEqualityComparer(Of Object).GetHashCode
-            Return HashCodes.CreateHashCode()
+            Return System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(obj)
         End Function
     End Class
 End Namespace
