@@ -688,8 +688,8 @@ Namespace Common.Core
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            Dim result As Integer = System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Name, String.Empty)) _
-            Xor System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Manufacturer, String.Empty)) _
+            Dim result As Integer = StringUtils.IgnoreCaseHash(Me.Name) _
+            Xor StringUtils.IgnoreCaseHash(Me.Manufacturer) _
             Xor Me.Width.GetHashCode() _
             Xor Me.Height.GetHashCode() _
             Xor Me.Length.GetHashCode() _
@@ -708,7 +708,7 @@ Namespace Common.Core
             Xor Me.MaximumHoleLength.GetHashCode() _
             Xor Me.RodLength.GetHashCode() _
             Xor Me.RodCarouselCapacity.GetHashCode() _
-            Xor System.StringComparer.CurrentCultureIgnoreCase.GetHashCode(If(Me.Comments, String.Empty)) _
+            Xor StringUtils.IgnoreCaseHash(Me.Comments) _
             Xor Me.IREDESTransformation.GetHashCode()
 
             ' The converters are left out: a rig without one equals a rig with any.

@@ -344,17 +344,12 @@ Namespace Common.Core
             If Locations IsNot Nothing Then val = val Xor (Locations.Count << 8)
 
             Return val Xor _
-                TextHash(Name) Xor _
-                TextHash(Address) Xor _
-                TextHash(City) Xor _
-                TextHash(Province) Xor _
-                TextHash(Country) Xor _
-                TextHash(PostalCode)
-        End Function
-
-        Private Shared Function TextHash(ByVal text As String) As Integer
-            If text Is Nothing Then Return 0
-            Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(text)
+                StringUtils.IgnoreCaseHash(Name) Xor _
+                StringUtils.IgnoreCaseHash(Address) Xor _
+                StringUtils.IgnoreCaseHash(City) Xor _
+                StringUtils.IgnoreCaseHash(Province) Xor _
+                StringUtils.IgnoreCaseHash(Country) Xor _
+                StringUtils.IgnoreCaseHash(PostalCode)
         End Function
 
         Public Function CloneImplementation() As Object Implements System.ICloneable.Clone

@@ -317,12 +317,8 @@ Namespace Common.Core
         ''' Override of Object.GetHashCode; combines the hash codes of the contact's values.
         ''' </summary>
         Public Overrides Function GetHashCode() As Integer
-            Return HashOf(Name) Xor HashOf(Title) Xor HashOf(Phone) Xor HashOf(Mobile) Xor HashOf(Fax) Xor HashOf(Email)
-        End Function
-
-        Private Shared Function HashOf(ByVal value As String) As Integer
-            If value Is Nothing Then Return 0
-            Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
+            Return StringUtils.IgnoreCaseHash(Name) Xor StringUtils.IgnoreCaseHash(Title) Xor StringUtils.IgnoreCaseHash(Phone) Xor _
+                StringUtils.IgnoreCaseHash(Mobile) Xor StringUtils.IgnoreCaseHash(Fax) Xor StringUtils.IgnoreCaseHash(Email)
         End Function
 
 #End Region

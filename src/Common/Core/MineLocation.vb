@@ -276,17 +276,12 @@ Partial Public Class MineLocation
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return HashText(Me.Name) Xor _
-               HashText(Me.MineLevel) Xor _
-               HashText(Me.OreBody) Xor _
-               HashText(Me.Workplace) Xor _
-               HashText(Me.Stope) Xor _
-               HashText(Me.Comment)
-    End Function
-
-    Private Shared Function HashText(ByVal value As String) As Integer
-        If value Is Nothing Then Return 0
-        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
+        Return StringUtils.IgnoreCaseHash(Me.Name) Xor _
+               StringUtils.IgnoreCaseHash(Me.MineLevel) Xor _
+               StringUtils.IgnoreCaseHash(Me.OreBody) Xor _
+               StringUtils.IgnoreCaseHash(Me.Workplace) Xor _
+               StringUtils.IgnoreCaseHash(Me.Stope) Xor _
+               StringUtils.IgnoreCaseHash(Me.Comment)
     End Function
 
 #End Region

@@ -508,24 +508,19 @@ Partial Public Class Primer
         Dim result As Integer
 
         result = _
-            HashOf(ID) Xor _
-            HashOf(PrimerType) Xor _
-            HashOf(MiningMethod) Xor _
-            HashOf(Datasource) Xor _
-            HashOf(Comments) Xor _
+            StringUtils.IgnoreCaseHash(ID) Xor _
+            StringUtils.IgnoreCaseHash(PrimerType) Xor _
+            StringUtils.IgnoreCaseHash(MiningMethod) Xor _
+            StringUtils.IgnoreCaseHash(Datasource) Xor _
+            StringUtils.IgnoreCaseHash(Comments) Xor _
             PrimacordTunnels.GetHashCode Xor _
             Capwells.GetHashCode Xor _
-            HashOf(FumeClass) Xor _
-            HashOf(ManufacturerName) Xor _
+            StringUtils.IgnoreCaseHash(FumeClass) Xor _
+            StringUtils.IgnoreCaseHash(ManufacturerName) Xor _
             Color.ToArgb.GetHashCode
 
         Return result
 
-    End Function
-
-    Private Shared Function HashOf(ByVal value As String) As Integer
-        If value Is Nothing Then Return 0
-        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
     End Function
 
 #End Region

@@ -213,13 +213,9 @@ Partial Public Class Supplier
         Return Equals(CType(obj, Supplier))
     End Function
     Public Overrides Function GetHashCode() As Integer
-        Dim lHash As Integer = TextHash(Name) Xor TextHash(Address) Xor TextHash(City) Xor TextHash(Province) Xor TextHash(Country) Xor TextHash(PostalCode)
         ' Contacts are left out: Equals compares them item by item, while the list's own hash is by reference.
-        Return lHash
-    End Function
-    Private Shared Function TextHash(ByVal value As String) As Integer
-        If value Is Nothing Then Return 0
-        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(value)
+        Return StringUtils.IgnoreCaseHash(Name) Xor StringUtils.IgnoreCaseHash(Address) Xor StringUtils.IgnoreCaseHash(City) Xor
+            StringUtils.IgnoreCaseHash(Province) Xor StringUtils.IgnoreCaseHash(Country) Xor StringUtils.IgnoreCaseHash(PostalCode)
     End Function
 #End Region
 #Region "ICloneable"

@@ -235,16 +235,13 @@ Partial Public Class SupplierContact : Implements Interfaces.IDirty, INotifyProp
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Dim hc As Integer
-        Dim cmp As StringComparer = StringComparer.CurrentCultureIgnoreCase
-        hc = cmp.GetHashCode(If(Name, String.Empty)) Xor _
-            cmp.GetHashCode(If(Title, String.Empty)) Xor _
-            cmp.GetHashCode(If(Phone, String.Empty)) Xor _
-            cmp.GetHashCode(If(Mobile, String.Empty)) Xor _
-            cmp.GetHashCode(If(Fax, String.Empty)) Xor _
-            cmp.GetHashCode(If(Email, String.Empty))
         ' Like Equals, the hash uses only the six text fields, ignoring case.
-        Return hc
+        Return StringUtils.IgnoreCaseHash(Name) Xor _
+            StringUtils.IgnoreCaseHash(Title) Xor _
+            StringUtils.IgnoreCaseHash(Phone) Xor _
+            StringUtils.IgnoreCaseHash(Mobile) Xor _
+            StringUtils.IgnoreCaseHash(Fax) Xor _
+            StringUtils.IgnoreCaseHash(Email)
     End Function
 
     Public Function CloneImplementation() As Object Implements ICloneable.Clone

@@ -49,6 +49,15 @@ Public NotInheritable Class StringUtils
 
 #Region "String Manipulators"
 	''' <summary>
+	''' A hash that agrees with comparing texts case-insensitively in the current culture;
+	''' Nothing gives 0.
+	''' </summary>
+	Friend Shared Function IgnoreCaseHash(ByVal text As String) As Integer
+        If text Is Nothing Then Return 0
+        Return StringComparer.CurrentCultureIgnoreCase.GetHashCode(text)
+    End Function
+
+	''' <summary>
     ''' Centers a string based on the padding.
     ''' </summary>
     Public Shared Function PadCenter(ByVal s As String, ByVal width As Integer, ByVal c As Char) As String
