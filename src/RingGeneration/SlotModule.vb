@@ -195,10 +195,7 @@ Public Class SlotModule
 
         For Each slotRow In slotRows
             Dim slotRowPlane As Plane3 = New Plane3(slot.Coordinates.origin + slotRow.Y * slot.Coordinates.vVector, -1 * slot.Coordinates.vVector)
-            Dim firstHolePivot As Point3 = Nothing
-            If fwh IsNot Nothing Then
-                firstHolePivot = fwh.intersectionPoint(slotRowPlane)
-            End If
+            Dim firstHolePivot As Point3 = fwh?.intersectionPoint(slotRowPlane)
             Dim driftBoundaryPlacementBoundary As IEnumerable(Of LineSegment) = Nothing
             Dim pivotingRegion As PivotingRegion2 = Nothing
             If manualPivotingRegion IsNot Nothing Then
@@ -300,10 +297,7 @@ Public Class SlotModule
 
         For Each slotRow In slotRows
             Dim slotRowPlane As Plane3 = New Plane3(slot.Coordinates.origin + slotRow.Y * slot.Coordinates.vVector, -1 * slot.Coordinates.vVector)
-            Dim firstHolePivot As Point3 = Nothing
-            If fwh IsNot Nothing Then
-                firstHolePivot = fwh.intersectionPoint(slotRowPlane)
-            End If
+            Dim firstHolePivot As Point3 = fwh?.intersectionPoint(slotRowPlane)
             Dim driftBoundaryPlacementBoundary As IEnumerable(Of LineSegment) = Nothing
             Dim pivotingRegion As PivotingRegion2 = Nothing
             If manualPivotingRegion IsNot Nothing Then

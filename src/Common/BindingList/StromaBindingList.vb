@@ -15,24 +15,24 @@ Public Class StromaBindingList(Of T)
         If index >= 0 Then item = Me(index)
         RaiseEvent DeletingItem(Me, New StromaBindingListDeletingItemEventArgs(index, item))
         MyBase.RemoveItem(index)
-        Dim imp = TryCast(item, INotifyPropertyChangedNotification)
-        If imp IsNot Nothing Then
-            RemoveHandler imp.PropertyChanging, AddressOf NotificationItem_Changing
-            RemoveHandler imp.PropertyChanged, AddressOf NotificationItem_Changed
-        End If
+        DetachItem(item)
         RaiseEvent ItemDeleted(Me, New StromaBindingListDeletedItemEventArgs(index, item))
     End Sub
 
     Protected Overrides Sub ClearItems()
         ' Clear does not go through RemoveItem, so the handlers are detached here.
         For Each item As T In Me
-            Dim imp = TryCast(item, INotifyPropertyChangedNotification)
-            If imp IsNot Nothing Then
-                RemoveHandler imp.PropertyChanging, AddressOf NotificationItem_Changing
-                RemoveHandler imp.PropertyChanged, AddressOf NotificationItem_Changed
-            End If
+            DetachItem(item)
         Next
         MyBase.ClearItems()
+    End Sub
+
+    Private Sub DetachItem(ByVal item As Object)
+        Dim imp = TryCast(item, INotifyPropertyChangedNotification)
+        If imp IsNot Nothing Then
+            RemoveHandler imp.PropertyChanging, AddressOf NotificationItem_Changing
+            RemoveHandler imp.PropertyChanged, AddressOf NotificationItem_Changed
+        End If
     End Sub
 
     Protected Overrides Sub InsertItem(ByVal index As Integer, ByVal item As T)

@@ -36,11 +36,7 @@ Public NotInheritable Class SerialzationSurrogate
             ' Must test fields exactly as GetObjectData does, or GetValue fails for a name that
             ' was never written.
             If Me.ValidType(FieldInfo.FieldType) Then
-                If Me.IsGenericList(FieldInfo.FieldType) Then
-                    FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
-                Else
-                    FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
-                End If
+                FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
             ElseIf FieldInfo.FieldType.IsClass OrElse FieldInfo.FieldType.IsInterface OrElse FieldInfo.FieldType.IsValueType Then
                 FieldInfo.SetValue(obj, info.GetValue(Me.FieldKey(obj.GetType(), FieldInfo), FieldInfo.FieldType))
             End If
@@ -57,17 +53,6 @@ Public NotInheritable Class SerialzationSurrogate
     Private Function ValidType(ByVal type As Type) As Boolean
         Return type.Equals(Type.GetType("System.String")) OrElse type.IsPrimitive OrElse type.IsSerializable
     End Function
-    ''' <summary>
-    ''' 是否泛型亦表类型
-    ''' </summary>
-    ''' <param name="type"></param>
-    ''' <returns></returns>
-    ''' <remarks></remarks>
-    Private Function IsGenericList(ByVal type As Type) As Boolean
-        ' Matches only List(Of T) itself, not derived classes or other collections.
-        Return type.IsGenericType AndAlso type.GetGenericTypeDefinition() Is GetType(List(Of ))
-    End Function
-
     Private Function GetAllFields(ByVal type As Type) As List(Of FieldInfo)
         Dim result As New List(Of FieldInfo)(type.GetFields(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public))
         Dim baseType As Type = type.BaseType
