@@ -274,7 +274,21 @@ Public Class BreakTests
     Assert.Throws(Of ArgumentOutOfRangeException)(Function() c.evaluateCumulative(-1))
     Dim copy = curves.Clone().Single()
     Assert.Equal(c, copy)
+    Assert.Equal(c.GetHashCode(), copy.GetHashCode())
     Assert.Equal(0.3, copy.evaluateCumulative(30), 12)
+  End Sub
+
+  ' The CSV's point decimals read alike under a culture with a decimal comma.
+  <Fact>
+  Public Sub SieveCsvReadsPointDecimalsUnderAnyCulture()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+    Try
+      Dim c = WipFragDataCurves.FromCSVStream(Csv("x50,b,c50inP" & vbLf & "0.4,1.5,40.5" & vbLf)).Single()
+      Assert.Equal({0.4, 1.5, 40.5}, {c.CharacteristicSize, c.b, c.PercentPassing.Single().SieveDiameter})
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
   End Sub
 
   <Fact>

@@ -393,6 +393,22 @@ Public Class CoreTests
     Assert.True(Double.IsNaN(c.mass))
   End Sub
 
+  ' While a deferred calculation runs, a density change drops the cached concentration too.
+  <Fact>
+  Public Sub DeferredChargeFiguresFollowTheDensity()
+    Dim c = AddCharge(MakeHole("H1", 10), 2, 6)
+    Dim figures As New ChargeViewModel(c)
+    Dim before = figures.LinearChargeConcentration
+    Pref.DeferredCalculationInProgress = True
+    Try
+      c.Explosive.LoadedDensity = 1.6
+      c.OnPropertyChanged(Explosive.PI_LOADEDDENSITY)
+      Assert.Equal(2 * before, figures.LinearChargeConcentration, 6)
+    Finally
+      Pref.DeferredCalculationInProgress = False
+    End Try
+  End Sub
+
   ' A charge end may move wherever the charge keeps its minimum length, here 1 m.
   <Fact>
   Public Sub ChargeEndsMoveWhileTheMinimumLengthFits()
@@ -567,6 +583,12 @@ Public Class CoreTests
     Assert.Equal(Color.FromArgb(255, 128, 255, 0), Common.Colors.ColorHelper.ColourFromData("#FF80FF00").Value)
   End Sub
 
+  ' The opposite of a colour inverts red, green and blue and keeps its alpha.
+  <Fact>
+  Public Sub OppositeColourInvertsItsChannels()
+    Assert.Equal(Color.FromArgb(128, 245, 235, 225), Common.Colors.ColorHelper.FindOppositeColor(Color.FromArgb(128, 10, 20, 30)))
+  End Sub
+
   ' Six digits are an opaque colour; eight still lead with alpha.
   <Fact>
   Public Sub SixDigitColourDataIsOpaque()
@@ -596,6 +618,18 @@ Public Class CoreTests
   Private Shared Function MakeSupplier(name As String) As Supplier
     Return New Supplier With {.Name = name, .Address = "1 Road", .City = "Perth", .Province = "WA", .Country = "AU", .PostalCode = "6000"}
   End Function
+
+  ' A repository saved empty loads as empty over items it held.
+  <Fact>
+  Public Sub RepositoryLoadedFromAnEmptySaveHoldsNothing()
+    Dim saved As New MemoryStream()
+    Call New Data.Core.Files.CoreFileRepository(Of Supplier)().Save(saved)
+    saved.Position = 0
+    Dim repository As New Data.Core.Files.CoreFileRepository(Of Supplier)()
+    repository.Add(MakeSupplier("Acme"))
+    repository.Load(saved)
+    Assert.Empty(repository.Items())
+  End Sub
 
   ' The local library is created on first load, saved with a supplier, a product and a
   ' drill rig, and loads again with them.
@@ -678,6 +712,15 @@ Public Class CoreTests
     m.Reset()
     m.Division = "South"
     Assert.True(m.IsDirty())
+  End Sub
+
+  ' Data values equal apart from letter case and time hash alike.
+  <Fact>
+  Public Sub EqualDataValuesHashAlike()
+    Dim a As New AnnotatedDataValue(2.5, "Lab", New Date(2024, 1, 1))
+    Dim b As New AnnotatedDataValue(2.5, "LAB", New Date(2025, 1, 1))
+    Assert.Equal(a, b)
+    Assert.Equal(a.GetHashCode(), b.GetHashCode())
   End Sub
 
   ' A new primer with its texts unset clones; equal primers hash alike; Nothing sorts first.

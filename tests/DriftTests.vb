@@ -150,4 +150,25 @@ Public Class DriftTests
     Assert.Null(io.ActiveDrift)
   End Sub
 
+  ' A round or drift chosen in place of the active one stays chosen, though it clears the child.
+  <Fact>
+  Public Sub ChoosingAnotherRoundOrDriftKeepsTheChoice()
+    Dim scenario As New DriftScenario()
+    Dim first As New Drift(), second As New Drift()
+    scenario.Drifts.Add(first)
+    scenario.Drifts.Add(second)
+    Dim r1 As New DriftRound(), r2 As New DriftRound()
+    first.DriftRounds.Add(r1)
+    first.DriftRounds.Add(r2)
+    Dim hole = NewHole(0, 0)
+    r1.Holes.Add(hole)
+    Dim io As New DriftInteractionObject() With {.ActiveHole = hole}
+    io.ActiveDriftRound = r2
+    Assert.Same(r2, io.ActiveDriftRound)
+    Assert.Null(io.ActiveHole)
+    io.ActiveDrift = second
+    Assert.Same(second, io.ActiveDrift)
+    Assert.Null(io.ActiveDriftRound)
+  End Sub
+
 End Class

@@ -213,6 +213,8 @@ Public Class GeometryTests
     Assert.Equal(120L, wide.Compliment().SolidCount)
     Dim other As New BooleanGrid(o, Vector3.East, Vector3.North, Vector3.Up, 4, 4, 5, True)
     Assert.Throws(Of Exception)(Function() cells.Union(other))
+    Assert.Equal(Enumerable.Repeat(CByte(255), 16), solid.getData())
+    Assert.Equal(64L, solid.Transform(New Double(,) {{1, 0, 0, 2}, {0, 1, 0, 0}, {0, 0, 1, 0}, {0, 0, 0, 1}}).SolidCount)
   End Sub
 
   ' An open strip of two triangles has one boundary loop of four points; closing fans a cap over

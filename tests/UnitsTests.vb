@@ -245,6 +245,18 @@ Public Class UnitsTests
     End Try
   End Sub
 
+  ' A generated number format groups and marks decimals in the culture's own way.
+  <Fact>
+  Public Sub NumberFormatStringFollowsTheCulture()
+    Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("de-DE")
+    Try
+      Assert.Equal("1.234,50", (1234.5).ToString(Rounding.GenerateNumberFormatString(2)))
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = culture
+    End Try
+  End Sub
+
   ' Without a range, typed entries are stored as they are.
   <Fact>
   Public Sub DelimitedUnitBoxStoresEntriesWithoutARange()
@@ -341,6 +353,8 @@ Public Class UnitsTests
     Assert.Equal(1.0, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.5).Round(1.2), 10)
     Assert.Equal(1.3, New Rounding(Rounding.RoundingOptions.RoundNearest, 0.1).Round(1.25), 10)
     Assert.Equal(1.234, New Rounding(Rounding.RoundingOptions.NoRounding, 0.1).Round(1.234), 10)
+    Assert.Equal(1.1, New Rounding(Rounding.RoundingOptions.RoundUpTo, 0.1).Round(1.1), 10)
+    Assert.Equal(0.7, New Rounding(Rounding.RoundingOptions.RoundDownTo, 0.1).Round(0.7), 10)
     Dim r As New Rounding(Rounding.RoundingOptions.RoundNearest, -3)
     Assert.Equal(1.0, r.RoundTo)
     Assert.Equal(2, Rounding.GetRoundingToNearestHundreth().Digits)

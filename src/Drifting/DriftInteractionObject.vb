@@ -148,8 +148,9 @@ Namespace Drifting
 					AddHandler _ActiveDriftRound.PropertyChanged, AddressOf _ActiveDriftRound_Changed
 				End If
 
+				' Clearing the round keeps the drift; a drift just chosen may be what cleared it.
 				Dim DriftRound As Drift = If(Me.ActiveDriftRound Is Nothing, Nothing, Me.ActiveDriftRound.Drift)
-				Me.ActiveDrift = DriftRound
+				If DriftRound IsNot Nothing Then Me.ActiveDrift = DriftRound
 
 				If Not Me.ActiveDriftRound Is Nothing AndAlso _
 				Not Me.ActiveDrift Is Me.ActiveDriftRound.Drift Then
@@ -190,7 +191,8 @@ Namespace Drifting
 					AddHandler _ActiveHole.PropertyChanged, AddressOf _ActiveHole_Changed
 				End If
 
-				Me.ActiveDriftRound = If(_ActiveHole Is Nothing, Nothing, _ActiveHole.DriftRound)
+				' Clearing the hole keeps the round and drift; a round just chosen may be what cleared it.
+				If _ActiveHole IsNot Nothing Then Me.ActiveDriftRound = _ActiveHole.DriftRound
 
 				If Not _ActiveHole Is Nothing AndAlso Not Me.ActiveDriftRound Is _ActiveHole.DriftRound Then
 					Me.ActiveDriftRound = _ActiveHole.DriftRound

@@ -63,7 +63,7 @@ Partial Public Class StopeLayoutParameters
             ' rad. Mod keeps the sign, so a negative azimuth stays negative. Both azimuths are
             ' overwritten every time a new line is assigned.
             Me.StartAzimuth = Me.m_referenceLine.getSegmentAt(0).Direction.azimuth Mod System.Math.PI * 2
-            ' The end azimuth comes from the segment at index 1, not from the last segment.
+            ' getSegmentAt takes a fraction of the length, so 1 gives the last segment.
             Me.EndAzimuth = Me.m_referenceLine.getSegmentAt(1).Direction.azimuth Mod System.Math.PI * 2
             ' If the line is shorter than both offsets together, both offsets return to zero. The
             ' inner test is false for NaN, so a NaN length leaves the offsets alone.

@@ -94,7 +94,8 @@ Namespace Common.Colors
                 If flag Then
                     result = Color.Black
                 Else
-                    Dim num As Integer = value.ToArgb() Xor Color.Black.ToArgb()
+                    ' Red, green and blue are inverted; alpha is kept.
+                    Dim num As Integer = value.ToArgb() Xor &HFFFFFF
                     result = Color.FromArgb(num)
                 End If
             End If

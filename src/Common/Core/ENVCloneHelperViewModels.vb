@@ -32,11 +32,9 @@ Namespace Common.Core
             ' outside that mode cached figures keep their values.
             If Not Pref.DeferredCalculationInProgress Then Exit Sub
             ' An empty property name means all properties changed. That case, and a change of VOD
-            ' or density, clears the cached mass and exits here.
+            ' or density, clears the cached mass; the last two also clear VOD and concentration below.
             If e.PropertyName = "" OrElse e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetMass()
-
-                Exit Sub
             End If
             If e.PropertyName = Explosive.PI_EXPLOSIVETYPE OrElse e.PropertyName = Explosive.PI_LOADEDDENSITY Then
                 ResetVOD()

@@ -152,7 +152,9 @@ Namespace Common.DataStructures
 		End Function
 
 		Public Overrides Function GetHashCode() As Integer
-			Return iRing.Utilities.HashCodes.CreateHashCode(_Description, _Value, _TimeStamp)
+			' Only the description, hashed ignoring case as Equals compares it: the value matches
+			' within a tolerance and the timestamp takes no part in equality.
+			Return StringUtils.IgnoreCaseHash(_Description)
 		End Function
 
 		Public Overrides Function ToString() As String

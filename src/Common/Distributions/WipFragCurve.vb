@@ -72,7 +72,7 @@ Namespace Common.Distributions
             'Fetch Characteristic Size X50
             defaultDouble = 0
             If _metaData.ContainsKey("x50") Then
-                If Double.TryParse(_metaData("x50"), defaultDouble) Then
+                If Double.TryParse(_metaData("x50"), NumberStyles.Float, CultureInfo.InvariantCulture, defaultDouble) Then
                     CharacteristicSize = defaultDouble
                 End If
             End If
@@ -81,7 +81,7 @@ Namespace Common.Distributions
             'Fetch log-normal Uniformity Index 'n' 
             defaultDouble = 0
             If _metaData.ContainsKey("n") Then
-                If Double.TryParse(_metaData("n"), defaultDouble) Then
+                If Double.TryParse(_metaData("n"), NumberStyles.Float, CultureInfo.InvariantCulture, defaultDouble) Then
                     UniformityIndex = defaultDouble
                 End If
             End If
@@ -92,7 +92,7 @@ Namespace Common.Distributions
             'Fetch RRB  b value
             defaultDouble = 0
             If _metaData.ContainsKey("b") Then
-                If Double.TryParse(_metaData("b"), defaultDouble) Then
+                If Double.TryParse(_metaData("b"), NumberStyles.Float, CultureInfo.InvariantCulture, defaultDouble) Then
                     Me.b = defaultDouble
                 End If
             End If
@@ -100,7 +100,7 @@ Namespace Common.Distributions
             'Fetch RRB  Xmax value
             defaultDouble = 0
             If _metaData.ContainsKey("Xmax") Then
-                If Double.TryParse(_metaData("Xmax"), defaultDouble) Then
+                If Double.TryParse(_metaData("Xmax"), NumberStyles.Float, CultureInfo.InvariantCulture, defaultDouble) Then
                     Xmax = defaultDouble
                 End If
             End If
@@ -130,8 +130,8 @@ Namespace Common.Distributions
                 metaDataValue = If(_metaData.ContainsKey(metaDatakey), _metaData(metaDatakey), String.Empty)
 
                 ' A missing key maps to an empty string, which TryParse rejects, so that sieve is
-                ' skipped. Values parse with the current culture.
-                flag = Double.TryParse(metaDataValue, defaultDouble)
+                ' skipped. Values parse with a point decimal, as the comma separates the CSV fields.
+                flag = Double.TryParse(metaDataValue, NumberStyles.Float, CultureInfo.InvariantCulture, defaultDouble)
 
                 If flag Then
                     returnObj.Add(New SievePercentPassingContainer(defaultDouble, sieveValue))
@@ -259,7 +259,8 @@ Namespace Common.Distributions
 
         Public Overrides Function GetHashCode() As Integer
             Dim rVal As Integer = RecordedDate.GetHashCode() Xor CharacteristicSize.GetHashCode() Xor b.GetHashCode() Xor Xmax.GetHashCode()
-            If PercentPassing IsNot Nothing Then rVal = rVal Xor PercentPassing.GetHashCode
+            ' Equals compares the sieve points one by one, so only their count enters the hash.
+            If PercentPassing IsNot Nothing Then rVal = rVal Xor PercentPassing.Count
             Return rVal
         End Function
 

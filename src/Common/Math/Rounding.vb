@@ -168,7 +168,9 @@ Namespace Common.Math
       Dim rounded As Double
 
       ratio = value / delta
-      rounded = System.Math.Ceiling(ratio)
+      ' The ratio is first rounded to 9 places, so a value already on the grid, such as 1.1 on a
+      ' grid of 0.1 (ratio 11.000000000000002), keeps its step.
+      rounded = System.Math.Ceiling(System.Math.Round(ratio, 9))
       newValue = delta * rounded
 
       Return newValue
@@ -194,7 +196,8 @@ Namespace Common.Math
       ' Create formatting string
       stringBuilder = New StringBuilder(10)
 
-      groupFormatString = String.Format("#{0},#0{1}", CultureHelper.NumberGroupSeparator, CultureHelper.NumberDecimalSeparator)
+      ' Format strings always take ',' and '.'; the culture's own marks replace them on output.
+      groupFormatString = String.Format("#{0},#0{1}", NumberFormatInfo.InvariantInfo.NumberGroupSeparator, NumberFormatInfo.InvariantInfo.NumberDecimalSeparator)
       stringBuilder.Append(groupFormatString)
 
       Dim cont As Integer = decimalPlaces

@@ -84,8 +84,8 @@ Public Class ExtendedBinaryReader
             Return Nothing
         End If
         Dim _ms As New IO.MemoryStream(bmpbytes)
+        ' The stream is left open: the image reads from it for as long as the image lives.
         Dim bmp As Drawing.Image = Image.FromStream(_ms)
-        _ms.Dispose()
 
         Return bmp
     End Function

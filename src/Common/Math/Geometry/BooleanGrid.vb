@@ -115,7 +115,9 @@ Namespace Common.Math.Geometry
         End Property
 
         Public Function getData() As Byte()
-            ' Returns a copy, so callers cannot change this grid's cells.
+            ' Returns a copy, so callers cannot change this grid's cells. A uniform grid gives its
+            ' rows filled with its one state.
+            If _data Is Nothing Then Return Enumerable.Repeat(If(_allSolid, CByte(255), CByte(0)), ((_uRes + 7) \ 8) * _vRes * _wRes).ToArray()
             Return _data.ToArray()
         End Function
 
@@ -179,7 +181,7 @@ Namespace Common.Math.Geometry
         ''' PotentialErrors carry over.
         ''' </summary>
         Public Function Transform(ByVal transformation As Double(,)) As BooleanGrid
-            Return New BooleanGrid(Point3Extensions.transform(_origin, transformation), _uVector.transform(transformation), _vVector.transform(transformation), _wVector.transform(transformation), _uRes, _vRes, _wRes, _data, _potentialErrors)
+            Return New BooleanGrid(Point3Extensions.transform(_origin, transformation), _uVector.transform(transformation), _vVector.transform(transformation), _wVector.transform(transformation), _uRes, _vRes, _wRes, _data, _potentialErrors) With {._allSolid = _allSolid}
         End Function
 
         Public Function MeshAroundEmpty(ByVal cancellationToken As CancellationToken) As Mesh

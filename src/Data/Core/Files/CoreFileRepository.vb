@@ -31,10 +31,9 @@ Namespace Data.Core.Files
                         total = br.ReadInt32()
 
                     Case 1 ' Now add all the items
+                        ' Existing items are dropped first, so an empty file leaves none.
+                        ClearItems()
                         If total > 0 Then
-                            ' Existing items are dropped only when the count is positive; a count
-                            ' of zero or less leaves them in place, yet LoadCompleted still fires.
-                            ClearItems()
                             For count As Integer = 0 To total - 1
                                 Dim item As New T
                                 item.Read(stream)
