@@ -589,11 +589,12 @@ Public Class CoreTests
     Assert.Equal(Color.FromArgb(128, 245, 235, 225), Common.Colors.ColorHelper.FindOppositeColor(Color.FromArgb(128, 10, 20, 30)))
   End Sub
 
-  ' Six digits are an opaque colour; eight still lead with alpha.
+  ' Six digits are an opaque colour; eight still lead with alpha. Hex letters may be either case.
   <Fact>
   Public Sub SixDigitColourDataIsOpaque()
     Assert.Equal(&HFF112233, Common.Colors.ColorHelper.ColourFromData("#112233").Value.ToArgb())
     Assert.Equal(&H80FF0000, Common.Colors.ColorHelper.ColourFromData("#80FF0000").Value.ToArgb())
+    Assert.Equal(&HFFAABBCC, Common.Colors.ColorHelper.ColourFromData("#aabbcc").Value.ToArgb())
   End Sub
 
   ' A mine or contact with texts left out hashes like an equal one that differs only in case.

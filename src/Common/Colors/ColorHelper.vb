@@ -108,7 +108,7 @@ Namespace Common.Colors
             If String.IsNullOrEmpty(searchItem) Then
             Else
                 If searchItem.StartsWith("#", StringComparison.OrdinalIgnoreCase) Then
-                    Dim regex As New Regex("([0-9A-F]+)")
+                    Dim regex As New Regex("([0-9A-F]+)", RegexOptions.IgnoreCase)
                     Dim match As Match = regex.Match(searchItem)
 
                     If match.Success Then
